@@ -171,7 +171,7 @@ End Class
 ''' without testing Condition; later passes run while Condition holds.
 ''' </summary>
 <System.Drawing.ToolboxBitmap(GetType(DoWhileActivity), "Resources.Sequence.png"),
-   Designer(GetType(DoWhileActivityDesigner))>
+   Designer(GetType(DoWhileActivityDesigner)), ActivityValidator(GetType(DoWhileActivityValidator))>
 Public Class DoWhileActivity
     Inherits CompositeActivity
     Implements IActivityEventListener(Of ActivityExecutionStatusChangedEventArgs)

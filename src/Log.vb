@@ -82,15 +82,15 @@ Public Class Log
         'Logging im log4net
         Select Case LogLevel
             Case LogLevelEnum.DEBUG
-                m_Log.Debug(GetValue(ConsoleWrite.TextProperty))
+                m_Log.Debug(GetValue(Log.TextProperty))
             Case LogLevelEnum.INFO
-                m_Log.Info(GetValue(ConsoleWrite.TextProperty))
+                m_Log.Info(GetValue(Log.TextProperty))
             Case LogLevelEnum.WARN
-                m_Log.Warn(GetValue(ConsoleWrite.TextProperty))
+                m_Log.Warn(GetValue(Log.TextProperty))
             Case LogLevelEnum.ERROR
-                m_Log.Error(GetValue(ConsoleWrite.TextProperty))
+                m_Log.Error(GetValue(Log.TextProperty))
             Case LogLevelEnum.FATAL
-                m_Log.Fatal(GetValue(ConsoleWrite.TextProperty))
+                m_Log.Fatal(GetValue(Log.TextProperty))
         End Select
 
         ' The activity always closes at once, even when logging fails to produce output because of
