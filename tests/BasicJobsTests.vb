@@ -106,8 +106,9 @@ Public Class BasicJobsTests
         Dim builder As New DateBuilder() With {.Year = "2024", .Month = "3", .Day = "1", .AddDays = "1WT"}
         Dim weekDay As New GetDayOfWeek() With {.FullX14DateIn = "20240314120000", .WeekDay = DayOfWeek.Monday}
         Dim lastDay As New GetLastDayOfMonth() With {.FullX14DateIn = "20240214000000"}
+        Dim quarter As New DateBuilder() With {.Year = "2024", .Month = "0", .Quartal = "2", .AddYears = "1"}
         Dim root As New BaseSequentialWorkflowActivity()
-        For Each a As Activity In {builder, weekDay, lastDay}
+        For Each a As Activity In {builder, weekDay, lastDay, quarter}
             root.Activities.Add(a)
         Next
         TestHost.Run(root)
@@ -115,6 +116,8 @@ Public Class BasicJobsTests
         Assert.Equal("20240304000000", builder.FullDate14)
         Assert.Equal("20240311120000", weekDay.FullX14DateOut)
         Assert.Equal("20240229000000", lastDay.FullX14DateOut)
+        ' Month 0 lets the quarter choose its last day.
+        Assert.Equal("20250630000000", quarter.FullDate14)
     End Sub
 
     <Fact>
