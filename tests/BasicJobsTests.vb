@@ -187,6 +187,9 @@ Public Class BasicJobsTests
         copy.Save(ms)
         ms.Position = 0
         Assert.Equal(2, DirectCast(Activity.Load(ms, Nothing), Testactivity1).m_TestPublic)
+        ' TestActivity sleeps twice and logs the event id after each pause.
+        TestHost.Run(New TestActivity(), prepare:=Sub(root) root.EventId = "E9")
+        Assert.Equal(2, TestHost.Logged().Where(Function(e) e.RenderedMessage.EndsWith(": E9")).Count)
     End Sub
 
     <Fact>
