@@ -30,7 +30,7 @@ Public Class GetAusgetreteneZugewiesenePersonen
     ''' Only read when CheckAusdat is true. With 2, anyone whose ausdat is before today plus two
     ''' weeks is included, whether already gone or not.
     ''' </summary>
-    Public Shared AusdatWeeksInAdvanceProperty As System.Workflow.ComponentModel.DependencyProperty = System.Workflow.ComponentModel.DependencyProperty.Register("AusdatWeeksInAdvance", GetType(System.Integer), GetType(GetAusgetreteneZugewiesenePersonen))
+    Public Shared AusdatWeeksInAdvanceProperty As System.Workflow.ComponentModel.DependencyProperty = System.Workflow.ComponentModel.DependencyProperty.Register("AusdatWeeksInAdvance", GetType(System.Int32), GetType(GetAusgetreteneZugewiesenePersonen))
     ''' <summary>
     ''' Appended verbatim after the closing parenthesis of the where clause, so it must begin with
     ''' its own connector, such as " and ...".

@@ -18,23 +18,23 @@ Public Class GetEBBInfo
     Private m_TagData As System.Collections.Specialized.NameValueCollection = Nothing
 
     Protected Overrides Function Execute(ByVal executionContext As System.Workflow.ComponentModel.ActivityExecutionContext) As System.Workflow.ComponentModel.ActivityExecutionStatus
-        Dim config As XMLStructure.DefaultConfigurationService
-        config = CType(executionContext.GetService(GetType(XMLStructure.DefaultConfigurationService)), XMLStructure.DefaultConfigurationService)
+        Dim config As DefaultConfigurationService
+        config = CType(executionContext.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService)
 
 
         If Not config Is Nothing Then
             Dim ds As XMLStructure.TORTERIODataSource = config.GetOrCreateDatasource("FM")
 
-            Dim wf As TORTERIO.Workflow.Activities.IBaseWorkflowActivity
+            Dim wf As IBaseWorkflowActivity
 
-            wf = TORTERIO.Workflow.WorkflowHelper.GetWorkflowFromContext(executionContext)
+            wf = WorkflowHelper.GetWorkflowFromContext(executionContext)
 
             If Not wf Is Nothing Then
                 ' The event parameters are reloaded before the parameter and tag data are read, so
                 ' both reads come after the reload.
-                Workflow.WorkflowHelper.ReloadEventParam(executionContext)
-                Me.m_Param = Workflow.WorkflowHelper.GetParamFromWorkflow(wf)
-                Me.m_TagData = Workflow.WorkflowHelper.GetTagDataFromWorkflow(wf)
+                WorkflowHelper.ReloadEventParam(executionContext)
+                Me.m_Param = WorkflowHelper.GetParamFromWorkflow(wf)
+                Me.m_TagData = WorkflowHelper.GetTagDataFromWorkflow(wf)
 
             End If
             Dim row As DataRow = BLL.FMEnergieExterne.SelectEBB(ds, Me.m_Param.EBBID)

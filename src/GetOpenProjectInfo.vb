@@ -40,8 +40,8 @@ Public Class GetOpenProjectInfo
     ''' and the activity still closes.
     ''' </summary>
     Protected Overrides Function Execute(ByVal executionContext As System.Workflow.ComponentModel.ActivityExecutionContext) As System.Workflow.ComponentModel.ActivityExecutionStatus
-        Dim config As XMLStructure.DefaultConfigurationService
-        config = CType(executionContext.GetService(GetType(XMLStructure.DefaultConfigurationService)), XMLStructure.DefaultConfigurationService)
+        Dim config As DefaultConfigurationService
+        config = CType(executionContext.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService)
 
         If Not config Is Nothing Then
             Dim ds As XMLStructure.TORTERIODataSource = config.GetOrCreateDatasource("FM")

@@ -1,0 +1,80 @@
+' Issue 11: person and responsibility look-ups, run through the runtime stand-in on tests/data/issue11.
+Public Class Issue11Tests
+    Private Const Data As String = "issue11"
+
+    Private Function RunAll(ParamArray activities As Activity()) As BaseSequentialWorkflowActivity
+        Dim root As New BaseSequentialWorkflowActivity()
+        For Each a In activities
+            root.Activities.Add(a)
+        Next
+        Return TestHost.Run(root, Data)
+    End Function
+
+    <Fact>
+    Public Sub GetEmpfFindsRecipientsByRkvIdAndGroupOrByHidUsers()
+        Dim byRkv As New GetEmpf() With {.RkvIds = "100200-01;100200-02", .RkvIdsLength = 6, .Gruppen = "Hausverwaltung"}
+        Dim byHid As New GetEmpf() With {.HID = "HAUS-1", .ExcludePNRs = "P3"}
+        RunAll(byRkv, byHid)
+        ' P2 is in the group but inactive.
+        Assert.Equal("P1", byRkv.PNRs)
+        Assert.Equal("P1", byHid.PNRs)
+    End Sub
+
+    <Fact>
+    Public Sub GetAusgetreteneZugewiesenePersonenListsWhatIsStillAssigned()
+        Dim report As New GetAusgetreteneZugewiesenePersonen() With {.ModuleList = "Auftragsmanagement;SchluessselManagement", .AuftragStatusNumsToExclude = "90"}
+        RunAll(report)
+        Dim csv = Text.Encoding.Default.GetString(report.OutCSVFile)
+        Assert.Contains("P1;Auftragsmanagement;Auftrag A-100", csv)
+        Assert.DoesNotContain("A-101", csv)
+        Assert.Contains("P1;SchluessselManagement;Schluessel S-17", csv)
+    End Sub
+
+    <Fact>
+    Public Sub FireSafetyLookupsGivePersonsOfTheBuilding()
+        Dim bs As New GetBSPersonen() With {.RkvId = "100200-01"}
+        Dim beauftragter As New GetBrandschutzBeauftragter() With {.RkvIds = "100200-01"}
+        RunAll(bs, beauftragter)
+        Assert.Equal({"P8", "P9", "P5", "P6", "P7"}, {bs.BSB, bs.BSBStv, bs.BSBGA, bs.BSW, bs.Pers})
+        Assert.Equal("P8", beauftragter.PNRs)
+    End Sub
+
+    <Fact>
+    Public Sub ResponsibilityLookupsGivePnrsAndAddresses()
+        Dim intern As New GetObjMgmtIntern() With {.RkvIds = "100200"}
+        Dim verantwortlich As New GetObjektVerantwortlicher() With {.Kategorie = "CAFM", .RkvId = "100200"}
+        Dim project As New GetOpenProjectInfo() With {.ID = "5"}
+        Dim byUid As New GetPNRFromUID() With {.UID = "13"}
+        Dim post As New GetPostAdresses() With {.Dienststellen = "D1;D2"}
+        Dim info As New GetProjInfo() With {.ProjektNr = "PR-5"}
+        RunAll(intern, verantwortlich, project, byUid, post, info)
+        Assert.Equal("P3", intern.PNRs)
+        Assert.Equal("P3;", verantwortlich.PNRs)
+        Assert.Equal("P1", project.Bearbeiter)
+        Assert.Equal("P3", byUid.PNR)
+        Assert.Equal("technik@example.org;bau@example.org", post.DienstEmails)
+        Assert.Equal({"P3", "P1", "P3", "Amtshaus Nord", "Dachsanierung"}, {info.CAFMPNR, info.Bauprojektsleiter, info.RefLeiterPNR, info.LiegBez, info.ProjektBezeichnung})
+    End Sub
+
+    <Fact>
+    Public Sub GetProcessDocBearbPNRReadsThePeopleOfTheEventDocument()
+        Dim doc As New GetProcessDocBearbPNR()
+        TestHost.Run(doc, Data, Sub(root) root.EventSenderId = "DOC-1")
+        Assert.Equal({"P1", "P3", "P2", "P3"}, {doc.PNR, doc.ProjektleiterPNR, doc.AssignedPNR, doc.ObjectAssignedPNR})
+    End Sub
+
+    <Fact>
+    Public Sub EventRecordJobsFillStatusReminderAndFlags()
+        Dim status = TestHost.Run(New GetRundgangStatus(), Data, Sub(root) root.EventSenderId = "6f1d2a8e-3c4b-4e5f-9a7b-1c2d3e4f5a6b")
+        Assert.Equal("30", status.TagData("STATUSNUM"))
+        Dim reminder = TestHost.Run(New GetEBBInfo(), Data, Sub(root)
+                                                               root.EventId = "EV-42"
+                                                               root.EventParamType = GetType(TORTERIO.BLL.EMExtEParam).AssemblyQualifiedName
+                                                           End Sub)
+        Assert.Equal("P1", reminder.TagData("PNR"))
+        Assert.StartsWith("ERINNERUNG", reminder.TagData("Beschr"))
+        Dim closed As New ProjClosed() With {.ProjektNr = "PR-5"}
+        RunAll(closed)
+        Assert.Equal({"true", "false", "true"}, {closed.BaubeschreibungClosed, closed.BezugPlandatenClosed, closed.BestandsplandatenClosed})
+    End Sub
+End Class
