@@ -50,10 +50,18 @@ Namespace TORTERIO.XMLStructure
             Return RunQuery(sql, params)
         End Function
 
-        ''' <summary>First column of the first row of the answer, or Nothing.</summary>
+        ''' <summary>
+        ''' The first row's value of the first column the statement selects (the answer's first
+        ''' column where the table lacks that column), or Nothing.
+        ''' </summary>
         Public Function GetValue(sql As String, ParamArray params As DbParameter()) As Object
-            Return CellOf(RunQuery(sql, params), 0)
+            Dim t As DataTable = RunQuery(sql, params)
+            Dim selected As Match = SelectedColumn.Match(If(sql, ""))
+            If selected.Success AndAlso t.Columns.Contains(LastPart(selected.Groups(1).Value)) Then Return CellOf(t, t.Columns(LastPart(selected.Groups(1).Value)).Ordinal)
+            Return CellOf(t, 0)
         End Function
+
+        Private Shared ReadOnly SelectedColumn As New Regex("^\s*SELECT\s+(?:DISTINCT\s+)?(?:TOP\s*\(?\s*\d+\s*\)?\s+)?((?:\[[^\]]+\]|\w+)(?:\.(?:\[[^\]]+\]|\w+))*)\s*(?:,|\s+FROM\b|\s+AS\b|$)", RegexOptions.IgnoreCase)
 
         ''' <summary>The given column of the first row of the answer, or Nothing.</summary>
         Public Function GetValue(sql As String, column As Integer) As Object
