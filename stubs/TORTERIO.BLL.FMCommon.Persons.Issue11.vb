@@ -1,5 +1,5 @@
 ' Stand-in for the host platform's person and responsibility look-ups (TORTERIO.BLL.FMCommon and
-' neighbours). Each reads the data source it is handed; as the data source answers with whole
+' neighbours, DOX.Framework.Core.DataSec). Each reads the data source it is handed; as the data source answers with whole
 ' tables, the matching rows are picked here. Tables: T_FMS_PERSON (PNR, UID, NAME, EMAIL, AKTIV,
 ' ABT_ID), T_FM_PERSONZUWEISUNG (RKV_ID, GRUPPE, PNR), T_DIENSTSTELLE (ABT_ID, EMAIL, LEITER_PNR),
 ' T_PROJEKT (ID, PROJEKTNR, RKV_ID, NAME, BEARBEITER, BAUPROJEKTLEITER, ABGESCHLOSSEN and the
@@ -60,9 +60,9 @@ Namespace TORTERIO.BLL
                                                          Not skipPNRs.Contains(g.Key)).Select(Function(g) g.Key))
         End Function
 
-        ''' <summary>The PNR list without persons marked inactive.</summary>
+        ''' <summary>The PNR list without persons marked inactive (AKTIV 0 or false).</summary>
         Public Shared Function GetPNRsExludeInactive(ds As TORTERIODataSource, pnrs As String) As String
-            Dim inactive = ds.RunQuery("SELECT PNR, AKTIV FROM T_FMS_PERSON").Rows.Cast(Of DataRow)().Where(Function(r) Not IsTrue(r("AKTIV"))).Select(Function(r) Convert.ToString(r("PNR"))).ToList()
+            Dim inactive = ds.RunQuery("SELECT PNR, AKTIV FROM T_FMS_PERSON").Rows.Cast(Of DataRow)().Where(Function(r) "0;false".Split(";"c).Contains(Convert.ToString(r("AKTIV")).Trim().ToLower())).Select(Function(r) Convert.ToString(r("PNR"))).ToList()
             Return String.Join(";", SplitList(pnrs, ";"c).Where(Function(p) Not inactive.Contains(p)))
         End Function
 
@@ -71,9 +71,6 @@ Namespace TORTERIO.BLL
             Return GetPNRsFromProjectAndGroup(ds, rkvIds, "ObjMgmtIntern", "", "")
         End Function
 
-        Public Shared Function GetPNRbyUID(ds As TORTERIODataSource, uid As Integer) As String
-            Return FirstValue(ds, "T_FMS_PERSON", "UID", uid, "PNR")
-        End Function
 
         ''' <summary>The e-mail addresses of the departments (";" list of ids), as a ";" list.</summary>
         Public Shared Function GetDienststelleEmailFromAbtId(ds As TORTERIODataSource, abtIds As String) As String
@@ -164,20 +161,6 @@ Namespace DOX.Framework.Core
             Dim rows = TORTERIO.BLL.FMCommon.RowsWhere(ds, "DOX_DATASEC", "HID", hid)
             infoPoints = rows.Count
             Return rows.Select(Function(r) Convert.ToString(r("UID"))).Distinct().ToList()
-        End Function
-    End Class
-End Namespace
-
-Namespace Begehung.Core
-    Partial Public Class DBLayer
-        ''' <summary>The inspection round (T_BG_RUNDGANG: ID, STATUSNUM, ...) with this id.</summary>
-        Public Shared Function SelectRundgang(ds As TORTERIODataSource, id As Guid) As DataTable
-            Dim t = ds.RunQuery("SELECT * FROM T_BG_RUNDGANG WHERE ID=@id", ds.GetNewParameter("@id", id))
-            Dim result = t.Clone()
-            For Each r In t.Rows.Cast(Of DataRow)().Where(Function(x) String.Equals(Convert.ToString(x("ID")), id.ToString(), StringComparison.OrdinalIgnoreCase))
-                result.ImportRow(r)
-            Next
-            Return result
         End Function
     End Class
 End Namespace
