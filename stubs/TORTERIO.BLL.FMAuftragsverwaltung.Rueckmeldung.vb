@@ -1,18 +1,18 @@
 ' Stand-in for the host platform's order layer TORTERIO.BLL.FMAuftragsverwaltung, the members the
-' contractor-feedback jobs call: orders (ATV_Auftrag), their positions (ATV_Positionen), status
-' texts (ATV_Status) and the order mails awaiting acceptance or an answer (ATV_MailSend: AtvId,
-' AnswerId, IsAccepted, IsAnswered). Reads pick the matching rows of the data source's answer;
-' saves are parameterised UPDATEs of the changed columns (INSERT for a new row).
+' contractor-feedback jobs call: orders (ATV_Auftrag), their positions (ATV_Auftrag rows with the
+' order as ParentID), status texts (ATV_Status) and the order mails awaiting acceptance or an
+' answer (ATV_MailSend: AtvId, AnswerId, IsAccepted, IsAnswered). Reads pick the matching rows of
+' the data source's answer; the marks are parameterised UPDATEs.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
     Partial Public Class FMAuftragsverwaltung
         Public Shared Function GetUnAcceptedATV(ds As TORTERIODataSource) As DataTable
-            Return Pick(ds.RunQuery("SELECT AnswerId, AtvId, IsAccepted FROM ATV_MailSend WHERE ISNULL(IsAccepted, 0) = 0"), Function(r) Not Flag(r, "IsAccepted"))
+            Return MailSends(ds.RunQuery("SELECT AnswerId, AtvId, IsAccepted FROM ATV_MailSend WHERE ISNULL(IsAccepted, 0) = 0"), "IsAccepted")
         End Function
 
         Public Shared Function GetUnAnsweredATV(ds As TORTERIODataSource) As DataTable
-            Return Pick(ds.RunQuery("SELECT AnswerId, AtvId, IsAnswered FROM ATV_MailSend WHERE ISNULL(IsAnswered, 0) = 0"), Function(r) Not Flag(r, "IsAnswered"))
+            Return MailSends(ds.RunQuery("SELECT AnswerId, AtvId, IsAnswered FROM ATV_MailSend WHERE ISNULL(IsAnswered, 0) = 0"), "IsAnswered")
         End Function
 
         Public Shared Sub UpdateAtvMailSendIsAccepted(ds As TORTERIODataSource, answerId As Guid, value As Boolean)
@@ -34,33 +34,22 @@ Namespace TORTERIO.BLL
             Return If(t.Rows.Count = 0, String.Empty, t.Rows(0)("Bezeichnung").ToString())
         End Function
 
-        ''' <summary>The positions of the order.</summary>
+        ''' <summary>The positions of the order: the ATV_Auftrag rows whose ParentID is the order.</summary>
         Public Shared Function GetPositions(ds As TORTERIODataSource, atvId As String) As DataTable
-            Return Pick(ds.RunQuery("SELECT * FROM ATV_Positionen WHERE AuftragID = @id", ds.GetNewParameter("@id", atvId)), Function(r) r("AuftragID").ToString() = atvId)
+            Return Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ParentID = @id", ds.GetNewParameter("@id", atvId)), Function(r) r.Table.Columns.Contains("ParentID") AndAlso r("ParentID").ToString() = atvId)
         End Function
 
-        ''' <summary>Saves an order or position row into its table; returns its ID (a new one for a new row).</summary>
-        Public Shared Function SaveAuftrag(ds As TORTERIODataSource, row As DataRow, userId As Integer) As Integer
-            Dim table As String = If(String.IsNullOrEmpty(row.Table.TableName), "ATV_Auftrag", row.Table.TableName)
-            Dim manager As New InsertUpateManager(ds, table)
-            If row.RowState = DataRowState.Added OrElse row.RowState = DataRowState.Detached Then
-                Dim ids As DataTable = ds.RunQuery("SELECT MAX(ID) FROM " & table)
-                Dim id As Integer = 1 + If(ids.Columns.Contains("ID"), ids.Rows.Cast(Of DataRow)().Select(Function(r) CInt(r("ID"))).DefaultIfEmpty(0).Max(), 0)
-                row("ID") = id
-                For Each c As DataColumn In row.Table.Columns
-                    If Not IsDBNull(row(c)) Then manager.AddDataParameter(c.ColumnName, row(c))
+        ''' <summary>The mails not yet flagged, typed as the database gives them (AnswerId a uniqueidentifier).</summary>
+        Private Shared Function MailSends(all As DataTable, flagColumn As String) As DataTable
+            Dim result As New DataTable("ATV_MailSend")
+            result.Columns.Add("AnswerId", GetType(Guid))
+            result.Columns.Add("AtvId", GetType(Integer))
+            If all.Columns.Contains("AnswerId") Then
+                For Each r As DataRow In all.Rows
+                    If Not Flag(r, flagColumn) Then result.Rows.Add(New Guid(r("AnswerId").ToString()), CInt(r("AtvId")))
                 Next
-                manager.PerformMode(InsertUpateManager.Mode.INSERT, True, userId)
-                Return id
             End If
-            For Each c As DataColumn In row.Table.Columns
-                If row.RowState = DataRowState.Modified AndAlso Not Equals(row(c, DataRowVersion.Original), row(c, DataRowVersion.Current)) Then manager.AddDataParameter(c.ColumnName, row(c))
-            Next
-            If manager.DataParameters.Count > 0 Then
-                manager.AddWhereParameter("ID", row("ID"))
-                manager.PerformMode(InsertUpateManager.Mode.UPDATE, True, userId)
-            End If
-            Return CInt(row("ID"))
+            Return result
         End Function
 
         Private Shared Function Flag(r As DataRow, column As String) As Boolean
