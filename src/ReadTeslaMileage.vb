@@ -61,7 +61,7 @@ Public Class ReadTeslaMileage
                     ADECommon.DataInterface.AssignNodeToHID(ADECommon.DataInterface.GetSourceId(New System.Guid(LogGuid)), CInt(_NodeID), hid, 2)
                     Dim _assignedNode As ADECommon.Node = ADECommon.DataInterface.GetAssignedNode(ADECommon.DataInterface.GetSourceId(New System.Guid(LogGuid)), hid, 2)
                     ADECommon.DataInterface.SetNodeUnit(New Guid(LogGuid), _assignedNode.NodeId, 11) 'In Kilometer
-                    ADECommon.DataInterface.SetNodeValue(ADECommon.DataInterface.GetSourceId(New System.Guid(LogGuid)), _NodeID, ADECommon.LogValueTypes.Integer, Math.Round(mileage, 2), Nothing, Now())
+                    ADECommon.DataInterface.SetNodeValue(ADECommon.DataInterface.GetSourceId(New System.Guid(LogGuid)), _NodeID, ADECommon.LogValueTypes.Integer, Math.Round(CDbl(mileage), 2), Nothing, Now())
                 End If
 
             Next

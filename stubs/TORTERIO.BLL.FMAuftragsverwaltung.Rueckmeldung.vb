@@ -25,18 +25,18 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The order with that ID, or Nothing.</summary>
         Public Shared Function GetAuftragFromID(ds As TORTERIODataSource, id As Integer) As DataRowView
-            Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), Function(r) CInt(r("ID")) = id)
+            Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), "ID", id)
             Return If(t.Rows.Count = 0, Nothing, t.DefaultView(0))
         End Function
 
         Public Shared Function GetStatusByNum(ds As TORTERIODataSource, statusNum As Integer) As String
-            Dim t As DataTable = Pick(ds.RunQuery("SELECT StatusNum, Bezeichnung FROM ATV_Status WHERE StatusNum = @num", ds.GetNewParameter("@num", statusNum)), Function(r) CInt(r("StatusNum")) = statusNum)
+            Dim t As DataTable = Pick(ds.RunQuery("SELECT StatusNum, Bezeichnung FROM ATV_Status WHERE StatusNum = @num", ds.GetNewParameter("@num", statusNum)), "StatusNum", statusNum)
             Return If(t.Rows.Count = 0, String.Empty, t.Rows(0)("Bezeichnung").ToString())
         End Function
 
         ''' <summary>The positions of the order: the ATV_Auftrag rows whose ParentID is the order.</summary>
         Public Shared Function GetPositions(ds As TORTERIODataSource, atvId As String) As DataTable
-            Return Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ParentID = @id", ds.GetNewParameter("@id", atvId)), Function(r) r.Table.Columns.Contains("ParentID") AndAlso r("ParentID").ToString() = atvId)
+            Return Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ParentID = @id", ds.GetNewParameter("@id", atvId)), "ParentID", atvId)
         End Function
 
         ''' <summary>The mails not yet flagged, typed as the database gives them (AnswerId a uniqueidentifier).</summary>
@@ -57,11 +57,11 @@ Namespace TORTERIO.BLL
         End Function
 
         ''' <summary>A table of the rows that match (the data source answers with the whole table).</summary>
-        Private Shared Function Pick(all As DataTable, match As Func(Of DataRow, Boolean)) As DataTable
+        Private Shared Function Pick(all As DataTable, column As String, value As Object) As DataTable
             Dim result As DataTable = all.Clone()
-            If all.Columns.Count > 0 Then
+            If all.Columns.Contains(column) Then
                 For Each r As DataRow In all.Rows
-                    If match(r) Then result.ImportRow(r)
+                    If r(column).ToString() = Convert.ToString(value) Then result.ImportRow(r)
                 Next
             End If
             Return result

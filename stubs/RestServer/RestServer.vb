@@ -43,8 +43,11 @@ Public Class RestServer
     Private m_Certificate As X509Certificate2
     Public ReadOnly Property Requests As New List(Of RecordedRequest)
     Public ReadOnly Property Port As Integer
+    ''' <summary>Print each request (the program does; a test reads Requests instead).</summary>
+    Public Shared Property Echo As Boolean
 
     Public Shared Sub Main(args As String())
+        Echo = True
         Start(If(args.Length > 0, CInt(args(0)), 8404))
         Console.WriteLine("RestServer: listening on 127.0.0.1:" & If(args.Length > 0, args(0), "8404") & " (Ctrl+C ends it)")
         Thread.Sleep(Timeout.Infinite)
@@ -109,7 +112,9 @@ Public Class RestServer
                     Requests.Add(request)
                 End SyncLock
                 Dim shown As String = If(request.Body.Length = 0, "", vbCrLf & "  " & If(request.Headers.ContainsKey("Content-Type") AndAlso request.Headers("Content-Type").Contains("octet"), "<" & request.Body.Length & " bytes>", Left(request.Text, 2000)))
-                Console.WriteLine("RestServer: {0} {1}{2}{3} -> {4}{5}", request.Method, request.Host, request.Path, If(request.Query.Count > 0, "?" & String.Join("&", request.Query.Select(Function(q) q.Key & "=" & q.Value)), ""), status, shown)
+                Dim auth As String = If(request.Headers.ContainsKey("Authorization"), request.Headers("Authorization"), "")
+                If auth.StartsWith("Basic ") Then auth = " [user " & Encoding.UTF8.GetString(Convert.FromBase64String(auth.Substring(6))).Split(":"c)(0) & "]" Else auth = ""
+                If Echo Then Console.WriteLine("RestServer: {0} {1}{2}{3}{4} -> {5}{6}", request.Method, request.Host, request.Path, If(request.Query.Count > 0, "?" & String.Join("&", request.Query.Select(Function(q) q.Key & "=" & q.Value)), ""), auth, status, shown)
                 Dim data As Byte() = Encoding.UTF8.GetBytes(body)
                 Write(stream, String.Format("HTTP/1.1 {0} {1}{2}Content-Type: {3}; charset=utf-8{2}Content-Length: {4}{2}Connection: close{2}{5}{2}", status, Reason(status), vbCrLf, contentType, data.Length,
                                             If(status = 401, "WWW-Authenticate: Basic realm=""stand-in""" & vbCrLf, "")))
@@ -117,7 +122,7 @@ Public Class RestServer
                 stream.Flush()
             End Using
         Catch ex As Exception
-            Console.WriteLine("RestServer: " & ex.Message)
+            If Echo Then Console.WriteLine("RestServer: " & ex.Message)
         End Try
     End Sub
 

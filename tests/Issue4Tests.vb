@@ -1,0 +1,181 @@
+' Issue 4: the REST and HTTP jobs, each run through the runtime stand-in against the stand-in
+' server (stubs/RestServer) on 127.0.0.1:18404; the helpdesk job reaches it as its https proxy.
+Imports System.IO
+Imports System.Net.Http
+Imports System.Text
+
+Public Class Issue4Tests
+    Private Const Base As String = "http://127.0.0.1:18404"
+    Private ReadOnly m_Server As RestServer = RestServer.Start(18404)
+
+    ''' <summary>Under Mono the first HttpUtility call (ExportInventar, ExportInventur) would set up
+    ''' System.Web's configuration system for the whole process, after which GetSection no longer
+    ''' finds the data source section; an encoder set beforehand keeps the process's configuration.</summary>
+    Shared Sub New()
+        System.Web.Util.HttpEncoder.Current = New System.Web.Util.HttpEncoder()
+    End Sub
+
+    Public Sub New()
+        m_Server.TakeRequests()
+    End Sub
+
+    Private Shared Function Sql(part As String) As List(Of String)
+        Return TestHost.Statements().Where(Function(s) s.Contains(part)).ToList()
+    End Function
+
+    ''' <summary>Runs the job with the stand-in server as https proxy and its test CA trusted (as
+    ''' README: https_proxy and XDG_CONFIG_HOME); returns what the server got.</summary>
+    Private Function ThroughProxy(run As Action) As List(Of RecordedRequest)
+        Dim trust As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "RestServer", "trust"))
+        Dim saved = {"https_proxy", "XDG_CONFIG_HOME"}.ToDictionary(Function(k) k, Function(k) Environment.GetEnvironmentVariable(k))
+        Environment.SetEnvironmentVariable("https_proxy", Base)
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", trust)
+        Try
+            run()
+        Finally
+            For Each kv In saved
+                Environment.SetEnvironmentVariable(kv.Key, kv.Value)
+            Next
+        End Try
+        Return m_Server.TakeRequests()
+    End Function
+
+    <Fact>
+    Public Sub TableToRestPostsTheRowsInBatchesWithThePasswordAsStored()
+        Dim job As New TableToREST With {.EndpointURL = Base & "/t2r", .EndpointTable = "T_Export_Raeume", .UserName = "svc", .Password = "geheim", .LogResult = True}
+        TORTERIO.BLL.API.APIRequestHelper.BatchSize = 2
+        Try
+            TestHost.Run(job, "issue4/rest")
+        Finally
+            TORTERIO.BLL.API.APIRequestHelper.BatchSize = 100
+        End Try
+        Dim sent = m_Server.TakeRequests()
+        Assert.Equal(2, sent.Count)
+        Assert.Contains("""RaumNr"":""R002""", sent(0).Text)
+        Assert.Equal("[{""RaumNr"":""R003"",""Flaeche"":""12""}]", sent(1).Text)
+        Assert.NotEqual("geheim", job.Password)
+        Assert.Equal("Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes("svc:" & job.Password)), sent(0).Headers("Authorization"))
+        Assert.Equal(2, Sql("INSERT INTO di.API_out_batch_request_log").Count)
+        Assert.Equal("SQL: COMMIT TRANSACTION", TestHost.Statements().Last())
+    End Sub
+
+    <Fact>
+    Public Sub TableToRestRollsBackAndRethrowsWhenTheEndpointRefuses()
+        Assert.ThrowsAny(Of Exception)(Sub() TestHost.Run(New TableToREST With {.EndpointURL = Base & "/issues.json", .EndpointTable = "T_Export_Raeume"}, "issue4/rest"))
+        Assert.Equal(401, m_Server.TakeRequests().Single().Status)
+        Assert.Contains("SQL: ROLLBACK TRANSACTION", TestHost.Statements())
+        Assert.DoesNotContain("SQL: COMMIT TRANSACTION", TestHost.Statements())
+    End Sub
+
+    <Fact>
+    Public Sub ViewToRestLogsNewKeysAndSendsTheLoggedRowsByMethod()
+        TestHost.Run(New ViewToREST With {.EndpointURL = Base & "/v2r", .EndpointView = "V_Export_Auftraege"}, "issue4/rest")
+        Dim bulk = TestHost.Logged("TORTERIO.BLL.FMCommon").Select(Function(e) e.RenderedMessage).ToList()
+        Assert.Equal("BULK INSERT DI.API_out_views_log: 1 row(s)", bulk(0))
+        Assert.Contains("API_origin_view_key=A-102, API_method=POST", bulk(1))
+        Dim sent = m_Server.TakeRequests()
+        Assert.Equal({"POST", "PUT"}, sent.Select(Function(r) r.Method))
+        Assert.Contains("""A-100""", sent(0).Text)
+        Assert.Contains("""A-101""", sent(1).Text)
+        Assert.Contains(Sql("UPDATE DI.API_out_views_log SET API_batch_request_UID"), Function(s) s.EndsWith("@k0=5d0c7a52-1b7e-4a39-9d4e-1f0a2b3c4d02"))
+    End Sub
+
+    <Fact>
+    Public Sub JsonToTableWritesEachObjectTheEndpointGivesIntoTheTable()
+        Using client As New HttpClient()
+            client.PostAsync(Base & "/j2t", New StringContent("[{""Nr"":""R9"",""Flaeche"":7.5},{""Nr"":""R10"",""Flaeche"":null}]")).Result.EnsureSuccessStatusCode()
+        End Using
+        m_Server.TakeRequests()
+        TestHost.Run(New JsonToTable With {.EndpointURL = Base & "/j2t", .EndpointTable = "T_Import"}, "issue4/rest")
+        Assert.Equal({"SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R9, @Flaeche=7.5",
+                      "SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R10, @Flaeche=NULL"}, Sql("INSERT INTO T_Import"))
+        Assert.Equal("GET", m_Server.TakeRequests().Single().Method)
+    End Sub
+
+    <Fact>
+    Public Sub SendPostRequestUploadsTheDocumentsAndCreatesTheHelpdeskTicket()
+        Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "31", .APIKey = "k-123"}, "issue4/mp2"))
+        Assert.Equal({"/uploads.xml", "/uploads.xml", "/helpdesk/create_ticket.json"}, sent.Select(Function(r) r.Path))
+        Assert.All(sent, Sub(r) Assert.Equal("tickets.example|k-123|201", r.Host & "|" & r.Headers("X-Redmine-API-Key") & "|" & r.Status))
+        Assert.Equal("Heizkoerper.jpg|Foto Heizkörper", sent(0).Query("filename") & "|" & sent(0).Text)
+        Assert.Contains("""project_id"":324", sent(2).Text)
+        Assert.Contains("""filename"":""Grundriss.pdf"",""description"":""Aus RKV-View importiertes Dokument"",""content_type"":""pdf""", sent(2).Text)
+        Assert.Contains("""contact"":{""email"":""eva.berger@example.org""", sent(2).Text)
+        Assert.StartsWith("SQL: UPDATE WEITERLEITEN_MP2 SET SendDate=@SendDate WHERE AuftragSenderID=@w_AuftragSenderID", Sql("WEITERLEITEN_MP2").Single())
+    End Sub
+
+    <Fact>
+    Public Sub SendPostRequestWithoutReporterPostsAnIssueAndRecordsTheRefusals()
+        Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "32", .APIKey = ""}, "issue4/mp2issue"))
+        Assert.Equal({"/uploads.xml|401", "/issues.json|401"}, sent.Select(Function(r) r.Path & "|" & r.Status))
+        Assert.Contains("{""issue"":{""project_id"":325", sent(1).Text)
+        Dim errors = Sql("UPDATE WEITERLEITEN_MP2 SET hasError")
+        Assert.Contains("@Errormessage=Dokumente konnten nicht gespeichert werden, Error: 401", errors(0))
+        Assert.Contains("@Errormessage=Ticket konnte nicht erstellt werden, Error: 401", errors(1))
+    End Sub
+
+    <Fact>
+    Public Sub ReadTeslaMileageStoresTheOdometerInKilometresAndSkipsCarsWithoutHid()
+        TestHost.Run(New ReadTeslaMileage(), "issue4/tesla")
+        Assert.Equal({"/oauth2/v3/token", "/api/1/vehicles/9112500/wake_up", "/oauth2/v3/token", "/api/1/vehicles/9112500/vehicle_data"}, m_Server.TakeRequests().Select(Function(r) r.Path))
+        Assert.Contains(Sql("INSERT INTO ADE_NODES"), Function(s) s.Contains("@name=DOX_COLUMVALUE_Kilometer_FZG-7"))
+        Assert.Contains(Sql("INSERT INTO ADE_VALUES"), Function(s) s.Contains("@value=18105.12"))
+        Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage = "ReadTeslaMileage: 9100001 has no HID")
+    End Sub
+
+    <Fact>
+    Public Sub GetRueckmeldungenAcceptsThenAppliesTheAnswerOfOpenMails()
+        TestHost.Run(New ATV_GetRueckmeldungen With {.Url = Base & "/Ticketing/GetAuftragsRueckmeldung?atvuid=@answerid", .AcceptUrl = Base & "/Ticketing/AcceptAuftrag?atvuid=@answerid",
+                                                     .AuftragStatus = 50, .AuftragAcceptedStatus = 40}, "issue4/atv")
+        Assert.Equal({"AcceptAuftrag", "GetAuftragsRueckmeldung"}, m_Server.TakeRequests().Select(Function(r) r.Path.Split("/"c).Last() & r.Query("atvuid").Replace("0b7e4f1c-2d3a-4c5b-8e9f-a1b2c3d4e5f6", "")))
+        Dim orders = Sql("UPDATE ATV_Auftrag")
+        Assert.Contains("@StatusNum=40, @StatusBem=Angenommen", orders(0))
+        Assert.Contains("@StatusNum=50, @StatusBem=Erledigt", orders(1))
+        Assert.Contains("@Kosten=183, @IAntrag=True", orders(2))
+        Assert.Contains("@nr=RE-0B7E4F1C, @netto=183, @brutto=219.6", Sql("INSERT INTO T_RV_Rechnungen").Single())
+        Assert.Contains("SQL: insert into ATV_Pos_Rechnung(posid,Rechnungsid) values (8,12)", TestHost.Statements())
+        Assert.Contains("@Label=Rechnung RE-0B7E4F1C, @Ext=pdf, @RKVID=2024000007, @KeyType=AuftragsNr, @Category=2001", Sql("INSERT INTO ixDoc").Single())
+        Assert.Single(Sql("UPDATE ATV_MailSend SET IsAnswered"))
+    End Sub
+
+    <Fact>
+    Public Sub RueckmeldungAppliesTheTicketsFeedbackAndCopiesTheInvoiceDocument()
+        TestHost.Run(New ATV_Rueckmeldung With {.TicketID = "55", .AuftragStatus = 50}, "issue4/atv")
+        Assert.Contains("@TechBemerkung=Pumpe getauscht, @Erledigungsdatum=03/12/2024 14:30:00", Sql("UPDATE ATV_Auftrag")(0))
+        Assert.Contains("@nr=RE-4711, @netto=250, @brutto=300", Sql("INSERT INTO T_RV_Rechnungen").Single())
+        Assert.Contains("@Label=Rechnung RE-4711, @Ext=pdf, @RKVID=12, @KeyType=None, @Category=2060, @Word=10", Sql("INSERT INTO ixDoc").Single())
+    End Sub
+
+    <Fact>
+    Public Sub ExportInventarPostsTheHeaderWithItsItemsAndMarksThemProcessed()
+        TestHost.Run(New ExportInventar With {.EndPoint = Base & "/sap/zalbevex", .Username = "rfc_inv", .Password = "pw"}, "issue4/inventar")
+        Dim sent = m_Server.TakeRequests().Single()
+        Assert.Contains("<PHYSINVENTORY>100000042</PHYSINVENTORY>", sent.Text)
+        Assert.Equal(3, sent.Text.Split({"<ZALBEVEX_ZERF_Alsavex_Items>"}, StringSplitOptions.None).Length)
+        Assert.Contains("Inventurbeleg 100000042/2024: 2 Positionen übernommen", Sql("INSERT INTO di.API_out_batch_request_log").Single())
+        Assert.Contains("('c0ffee00-0000-4000-8000-000000000101','c0ffee00-0000-4000-8000-000000000102')", Sql("update di.API_out_zerf_alsavex_items").Single())
+        Assert.EndsWith("@w_API_UID=c0ffee00-0000-4000-8000-000000000001", Sql("UPDATE di.API_out_zerf_alsavex_header").Single())
+    End Sub
+
+    <Fact>
+    Public Sub ExportInventarWithoutEndpointMarksTheItemsWithTheReason()
+        TestHost.Run(New ExportInventar(), "issue4/inventar")
+        Assert.Empty(m_Server.TakeRequests())
+        Assert.Contains("@API_response=Kein Endpunkt eingetragen. Wurde nicht gesendet.", Sql("INSERT INTO di.API_out_batch_request_log").Single())
+        Assert.Single(Sql("update di.API_out_zerf_alsavex_items"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportInventurSendsPlannedElementsLongAndOthersShort()
+        TestHost.Run(New ExportInventur With {.LangEndpoint = Base & "/sap/chg01", .KurzEndpoint = Base & "/sap/chg02", .Username = "rfc_inv", .Password = "pw"}, "issue4/inventur")
+        Dim sent = m_Server.TakeRequests()
+        Assert.Equal({"/sap/chg01", "/sap/chg02"}, sent.Select(Function(r) r.Path))
+        For Each part In {"Z_ELIN_ANLAGE_CHG01", "<ZZIDE>4711</ZZIDE>", "<ASSET>100000001234</ASSET>", "<ZBARCODEX>X</ZBARCODEX>", "<KOSTL>0000004711</KOSTL>", "<LOCATION>AMTN 1.001</LOCATION>", "<USER_CHG>JHUBER</USER_CHG>"}
+            Assert.Contains(part, sent(0).Text)
+        Next
+        Assert.Contains("<INVENTORYDATE>2024-03-06</INVENTORYDATE>", sent(1).Text)
+        Assert.DoesNotContain("ZBARCODEX", sent(1).Text)
+        Assert.Contains("Anlage 100000001234-0001 geändert", Sql("UPDATE TORTERIO_DOX.PIDX_INVENTORY_Elements")(0))
+        Assert.Contains("@COMMENT=Inventur Amtshaus (gesendet ", Sql("UPDATE TORTERIO_DOX.PIDX_INVENTORY_HEADER").Single())
+    End Sub
+End Class
