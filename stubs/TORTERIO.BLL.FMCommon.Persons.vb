@@ -1,37 +1,51 @@
-' Stand-in for the person members of the host platform's TORTERIO.BLL.FMCommon: persons are rows of
-' T_FMS_PERSON (PNR, AKGRK, FNAM, VNAM, EMAIL), users rows of ixUser (ID, PNR), read from the data
-' source handed in.
+' Stand-in for the person, ID and date helpers of the host platform's TORTERIO.BLL.FMCommon: persons are
+' rows of T_FMS_Person (PNR, IDENT, DSTNRZK, EMAIL), users rows of ixuser (ID, PNR, Name), read from
+' the data source handed in. TranslateRKVID names a property through FMLiegenschaftsLayer.
+Imports System.Globalization
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
 
-        ''' <summary>The person row of pnr, or Nothing.</summary>
-        Public Shared Function GetPerson(ds As TORTERIODataSource, pnr As String) As DataRow
-            Dim t As DataTable = ds.RunQuery("SELECT * FROM T_FMS_PERSON WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, "")))
-            If Not t.Columns.Contains("PNR") Then Return Nothing
-            Return t.Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) String.Equals(Convert.ToString(r("PNR")).Trim(), Convert.ToString(pnr).Trim(), StringComparison.OrdinalIgnoreCase))
-        End Function
-
-        ''' <summary>The e-mail addresses of the persons: a ";" list of PNRs when list is True, else one
-        ''' PNR; addresses joined by ";", or defaultValue ("" for Nothing) when none is found.</summary>
-        Public Shared Function GetEmailFromPNR(ds As TORTERIODataSource, pnr As Object, list As Boolean, defaultValue As Object) As String
-            Dim pnrs As String() = If(list, Convert.ToString(pnr).Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries), New String() {Convert.ToString(pnr)})
+        ''' <summary>The e-mail addresses of the ";"-separated PNRs, joined by ";". A PNR without a
+        ''' person or address is named in errorText. withEmpty keeps a ";" for each of them.</summary>
+        Public Shared Function GetEmailFromPNR(ds As TORTERIODataSource, pnrs As String, Optional withEmpty As Boolean = False, Optional ByRef errorText As String = Nothing) As String
+            Dim t As DataTable = ds.RunQuery("SELECT PNR, EMAIL FROM T_FMS_Person WHERE PNR IN (SELECT value FROM STRING_SPLIT(@pnrs, ';'))", ds.GetNewParameter("@pnrs", If(pnrs, "")))
             Dim mails As New List(Of String)
-            For Each p In pnrs.Where(Function(x) x.Trim() <> "")
-                Dim r As DataRow = GetPerson(ds, p)
-                If r IsNot Nothing AndAlso r.Table.Columns.Contains("EMAIL") AndAlso Convert.ToString(r("EMAIL")) <> "" Then mails.Add(Convert.ToString(r("EMAIL")))
+            For Each pnr As String In If(pnrs, "").Split(";"c).Select(Function(p) p.Trim()).Where(Function(p) p <> "")
+                Dim row As DataRow = Issue9Rows.RowWhere(t, "PNR", pnr)
+                Dim mail As String = If(row Is Nothing OrElse Not t.Columns.Contains("EMAIL"), "", Convert.ToString(row("EMAIL")))
+                If mail = "" Then
+                    errorText &= String.Format(CultureInfo.InvariantCulture, "Keine E-Mail-Adresse für PNR {0}. ", pnr)
+                    If withEmpty Then mails.Add("")
+                Else
+                    mails.Add(mail)
+                End If
             Next
-            Return If(mails.Count > 0, String.Join(";", mails), Convert.ToString(defaultValue))
+            Return String.Join(";", mails)
         End Function
 
-        ''' <summary>The PNR of user uid (ixUser), or "".</summary>
-        Public Shared Function GetPNRbyUID(ds As TORTERIODataSource, uid As Object) As String
-            Dim t As DataTable = ds.RunQuery("SELECT ID, PNR FROM ixUser WHERE ID=@id", ds.GetNewParameter("@id", Convert.ToString(uid)))
-            If Not t.Columns.Contains("ID") OrElse Not t.Columns.Contains("PNR") Then Return ""
-            Dim r As DataRow = t.Rows.Cast(Of DataRow)().FirstOrDefault(Function(x) Convert.ToString(x("ID")) = Convert.ToString(uid))
-            Return If(r Is Nothing, "", Convert.ToString(r("PNR")))
+        ''' <summary>The e-mail addresses of the PNRs, joined by ";".</summary>
+        Public Shared Function GetEmailsFromPNRs(ds As TORTERIODataSource, pnrs As String()) As String
+            Return GetEmailFromPNR(ds, String.Join(";", pnrs))
+        End Function
+
+        ''' <summary>The PNR of user uid (ixuser), "" when unknown.</summary>
+        Public Shared Function GetPNRbyUID(ds As TORTERIODataSource, uid As Integer) As String
+            Dim row As DataRow = Issue9Rows.RowWhere(ds.RunQuery("SELECT ID, PNR FROM ixuser WHERE ID=@id", ds.GetNewParameter("@id", uid)), "ID", uid)
+            Return If(row Is Nothing, "", Convert.ToString(row("PNR")))
+        End Function
+
+        ''' <summary>A property ID with its name ("001111 Rathaus"); the ID itself when unknown.</summary>
+        Public Shared Function TranslateRKVID(ds As TORTERIODataSource, rkvId As String) As String
+            Dim text As String = FMLiegenschaftsLayer.GetLiegDaten(ds, rkvId, True, False)
+            Return If(text = "", rkvId, text)
+        End Function
+
+        ''' <summary>The X14 text of the day of value, time set to zero (yyyyMMdd000000).</summary>
+        Public Shared Function ToX14DateNulled(value As DateTime) As String
+            Return ToX14Date(value.Date)
         End Function
     End Class
 
