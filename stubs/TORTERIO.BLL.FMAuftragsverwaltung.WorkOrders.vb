@@ -1,12 +1,13 @@
 ' Stand-in for the host platform's work order layer (TORTERIO.BLL.FMAuftragsverwaltung). Orders are
 ' rows of ATV_Auftrag (read with typed columns), their assignments rows of ATV_Auftrag_Zuw (AuftragID,
-' AssignID, IDType, Key, Value), states rows of ATV_Status (StatusNum, Status, ClosedState,
+' AssignID, IDType, Key, Value), states rows of ATV_Status (StatusNum, Bezeichnung, ClosedState,
 ' TechClosedState, BusinessClosedState), categories rows of ATV_Kategorie (ID, Kategorie), order
 ' mails rows of ATV_MailSend (ID, AtvId, SendDate, MailId, AnswerId), contractors rows of
 ' T_FIRMENVERWALTUNG (AUTOID, FIRMA, EMAIL), assigned elements rows of ATV_AUFTRAG_HID (AT_ID, HID).
 ' Reads pick their rows in VB from the tables the data source answers with; writes are parameterised
 ' statements through the data source. Sub-order numbers continue from the highest in the data and
-' from those handed out before. (Head numbers and SaveAuftrag: FMAuftragsverwaltung.Orders.vb.)
+' from those handed out before. (Head numbers and SaveAuftrag: FMAuftragsverwaltung.Orders.vb;
+' GetAuftragFromID and GetStatusByNum: FMAuftragsverwaltung.Rueckmeldung.vb.)
 Imports System.IO
 Imports TORTERIO.XMLStructure
 
@@ -59,12 +60,6 @@ Namespace TORTERIO.BLL
 
         Private Shared Function Same(a As Object, b As Object) As Boolean
             Return String.Equals(Convert.ToString(a).Trim(), Convert.ToString(b).Trim(), StringComparison.OrdinalIgnoreCase)
-        End Function
-
-        ''' <summary>The order row id as a DataRowView, or Nothing.</summary>
-        Public Shared Function GetAuftragFromID(ds As TORTERIODataSource, id As Object) As DataRowView
-            Dim t As DataTable = Orders(ds, "SELECT * FROM ATV_Auftrag WHERE ID=@id", ds.GetNewParameter("@id", id))
-            Return t.DefaultView.Cast(Of DataRowView)().FirstOrDefault(Function(v) Same(v("ID"), id))
         End Function
 
         Public Shared Function GetAuftragsNummerFromID(ds As TORTERIODataSource, id As Integer) As Object
@@ -185,7 +180,7 @@ Namespace TORTERIO.BLL
 
         ' ---- states and categories ----
         Private Shared Function StatusRow(ds As TORTERIODataSource, statusNum As Object) As DataRow
-            Dim t As DataTable = ds.RunQuery("SELECT StatusNum, Status, ClosedState, TechClosedState, BusinessClosedState FROM ATV_Status WHERE StatusNum=@statusnum", ds.GetNewParameter("@statusnum", ToInt(statusNum)))
+            Dim t As DataTable = ds.RunQuery("SELECT StatusNum, Bezeichnung, ClosedState, TechClosedState, BusinessClosedState FROM ATV_Status WHERE StatusNum=@statusnum", ds.GetNewParameter("@statusnum", ToInt(statusNum)))
             If Not t.Columns.Contains("StatusNum") Then Return Nothing
             Return t.Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) ToInt(r("StatusNum")) = ToInt(statusNum))
         End Function
@@ -207,11 +202,6 @@ Namespace TORTERIO.BLL
 
         Public Shared Function IsBusinessClosedState(ds As TORTERIODataSource, statusNum As Object) As Boolean
             Return Flag(ds, statusNum, "BusinessClosedState")
-        End Function
-
-        Public Shared Function GetStatusByNum(ds As TORTERIODataSource, statusNum As Integer) As String
-            Dim r As DataRow = StatusRow(ds, statusNum)
-            Return If(r Is Nothing OrElse Not r.Table.Columns.Contains("Status"), "", Convert.ToString(r("Status")))
         End Function
 
         Public Shared Function GetKategorien(ds As TORTERIODataSource) As DataTable

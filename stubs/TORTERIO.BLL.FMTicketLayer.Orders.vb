@@ -1,7 +1,6 @@
 ' Stand-in for the order members of the host platform's ticket layer (TORTERIO.BLL.FMTicketLayer):
 ' tickets are rows of TORTERIO_DOX.OT_TICKETS (see FMTicketLayer.Tickets.vb) of the data source handed
-' in, picked in VB; a ticket's documents are ixDoc rows with KEY_TYPE "Ticket" and KEY_VALUE its ID,
-' filed again (parameterised INSERT) under the order number.
+' in, picked in VB; a ticket's documents (OT_TICKETS_DOC) are filed as documents of the order.
 Imports TORTERIO.BLL.Documents
 Imports TORTERIO.XMLStructure
 
@@ -34,18 +33,16 @@ Namespace TORTERIO.BLL
                         Function(r) r.Table.Columns.Contains("AT_ID") AndAlso Convert.ToString(r("AT_ID")) = atId.ToString()).Rows.Cast(Of DataRow)().FirstOrDefault()
         End Function
 
-        ''' <summary>Files each document of the ticket again under the order's number.</summary>
+        ''' <summary>Files each document of the ticket (OT_TICKETS_DOC of its GUID) as a document of
+        ''' the order, under the order's number.</summary>
         Public Shared Sub AddDocsToAuftrag(ds As TORTERIODataSource, ticketId As Object, auftragId As Integer)
+            Dim ticket As DataRow = GetTicketByID(ds, CInt(ticketId))
+            If ticket Is Nothing OrElse Not ticket.Table.Columns.Contains("GUID") Then Return
             Dim nr As String = Convert.ToString(FMAuftragsverwaltung.GetAuftragsNummerFromID(ds, auftragId))
-            Dim t As DataTable = ds.RunQuery("SELECT ID, KEY_TYPE, KEY_VALUE FROM ixDoc WHERE KEY_TYPE='Ticket' AND KEY_VALUE=@ticketid", ds.GetNewParameter("@ticketid", Convert.ToString(ticketId)))
-            If Not {"ID", "KEY_TYPE", "KEY_VALUE"}.All(Function(c) t.Columns.Contains(c)) Then Return
-            For Each r As DataRow In t.Rows
-                If Not String.Equals(Convert.ToString(r("KEY_TYPE")), "Ticket", StringComparison.OrdinalIgnoreCase) OrElse Convert.ToString(r("KEY_VALUE")) <> Convert.ToString(ticketId) Then Continue For
-                Dim doc As Document = DocumentHelper.LoadDocument(CInt(r("ID")), ds)
-                doc.Key = nr
-                doc.KeyType = DocumentHelper.DocumentKeyType.AuftragsNummer
-                doc.SourceFile = doc.DestFile
-                FMDocuments.InsertDocument(ds, doc, 0, Nothing)
+            For Each d As DataRow In GetDoc(ds, Convert.ToString(ticket("GUID"))).Rows
+                Dim name As String = Convert.ToString(d("Filename"))
+                FMDocuments.InsertDocument(ds, New Document With {.Name = IO.Path.GetFileNameWithoutExtension(name), .Label = name, .Ext = IO.Path.GetExtension(name).TrimStart("."c),
+                                                                  .Data = CType(d("Datei"), Byte()), .Key = nr, .KeyType = DocumentHelper.DocumentKeyType.AuftragsNummer}, 0, Nothing)
             Next
         End Sub
     End Class
