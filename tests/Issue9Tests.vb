@@ -1,0 +1,144 @@
+' Issue 9: ticket, room booking and private appliance jobs, each run through the runtime stand-in
+' on tests/data/issue9/tickets (kategorie: a ticket of the CAD category).
+Imports System.Workflow.Activities
+
+Public Class Issue9Tests
+    Private Const Round As String = "6f1c2d3e-0000-4000-8000-00000000a001"
+    Private Const Geraet As String = "IGP-001111-PRIVAT-00001"
+
+    Private Shared Function Run(activity As Activity, Optional senderId As String = Nothing, Optional eventId As String = Nothing, Optional folder As String = "tickets") As BaseSequentialWorkflowActivity
+        Return TestHost.Run(activity, "issue9/" & folder, Sub(root)
+                                                             root.EventSenderId = senderId
+                                                             root.EventId = eventId
+                                                             root.CreateUserId = 7
+                                                             root.EventParamType = "System.Boolean"
+                                                         End Sub)
+    End Function
+
+    ''' <summary>The logged statements that contain every fragment.</summary>
+    Private Shared Function Sql(ParamArray fragments As String()) As List(Of String)
+        Return TestHost.Statements().Where(Function(s) fragments.All(Function(f) s.Contains(f))).ToList()
+    End Function
+
+    <Fact>
+    Public Sub TicketErstelltBuildsTheFaultMail()
+        Dim job As New TicketErstellt()
+        Run(job, "101")
+        Assert.Equal("maria.muster@example.org;karl.kahl@example.org", job.EmailTo)
+        Assert.Equal("Neue Störungsmeldung 2024000017", job.EmailBetreff)
+        Assert.Contains("details/?bereich=1&auftragid=17 wurde", job.EmailText)
+        Assert.Contains("Zus.Räume: 0.13", job.EmailText)
+    End Sub
+
+    <Fact>
+    Public Sub TicketErstelltSendsCadFaultsToTheCadTeam()
+        Dim job As New TicketErstellt()
+        Run(job, "201", folder:="kategorie")
+        Assert.Equal("cad@example.org", job.EmailTo)
+        Assert.Equal("cad-leitung@example.org", job.EmailCc)
+    End Sub
+
+    <Fact>
+    Public Sub CreateMNTicketsOpensOneTicketPerMeasure()
+        Run(New CreateMNTickets(), Round)
+        Dim tickets = Sql("INSERT INTO TORTERIO_DOX.OT_TICKETS")
+        Assert.Equal(2, tickets.Count)
+        Assert.Contains("<mnid>1</mnid>", tickets(0))
+        Assert.Contains("<beschr>Fluchtweg freiräumen</beschr>", tickets(1))
+        Assert.Contains("<email>maria.muster@example.org</email>", tickets(1))
+        Assert.Equal(2, Sql("INSERT INTO T_PM_EVENT", "@subbereich=Ticket_b6b7ee0e-c727-4ea8-895a-557e319ebe9c").Count)
+    End Sub
+
+    <Fact>
+    Public Sub CreateTicketForHausgeraetOpensATicketForTheSite()
+        Run(New CreateTicketForHausgeraet(), "HG-001111-00042")
+        Dim ticket = Assert.Single(Sql("INSERT INTO TORTERIO_DOX.OT_TICKETS"))
+        Assert.Contains("<LiegID>001111</LiegID>", ticket)
+        Assert.Contains("<tel>0711 123 - 45</tel>", ticket)
+        Assert.Contains("<pnr>4711</pnr>", ticket)
+        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=Ticketing"))
+    End Sub
+
+    <Fact>
+    Public Sub RPAppointmentFromTicketReservesTheRoomAndClosesTheTicket()
+        Dim job As New RPAppointmentFromTicket() With {.TicketID = "102"}
+        Run(job)
+        Assert.Equal("31", job.AppointmentID)
+        Dim insert = Assert.Single(Sql("INSERT INTO T_TP_ITEMS_POINTS"))
+        Assert.Contains("@refid=21, @name=Teamsitzung Hochbau, @von=20240315090000", insert)
+        Assert.Contains("@pnr=4711;", insert)
+        Assert.Contains("@tel=0711 4711 12, @email=maria.muster@example.org, @var=2", insert)
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Reservierung angelegt, @Editable=False, @HID=31", "@ID=102"))
+    End Sub
+
+    <Fact>
+    Public Sub RaumanforderungNotifiesByResourcesAndBooksTheRoom()
+        Dim tags = Run(New Raumanforderung() With {.TicketID = "103"}).TagData
+        Assert.Equal("True", tags("send"))
+        Assert.Equal("raumverwaltung@firma.example;haustechnik@firma.example;catering@firma.example", tags("emails"))
+        Assert.Equal("Beamer, Netzwerk, Catering", tags("ressourcen"))
+        Assert.Equal("15.03.2024", tags("datum"))
+        Assert.Single(Sql("INSERT INTO T_TP_OGROUP", "001111 Rathaus - Hauptgebäude"))
+        Assert.Single(Sql("INSERT INTO T_TP_ITEMS_POINTS", "@start=03/15/2024 09:00:00, @end=03/15/2024 11:30:00"))
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentEmailDataCopiesTheBookingAndItsServices()
+        Dim tags = Run(New AppointmentEmailData() With {.AppointmentID = "31"}).TagData
+        Assert.Equal("Raum 0.12", tags("itemname"))
+        Assert.Equal("Stadtwerke", tags("teilnehmer_firma_name"))
+        Assert.Equal("Kaffee" & vbNewLine & "Beamer", tags("leistungen_gesamt"))
+    End Sub
+
+    <Fact>
+    Public Sub PrivatgeraetFromTicketRegistersTheDeviceUnderTheGroupedSite()
+        Run(New PrivatgeraetFromTicket() With {.TicketID = "104", .GeraetTypeUID = "a3b1c2d4-0000-4000-8000-0000000000e1", .AssignTypeUID = "b7e6f5a4-0000-4000-8000-0000000000a5"})
+        ' 001118 belongs to the guest house 001111; 00001 is in use there.
+        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.PIDX", "@hid=IGP-001111-PRIVAT-00002", "@text=Kaffeemaschine"))
+        Dim update = Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
+        Assert.Contains("@PERS_NAME=Maria Muster (HBA), @PERS_PNR=4711, @GE_STATE=120, @ELART_KAFFEE=True", update)
+        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.GE_PRUEF_ELDATA", "@EL_ENERGIEEFFIZIENZKLASSE=A"))
+        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id1=IGP-001111-PRIVAT-00002, @id2=001111-01-0.12"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät angelegt", "@HID=IGP-001111-PRIVAT-00002"))
+    End Sub
+
+    <Fact>
+    Public Sub PrivatgeraetFromTicketWithoutPersonMarksTheTicket()
+        Run(New PrivatgeraetFromTicket() With {.TicketID = "108", .GeraetTypeUID = "a3b1c2d4-0000-4000-8000-0000000000e1"})
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Keine Person angegeben!!!", "@ID=108"))
+        Assert.Empty(Sql("INSERT INTO TORTERIO_DOX.PIDX"))
+    End Sub
+
+    <Fact>
+    Public Sub PrivatgeraetAenderungRetiresTheDeviceAndMovesIt()
+        Run(New PrivatgeraetAenderungFromTicket() With {.TicketID = "105", .AssignTypeUID = "b7e6f5a4-0000-4000-8000-0000000000a5"})
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.MT_INSLIST", "@id=501"))
+        Dim update = Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
+        Assert.Contains("@PERS_NAME=Karl Kahl (HBA), @PERS_PNR=4712, @AORT_RAUM=Raum 0.13", update)
+        Assert.Contains("@GE_AUSDAT=" & DateTime.Now.ToString("yyyyMMdd") & "000000", update)
+        Assert.Single(Sql("DELETE FROM TORTERIO_DOX.PIDX_ASSIGNS", "@id=" & Geraet))
+        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id2=001111-01-0.13"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät geändert", "@ID=105"))
+    End Sub
+
+    <Fact>
+    Public Sub GeraetepruefungApprovesTheDevice()
+        Dim tags = Run(New Geraetepruefung(), Geraet, "6").TagData
+        Assert.Equal("true", tags("freigegeben"))
+        Assert.Equal("Wasserkocher", tags("geraet"))
+        Assert.Equal("00001", tags("nummer"))
+        Assert.Equal("Muster Maria", tags("besitzer"))
+        Assert.Equal("001111 Rathaus, Hauptgebäude, Raum 0.12", tags("standort"))
+        Assert.Equal("Genehmigung privates Elektrogerät", tags("betreff"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät freigegeben", "@ID=107"))
+    End Sub
+
+    <Fact>
+    Public Sub GeraetepruefungRejectionQuotesTheReason()
+        Dim tags = Run(New Geraetepruefung(), Geraet, "7").TagData
+        Assert.Equal("false", tags("freigegeben"))
+        Assert.Equal("Ablehnung privates Elektrogerät", tags("betreff"))
+        Assert.Contains("""Leistung zu hoch""", tags("beschr"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät abgelehnt"))
+    End Sub
+End Class
