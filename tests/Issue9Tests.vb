@@ -21,6 +21,65 @@ Public Class Issue9Tests
     End Function
 
     <Fact>
+    Public Sub TicketCopiesFieldsAndMailsThePropertysHandlers()
+        Dim tags = Run(New Ticket(), "101").TagData
+        Assert.Equal("hans.haus@example.org;wilma.wald@example.org", tags("emails"))
+        Assert.Equal("001111 Rathaus", tags("standort"))
+        Assert.Equal("karl.kahl@example.org", tags("feststellermail"))
+        Assert.Equal("Portal", tags("source"))
+        Assert.Equal("0.13", tags("addrooms"))
+    End Sub
+
+    <Fact>
+    Public Sub TicketClosedJoinsReporterAndFinderAddresses()
+        Dim tags = Run(New TicketClosed(), "101").TagData
+        Assert.Equal("maria.muster@example.org;karl.kahl@example.org", tags("emails"))
+        Assert.Equal("Heizung in Raum 0.12 fällt aus", tags("Beschreibung"))
+    End Sub
+
+    <Fact>
+    Public Sub TicketGetTypeIDReadsTheTicketsType()
+        Dim job As New TicketGetTypeID() With {.TicketID = "106"}
+        Run(job)
+        Assert.Equal("45339330-b52a-4aa3-9b06-bd732a1b9d5d", job.TypeID)
+    End Sub
+
+    <Fact>
+    Public Sub DamageReportQueuesReportWithPhotoAndReceipt()
+        Run(New Ticket_TorterioAS2016(), "106", "5")
+        Dim mails = Sql("INSERT INTO T_PM_EMAIL (")
+        Assert.Equal(2, mails.Count)
+        Assert.Contains("@to=rkvview@company.example", mails(0))
+        Assert.Contains("NewTicket.htm", mails(0))
+        Assert.Contains("@to=berta.buerger@example.org", mails(1))
+        Assert.Contains("NewTicketBest.htm", mails(1))
+        Assert.Single(Sql("T_PM_EMAIL_ATTACHMENT", "@filename=foto.jpg"))
+        Assert.Equal(2, Sql("@name=locationurl, @value=http://maps.google.com/maps?z=12&q=Marktplatz 1").Count)
+    End Sub
+
+    <Fact>
+    Public Sub DamageReportClosedSendsOnlyTheConfirmation()
+        Run(New Ticket_TorterioAS2016(), "109", "5")
+        Dim mail = Assert.Single(Sql("INSERT INTO T_PM_EMAIL ("))
+        Assert.Contains("@to=berta.buerger@example.org", mail)
+        Assert.Contains("TicketChanged.htm", mail)
+        Assert.Contains("erfolgreich Abgeschlossen", mail)
+    End Sub
+
+    <Fact>
+    Public Sub CreateMNAuftraegeOpensOneOrderPerMeasure()
+        Run(New CreateMNAuftraege() With {.AtvBereichId = 3}, Round)
+        Dim orders = Sql("INSERT INTO ATV_Auftrag")
+        Assert.Equal(2, orders.Count)
+        Assert.All(orders, Sub(s) Assert.Contains("@StatusNum=10, @StatusBem=Offen", s))
+        Assert.Contains("@Bereich=3", orders(0))
+        Assert.Contains("@Kurztitel=SFK Massnahme Brandschutzbegehung Rathaus, @Standort=001111-01-0.12", orders(0))
+        Assert.Contains("@Bemerkung=Fluchtweg freiräumen", orders(1))
+        Assert.Single(Sql("UPDATE [BGH].RG_ABSCHN_MASSNAHMEN", "@mnid=2"))
+        Assert.Equal(2, Sql("INSERT INTO ATV_AUFTRAG_HID", "@hid=001111-01-0.12").Count)
+    End Sub
+
+    <Fact>
     Public Sub TicketErstelltBuildsTheFaultMail()
         Dim job As New TicketErstellt()
         Run(job, "101")
