@@ -66,7 +66,7 @@ Public Class EMCheckOpen
 
         End If
 
-        Return ActivityExecutionStatus.Closed
+        Return System.Workflow.ComponentModel.ActivityExecutionStatus.Closed
     End Function
 
 End Class

@@ -1,0 +1,18 @@
+' Stand-in for the host platform's TORTERIO.BLL.FMDocuments: saves a document's record (row of ixdoc)
+' as parameterised SQL through the data source handed in.
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.BLL.Documents
+
+Namespace TORTERIO.BLL
+
+    Partial Public Class FMDocuments
+
+        Public Shared Sub UpdateDocument(ds As TORTERIODataSource, doc As Document, userId As Integer)
+            ds.ExcecuteNonQuery("UPDATE ixdoc SET AppSpaceUid=@appspace, RootFolder=@root, DestFile=@dest, CHUID=@chuid, CHDATE=@chdate WHERE ID=@id",
+                                ds.GetNewParameter("@appspace", DbValue(doc.AppSpaceUid)), ds.GetNewParameter("@root", DbValue(doc.RootFolder)),
+                                ds.GetNewParameter("@dest", DbValue(doc.DestFile)), ds.GetNewParameter("@chuid", userId),
+                                ds.GetNewParameter("@chdate", DateTime.Now), ds.GetNewParameter("@id", doc.Id))
+        End Sub
+    End Class
+
+End Namespace
