@@ -1,18 +1,10 @@
 ' Stand-in for the host platform's DOX.Framework.Core.ModuleLayers.WI.DBLayerWI (maintenance
-' instances) and its state enum MTStates. Instances are read from the view MT_INSLIST (INS_ID,
+' instances). Instances are read from the view MT_INSLIST (INS_ID,
 ' INS_STATE, INS_DATEMT, INS_DATEREMIND as X14 dates, DEF_UID, PIDX_HID, ASSIGN_UID, NAME, ...) and
 ' written to OT_MT_INSTANCES, as parameterised SQL through the data source handed in.
 Imports TORTERIO.XMLStructure
 
 Namespace DOX.Framework.Core.ModuleLayers.WI
-
-    Public Enum MTStates
-        Open = 0
-        OpenForClosing = 1
-        windowOpenForClosing = 2
-        Closed = 10
-        Incomplete = 20
-    End Enum
 
     Partial Public Class DBLayerWI
 
@@ -24,7 +16,7 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
 
         ''' <summary>The instance row (view MT_INSLIST), or Nothing.</summary>
         Public Shared Function SelectMaintainInstance(ds As TORTERIODataSource, id As Integer) As DataRow
-            Return RowWhere(InstanceList(ds, " WHERE INS_ID=@id", ds.GetNewParameter("@id", id)), "INS_ID", id)
+            Return MaintenanceRows.RowWhere(InstanceList(ds, " WHERE INS_ID=@id", ds.GetNewParameter("@id", id)), "INS_ID", id)
         End Function
 
         ''' <summary>Instances still open whose due date (or, with useDateRemind, reminder date) has
@@ -58,14 +50,14 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
             ds.ExcecuteNonQuery("INSERT INTO TORTERIO_DOX.OT_MT_INSTANCES (ID, ASSIGN_UID, PIDX_HID, DateStart, DateMaintenance, STATE, CRUID, CRDATE) VALUES (@id, @assign, @hid, @start, @datemt, @state, @cruid, @crdate)",
                                 ds.GetNewParameter("@id", newId), ds.GetNewParameter("@assign", If(old Is Nothing, CObj(DBNull.Value), old("ASSIGN_UID"))),
                                 ds.GetNewParameter("@hid", If(old Is Nothing, CObj(DBNull.Value), old("PIDX_HID"))), ds.GetNewParameter("@start", If(processedDate, DateTime.Now)),
-                                ds.GetNewParameter("@datemt", DbValue(nextDate)), ds.GetNewParameter("@state", CInt(MTStates.Open)),
+                                ds.GetNewParameter("@datemt", MaintenanceRows.DbValue(nextDate)), ds.GetNewParameter("@state", CInt(MTStates.Open)),
                                 ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdate", DateTime.Now))
             Return newId
         End Function
 
         Public Shared Sub UpdateMaintainInstanceComment(ds As TORTERIODataSource, id As Integer, comment As String)
             ds.ExcecuteNonQuery("UPDATE TORTERIO_DOX.OT_MT_INSTANCES SET COMMENT=@comment WHERE ID=@id",
-                                ds.GetNewParameter("@comment", DbValue(comment)), ds.GetNewParameter("@id", id))
+                                ds.GetNewParameter("@comment", MaintenanceRows.DbValue(comment)), ds.GetNewParameter("@id", id))
         End Sub
 
         ''' <summary>Opens a new instance of the assignment for the element; returns its id.</summary>
@@ -77,8 +69,8 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
                                 "VALUES (@id, @assign, @hid, @start, @datemt, @remind, @remindpnr, @remindmail, @comment, @state, @creatortype, @creatorid, @cruid, @crdate)",
                                 ds.GetNewParameter("@id", newId), ds.GetNewParameter("@assign", assignUid), ds.GetNewParameter("@hid", hid),
                                 ds.GetNewParameter("@start", dateStart), ds.GetNewParameter("@datemt", dateMaintenance), ds.GetNewParameter("@remind", dateRemind),
-                                ds.GetNewParameter("@remindpnr", DbValue(remindPnr)), ds.GetNewParameter("@remindmail", DbValue(remindMail)),
-                                ds.GetNewParameter("@comment", DbValue(comment)), ds.GetNewParameter("@state", state), ds.GetNewParameter("@creatortype", creatorType),
+                                ds.GetNewParameter("@remindpnr", MaintenanceRows.DbValue(remindPnr)), ds.GetNewParameter("@remindmail", MaintenanceRows.DbValue(remindMail)),
+                                ds.GetNewParameter("@comment", MaintenanceRows.DbValue(comment)), ds.GetNewParameter("@state", state), ds.GetNewParameter("@creatortype", creatorType),
                                 ds.GetNewParameter("@creatorid", creatorId), ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdate", DateTime.Now))
             Return newId
         End Function
@@ -86,7 +78,7 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
         ''' <summary>An extended assignment value (e.g. "Firma") of the assignment for the element,
         ''' from OT_MT_ASSIGN_EXT (ASSIGN_UID, HID, KEY, VALUE); Nothing when not set.</summary>
         Public Shared Function SelectErweiterteZuweisung(ds As TORTERIODataSource, assignUid As Guid, hid As String, key As String) As Object
-            Dim r As DataRow = RowWhere(ds.RunQuery("SELECT ASSIGN_UID, HID, [KEY], VALUE FROM TORTERIO_DOX.OT_MT_ASSIGN_EXT WHERE ASSIGN_UID=@assign AND HID=@hid AND [KEY]=@key",
+            Dim r As DataRow = MaintenanceRows.RowWhere(ds.RunQuery("SELECT ASSIGN_UID, HID, [KEY], VALUE FROM TORTERIO_DOX.OT_MT_ASSIGN_EXT WHERE ASSIGN_UID=@assign AND HID=@hid AND [KEY]=@key",
                                                     ds.GetNewParameter("@assign", assignUid), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@key", key)),
                                         "ASSIGN_UID", assignUid, "HID", hid, "KEY", key)
             Return If(r Is Nothing, Nothing, r("VALUE"))

@@ -2,8 +2,8 @@
 ' maintenance and report jobs call: orders are rows of atv_auftrag (ID, Auftragsnummer, NummerIntern,
 ' Kurztitel, Langtitel, StatusNum, Beginndatum, Erledigungsdatum, TechBemerkung, CRUID, ...), their
 ' assignments rows of atv_assign (AuftragID, KEY, VALUE), categories rows of atv_kategorie (ID,
-' Kategorie), status texts rows of atv_status (StatusNum, Status), all of the data source handed in.
-' Saving goes through InsertUpateManager. The report engine is stood in for by writing a text report
+' Kategorie), all of the data source handed in.
+' The report engine is stood in for by writing a text report
 ' file (named and filled from the arguments and the order) and appending it to the order's documents
 ' (a row of ixdoc).
 Imports TORTERIO.XMLStructure
@@ -13,18 +13,12 @@ Namespace TORTERIO.BLL
     Partial Public Class FMAuftragsverwaltung
 
         Private Shared Function Orders(ds As TORTERIODataSource, id As Object) As DataTable
-            Return TableWhere(ds.RunQuery("SELECT * FROM atv_auftrag WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
+            Return MaintenanceRows.TableWhere(ds.RunQuery("SELECT * FROM atv_auftrag WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
         End Function
 
         Private Shared Function Assigns(ds As TORTERIODataSource, where As String, ParamArray pairs As Object()) As DataTable
             Dim params = Enumerable.Range(0, pairs.Length \ 2).Select(Function(i) ds.GetNewParameter("@p" & i, pairs(2 * i + 1))).ToArray()
-            Return TableWhere(ds.RunQuery("SELECT AuftragID, [KEY], VALUE FROM atv_assign WHERE " & where, params), pairs)
-        End Function
-
-        ''' <summary>The order row (as a DataRowView), or Nothing.</summary>
-        Public Shared Function GetAuftragFromID(ds As TORTERIODataSource, id As Object) As DataRowView
-            Dim t As DataTable = Orders(ds, id)
-            Return If(t.Rows.Count = 0, Nothing, t.DefaultView(0))
+            Return MaintenanceRows.TableWhere(ds.RunQuery("SELECT AuftragID, [KEY], VALUE FROM atv_assign WHERE " & where, params), pairs)
         End Function
 
         ''' <summary>The order rows with this ID.</summary>
@@ -34,7 +28,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The ID of the order whose Auftragsnummer is this number, or 0.</summary>
         Public Shared Function GetAuftragIDFromAuftragsnummer(ds As TORTERIODataSource, nummer As String) As Integer
-            Dim r As DataRow = RowWhere(ds.RunQuery("SELECT ID, Auftragsnummer FROM atv_auftrag WHERE Auftragsnummer=@nr", ds.GetNewParameter("@nr", nummer)), "Auftragsnummer", nummer)
+            Dim r As DataRow = MaintenanceRows.RowWhere(ds.RunQuery("SELECT ID, Auftragsnummer FROM atv_auftrag WHERE Auftragsnummer=@nr", ds.GetNewParameter("@nr", nummer)), "Auftragsnummer", nummer)
             Return If(r Is Nothing, 0, CInt(r("ID")))
         End Function
 
@@ -54,22 +48,6 @@ Namespace TORTERIO.BLL
             Return If(t.Rows.Count = 0, CType(Nothing, Integer?), CInt(t.Rows(0)("AuftragID")))
         End Function
 
-        ''' <summary>Saves the order row (update by ID, insert without one); returns its ID.</summary>
-        Public Shared Function SaveAuftrag(ds As TORTERIODataSource, row As DataRow, Optional chuid As Integer = 0) As Integer
-            Dim m As New InsertUpateManager(ds, "atv_auftrag")
-            For Each c As DataColumn In row.Table.Columns
-                If c.ColumnName <> "ID" Then m.AddDataParameter(c.ColumnName, row(c))
-            Next
-            m.AddDataParameter("CHUID", chuid)
-            If IsDBNull(row("ID")) Then
-                m.PerformInsert()
-                Return 0
-            End If
-            m.AddWhereParameter("ID", row("ID"))
-            m.PerformUpdate()
-            Return CInt(row("ID"))
-        End Function
-
         ''' <summary>Adds an order category for every maintenance type (OT_MT_TYPES) that has none.</summary>
         Public Shared Sub CheckMTKategorien(ds As TORTERIODataSource)
             Dim known = ds.RunQuery("SELECT ID, Kategorie FROM atv_kategorie").Rows.Cast(Of DataRow)().Select(Function(r) r("Kategorie").ToString().ToLower()).ToList()
@@ -84,14 +62,8 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The ID of the order category named like the maintenance type, or "".</summary>
         Public Shared Function GetATVKategorieFromMTTypeName(ds As TORTERIODataSource, typeName As String) As String
-            Dim r As DataRow = RowWhere(ds.RunQuery("SELECT ID, Kategorie FROM atv_kategorie WHERE Kategorie=@kat", ds.GetNewParameter("@kat", typeName)), "Kategorie", typeName)
+            Dim r As DataRow = MaintenanceRows.RowWhere(ds.RunQuery("SELECT ID, Kategorie FROM atv_kategorie WHERE Kategorie=@kat", ds.GetNewParameter("@kat", typeName)), "Kategorie", typeName)
             Return If(r Is Nothing, "", r("ID").ToString())
-        End Function
-
-        ''' <summary>The text of an order status number, or the number itself.</summary>
-        Public Shared Function GetStatusByNum(ds As TORTERIODataSource, statusNum As Integer) As String
-            Dim r As DataRow = RowWhere(ds.RunQuery("SELECT StatusNum, Status FROM atv_status WHERE StatusNum=@num", ds.GetNewParameter("@num", statusNum)), "StatusNum", statusNum)
-            Return If(r Is Nothing, statusNum.ToString(), r("Status").ToString())
         End Function
 
         ''' <summary>Writes the purchase-order report of order auftragId (number lookup id

@@ -1,8 +1,8 @@
 ' Stand-in for the event-raising members of the host platform's
 ' TORTERIO.PM.Runtime.ClientInterface.PMClient: events are rows of T_PM_EVENT (ID, Bereich,
-' SubBereich, EventSenderId, EventParam = the parameter object as XML, EventParamType, State, CRUID,
-' CRDATE). Raising one logs it with area, sub-area, sender and parameter and inserts its row as
-' parameterised SQL through the data source handed in.
+' SubBereich, EventSenderId, EventParam = the parameter object as XML, EventParamType, Aborted,
+' CRUID, CRDATE) read from the data source handed in; raising one inserts its row as parameterised
+' SQL through it, which logs it with area, sub-area, sender and parameter.
 Imports System.Xml.Serialization
 Imports TORTERIO.XMLStructure
 
@@ -11,7 +11,7 @@ Namespace TORTERIO.PM.Runtime.ClientInterface
     Partial Public Class PMClient
 
         Private Shared Function EventsOf(ds As TORTERIODataSource, bereich As String, subBereich As String, senderId As String) As DataRow()
-            Return RowsWhere(ds.RunQuery("SELECT * FROM T_PM_EVENT WHERE Bereich=@bereich AND SubBereich=@subbereich AND EventSenderId=@senderid",
+            Return MaintenanceRows.RowsWhere(ds.RunQuery("SELECT * FROM T_PM_EVENT WHERE Bereich=@bereich AND SubBereich=@subbereich AND EventSenderId=@senderid",
                                          ds.GetNewParameter("@bereich", If(bereich, "")), ds.GetNewParameter("@subbereich", If(subBereich, "")),
                                          ds.GetNewParameter("@senderid", If(senderId, ""))),
                              "Bereich", If(bereich, ""), "SubBereich", If(subBereich, ""), "EventSenderId", If(senderId, ""))
@@ -47,8 +47,9 @@ Namespace TORTERIO.PM.Runtime.ClientInterface
             End Using
         End Function
 
-        ''' <summary>Raises an event: logs it and inserts its row; returns its new ID.</summary>
-        Public Shared Function CreateEvent(ds As TORTERIODataSource, bereich As String, subBereich As String, senderId As String, param As Object, userId As Integer) As String
+        ''' <summary>Raises an event: inserts its row with the parameter as XML (as
+        ''' CreateEventAbortExsisting does, without aborting others).</summary>
+        Public Shared Sub CreateEvent(ds As TORTERIODataSource, bereich As String, subBereich As String, senderId As Object, param As Object, userId As Integer)
             Dim xml As String = ""
             If param IsNot Nothing Then
                 Using w As New IO.StringWriter()
@@ -56,22 +57,11 @@ Namespace TORTERIO.PM.Runtime.ClientInterface
                     xml = w.ToString()
                 End Using
             End If
-            Dim id As String = Guid.NewGuid().ToString()
-            log4net.LogManager.GetLogger(GetType(PMClient)).InfoFormat("Event raised: {0}/{1}, sender {2}, param {3}", bereich, subBereich, senderId, xml)
-            ds.ExcecuteNonQuery("INSERT INTO T_PM_EVENT (ID, Bereich, SubBereich, EventSenderId, EventParam, EventParamType, State, CRUID, CRDATE) VALUES (@id, @bereich, @subbereich, @senderid, @param, @paramtype, 'New', @cruid, @crdate)",
-                                ds.GetNewParameter("@id", id), ds.GetNewParameter("@bereich", bereich), ds.GetNewParameter("@subbereich", subBereich),
-                                ds.GetNewParameter("@senderid", If(senderId, "")), ds.GetNewParameter("@param", xml),
-                                ds.GetNewParameter("@paramtype", If(param Is Nothing, "", param.GetType().FullName & ", " & param.GetType().Assembly.GetName().Name)),
+            ds.ExcecuteNonQuery("INSERT INTO T_PM_EVENT (Bereich, SubBereich, EventSenderId, EventParam, EventParamType, Aborted, CRUID, CRDATE) VALUES (@bereich, @subbereich, @senderid, @param, @paramtype, 0, @cruid, @crdate)",
+                                ds.GetNewParameter("@bereich", bereich), ds.GetNewParameter("@subbereich", subBereich), ds.GetNewParameter("@senderid", Convert.ToString(senderId)),
+                                ds.GetNewParameter("@param", xml), ds.GetNewParameter("@paramtype", If(param Is Nothing, "", param.GetType().FullName)),
                                 ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdate", DateTime.Now))
-            Return id
-        End Function
-
-        ''' <summary>Aborts the events of this area, sub-area and sender, then raises a new one.</summary>
-        Public Shared Function CreateEventAbortExsisting(ds As TORTERIODataSource, bereich As String, subBereich As String, senderId As String, param As Object, userId As Integer) As String
-            ds.ExcecuteNonQuery("UPDATE T_PM_EVENT SET State='Aborted' WHERE Bereich=@bereich AND SubBereich=@subbereich AND EventSenderId=@senderid",
-                                ds.GetNewParameter("@bereich", bereich), ds.GetNewParameter("@subbereich", subBereich), ds.GetNewParameter("@senderid", If(senderId, "")))
-            Return CreateEvent(ds, bereich, subBereich, senderId, param, userId)
-        End Function
+        End Sub
     End Class
 
 End Namespace

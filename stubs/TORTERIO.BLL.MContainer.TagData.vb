@@ -1,8 +1,8 @@
-' Stand-in for the host platform's TORTERIO.BLL.Common.MContainer, the container workflows keep their
+' Stand-in for the host platform's TORTERIO.BLL.MContainer, the container workflows keep their
 ' TagData in: made from the workflow's TagData (a NameValueCollection), whose entries it holds.
 Imports System.Collections.Specialized
 
-Namespace TORTERIO.BLL.Common
+Namespace TORTERIO.BLL
     Partial Public Class MContainer
         Public ReadOnly Property Values As New NameValueCollection()
 
