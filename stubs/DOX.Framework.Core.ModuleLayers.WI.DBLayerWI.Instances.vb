@@ -8,12 +8,9 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
 
     ''' <summary>States of a maintenance instance (INS_STATE).</summary>
     Public Enum MTStates
-        Open = 0
         User = 10
         OpenForClosing = 20
         windowOpenForClosing = 21
-        Closed = 30
-        Incomplete = 40
         Aborted = 90
     End Enum
 

@@ -1,7 +1,7 @@
 ' Stand-in for the host platform's document store: TORTERIO.BLL.Documents.Document (one document
 ' with its data; read from its XML form), DocumentHelper (key types, loading a stored document) and
 ' TORTERIO.BLL.FMDocuments (listing and inserting documents). The store is the tables ixDoc
-' (ID, Name, Label, Ext, RKVID = key, KeyType, Category, Word, AppSpaceUid, RootFolder) and T_DOC_BIN (DocId, DocumentData,
+' (ID, Name, Label, Ext, RKVID = key, KeyType, Category, Word, Words = tags, Type, AppSpaceUid, RootFolder) and T_DOC_BIN (DocId, DocumentData,
 ' BinaryFormat; 0 = GZip-compressed), read and written through the data source.
 Imports System.IO
 Imports System.IO.Compression
@@ -61,6 +61,7 @@ Namespace TORTERIO.BLL.Documents
             Dim text As Func(Of String, String) = Function(c) If(doc.Table.Columns.Contains(c) AndAlso Not IsDBNull(doc(c)), doc(c).ToString(), Nothing)
             Return New Document With {.Id = id, .Name = text("Name"), .Label = text("Label"), .Ext = text("Ext"), .Key = text("RKVID"), .Data = data,
                                       .Category = CInt(If(text("Category"), "0")), .Word = CInt(If(text("Word"), "0")), .DestFile = text("Name"),
+                                      .Schlagwoerter = If(text("Words"), ""), .DataType = CInt(If(text("Type"), "0")),
                                       .KeyType = If(text("KeyType") Is Nothing, DocumentKeyType.None, CType([Enum].Parse(GetType(DocumentKeyType), text("KeyType"), True), DocumentKeyType)),
                                       .AppSpaceUid = text("AppSpaceUid"), .RootFolder = text("RootFolder")}
         End Function
@@ -71,8 +72,9 @@ Namespace TORTERIO.BLL
     Partial Public Class FMDocuments
         ''' <summary>The documents stored under the key (ixDoc rows whose RKVID is the key).</summary>
         Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As Documents.DocumentHelper.DocumentKeyType, key As String) As DataTable
-            Dim all As DataTable = ds.RunQuery("SELECT ID, Name, Label, Ext, RKVID FROM ixDoc WHERE RKVID = @key", ds.GetNewParameter("@key", key))
+            Dim all As DataTable = ds.RunQuery("SELECT ID, Name, Label, Ext, RKVID, Words AS Schlagwoerter FROM ixDoc WHERE RKVID = @key", ds.GetNewParameter("@key", key))
             Dim result As DataTable = all.Clone()
+            If all.Columns.Contains("Words") Then result.Columns.Add("Schlagwoerter", GetType(String), "Words")
             If all.Columns.Contains("RKVID") Then
                 For Each r As DataRow In all.Rows
                     If r("RKVID").ToString() = key Then result.ImportRow(r)
@@ -95,6 +97,8 @@ Namespace TORTERIO.BLL
             insert.AddDataParameter("KeyType", doc.KeyType.ToString())
             insert.AddDataParameter("Category", doc.Category)
             insert.AddDataParameter("Word", doc.Word)
+            insert.AddDataParameter("Words", doc.Schlagwoerter)
+            insert.AddDataParameter("Type", doc.DataType)
             insert.AddCRParameters(userId)
             insert.PerformInsert()
             Dim bin As New InsertUpateManager(ds, "T_DOC_BIN")

@@ -1,104 +1,95 @@
 ' Stand-in for the work-order members of the host platform's TORTERIO.BLL.FMAuftragsverwaltung that
-' maintenance and report jobs call: orders are rows of atv_auftrag (ID, Auftragsnummer, NummerIntern,
-' Kurztitel, Langtitel, StatusNum, Beginndatum, Erledigungsdatum, TechBemerkung, CRUID, ...), their
-' assignments rows of atv_assign (AuftragID, KEY, VALUE), categories rows of atv_kategorie (ID,
-' Kategorie), all of the data source handed in.
-' The report engine is stood in for by writing a text report
-' file (named and filled from the arguments and the order) and appending it to the order's documents
-' (a row of ixdoc).
+' maintenance and report jobs call, on the tables of FMAuftragsverwaltung.WorkOrders.vb: orders
+' (ATV_Auftrag), their assignments (ATV_Auftrag_Zuw: AuftragID, Key, Value) and categories
+' (ATV_Kategorie: ID, Kategorie), with the maintenance types of TORTERIO_DOX.OT_MT_TYPES (ID,
+' TypeName). The report engine is stood in for by writing a text report (named and filled from the
+' arguments and the order) into the reports folder and appending it to the order's documents (ixDoc).
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
 
     Partial Public Class FMAuftragsverwaltung
 
-        Private Shared Function Orders(ds As TORTERIODataSource, id As Object) As DataTable
-            Return MaintenanceRows.TableWhere(ds.RunQuery("SELECT * FROM atv_auftrag WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
-        End Function
-
-        Private Shared Function Assigns(ds As TORTERIODataSource, where As String, ParamArray pairs As Object()) As DataTable
-            Dim params = Enumerable.Range(0, pairs.Length \ 2).Select(Function(i) ds.GetNewParameter("@p" & i, pairs(2 * i + 1))).ToArray()
-            Return MaintenanceRows.TableWhere(ds.RunQuery("SELECT AuftragID, [KEY], VALUE FROM atv_assign WHERE " & where, params), pairs)
-        End Function
-
         ''' <summary>The order rows with this ID.</summary>
         Public Shared Function GetAuftraege(ds As TORTERIODataSource, id As Object) As DataTable
-            Return Orders(ds, id)
+            Dim v As DataRowView = GetAuftragFromID(ds, ToInt(id))
+            If v Is Nothing Then Return New DataTable("ATV_Auftrag")
+            Dim t As DataTable = v.Row.Table.Clone()
+            t.ImportRow(v.Row)
+            Return t
         End Function
 
         ''' <summary>The ID of the order whose Auftragsnummer is this number, or 0.</summary>
         Public Shared Function GetAuftragIDFromAuftragsnummer(ds As TORTERIODataSource, nummer As String) As Integer
-            Dim r As DataRow = MaintenanceRows.RowWhere(ds.RunQuery("SELECT ID, Auftragsnummer FROM atv_auftrag WHERE Auftragsnummer=@nr", ds.GetNewParameter("@nr", nummer)), "Auftragsnummer", nummer)
-            Return If(r Is Nothing, 0, CInt(r("ID")))
+            Dim t As DataTable = ds.RunQuery("SELECT ID, Auftragsnummer FROM ATV_Auftrag WHERE Auftragsnummer=@nr", ds.GetNewParameter("@nr", nummer))
+            Dim r As DataRow = If(t.Columns.Contains("Auftragsnummer"), t.Rows.Cast(Of DataRow)().FirstOrDefault(Function(x) Same(x("Auftragsnummer"), nummer)), Nothing)
+            Return If(r Is Nothing, 0, ToInt(r("ID")))
         End Function
 
-        ''' <summary>The assignments (KEY, VALUE) of the order.</summary>
+        ''' <summary>The assignments (Key, Value) of the order.</summary>
         Public Shared Function GetAssigns(ds As TORTERIODataSource, auftragId As Integer) As DataTable
-            Return Assigns(ds, "AuftragID=@p0", "AuftragID", auftragId)
-        End Function
-
-        ''' <summary>The orders (AuftragID) a maintenance instance is assigned to (KEY "MTID").</summary>
-        Public Shared Function GetAssignedAuftrag(ds As TORTERIODataSource, maintainId As Integer) As DataTable
-            Return Assigns(ds, "[KEY]=@p0 AND VALUE=@p1", "KEY", "MTID", "VALUE", maintainId)
+            Dim result As New DataTable("ATV_Auftrag_Zuw")
+            result.Columns.Add("Key", GetType(String))
+            result.Columns.Add("Value", GetType(String))
+            For Each r In Assignments(ds, "SELECT AuftragID, [Key], [Value] FROM ATV_Auftrag_Zuw WHERE AuftragID=@id", ds.GetNewParameter("@id", auftragId))
+                If ToInt(r("AuftragID")) = auftragId Then result.Rows.Add(Convert.ToString(r("Key")), Convert.ToString(r("Value")))
+            Next
+            Return result
         End Function
 
         ''' <summary>The order the key/value is assigned to, or Nothing.</summary>
         Public Shared Function GetAssignedAuftragID(ds As TORTERIODataSource, key As String, value As String) As Integer?
-            Dim t As DataTable = Assigns(ds, "[KEY]=@p0 AND VALUE=@p1", "KEY", key, "VALUE", value)
-            Return If(t.Rows.Count = 0, CType(Nothing, Integer?), CInt(t.Rows(0)("AuftragID")))
+            For Each r In Assignments(ds, "SELECT AuftragID, [Key], [Value] FROM ATV_Auftrag_Zuw WHERE [Key]=@key AND [Value]=@value", ds.GetNewParameter("@key", key), ds.GetNewParameter("@value", value))
+                If Same(r("Key"), key) AndAlso Same(r("Value"), value) Then Return ToInt(r("AuftragID"))
+            Next
+            Return Nothing
         End Function
 
-        ''' <summary>Adds an order category for every maintenance type (OT_MT_TYPES) that has none.</summary>
+        ''' <summary>Adds an order category for every maintenance type that has none.</summary>
         Public Shared Sub CheckMTKategorien(ds As TORTERIODataSource)
-            Dim known = ds.RunQuery("SELECT ID, Kategorie FROM atv_kategorie").Rows.Cast(Of DataRow)().Select(Function(r) r("Kategorie").ToString().ToLower()).ToList()
+            Dim known = GetKategorien(ds).Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToString(r("Kategorie")).ToLower()).ToList()
             Dim types As DataTable = ds.RunQuery("SELECT ID, TypeName FROM TORTERIO_DOX.OT_MT_TYPES")
             If Not types.Columns.Contains("TypeName") Then Return
             For Each r As DataRow In types.Rows
                 If Not known.Contains(r("TypeName").ToString().ToLower()) Then
-                    ds.ExcecuteNonQuery("INSERT INTO atv_kategorie (Kategorie) VALUES (@kat)", ds.GetNewParameter("@kat", r("TypeName").ToString()))
+                    ds.ExcecuteNonQuery("INSERT INTO ATV_Kategorie (Kategorie) VALUES (@kat)", ds.GetNewParameter("@kat", r("TypeName").ToString()))
                 End If
             Next
         End Sub
 
         ''' <summary>The ID of the order category named like the maintenance type, or "".</summary>
         Public Shared Function GetATVKategorieFromMTTypeName(ds As TORTERIODataSource, typeName As String) As String
-            Dim r As DataRow = MaintenanceRows.RowWhere(ds.RunQuery("SELECT ID, Kategorie FROM atv_kategorie WHERE Kategorie=@kat", ds.GetNewParameter("@kat", typeName)), "Kategorie", typeName)
-            Return If(r Is Nothing, "", r("ID").ToString())
+            Dim r As DataRow = GetKategorien(ds).Rows.Cast(Of DataRow)().FirstOrDefault(Function(x) Same(x("Kategorie"), typeName))
+            Return If(r Is Nothing, "", Convert.ToString(r("ID")))
         End Function
 
-        ''' <summary>Writes the purchase-order report of order auftragId (number lookup id
+        ''' <summary>Writes the purchase-order report of order auftragId (its number's order
         ''' nummerAuftragId) into reportPath and appends it to the order's documents.</summary>
         Public Shared Sub CreateReportBestellscheinZalsaVexAndAppendAsDocument(ds As TORTERIODataSource, reportPath As String, nummerAuftragId As Integer, auftragId As Integer, userId As Integer)
-            WriteReportAndAppend(ds, reportPath, "Bestellschein", auftragId, userId, "Bestellschein", "Auftrag (Nummer): " & nummerAuftragId)
+            Dim nr As String = Convert.ToString(GetAuftragsNummerFromID(ds, auftragId))
+            Dim path As String = WriteReport(ds, reportPath, "Bestellschein_" & nr, auftragId, "Bestellschein", "Bestellung zu Auftrag " & nummerAuftragId)
+            ds.ExcecuteNonQuery("INSERT INTO ixDoc (NAME, Label, Path, Ext, KEY_TYPE, KEY_VALUE, CRUID, CRDAT) VALUES (@name, @label, @path, @ext, @keytype, @keyvalue, @cruid, @crdat)",
+                                ds.GetNewParameter("@name", "Bestellschein_" & nr), ds.GetNewParameter("@label", "Bestellschein"), ds.GetNewParameter("@path", path),
+                                ds.GetNewParameter("@ext", "txt"), ds.GetNewParameter("@keytype", "AuftragsNummer"), ds.GetNewParameter("@keyvalue", nr),
+                                ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdat", Date.Now))
         End Sub
 
-        ''' <summary>Writes the safety-instruction report of the order into savePath and appends it to
-        ''' the order's documents.</summary>
-        Public Shared Sub CreateReportUnterweisungAndAppendAsDocument(ds As TORTERIODataSource, savePath As String, auftragId As Integer)
-            WriteReportAndAppend(ds, savePath, "Unterweisung", auftragId, 0, "Unterweisung")
-        End Sub
-
-        Private Shared Sub WriteReportAndAppend(ds As TORTERIODataSource, folder As String, kind As String, auftragId As Integer, userId As Integer, ParamArray lines As String())
+        ''' <summary>Writes a report file name.txt into folder: title lines, then every column of the
+        ''' order; returns its path.</summary>
+        Private Shared Function WriteReport(ds As TORTERIODataSource, folder As String, name As String, auftragId As Integer, ParamArray lines As String()) As String
             Dim order As DataRowView = GetAuftragFromID(ds, auftragId)
-            Dim text As New Text.StringBuilder()
-            For Each l In lines
-                text.AppendLine(l)
-            Next
-            text.AppendLine("Auftrag: " & auftragId)
+            Dim text As New List(Of String)(lines)
             If order IsNot Nothing Then
                 For Each c As DataColumn In order.Row.Table.Columns
-                    text.AppendLine(c.ColumnName & ": " & order(c.ColumnName).ToString())
+                    text.Add(c.ColumnName & ": " & Convert.ToString(order(c.ColumnName)))
                 Next
             End If
             IO.Directory.CreateDirectory(folder)
-            Dim fileName As String = String.Format("{0}_{1}_{2:yyyyMMddHHmmss}.txt", kind, auftragId, DateTime.Now)
-            Dim path As String = IO.Path.Combine(folder, fileName)
-            IO.File.WriteAllText(path, text.ToString())
+            Dim path As String = IO.Path.Combine(folder, name & ".txt")
+            IO.File.WriteAllLines(path, text)
             log4net.LogManager.GetLogger(GetType(FMAuftragsverwaltung)).Info("Report written: " & path)
-            ds.ExcecuteNonQuery("INSERT INTO ixdoc (RKV, HID, Categories, Label, RootFolder, DestFile, CRUID, CRDATE) VALUES ('RKV', @key, 'Auftragsverwaltung', @label, @folder, @file, @cruid, @crdate)",
-                                ds.GetNewParameter("@key", auftragId.ToString()), ds.GetNewParameter("@label", kind), ds.GetNewParameter("@folder", folder),
-                                ds.GetNewParameter("@file", path), ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdate", DateTime.Now))
-        End Sub
+            Return path
+        End Function
     End Class
 
 End Namespace

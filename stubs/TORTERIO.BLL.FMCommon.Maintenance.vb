@@ -10,12 +10,6 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
 
-        ''' <summary>DBNull for a missing value (Nothing, DBNull or ""), else the value.</summary>
-        Public Shared Function CorrektIntegerNullToDBNull(value As Object) As Object
-            If value Is Nothing OrElse IsDBNull(value) OrElse value.ToString() = "" Then Return DBNull.Value
-            Return value
-        End Function
-
         ''' <summary>The persons whose absence, exit, retirement or department is to be checked.</summary>
         Public Shared Function GetPersonsForEvents(ds As TORTERIODataSource) As DataTable
             Return ds.RunQuery("SELECT PNR, oldDSTNRZK, newDSTNRZK, ABWVON, ABWBIS, AUSDAT, PENSDT FROM PERSONEN_EVENTS")

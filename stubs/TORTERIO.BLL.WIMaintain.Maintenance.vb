@@ -1,11 +1,8 @@
-' Stand-in for the host platform's TORTERIO.BLL.WIMaintain: the maintenance-instance event parameter
-' that maintenance workflows deserialize from EventParamNative (XML).
+' Stand-in for the host platform's TORTERIO.BLL.WIMaintain (maintenance-instance event parameter):
+' the fields the maintenance jobs read besides those of WIMaintain.Order.vb.
 Namespace TORTERIO.BLL
-    <Serializable>
     Partial Public Class WIMaintain
-        Public Property ID As Integer
         Public Property Comment As String
-        Public Property DefinitionName As String
         Public Property DefinitionTypeName As String
         Public Property ElementName As String
         Public Property FullElementName As String

@@ -1,8 +1,7 @@
-' Stand-in for the event-raising members of the host platform's
+' Stand-in for the event-reading members of the host platform's
 ' TORTERIO.PM.Runtime.ClientInterface.PMClient: events are rows of T_PM_EVENT (ID, Bereich,
 ' SubBereich, EventSenderId, EventParam = the parameter object as XML, EventParamType, Aborted,
-' CRUID, CRDATE) read from the data source handed in; raising one inserts its row as parameterised
-' SQL through it, which logs it with area, sub-area, sender and parameter.
+' CRUID, CRDATE) read from the data source handed in.
 Imports System.Xml.Serialization
 Imports TORTERIO.XMLStructure
 
@@ -46,22 +45,6 @@ Namespace TORTERIO.PM.Runtime.ClientInterface
                 Return CType(New XmlSerializer(GetType(T)).Deserialize(r), T)
             End Using
         End Function
-
-        ''' <summary>Raises an event: inserts its row with the parameter as XML (as
-        ''' CreateEventAbortExsisting does, without aborting others).</summary>
-        Public Shared Sub CreateEvent(ds As TORTERIODataSource, bereich As String, subBereich As String, senderId As Object, param As Object, userId As Integer)
-            Dim xml As String = ""
-            If param IsNot Nothing Then
-                Using w As New IO.StringWriter()
-                    Call New XmlSerializer(param.GetType()).Serialize(w, param)
-                    xml = w.ToString()
-                End Using
-            End If
-            ds.ExcecuteNonQuery("INSERT INTO T_PM_EVENT (Bereich, SubBereich, EventSenderId, EventParam, EventParamType, Aborted, CRUID, CRDATE) VALUES (@bereich, @subbereich, @senderid, @param, @paramtype, 0, @cruid, @crdate)",
-                                ds.GetNewParameter("@bereich", bereich), ds.GetNewParameter("@subbereich", subBereich), ds.GetNewParameter("@senderid", Convert.ToString(senderId)),
-                                ds.GetNewParameter("@param", xml), ds.GetNewParameter("@paramtype", If(param Is Nothing, "", param.GetType().FullName)),
-                                ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdate", DateTime.Now))
-        End Sub
     End Class
 
 End Namespace
