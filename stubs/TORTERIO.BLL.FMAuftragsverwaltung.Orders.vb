@@ -35,7 +35,8 @@ Namespace TORTERIO.BLL
         End Function
 
         ''' <summary>Saves the order row: a row with an ID above 0 is updated, any other is inserted
-        ''' with a new ID (one above the highest in ATV_Auftrag and above every ID handed out before).
+        ''' with a new ID (one above the highest in ATV_Auftrag and above every ID handed out before),
+        ''' written back into the row.
         ''' Only columns that ATV_Auftrag has are written. Returns the order's ID.</summary>
         Public Shared Function SaveAuftrag(ds As TORTERIODataSource, row As DataRow, Optional userId As Integer = 0) As Integer
             Dim existing As DataTable = ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID=@id", ds.GetNewParameter("@id", If(row.Table.Columns.Contains("ID"), row("ID"), DBNull.Value)))
@@ -62,6 +63,7 @@ Namespace TORTERIO.BLL
             params.Add(ds.GetNewParameter("@CRDAT", DateTime.Now))
             Dim names As List(Of String) = columns.Select(Function(c) c.ColumnName).Concat({"CHUID", "CHDAT", "ID", "CRUID", "CRDAT"}).ToList()
             ds.ExcecuteNonQuery("INSERT INTO ATV_Auftrag (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", names.Select(Function(n) "@" & n)) & ")", params.ToArray())
+            If row.Table.Columns.Contains("ID") Then row("ID") = id ' callers read the new ID from the saved row
             Return id
         End Function
 
