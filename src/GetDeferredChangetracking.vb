@@ -31,15 +31,15 @@ Public Class GetDeferredChangetracking
     Const DBNULL_Str = "DBNULL"
 
     Protected Overrides Function Execute(ByVal executionContext As System.Workflow.ComponentModel.ActivityExecutionContext) As System.Workflow.ComponentModel.ActivityExecutionStatus
-        Dim config As XMLStructure.DefaultConfigurationService
-        config = DirectCast(executionContext.GetService(GetType(XMLStructure.DefaultConfigurationService)), XMLStructure.DefaultConfigurationService)
+        Dim config As DefaultConfigurationService
+        config = DirectCast(executionContext.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService)
 
         If Not config Is Nothing Then
             Dim ds As XMLStructure.TORTERIODataSource = config.GetOrCreateDatasource("FM")
 
-            Me.Log = log4net.LogManager.GetLogger(GetType(Wartung))
+            Me.Log = log4net.LogManager.GetLogger(GetType(GetDeferredChangetracking))
 
-            Dim wf As TORTERIO.Workflow.Activities.IBaseWorkflowActivity = Workflow.WorkflowHelper.GetWorkflowFromContext(executionContext)
+            Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
 
             Dim i As Int32 = 0
 
