@@ -1,7 +1,7 @@
 ' Stand-in for the host platform's document store: TORTERIO.BLL.Documents.Document (one document
 ' with its data; read from its XML form), DocumentHelper (key types, loading a stored document) and
 ' TORTERIO.BLL.FMDocuments (listing and inserting documents). The store is the tables ixDoc
-' (ID, Name, Label, Ext, RKVID = key, KeyType, Category, Word, Words = tags, Type) and T_DOC_BIN (DocId, DocumentData,
+' (ID, Name, Label, Ext, RKVID = key, KeyType, Category, Word, Words = tags, Type, AppSpaceUid, RootFolder) and T_DOC_BIN (DocId, DocumentData,
 ' BinaryFormat; 0 = GZip-compressed), read and written through the data source.
 Imports System.IO
 Imports System.IO.Compression
@@ -48,7 +48,7 @@ Namespace TORTERIO.BLL.Documents
         End Enum
 
         Public Shared Function LoadDocument(id As Integer, ds As TORTERIODataSource) As Document
-            Dim doc As DataRow = ds.RunQuery("SELECT ID, Name, Label, Ext, RKVID, KeyType, Category, Word, Words, Type FROM ixDoc WHERE ID = @id", ds.GetNewParameter("@id", id)).
+            Dim doc As DataRow = ds.RunQuery("SELECT * FROM ixDoc WHERE ID = @id", ds.GetNewParameter("@id", id)).
                 Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) CInt(r("ID")) = id)
             If doc Is Nothing Then Return Nothing
             Dim bin As DataRow = ds.RunQuery("SELECT DocId, DocumentData, BinaryFormat FROM T_DOC_BIN WHERE DocId = @id", ds.GetNewParameter("@id", id)).
@@ -61,7 +61,9 @@ Namespace TORTERIO.BLL.Documents
             Dim text As Func(Of String, String) = Function(c) If(doc.Table.Columns.Contains(c) AndAlso Not IsDBNull(doc(c)), doc(c).ToString(), Nothing)
             Return New Document With {.Id = id, .Name = text("Name"), .Label = text("Label"), .Ext = text("Ext"), .Key = text("RKVID"), .Data = data,
                                       .Category = CInt(If(text("Category"), "0")), .Word = CInt(If(text("Word"), "0")), .DestFile = text("Name"),
-                                      .Schlagwoerter = If(text("Words"), ""), .DataType = CInt(If(text("Type"), "0"))}
+                                      .Schlagwoerter = If(text("Words"), ""), .DataType = CInt(If(text("Type"), "0")),
+                                      .KeyType = If(text("KeyType") Is Nothing, DocumentKeyType.None, CType([Enum].Parse(GetType(DocumentKeyType), text("KeyType"), True), DocumentKeyType)),
+                                      .AppSpaceUid = text("AppSpaceUid"), .RootFolder = text("RootFolder")}
         End Function
     End Class
 End Namespace
