@@ -33,7 +33,7 @@ Public Class PMSummary
             Dim dt = ds.RunQuery(strSQL)
             For Each dr As DataRow In dt.Rows
                 strSQL = "select Count(*) as Anzahl,MAX(CRDATE) as LastEmailDate from T_PM_EMAIL WHERE EventId like @bereich and CRDATE >= @date"
-                Dim params As New List(Of Data.Common.DbParameter)
+                Dim params As New List(Of System.Data.Common.DbParameter)
                 ' Prefix match: every EventId that starts with the Bereich counts toward it. Any %
                 ' or _ inside the Bereich also acts as a wildcard.
                 params.Add(ds.GetNewParameter("@bereich", dr("Bereich").ToString + "%"))
@@ -50,7 +50,7 @@ Public Class PMSummary
                 End If
             Next
             strSQL = "select Count(*) as Anzahl,MAX(CRDATE) as LastEmailDate from T_PM_EMAIL WHERE EventId like @bereich and CRDATE >= @date"
-            Dim params2 As New List(Of Data.Common.DbParameter)
+            Dim params2 As New List(Of System.Data.Common.DbParameter)
             ' In LIKE each underscore matches any single character. This pattern therefore matches
             ' "ATV", then any two characters, then "MailToCompany".
             params2.Add(ds.GetNewParameter("@bereich", "ATV__MailToCompany%"))
@@ -137,7 +137,7 @@ Public Class PMSummary
                     ' This is an exact match, unlike the LIKE join above. All active rows are
                     ' loaded so they can be counted and the latest CHDAT found.
                     strSQL = "select * from T_PM_EVROOT where Bereich = @bereich and SubBereich = @subereich and StatusNum < 40"
-                    Dim lstParams As New List(Of Data.Common.DbParameter)
+                    Dim lstParams As New List(Of System.Data.Common.DbParameter)
                     lstParams.Add(ds.GetNewParameter("@bereich", bbereich))
                     lstParams.Add(ds.GetNewParameter("@subereich", sbereich))
                     Dim resAktive = ds.RunQuery(strSQL, lstParams.ToArray)
