@@ -7,6 +7,7 @@ Imports System.Workflow.Runtime.Hosting
 Imports System.Workflow.Activities
 Imports System.Workflow.Activities.Rules
 Imports TORTERIO.PM.BLL
+Imports TORTERIO.BLL
 Imports TORTERIO.XMLStructure
 Imports log4net
 Imports Ionic.Zip

@@ -39,7 +39,7 @@ Partial Public Class DataImport
 
                     ' Both columns are checked before any row is written, so a missing column
                     ' aborts the import with nothing updated.
-                    For Each val In "PNR,KNAM".Split(","c)
+                    For Each val As String In "PNR,KNAM".Split(","c)
                         If Not table.Columns.Contains(val) Then
                             Throw New InvalidOperationException("Personaldtenimport Zusatz - Zu wenig Daten angegeben, Feld: " & val & " fehlt.")
                         End If

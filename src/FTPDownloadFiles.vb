@@ -279,8 +279,8 @@ Public Class FTPDownloadFiles
     Public Sub DownloadFile(ByVal _FileName As String)
         Dim _FileReq As System.Net.FtpWebRequest
         Dim _FileResp As System.Net.FtpWebResponse
-        Dim _FileStream As IO.Stream = Nothing
-        Dim _OutputStream As IO.FileStream
+        Dim _FileStream As System.IO.Stream = Nothing
+        Dim _OutputStream As System.IO.FileStream
 
         LogInfo("   FileDownload:" & _FileName)
         Try

@@ -179,7 +179,7 @@ Public Class Import_GEMDAT_Evtetor
             Call LogInfo("Überprüfung NICHT ok bei " + anzahlnichtIO.ToString + " Files")
             Call LogInfo("Dateien in denen es keine Daten gibt " + anzahlEmpty.ToString)
             Dim anztab = 0
-            For Each Tab In ht.Values
+            For Each Tab As AnalyseHeader In ht.Values
                 anztab += 1
                 ' Files with no entry in TableColNames are listed but never loaded.
                 Dim runquery = "select * from DI_GEMDAT.tablecolnames where TableName='" + Tab.Tabellenname.Replace("'", "''") + "'"

@@ -32,7 +32,7 @@ Public Class Import_GEMDAT
 
     Protected Overrides Function Execute(ByVal executionContext As ActivityExecutionContext) As ActivityExecutionStatus
         ' If the service is not available, nothing is imported and nothing is logged.
-        Dim configurationService As TORTERIO.Configuration.DefaultConfigurationService = executionContext.GetService(GetType(TORTERIO.Configuration.DefaultConfigurationService))
+        Dim configurationService As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
         If Not configurationService Is Nothing Then
             Dim ds As TORTERIODataSource = configurationService.GetOrCreateDatasource("GemDat")
             ImmportGemDatDatenAnsfelden(ds)

@@ -175,7 +175,7 @@ Public Module KostenstellenImport
                 Dim removedItemsQuery = exKostenstellenListe.Except(From imp In joins Select imp.impkost)
 
                 ' === Referenzliste aktualisieren
-                For Each join In joins
+                For Each join As Object In joins
                     join.exkost.UpdateFromOtherKostenstelle(ds, join.impkost, containsFromSystem)
                 Next
 
