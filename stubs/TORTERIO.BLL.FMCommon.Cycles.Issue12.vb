@@ -37,10 +37,6 @@ Namespace TORTERIO.BLL
         End Function
 
         ' ---- persons and departments ----
-        Public Shared Function GetPerson(ds As TORTERIODataSource, pnr As String) As DataRow
-            Return Matching(ds, "T_FMS_PERSON", "PNR", pnr).FirstOrDefault()
-        End Function
-
         Public Shared Function PersonInixUser(ds As TORTERIODataSource, pnr As String) As Boolean
             Return Matching(ds, "ixuser", "PNR", pnr).Any()
         End Function

@@ -6,12 +6,12 @@ dotnet build TORTERIO.PM.BasicActivities.slnx -nologo -v q || exit 1
 runner="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 export MONO_IOMAP=all
 # A display of its own for the InputBox test (several test runs may share the machine).
-display=$(( 100 + $$ % 800 ))
-while [ -e /tmp/.X11-unix/X$display ]; do display=$((display + 1)); done
-Xvfb :$display -nolisten tcp >/dev/null 2>&1 &
+xvfb_out=$(mktemp)
+Xvfb -displayfd 1 -nolisten tcp >"$xvfb_out" 2>/dev/null &
 xvfb_pid=$!
-trap 'kill $xvfb_pid 2>/dev/null' EXIT
-for i in $(seq 50); do [ -e /tmp/.X11-unix/X$display ] && break; sleep 0.1; done
+trap 'kill $xvfb_pid 2>/dev/null; rm -f "$xvfb_out"' EXIT
+for i in $(seq 100); do [ -s "$xvfb_out" ] && break; sleep 0.1; done
+display=$(head -n1 "$xvfb_out")
 export DISPLAY=:$display
 mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow -parallel none -xml tests/bin/results.xml "$@" | tee tests/bin/results.txt
 status=${PIPESTATUS[0]}
