@@ -111,6 +111,7 @@ Module Program
             Return condition
         End If
         If type Is GetType(Byte()) Then Return Text.Encoding.UTF8.GetBytes(value)
+        If type Is GetType(Object) Then Return value
         Return TypeDescriptor.GetConverter(type).ConvertFromInvariantString(value)
     End Function
 

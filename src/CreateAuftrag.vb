@@ -372,6 +372,7 @@ Public Class CreateAuftrag
 
             'Ticket zuordnen
             If ATID > -1 Then
+                ID = ATID
                 If data IsNot Nothing Then Log.Debug("Paramtype: " & data.GetType.Name)
                 ' Ticket linking only happens when the workflow parameter is an EmailAnswer. The
                 ' ticket ID comes from the tag data key "ticketid".

@@ -68,14 +68,15 @@ End Namespace
 
 Namespace TORTERIO.BLL
     Partial Public Class FMDocuments
-        ''' <summary>The documents stored under the key (ixDoc rows whose RKVID is the key).</summary>
+        ''' <summary>The documents stored under the key (ixDoc rows whose RKVID is the key, of this KeyType when they name one).</summary>
         Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As Documents.DocumentHelper.DocumentKeyType, key As String) As DataTable
             Dim all As DataTable = ds.RunQuery("SELECT ID, Name, Label, Ext, RKVID, Words AS Schlagwoerter FROM ixDoc WHERE RKVID = @key", ds.GetNewParameter("@key", key))
             Dim result As DataTable = all.Clone()
             If all.Columns.Contains("Words") Then result.Columns.Add("Schlagwoerter", GetType(String), "Words")
             If all.Columns.Contains("RKVID") Then
                 For Each r As DataRow In all.Rows
-                    If r("RKVID").ToString() = key Then result.ImportRow(r)
+                    Dim kt As String = If(all.Columns.Contains("KeyType"), r("KeyType").ToString(), "") ' a row without key type matches any
+                    If r("RKVID").ToString() = key AndAlso (kt = "" OrElse kt = keyType.ToString()) Then result.ImportRow(r)
                 Next
             End If
             Return result

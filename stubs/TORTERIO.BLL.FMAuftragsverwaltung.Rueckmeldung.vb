@@ -25,7 +25,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The order with that ID, or Nothing.</summary>
         Public Shared Function GetAuftragFromID(ds As TORTERIODataSource, id As Integer) As DataRowView
-            Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), Function(r) CInt(r("ID")) = id)
+            Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), Function(r) Convert.ToString(r("ID")) = id.ToString())
             Return If(t.Rows.Count = 0, Nothing, t.DefaultView(0))
         End Function
 

@@ -8,7 +8,6 @@
 ' statements through the data source. Sub-order numbers continue from the highest in the data and
 ' from those handed out before. (Head numbers and SaveAuftrag: FMAuftragsverwaltung.Orders.vb;
 ' GetAuftragFromID and GetStatusByNum: FMAuftragsverwaltung.Rueckmeldung.vb.)
-Imports System.IO
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
@@ -27,6 +26,8 @@ Namespace TORTERIO.BLL
         Private Shared ReadOnly Handed As New Dictionary(Of String, Integer)
         ''' <summary>Numbers of the orders this process saved (new ones are not in the data).</summary>
         Private Shared ReadOnly SavedNumbers As New Dictionary(Of Integer, String)
+        ''' <summary>The order rows this process made (SaveAuftrag writes their new ID into them).</summary>
+        Private Shared ReadOnly Created As New List(Of DataRow)
 
         ' ---- reading orders ----
         ''' <summary>ATV_Auftrag as the query answers it, with the order columns typed.</summary>
@@ -101,7 +102,9 @@ Namespace TORTERIO.BLL
         Public Shared Function NextAuftragsNr(ds As TORTERIODataSource, parentId As Integer) As String
             If parentId <= 0 Then Return NextAuftragsNr(ds)
             Dim parentNr As String = Nothing
-            If Not SavedNumbers.TryGetValue(parentId, parentNr) Then parentNr = Convert.ToString(GetAuftragsNummerFromID(ds, parentId))
+            Dim made As DataRow = Created.LastOrDefault(Function(r) ToInt(r("ID")) = parentId)
+            If made IsNot Nothing Then parentNr = Convert.ToString(made("Auftragsnummer"))
+            If parentNr Is Nothing AndAlso Not SavedNumbers.TryGetValue(parentId, parentNr) Then parentNr = Convert.ToString(GetAuftragsNummerFromID(ds, parentId))
             Dim prefix As String = If(parentNr = "", parentId.ToString(), parentNr) & "."
             Dim t As DataTable = ds.RunQuery("SELECT Auftragsnummer FROM ATV_Auftrag WHERE Auftragsnummer LIKE @prefix", ds.GetNewParameter("@prefix", prefix & "%"))
             Dim highest As Integer = 0
@@ -122,6 +125,9 @@ Namespace TORTERIO.BLL
             r("Auftragsnummer") = NextAuftragsNr(ds)
             r("StatusNum") = 10
             t.Rows.Add(r)
+            SyncLock Created
+                Created.Add(r)
+            End SyncLock
             Return r
         End Function
 
@@ -278,17 +284,16 @@ Namespace TORTERIO.BLL
         End Sub
 
         ' ---- reports ----
-        ''' <summary>Files the instruction report of order id (template Unterweisung.rpt under
-        ''' reportsPath) as a document of the order.</summary>
+        ''' <summary>Renders the instruction report of order id (its number, titles and remark, as
+        ''' text; the report layouts of reportsPath are not here) and files it as a document of the order.</summary>
         Public Shared Sub CreateReportUnterweisungAndAppendAsDocument(ds As TORTERIODataSource, reportsPath As String, id As Integer)
-            Dim nr As String = Convert.ToString(GetAuftragsNummerFromID(ds, id))
-            Dim template As String = Path.Combine(reportsPath, "Unterweisung.rpt")
-            If Not File.Exists(template) Then Throw New FileNotFoundException("Report template not found", template)
-            log4net.LogManager.GetLogger(GetType(FMAuftragsverwaltung)).Info(String.Format("Report {0} for order {1} ({2})", template, id, nr))
-            ds.ExcecuteNonQuery("INSERT INTO ixDoc (NAME, Label, Path, Ext, KEY_TYPE, KEY_VALUE, CRDAT) VALUES (@name, @label, @path, @ext, @keytype, @keyvalue, @crdat)",
-                                ds.GetNewParameter("@name", "Unterweisung_" & nr), ds.GetNewParameter("@label", "Unterweisung"), ds.GetNewParameter("@path", template),
-                                ds.GetNewParameter("@ext", "pdf"), ds.GetNewParameter("@keytype", "AuftragsNummer"), ds.GetNewParameter("@keyvalue", nr),
-                                ds.GetNewParameter("@crdat", Date.Now))
+            Dim a As DataRowView = GetAuftragFromID(ds, id)
+            If a Is Nothing Then Throw New ArgumentException("No order " & id)
+            Dim nr As String = Convert.ToString(a("Auftragsnummer"))
+            Dim body As String = String.Join(vbCrLf, "Unterweisung " & nr, Convert.ToString(a("Kurztitel")), Convert.ToString(a("Langtitel")), Convert.ToString(a("Bemerkung")))
+            log4net.LogManager.GetLogger(GetType(FMAuftragsverwaltung)).Info(String.Format("Report Unterweisung ({0}) for order {1}", reportsPath, nr))
+            FMDocuments.InsertDocument(ds, New Documents.Document With {.Name = "Unterweisung_" & nr, .Label = "Unterweisung", .Ext = "txt", .Key = nr,
+                                                                        .KeyType = Documents.DocumentHelper.DocumentKeyType.AuftragsNummer, .Data = System.Text.Encoding.UTF8.GetBytes(body)}, 0, Nothing)
         End Sub
     End Class
 
