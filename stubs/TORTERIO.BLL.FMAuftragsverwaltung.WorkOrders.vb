@@ -8,6 +8,7 @@
 ' statements through the data source. Sub-order numbers continue from the highest in the data and
 ' from those handed out before. (Head numbers and SaveAuftrag: FMAuftragsverwaltung.Orders.vb;
 ' GetAuftragFromID and GetStatusByNum: FMAuftragsverwaltung.Rueckmeldung.vb.)
+Imports System.IO
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
@@ -284,16 +285,18 @@ Namespace TORTERIO.BLL
         End Sub
 
         ' ---- reports ----
-        ''' <summary>Renders the instruction report of order id (its number, titles and remark, as
-        ''' text; the report layouts of reportsPath are not here) and files it as a document of the order.</summary>
+        ''' <summary>Writes the instruction report of order id into reportsPath (which must hold the
+        ''' layout Unterweisung.rpt) and files it as a document of the order.</summary>
         Public Shared Sub CreateReportUnterweisungAndAppendAsDocument(ds As TORTERIODataSource, reportsPath As String, id As Integer)
-            Dim a As DataRowView = GetAuftragFromID(ds, id)
-            If a Is Nothing Then Throw New ArgumentException("No order " & id)
-            Dim nr As String = Convert.ToString(a("Auftragsnummer"))
-            Dim body As String = String.Join(vbCrLf, "Unterweisung " & nr, Convert.ToString(a("Kurztitel")), Convert.ToString(a("Langtitel")), Convert.ToString(a("Bemerkung")))
-            log4net.LogManager.GetLogger(GetType(FMAuftragsverwaltung)).Info(String.Format("Report Unterweisung ({0}) for order {1}", reportsPath, nr))
-            FMDocuments.InsertDocument(ds, New Documents.Document With {.Name = "Unterweisung_" & nr, .Label = "Unterweisung", .Ext = "txt", .Key = nr,
-                                                                        .KeyType = Documents.DocumentHelper.DocumentKeyType.AuftragsNummer, .Data = System.Text.Encoding.UTF8.GetBytes(body)}, 0, Nothing)
+            Dim nr As String = Convert.ToString(GetAuftragsNummerFromID(ds, id))
+            Dim template As String = Path.Combine(reportsPath, "Unterweisung.rpt")
+            If Not File.Exists(template) Then Throw New FileNotFoundException("Report template not found", template)
+            log4net.LogManager.GetLogger(GetType(FMAuftragsverwaltung)).Info(String.Format("Report {0} for order {1} ({2})", template, id, nr))
+            Dim report As String = WriteReport(ds, reportsPath, "Unterweisung_" & nr, id, "Unterweisung", "Vorlage: " & template)
+            ds.ExcecuteNonQuery("INSERT INTO ixDoc (NAME, Label, Path, Ext, KEY_TYPE, KEY_VALUE, CRDAT) VALUES (@name, @label, @path, @ext, @keytype, @keyvalue, @crdat)",
+                                ds.GetNewParameter("@name", "Unterweisung_" & nr), ds.GetNewParameter("@label", "Unterweisung"), ds.GetNewParameter("@path", report),
+                                ds.GetNewParameter("@ext", "txt"), ds.GetNewParameter("@keytype", "AuftragsNummer"), ds.GetNewParameter("@keyvalue", nr),
+                                ds.GetNewParameter("@crdat", Date.Now))
         End Sub
     End Class
 
