@@ -27,6 +27,8 @@ Namespace TORTERIO.BLL
         Private Shared ReadOnly Handed As New Dictionary(Of String, Integer)
         ''' <summary>Numbers of the orders this process saved (new ones are not in the data).</summary>
         Private Shared ReadOnly SavedNumbers As New Dictionary(Of Integer, String)
+        ''' <summary>The order rows this process made (SaveAuftrag writes their new ID into them).</summary>
+        Private Shared ReadOnly Created As New List(Of DataRow)
 
         ' ---- reading orders ----
         ''' <summary>ATV_Auftrag as the query answers it, with the order columns typed.</summary>
@@ -101,7 +103,9 @@ Namespace TORTERIO.BLL
         Public Shared Function NextAuftragsNr(ds As TORTERIODataSource, parentId As Integer) As String
             If parentId <= 0 Then Return NextAuftragsNr(ds)
             Dim parentNr As String = Nothing
-            If Not SavedNumbers.TryGetValue(parentId, parentNr) Then parentNr = Convert.ToString(GetAuftragsNummerFromID(ds, parentId))
+            Dim made As DataRow = Created.LastOrDefault(Function(r) ToInt(r("ID")) = parentId)
+            If made IsNot Nothing Then parentNr = Convert.ToString(made("Auftragsnummer"))
+            If parentNr Is Nothing AndAlso Not SavedNumbers.TryGetValue(parentId, parentNr) Then parentNr = Convert.ToString(GetAuftragsNummerFromID(ds, parentId))
             Dim prefix As String = If(parentNr = "", parentId.ToString(), parentNr) & "."
             Dim t As DataTable = ds.RunQuery("SELECT Auftragsnummer FROM ATV_Auftrag WHERE Auftragsnummer LIKE @prefix", ds.GetNewParameter("@prefix", prefix & "%"))
             Dim highest As Integer = 0
@@ -122,6 +126,9 @@ Namespace TORTERIO.BLL
             r("Auftragsnummer") = NextAuftragsNr(ds)
             r("StatusNum") = 10
             t.Rows.Add(r)
+            SyncLock Created
+                Created.Add(r)
+            End SyncLock
             Return r
         End Function
 
@@ -278,8 +285,8 @@ Namespace TORTERIO.BLL
         End Sub
 
         ' ---- reports ----
-        ''' <summary>Files the instruction report of order id (template Unterweisung.rpt under
-        ''' reportsPath) as a document of the order.</summary>
+        ''' <summary>Writes the instruction report of order id into reportsPath (which must hold the
+        ''' layout Unterweisung.rpt) and files it as a document of the order.</summary>
         Public Shared Sub CreateReportUnterweisungAndAppendAsDocument(ds As TORTERIODataSource, reportsPath As String, id As Integer)
             Dim nr As String = Convert.ToString(GetAuftragsNummerFromID(ds, id))
             Dim template As String = Path.Combine(reportsPath, "Unterweisung.rpt")
