@@ -352,7 +352,7 @@ Public Class FTPDownloadFiles
             ftpwewebRequestLines.Proxy = Nothing
 
             Dim sr As StreamReader = New StreamReader(ftpwewebRequestLines.GetResponse().GetResponseStream())
-            Dim lines() As String = sr.ReadToEnd().Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+            Dim lines() As String = sr.ReadToEnd().Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             For Each line As String In lines
 
                 DownloadFile(line)

@@ -1,0 +1,76 @@
+' Issue 13: master data imports, run through the runtime stand-in on tests/data/issue13. The FTP,
+' SFTP, HTTP and LDAP jobs reach the servers of .ci/setup.d/issue13.sh on 127.0.0.1 (started here
+' when their ports are closed).
+Imports System.IO
+Imports System.Net.Sockets
+
+Public Class Issue13Tests
+
+    Private Shared Sub EnsureServers()
+        Dim closed = {3389, 2121, 2222, 8413}.Any(Function(port)
+                                                      Try
+                                                          Using c As New TcpClient("127.0.0.1", port)
+                                                              Return False
+                                                          End Using
+                                                      Catch ex As SocketException
+                                                          Return True
+                                                      End Try
+                                                  End Function)
+        If Not closed Then Return
+        Dim root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        Using p = Process.Start(New ProcessStartInfo("bash", ".ci/setup.d/issue13.sh") With {.WorkingDirectory = root, .UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    Private Shared Function RunAll(folder As String, ParamArray activities As Activity()) As BaseSequentialWorkflowActivity
+        Dim root As New BaseSequentialWorkflowActivity()
+        For Each a In activities
+            root.Activities.Add(a)
+        Next
+        Return TestHost.Run(root, "issue13/" & folder)
+    End Function
+
+    Private Shared Function NewFolder() As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "issue13-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    <Fact>
+    Public Sub LDAPImportWritesEntriesIntoOneTableOrOneTablePerOU()
+        EnsureServers()
+        Dim one As New LDAPImport() With {.LDAPServer = "127.0.0.1", .LDAPPort = 3389, .UseSSL = False, .UseServiceAccount = False,
+            .Username = "cn=admin,dc=example,dc=org", .Password = "secret", .TableName = "LDAP_Personen", .ItemsDN = "ou=Wien,dc=example,dc=org", .ItemClassFilter = "inetOrgPerson"}
+        Dim perOu As New LDAPImport() With {.LDAPServer = "127.0.0.1", .LDAPPort = 3389, .UseSSL = False, .UseServiceAccount = False,
+            .Username = "cn=admin,dc=example,dc=org", .Password = "secret", .TableName = "LDAP", .ItemsDN = "dc=example,dc=org", .ItemOUs = "Wien;Graz Sued", .ReplaceOuForTable = "Sued"}
+        RunAll("servers", one, perOu)
+        Dim sql = TestHost.Statements()
+        Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ")).Count())
+        Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Wien ")).Count())
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ") AndAlso s.Contains("=cn=Anna Huber,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=4711;4712"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: CREATE TABLE LDAP_Graz "))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Graz ") AndAlso s.Contains("=eva.lang@example.org"))
+        Assert.Equal(2, sql.Where(Function(s) s = "SQL: COMMIT TRANSACTION").Count())
+    End Sub
+
+    <Fact>
+    Public Sub FTPDownloadFilesFetchesByFtpSftpAndUrlAndUnzips()
+        EnsureServers()
+        Dim a = NewFolder(), b = NewFolder(), c = NewFolder(), d = NewFolder()
+        Dim ftpFile As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.ftp, .Name_FTPServer = "127.0.0.1:2121", .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
+            .DownloadFilename = "stammdaten.zip", .DestinationPath = a, .ExtractZipFile = True, .ZipFilePasswort = ""}
+        Dim ftpDir As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.ftp, .Name_FTPServer = "127.0.0.1:2121", .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
+            .DownloadFilename = "", .DownloadDirectory = "export/", .DestinationPath = b}
+        Dim sftp As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.sftp, .Name_FTPServer = "127.0.0.1", .FTPPort = "2222", .WritePreFTP = False, .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
+            .OrdnerDownload = "export", .DownloadFilename = "personal.csv", .DestinationPath = c}
+        Dim url As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.DirektDownload, .DownloadFilename = "http://127.0.0.1:8413/stand.txt", .DestinationPath = d}
+        RunAll("servers", ftpFile, ftpDir, sftp, url)
+        Assert.Equal("ID;NAME" & vbLf & "A1;Technik" & vbLf, File.ReadAllText(Path.Combine(a, "stammdaten", "abteilung.csv")))
+        Assert.Equal({"kosten.csv", "personal.csv"}, Directory.GetFiles(b).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.StartsWith("PNR;FNAM;VNAM", File.ReadAllText(Path.Combine(c, "personal.csv")))
+        Assert.Equal("Stammdaten Stand 2024" & vbLf, File.ReadAllText(Path.Combine(d, "stand.txt")))
+        Assert.DoesNotContain("ERROR", ftpFile.MailText & ftpDir.MailText & sftp.MailText & url.MailText)
+    End Sub
+End Class
