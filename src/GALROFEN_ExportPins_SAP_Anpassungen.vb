@@ -14,10 +14,10 @@ Imports TORTERIO.PM.BasicActivities.GALROFEN.SAP
 <Serializable()>
 Public Class GALROFEN_ExportPins_SAP_Anpassungen
     Inherits Activity
-    Public Shared WebServiceUrlProperty As DependencyProperty = DependencyProperty.Register("WebServiceUrl", GetType(String), GetType(GALROFEN_ExportPins), New PropertyMetadata(""))
-    Public Shared WebServiceUserProperty As DependencyProperty = DependencyProperty.Register("WebServiceUser", GetType(String), GetType(GALROFEN_ExportPins), New PropertyMetadata(""))
-    Public Shared WebServicePwdProperty As DependencyProperty = DependencyProperty.Register("WebServicePwd", GetType(String), GetType(GALROFEN_ExportPins), New PropertyMetadata(""))
-    Public Shared TransferTypeProperty As DependencyProperty = DependencyProperty.Register("TransferType", GetType(String), GetType(GALROFEN_ExportPins), New PropertyMetadata(""))
+    Public Shared WebServiceUrlProperty As DependencyProperty = DependencyProperty.Register("WebServiceUrl", GetType(String), GetType(GALROFEN_ExportPins_SAP_Anpassungen), New PropertyMetadata(""))
+    Public Shared WebServiceUserProperty As DependencyProperty = DependencyProperty.Register("WebServiceUser", GetType(String), GetType(GALROFEN_ExportPins_SAP_Anpassungen), New PropertyMetadata(""))
+    Public Shared WebServicePwdProperty As DependencyProperty = DependencyProperty.Register("WebServicePwd", GetType(String), GetType(GALROFEN_ExportPins_SAP_Anpassungen), New PropertyMetadata(""))
+    Public Shared TransferTypeProperty As DependencyProperty = DependencyProperty.Register("TransferType", GetType(String), GetType(GALROFEN_ExportPins_SAP_Anpassungen), New PropertyMetadata(""))
     Public Property WebServiceUrl() As String
         Get
             Return CStr(GetValue(WebServiceUrlProperty))
@@ -126,7 +126,7 @@ Public Class GALROFEN_ExportPins_SAP_Anpassungen
         'SAP can't handle it :( we will provide them with that info on last gop
         mangelSQL += "SUBSTRING(m.MANGEL_TEXT,0,34) MANGEL_TEXT,qrr.auftrag_auftragsnummer atvnr," & vbCrLf
         mangelSQL += "replace((Select [value] from dbo.WebConfig where [name]='RKVView_URL') + '/PlanView?project='  + lower(pin.PROJECT_ID) + '&selectId=' + lower(pin.POS_UID),'//','/') DeepLink" & vbCrLf
-        mangelSQL += ChrW(5) & ",drin.VALUE_STR Dringlichkeit" & vbCrLf
+        mangelSQL += ",drin.VALUE_STR Dringlichkeit" & vbCrLf
         mangelSQL += "from di.API_Export_Pins pin " & vbCrLf
         mangelSQL += "inner join T_FM_BAUDOKU_MANGEL m on pin.MANGEL_UID = m.MANGEL_UID" & vbCrLf
         mangelSQL += " left join qrr_ATV_Baumangel qrr on qrr.mangel_mangel_uid = pin.mangel_uid " & vbCrLf

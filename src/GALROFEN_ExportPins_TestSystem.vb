@@ -202,7 +202,7 @@ Public Class GALROFEN_ExportPins_TestSystem
                         CreateErrorComment(ds, rgresult.Rgtext, "Erfolgreich", l.Pinid)
                     Next
                 End If
-                For Each err In response.EtReturn
+                For Each err As GALROFEN.SAP.TEST.Bapiret2 In response.EtReturn
                     Dim ins As New TORTERIO.BLL.InsertUpateManager(ds, "di.API_Response_EtReturn")
                     ins.AddDataParameter("RG_ID", r("ID"))
                     ins.AddDataParameter("Type", err.Type)

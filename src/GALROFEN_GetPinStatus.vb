@@ -109,7 +109,7 @@ Public Class GALROFEN_GetPinStatus
 
         ' Without a configuration service, nothing is imported.
         Dim configService As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
-        Dim logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(FM.Wartung))
+        Dim logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(Wartung))
 
         If configService IsNot Nothing Then
             ds = configService.GetOrCreateDatasource("FM")
