@@ -1,5 +1,5 @@
 ' Stand-in for the host platform's DOX.Framework.Core.PIDXEntry (a row of the element index
-' TORTERIO_DOX.PIDX) with its state and type enums. WriteToDB inserts or updates the row as
+' TORTERIO_DOX.PIDX, UID/HID/TypeUID in PIDXEntry.Entry.vb) with its type enum. WriteToDB inserts or updates the row as
 ' parameterised SQL through the data source (InsertUpateManager); given the entry as stored, an
 ' update leaves out the columns whose value it already has.
 Imports TORTERIO.BLL
@@ -7,22 +7,12 @@ Imports TORTERIO.XMLStructure
 
 Namespace DOX.Framework.Core
 
-    Public Enum PIDXEntryState
-        Active = 0
-        Released = 10
-        Deactivated = 90
-        Deleted = 99
-    End Enum
-
     Public Enum PIDXEntryType
         Device = 1
         TemplateDevice = 2
     End Enum
 
     Partial Public Class PIDXEntry
-        Public Property UID As String
-        Public Property HID As HID
-        Public Property TypeUID As Guid
         Public Property Name As String
         Public Property Description As String
         Public Property Childs As Integer?
@@ -31,15 +21,12 @@ Namespace DOX.Framework.Core
         Public Property EntryType As PIDXEntryType?
         Public Property SerialNr2 As String
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(device As ITGADevice, state As PIDXEntryState)
             Me.New(device.UID.ToString(), device.HID.ToString(), Nothing, device.TypeUID, device.Name, Nothing, Nothing, state, PIDXEntryType.Device)
         End Sub
 
         Public Sub New(uid As String, hid As String, childs As Integer?, typeUid As Guid, name As String, description As String, intend As Integer?, state As Integer?, entryType As PIDXEntryType)
-            Me.UID = uid : Me.HID = New HID(hid) : Me.Childs = childs : Me.TypeUID = typeUid : Me.Name = name
+            Me.UID = Guid.Parse(uid) : Me.HID = New HID(hid) : Me.Childs = childs : Me.TypeUID = typeUid : Me.Name = name
             Me.Description = description : Me.Intend = intend : Me.State = state : Me.EntryType = entryType
         End Sub
 

@@ -1,19 +1,19 @@
-' Stand-in for more members of the host platform's TORTERIO.BLL.FMCommon: IsSomething (a value that
-' is neither Nothing, DBNull nor empty text) and UpdateMailSend (releases a queued mail of
-' T_PM_EMAIL for sending, as parameterised SQL).
+' Stand-in for the host platform's TORTERIO.BLL.FMCommon value helpers: the highest value of a
+' numeric column of a table (computed here from the table the data source answers with), and the
+' null test for database values.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
-
     Partial Public Class FMCommon
-
-        Public Shared Function IsSomething(value As Object) As Boolean
-            Return value IsNot Nothing AndAlso Not TypeOf value Is DBNull AndAlso Convert.ToString(value) <> ""
+        Public Shared Function GetMaxAutoIDFromTable(ds As TORTERIODataSource, table As String, column As String) As Integer
+            Dim t As DataTable = ds.RunQuery(String.Format("SELECT MAX({0}) AS {0} FROM {1}", column, table))
+            Dim c As DataColumn = t.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(x) x.ColumnName.Equals(column, StringComparison.OrdinalIgnoreCase))
+            If c Is Nothing Then Return 0
+            Return t.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(c))).Select(Function(r) CInt(r(c))).DefaultIfEmpty(0).Max()
         End Function
 
-        Public Shared Sub UpdateMailSend(ds As TORTERIODataSource, mailId As Integer, send As Boolean)
-            ds.ExcecuteNonQuery("UPDATE T_PM_EMAIL SET AutoSend = @send WHERE ID = @id", ds.GetNewParameter("@send", send), ds.GetNewParameter("@id", mailId))
-        End Sub
+        Public Shared Function IsDBNullOrNothing(value As Object) As Boolean
+            Return value Is Nothing OrElse IsDBNull(value)
+        End Function
     End Class
-
 End Namespace
