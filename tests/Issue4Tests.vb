@@ -1,12 +1,13 @@
 ' Issue 4: the REST and HTTP jobs, each run through the runtime stand-in against the stand-in
-' server (stubs/RestServer) on 127.0.0.1:18404; the helpdesk job reaches it as its https proxy.
+' server (stubs/RestServer) on a free port of 127.0.0.1; the helpdesk job reaches it as its https proxy.
 Imports System.IO
 Imports System.Net.Http
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 
 Public Class Issue4Tests
-    Private Const Base As String = "http://127.0.0.1:18404"
-    Private ReadOnly m_Server As RestServer = RestServer.Start(18404)
+    Private Shared ReadOnly m_Server As RestServer = RestServer.Start(0)
+    Private Shared ReadOnly Base As String = "http://127.0.0.1:" & m_Server.Port
 
     ''' <summary>Under Mono the first HttpUtility call (ExportInventar, ExportInventur) would set up
     ''' System.Web's configuration system for the whole process, after which GetSection no longer
@@ -23,19 +24,21 @@ Public Class Issue4Tests
         Return TestHost.Statements().Where(Function(s) s.Contains(part)).ToList()
     End Function
 
-    ''' <summary>Runs the job with the stand-in server as https proxy and its test CA trusted (as
-    ''' README: https_proxy and XDG_CONFIG_HOME); returns what the server got.</summary>
+    ''' <summary>Runs the job with the stand-in server as https proxy (https_proxy, as README) and
+    ''' its test CA as a trust anchor of Mono's TLS (README: XDG_CONFIG_HOME, which Mono reads once per
+    ''' process); returns what the server got.</summary>
     Private Function ThroughProxy(run As Action) As List(Of RecordedRequest)
-        Dim trust As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "RestServer", "trust"))
-        Dim saved = {"https_proxy", "XDG_CONFIG_HOME"}.ToDictionary(Function(k) k, Function(k) Environment.GetEnvironmentVariable(k))
+        Dim ca As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "RestServer", "trust", ".mono", "new-certs", "Trust", "9bb49e87.0")
+        Dim tls As Type = Type.GetType("Mono.Security.Interface.MonoTlsSettings, Mono.Security, Version=4.0.0.0, Culture=neutral, PublicKeyToken=0738eb9f132ed756", True)
+        Dim settings As Object = tls.GetProperty("DefaultSettings").GetValue(Nothing)
+        Dim proxy As String = Environment.GetEnvironmentVariable("https_proxy")
         Environment.SetEnvironmentVariable("https_proxy", Base)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", trust)
+        tls.GetProperty("TrustAnchors").SetValue(settings, New X509CertificateCollection({New X509Certificate2(ca)}))
         Try
             run()
         Finally
-            For Each kv In saved
-                Environment.SetEnvironmentVariable(kv.Key, kv.Value)
-            Next
+            Environment.SetEnvironmentVariable("https_proxy", proxy)
+            tls.GetProperty("TrustAnchors").SetValue(settings, Nothing)
         End Try
         Return m_Server.TakeRequests()
     End Function
@@ -116,6 +119,8 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub ReadTeslaMileageStoresTheOdometerInKilometresAndSkipsCarsWithoutHid()
+        Dim data As String = Path.Combine(TestHost.DataPath("issue4/tesla"), "db", "fm.xml")
+        File.WriteAllText(data, Text.RegularExpressions.Regex.Replace(File.ReadAllText(data), "http://127\.0\.0\.1:\d+", Base))
         TestHost.Run(New ReadTeslaMileage(), "issue4/tesla")
         Assert.Equal({"/oauth2/v3/token", "/api/1/vehicles/9112500/wake_up", "/oauth2/v3/token", "/api/1/vehicles/9112500/vehicle_data"}, m_Server.TakeRequests().Select(Function(r) r.Path))
         Assert.Contains(Sql("INSERT INTO ADE_NODES"), Function(s) s.Contains("@name=DOX_COLUMVALUE_Kilometer_FZG-7"))

@@ -53,7 +53,7 @@ Public Class RestServer
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
-    ''' <summary>The server on that port of 127.0.0.1, started on first use.</summary>
+    ''' <summary>The server on that port of 127.0.0.1, started on first use (port 0: a free port, see Port).</summary>
     Public Shared Function Start(port As Integer) As RestServer
         SyncLock s_Servers
             If Not s_Servers.ContainsKey(port) Then s_Servers(port) = New RestServer(port)
@@ -62,9 +62,9 @@ Public Class RestServer
     End Function
 
     Private Sub New(port As Integer)
-        Me.Port = port
         m_Listener = New TcpListener(IPAddress.Loopback, port)
         m_Listener.Start()
+        Me.Port = CType(m_Listener.LocalEndpoint, IPEndPoint).Port
         Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
         t.Start()
     End Sub
