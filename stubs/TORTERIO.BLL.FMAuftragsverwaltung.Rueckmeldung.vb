@@ -25,11 +25,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The order with that ID, or Nothing.</summary>
         Public Shared Function GetAuftragFromID(ds As TORTERIODataSource, id As Integer) As DataRowView
-<<<<<<< HEAD
-            Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), Function(r) Convert.ToString(r("ID")) = id.ToString())
-=======
             Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), "ID", id)
->>>>>>> main
             Return If(t.Rows.Count = 0, Nothing, t.DefaultView(0))
         End Function
 
