@@ -55,7 +55,7 @@ Public Class QueryPOP3
     Private Function CheckMessage(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal Message As String) As Boolean
         Try
             If Message.Contains("<<") AndAlso Message.Contains("<TORTERIO>") Then
-                Dim messageID As String = Message.Substring(Message.IndexOf("<TORTERIO>") + 5, Message.IndexOf("</TORTERIO>") - (Message.IndexOf("<TORTERIO>") + 5))
+                Dim messageID As String = Message.Substring(Message.IndexOf("<TORTERIO>") + 10, Message.IndexOf("</TORTERIO>") - (Message.IndexOf("<TORTERIO>") + 10))
                 messageID = messageID.Replace("=", "").Replace(vbCrLf, "")
                 Dim bucharter As String = messageID.Split(CChar(":"))(0)
                 Dim guid As String = messageID.Split(CChar(":"))(1)

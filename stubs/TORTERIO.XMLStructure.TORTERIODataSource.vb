@@ -2,7 +2,8 @@
 ' (SQL Server data access). No database engine runs here: the "database" is a DataSet read with
 ' DataSet.ReadXml from <server>/<database>.xml (relative to the working folder; no file = empty
 ' database). A query answers with a copy of the DataSet table named by the statement (first name
-' after FROM, or the procedure's name; schema prefix and brackets dropped, case ignored), with no
+' after FROM, or the procedure's name, or for a statement without FROM the first dbo. function it
+' calls; schema prefix and brackets dropped, case ignored), with no
 ' filtering and no joins. Every statement is logged through log4net (INFO) with its parameters;
 ' non-queries change nothing and return 1. Transactions, open/close and time-outs are plain state.
 Imports System.Data.Common
@@ -19,6 +20,7 @@ Namespace TORTERIO.XMLStructure
         Private Const NamePart As String = "(?:\[(?:[^\]]|\]\])+\]|[A-Za-z_#@][\w#@$]*)"
         Private Const NameChain As String = NamePart & "(?:\s*\.+\s*" & NamePart & ")*"
         Private Shared ReadOnly FromName As New Regex("\bFROM\s+(" & NameChain & ")", RegexOptions.IgnoreCase)
+        Private Shared ReadOnly FunctionName As New Regex("\bdbo\s*\.\s*(" & NamePart & ")\s*\(", RegexOptions.IgnoreCase)
         Private Shared ReadOnly ProcName As New Regex("^\s*(?:EXEC(?:UTE)?\s+)?(" & NameChain & ")", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Parts As New Regex(NamePart)
 
@@ -43,7 +45,7 @@ Namespace TORTERIO.XMLStructure
         ' ---- queries ----
         Public Function RunQuery(sql As String, ParamArray params As DbParameter()) As DataTable
             LogStatement(sql, params)
-            Return Answer(FirstMatch(FromName, sql))
+            Return Answer(If(FirstMatch(FromName, sql), FirstMatch(FunctionName, sql)))
         End Function
 
         Public Function RunQueryTimeOut(sql As String, timeout As Integer, ParamArray params As DbParameter()) As DataTable

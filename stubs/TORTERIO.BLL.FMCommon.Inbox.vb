@@ -1,0 +1,29 @@
+' Stand-in for the inbox members of the host platform's TORTERIO.BLL.FMCommon: received mails are
+' rows of T_PM_EMAIL_INBOX (ID, Subject, From, To, CC, Body, BodyPlainText, Received), handled ones
+' are listed in T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID, HANDLED_DATE), both read from the data source
+' handed in. Also the X14 text of a day.
+Imports TORTERIO.XMLStructure
+
+Namespace TORTERIO.BLL
+
+    Partial Public Class FMCommon
+
+        ''' <summary>The inbox mails whose ID is not listed as handled.</summary>
+        Public Shared Function SelectUnhandledInboxMails(ds As TORTERIODataSource) As DataTable
+            Dim mails As DataTable = ds.RunQuery("SELECT * FROM T_PM_EMAIL_INBOX WHERE ID NOT IN (SELECT EMAIL_ID FROM T_PM_EMAIL_INBOX_HANDLED)")
+            Dim handled As DataTable = ds.RunQuery("SELECT EMAIL_ID FROM T_PM_EMAIL_INBOX_HANDLED")
+            If Not mails.Columns.Contains("ID") OrElse Not handled.Columns.Contains("EMAIL_ID") Then Return mails
+            Dim done As New HashSet(Of String)(handled.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToString(r("EMAIL_ID"))))
+            For Each row As DataRow In mails.Rows.Cast(Of DataRow)().ToList()
+                If done.Contains(Convert.ToString(row("ID"))) Then mails.Rows.Remove(row)
+            Next
+            Return mails
+        End Function
+
+        ''' <summary>The X14 text of the day of value, time set to zero (yyyyMMdd000000).</summary>
+        Public Shared Function ToX14DateNulled(value As DateTime) As String
+            Return ToX14Date(value.Date)
+        End Function
+    End Class
+
+End Namespace

@@ -1,0 +1,143 @@
+' Issue 7: the incoming mail jobs. QueryPOP3 reads the dovecot mailbox of .ci/setup.d/issue7.sh
+' (started here when nothing listens on its port); the others read the inbox tables of their data.
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Reflection
+
+Public Class Issue7Tests
+    Private Const Maildir As String = "/var/tmp/issue7-pop3/Maildir"
+
+    Private Shared Function Joined() As String
+        Return String.Join(vbLf, TestHost.Statements())
+    End Function
+
+    Private Shared Sub EnsurePop3Server()
+        Try
+            Using c As New TcpClient("127.0.0.1", 1110)
+            End Using
+        Catch ex As SocketException
+            Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".ci", "setup.d", "issue7.sh"))
+            Using p = Process.Start(New ProcessStartInfo("bash", """" & script & """") With {.UseShellExecute = False})
+                p.WaitForExit(300000)
+            End Using
+            Threading.Thread.Sleep(1000)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub QueryPOP3RaisesAnswerEventAndDeletesOnlyTheAnswerMail()
+        EnsurePop3Server()
+        For Each f In Directory.GetFiles(Maildir & "/new").Concat(Directory.GetFiles(Maildir & "/cur"))
+            File.Delete(f)
+        Next
+        File.WriteAllText(Maildir & "/new/1.eml", "From: a@example.org" & vbCrLf & "Subject: AW" & vbCrLf & vbCrLf &
+                          "<<[x] Auftrag erstellen>>" & vbCrLf & "<TORTERIO>Ticketing:g-71</TORTERIO>" & vbCrLf)
+        File.WriteAllText(Maildir & "/new/2.eml", "From: b@example.org" & vbCrLf & "Subject: Info" & vbCrLf & vbCrLf & "<<kein Marker>>" & vbCrLf)
+        TestHost.Run(New QueryPOP3(), "basic")
+        Dim insert = TestHost.Statements().Single(Function(s) s.StartsWith("SQL: INSERT INTO T_PM_EVENT"))
+        Assert.Contains("@bereich=Email, @subbereich=Answer, @senderid=Ticketing, @paramtype=TORTERIO.BLL.EmailAnswer, Stubs", insert)
+        Assert.Contains("<Buchungsart>Ticketing</Buchungsart>", insert)
+        Assert.Contains("<EventUID>g-71</EventUID>", insert)
+        Assert.Contains("<Answer>[x] Auftrag erstellen</Answer>", insert)
+        Dim left = Directory.GetFiles(Maildir & "/new").Concat(Directory.GetFiles(Maildir & "/cur")).ToList()
+        Assert.Single(left)
+        Assert.Contains("kein Marker", File.ReadAllText(left(0)))
+    End Sub
+
+    Private Shared Function RunAnswer(eventId As String, sender As String) As BaseSequentialWorkflowActivity
+        Return TestHost.Run(New CheckEmailAnswer(), "issue7/answers",
+                            Sub(root)
+                                root.EventId = eventId
+                                root.EventParamType = "TORTERIO.BLL.EmailAnswer, Stubs"
+                                root.Bereich = "Email" : root.SubBereich = "Answer" : root.EventSenderId = sender
+                            End Sub)
+    End Function
+
+    <Fact>
+    Public Sub CheckEmailAnswerPreparesOrderFromTicketReply()
+        Dim tag = RunAnswer("A1", "Ticketing").TagData
+        Assert.Equal("True", tag("createauftrag"))
+        Assert.Equal("32", tag("kategorie"))
+        Assert.Equal("Auftragsticket 71", tag("kurztitel"))
+        Assert.Equal("Heizung tropft", tag("bemerkung"))
+        Assert.Equal("A7", tag("standort"))
+        Assert.Equal("71", tag("ticketid"))
+        Assert.Equal(Now.ToString("yyyyMMdd") & "000000", tag("beginndatum"))
+    End Sub
+
+    <Theory>
+    <InlineData("A2", "Storno", "SQL: DELETE FROM TORTERIO_DOX.OT_TICKETS WHERE ID=@id | @id=72")>
+    <InlineData("A3", "Wartung", "SQL: EXEC TORTERIO_DOX.MT_CloseInstance | @INS_ID=501, @Flag1=True, @Flag2=False")>
+    <InlineData("A4", "Doppelt", Nothing)>
+    Public Sub CheckEmailAnswerDeletesInvalidTicketClosesMaintenanceOrSkipsDuplicate(eventId As String, sender As String, expected As String)
+        Assert.Equal("False", RunAnswer(eventId, sender).TagData("createauftrag"))
+        Dim sql = Joined()
+        If expected Is Nothing Then
+            Assert.DoesNotContain("WHERE ID=@id OR EventId=@id", sql)
+        Else
+            Assert.Contains(expected, sql)
+        End If
+    End Sub
+
+    <Fact>
+    Public Sub WatchIncomingAufragMailsCreatesOrderFromMailWithCcToMail()
+        TestHost.Run(New WatchIncomingAufragMails(), "issue7/orders")
+        Dim sql = TestHost.Statements()
+        Dim insert = sql.Single(Function(s) s.StartsWith("SQL: INSERT INTO atv_auftrag"))
+        Assert.Contains("@kurztitel=Fenster klemmt, @bemerkung=Raum 2.14, @ausfuehrende=0004711;, @auftraggeber=0001234, @bereich=1, @ispos=0, @statusnum=1", insert)
+        Assert.Contains("@CRUID=12", insert)
+        Assert.Matches("@auftragsnummer=2400[2-9]", insert)
+        Assert.Equal("SQL: insert into T_PM_EMAIL_INBOX_HANDLED (email_id, handled_date) values (@mailid, getdate()) | mailid=5", sql.Single(Function(s) s.Contains("T_PM_EMAIL_INBOX_HANDLED (")))
+        Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
+    End Sub
+
+    ''' <summary>Mono's System.Web, on the first HttpUtility call, swaps the process's configuration
+    ''' system for its web one, which lacks the app's sections; the client one is put back after.</summary>
+    Private Shared Sub RunKeepingConfig(job As Activity, folder As String)
+        Dim field = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim saved = field?.GetValue(Nothing)
+        Try
+            TestHost.Run(job, folder)
+        Finally
+            field?.SetValue(Nothing, saved)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WatchIncomingMangelEmailCommentsSavesReplyAsFlowComment()
+        RunKeepingConfig(New WatchIncomingMangelEmailComments(), "issue7/comments")
+        Dim comments = TestHost.Statements().Where(Function(s) s.StartsWith("SQL: INSERT INTO T_DOC_COMMENT (")).ToList()
+        Assert.Equal(2, comments.Count)
+        Assert.Contains("@key=M-4711, @type=ToFlow, @posted=03/01/2024 10:00:00, @message=Erledigt, die Tür & das Schloss., @user=12", comments(0))
+        Assert.Contains("@message=>> Von gast@example.org:" & vbNewLine & "Danke, @user=2", comments(1))
+        Assert.Contains("@file=foto.png, @data=System.Byte[], @context=8, @label=Schulz@Example.org", Joined())
+        Assert.Equal(2, TestHost.Statements().Where(Function(s) s = "SQL: COMMIT TRANSACTION").Count())
+    End Sub
+
+    <Fact>
+    Public Sub WatchIncomingMangelEmailCommentsSkipsMailWithoutCommentIdent()
+        RunKeepingConfig(New WatchIncomingMangelEmailComments(), "issue7/nocomment")
+        Assert.DoesNotContain("T_DOC_COMMENT", Joined())
+        Assert.Contains("SQL: ROLLBACK TRANSACTION", Joined())
+        Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage.Contains("hat aber keinen validen Identcode"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVMailToAuftragReadsIdentOfUnhandledMailsOnly()
+        Dim job As New ATVMailToAuftrag()
+        TestHost.Run(job, "issue7/atv")
+        Assert.Equal(ActivityExecutionStatus.Closed, job.ExecutionStatus)
+        Assert.Contains("SQL: SELECT * FROM T_PM_EMAIL_INBOX WHERE ID NOT IN", Joined())
+        Assert.DoesNotContain("T_PM_EVENT", Joined())
+    End Sub
+
+    <Fact>
+    Public Sub ATVMailToAuftragRaisesErrorEventAndFaultsOnBadIdent()
+        ' Execute returns Faulting, so the workflow does not run to its end.
+        Assert.ThrowsAny(Of InvalidOperationException)(Sub() TestHost.Run(New ATVMailToAuftrag(), "issue7/atvbad",
+                                                                          Sub(root)
+                                                                              root.EventSenderId = "S1" : root.Bereich = "Mail" : root.SubBereich = "ATV"
+                                                                          End Sub))
+        Assert.Contains(TestHost.Statements(), Function(s) s.StartsWith("SQL: INSERT INTO T_PM_EVENT") AndAlso s.Contains("@bereich=Error, @subbereich=Mail, @senderid=S1"))
+    End Sub
+End Class
