@@ -156,7 +156,7 @@ Public Class SendMailFromTable
                sSMTPPass <> String.Empty AndAlso sSMTPPass.ToLower <> "false" Then
 
                 MailClient.UseDefaultCredentials = False
-                MailClient.Credentials = New Net.NetworkCredential(sSMTPUser, sSMTPPass)
+                MailClient.Credentials = New System.Net.NetworkCredential(sSMTPUser, sSMTPPass)
             End If
 
             If RowFirst.Item("EMailCC") <> String.Empty Then MailSender.CC.Add(RowFirst.Item("EMailCC"))
@@ -299,7 +299,7 @@ Public Class SendMailFromTable
                 smtp.Connect(client.Host, client.Port, client.EnableSsl)
             End If
             If client.Credentials IsNot Nothing Then
-                smtp.Authenticate(DirectCast(client.Credentials, Net.NetworkCredential).UserName, DirectCast(client.Credentials, Net.NetworkCredential).Password)
+                smtp.Authenticate(DirectCast(client.Credentials, System.Net.NetworkCredential).UserName, DirectCast(client.Credentials, System.Net.NetworkCredential).Password)
             End If
             smtp.Send(CType(mail, MimeKit.MimeMessage))
         Else
@@ -322,10 +322,10 @@ Public Class SendMailFromTable
             For Each MailDependValue In AllMailDependValues
                 Select Case MailDependValue.Kind
                     Case "EMailTo"
-                        Dim ccString As Net.Mail.MailAddressCollection() = {mail.To, mail.CC, mail.Bcc}
+                        Dim ccString As System.Net.Mail.MailAddressCollection() = {mail.To, mail.CC, mail.Bcc}
                         For i = 0 To ccString.Length - 1
                             Dim filteredAddress = ccString(i)
-                            Dim filteredAddressRemove = New List(Of Net.Mail.MailAddress)
+                            Dim filteredAddressRemove = New List(Of System.Net.Mail.MailAddress)
                             For Each address In filteredAddress
                                 Dim matchingFilter = MailDependValue.FilterStrings.FirstOrDefault(Function(f) address.ToString Like f)
                                 If Not String.IsNullOrEmpty(matchingFilter) Then
@@ -642,7 +642,7 @@ Public Class SendMailFromTable
                SMTPPass <> String.Empty AndAlso SMTPPass.ToLower <> "false" Then
 
                 MailClient.UseDefaultCredentials = False
-                MailClient.Credentials = New Net.NetworkCredential(SMTPUser, SMTPPass)
+                MailClient.Credentials = New System.Net.NetworkCredential(SMTPUser, SMTPPass)
             End If
             SendAndFilterEmail(MailSender, MailClient, iMailID)
             ' The complete body is logged at info level after every send.

@@ -14,10 +14,7 @@ Namespace TORTERIO.BLL.Documents
     End Enum
 
     Partial Public Class Document
-        Public Property Data As Byte()
-        Public Property SourceFile As String
         Public Property ContextID As Integer
-        Public Property Label As String
     End Class
 
     Partial Public Class Comment

@@ -2,7 +2,6 @@
 ' event, a reply to a system mail (booking type, the answered event's UID, the answer text). It is
 ' stored as XmlSerializer XML in the event and read back by workflows through EventParamType.
 Namespace TORTERIO.BLL
-    <Serializable>
     Partial Public Class EmailAnswer
         Public Property Buchungsart As String
         Public Property EventUID As String

@@ -1,7 +1,7 @@
 ' Stand-in for the inbox members of the host platform's TORTERIO.BLL.FMCommon: received mails are
 ' rows of T_PM_EMAIL_INBOX (ID, Subject, From, To, CC, Body, BodyPlainText, Received), handled ones
 ' are listed in T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID, HANDLED_DATE), both read from the data source
-' handed in. Also the X14 text of a day.
+' handed in.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
@@ -18,11 +18,6 @@ Namespace TORTERIO.BLL
                 If done.Contains(Convert.ToString(row("ID"))) Then mails.Rows.Remove(row)
             Next
             Return mails
-        End Function
-
-        ''' <summary>The X14 text of the day of value, time set to zero (yyyyMMdd000000).</summary>
-        Public Shared Function ToX14DateNulled(value As DateTime) As String
-            Return ToX14Date(value.Date)
         End Function
     End Class
 

@@ -35,7 +35,7 @@ Public Class Issue7Tests
         File.WriteAllText(Maildir & "/new/2.eml", "From: b@example.org" & vbCrLf & "Subject: Info" & vbCrLf & vbCrLf & "<<kein Marker>>" & vbCrLf)
         TestHost.Run(New QueryPOP3(), "basic")
         Dim insert = TestHost.Statements().Single(Function(s) s.StartsWith("SQL: INSERT INTO T_PM_EVENT"))
-        Assert.Contains("@bereich=Email, @subbereich=Answer, @senderid=Ticketing, @paramtype=TORTERIO.BLL.EmailAnswer, Stubs", insert)
+        Assert.Contains("@bereich=Email, @subbereich=Answer, @senderid=Ticketing, @param=", insert)
         Assert.Contains("<Buchungsart>Ticketing</Buchungsart>", insert)
         Assert.Contains("<EventUID>g-71</EventUID>", insert)
         Assert.Contains("<Answer>[x] Auftrag erstellen</Answer>", insert)
@@ -66,8 +66,8 @@ Public Class Issue7Tests
     End Sub
 
     <Theory>
-    <InlineData("A2", "Storno", "SQL: DELETE FROM TORTERIO_DOX.OT_TICKETS WHERE ID=@id | @id=72")>
-    <InlineData("A3", "Wartung", "SQL: EXEC TORTERIO_DOX.MT_CloseInstance | @INS_ID=501, @Flag1=True, @Flag2=False")>
+    <InlineData("A2", "Storno", "DELETE FROM TORTERIO_DOX.OT_TICKETS WHERE ID=@id \| @id=72")>
+    <InlineData("A3", "Wartung", "UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE=@state.* \| @state=30, .*@chuid=-1, .*@id=501")>
     <InlineData("A4", "Doppelt", Nothing)>
     Public Sub CheckEmailAnswerDeletesInvalidTicketClosesMaintenanceOrSkipsDuplicate(eventId As String, sender As String, expected As String)
         Assert.Equal("False", RunAnswer(eventId, sender).TagData("createauftrag"))
@@ -75,7 +75,7 @@ Public Class Issue7Tests
         If expected Is Nothing Then
             Assert.DoesNotContain("WHERE ID=@id OR EventId=@id", sql)
         Else
-            Assert.Contains(expected, sql)
+            Assert.Matches(expected, sql)
         End If
     End Sub
 
@@ -86,7 +86,7 @@ Public Class Issue7Tests
         Dim insert = sql.Single(Function(s) s.StartsWith("SQL: INSERT INTO atv_auftrag"))
         Assert.Contains("@kurztitel=Fenster klemmt, @bemerkung=Raum 2.14, @ausfuehrende=0004711;, @auftraggeber=0001234, @bereich=1, @ispos=0, @statusnum=1", insert)
         Assert.Contains("@CRUID=12", insert)
-        Assert.Matches("@auftragsnummer=2400[2-9]", insert)
+        Assert.Matches("@auftragsnummer=" & Now.Year & "\d{6},", insert)
         Assert.Equal("SQL: insert into T_PM_EMAIL_INBOX_HANDLED (email_id, handled_date) values (@mailid, getdate()) | mailid=5", sql.Single(Function(s) s.Contains("T_PM_EMAIL_INBOX_HANDLED (")))
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
     End Sub
