@@ -1,6 +1,7 @@
-' Stand-in for the host platform's TORTERIO.BLL.Documents comments: a comment attached to a
-' document, defect or flow (AssignType, AssignKey); SaveComment stores it in T_DOC_COMMENT as
-' parameterised SQL through the data source.
+' Stand-in for the host platform's TORTERIO.BLL.Documents comments: a comment on a document, defect
+' or flow item (AssignType, AssignKey) with an optional attached file (Document). SaveComment stores
+' it in T_DOC_COMMENT and a file with data in T_DOC_COMMENT_ATTACHMENT, as parameterised SQL through
+' the data source handed in.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL.Documents
@@ -9,7 +10,12 @@ Namespace TORTERIO.BLL.Documents
         None = 0
         Dokument = 1
         Mangel = 2
+        ToFlow = 3
     End Enum
+
+    Partial Public Class Document
+        Public Property ContextID As Integer
+    End Class
 
     Partial Public Class Comment
         Public Property AssignKey As String
@@ -17,6 +23,7 @@ Namespace TORTERIO.BLL.Documents
         Public Property DatePosted As Date
         Public Property Message As String
         Public Property UserID As Integer
+        Public Property Attachment As Document
     End Class
 
     Partial Public Class Comments
@@ -26,6 +33,12 @@ Namespace TORTERIO.BLL.Documents
                                 ds.GetNewParameter("@key", comment.AssignKey), ds.GetNewParameter("@type", comment.AssignType.ToString()),
                                 ds.GetNewParameter("@posted", comment.DatePosted), ds.GetNewParameter("@message", comment.Message),
                                 ds.GetNewParameter("@user", comment.UserID))
+            Dim file As Document = comment.Attachment
+            If file IsNot Nothing AndAlso file.Data IsNot Nothing Then
+                ds.ExcecuteNonQuery("INSERT INTO T_DOC_COMMENT_ATTACHMENT (ASSIGN_KEY, FILENAME, DATA, CONTEXT_ID, LABEL) VALUES (@key, @file, @data, @context, @label)",
+                                    ds.GetNewParameter("@key", comment.AssignKey), ds.GetNewParameter("@file", file.SourceFile),
+                                    ds.GetNewParameter("@data", file.Data), ds.GetNewParameter("@context", file.ContextID), ds.GetNewParameter("@label", file.Label))
+            End If
         End Sub
     End Class
 
