@@ -667,7 +667,19 @@ Namespace System.Workflow.ComponentModel
             activity.SetStatus(ActivityExecutionStatus.Executing, ActivityExecutionResult.None, Me)
             Schedule(Sub()
                          If activity.ExecutionStatus <> ActivityExecutionStatus.Executing Then Return
-                         Dim status = activity.Execute(New ActivityExecutionContext(activity, Me))
+                         Dim context As New ActivityExecutionContext(activity, Me)
+                         Dim status = activity.Execute(context)
+                         If status = ActivityExecutionStatus.Canceling Then
+                             ' Execute gave up: the activity ends as cancelled and the run goes on.
+                             activity.SetStatus(status, ActivityExecutionResult.None, Me)
+                             status = ActivityExecutionStatus.Closed
+                         ElseIf status = ActivityExecutionStatus.Faulting Then
+                             ' Execute reported a fault: it is handled, and the workflow ends.
+                             activity.SetStatus(status, ActivityExecutionResult.None, Me)
+                             activity.HandleFault(context, Nothing)
+                             Close(activity)
+                             Throw New InvalidOperationException("Activity " & activity.QualifiedName & " faulted; the workflow is terminated.")
+                         End If
                          If status = ActivityExecutionStatus.Closed Then Close(activity)
                      End Sub)
         End Sub

@@ -173,7 +173,7 @@ Public Class BasicJobsTests
         Dim stale = Path.Combine(folder, "stale.txt")
         IO.File.WriteAllText(input, "zeile eins" & vbLf)
         IO.File.WriteAllText(stale, "alt")
-        TestHost.Run(New ShellExec() With {.FileName = "/bin/sh", .Arguments = "-c ""head -n 1; echo done""", .FileInput = input, .FileToDelete = stale})
+        TestHost.Run(New ShellExec() With {.FileName = "/bin/sh", .Arguments = "-c ""read a; read b; read c; echo $a; echo done""", .FileInput = input, .FileToDelete = stale})
         Assert.False(IO.File.Exists(stale))
         Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage.Contains("zeile eins") AndAlso e.RenderedMessage.Contains("done"))
     End Sub

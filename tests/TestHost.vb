@@ -12,6 +12,9 @@ Public Module TestHost
     Private ReadOnly s_Memory As New MemoryAppender()
 
     Sub New()
+        ' Under Mono the first HttpUtility call would otherwise swap in the web configuration
+        ' system, and later runs would find no DatasourceConfiguration section.
+        System.Web.Util.HttpEncoder.Current = New System.Web.Util.HttpEncoder()
         log4net.Config.BasicConfigurator.Configure(s_Memory)
     End Sub
 
