@@ -192,7 +192,7 @@ Partial Public Class API_ImportEquipment
 
     Private Sub DeleteEquipment(HID As HID)
         ' löschen
-        Dim p() As Data.Common.DbParameter =
+        Dim p() As System.Data.Common.DbParameter =
             {
                 ds.GetNewParameter("@delstate", PIDXEntryState.Deactivated),
                 ds.GetNewParameter("@hid", HID.ToString())
