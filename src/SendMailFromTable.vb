@@ -41,7 +41,7 @@ Public Class SendMailFromTable
         Try
             Dim Service As DefaultConfigurationService = DirectCast(executionContext.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService)
 
-            Log = log4net.LogManager.GetLogger(GetType(AuftragFromTicketing))
+            Log = log4net.LogManager.GetLogger(GetType(SendMailFromTable))
             If Service IsNot Nothing Then
                 m_ds = Service.GetOrCreateDatasource("FM")
                 Dim MailsToSend As DataTable = BLL.FMCommon.GetMailToSend(m_ds)
@@ -51,7 +51,7 @@ Public Class SendMailFromTable
                     Dim BoolString As String = WorkflowHelper.GetAppSetting("CombineMails")
                     If BoolString <> String.Empty AndAlso BoolString.ToLower = "true" Then
                         Dim CounterID As Integer = 0
-                        Dim thisActivity As BLL.WorkFlows.IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
+                        Dim thisActivity As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
                         Dim CounterValue As DataRow = BLL.FMCommon.GetCounter(m_ds, thisActivity.EventId, "EmailCount")
                         ' Without a counter row, nothing at all is sent in combine mode on
                         ' this run. The counter is still saved below with ID 0.
@@ -81,7 +81,7 @@ Public Class SendMailFromTable
                                 Next
                             End If
                             Dim Mail_UNGROUP = From Mail As DataRow In MailsToSend.Rows Where CBool(Not Mail("GroupEmails")) Select Mail
-                            For Each Mail In Mail_UNGROUP.ToList
+                            For Each Mail As DataRow In Mail_UNGROUP.ToList
                                 SendMail(Mail)
                             Next
 

@@ -70,7 +70,7 @@ Public Class SendResizeableTableEmail
                 ' Each row must supply ident, pnr and HID. A DBNull in any of them fails the
                 ' implicit String conversion and aborts the loop.
                 Dim dt_email = ds.ExcecuteProcedureQuery("spHandlePersChanges")
-                For Each dr As Data.DataRow In dt_email.Rows
+                For Each dr As System.Data.DataRow In dt_email.Rows
                     Dim ident As String = dr("ident")
                     Dim pnr As String = dr("pnr")
                     Dim hid As String = dr("HID")

@@ -29,12 +29,12 @@ Public Class SendUmweltRRMails
 
         Dim ws As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
 
-        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(UwmClosed))
+        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(SendUmweltRRMails))
         Logger.Info("Beginn Umwelt")
 
         If ws IsNot Nothing Then
 
-            Dim wfi As TORTERIO.PM.Entities.Runtime.IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
+            Dim wfi As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
             If wfi IsNot Nothing Then
                 WorkflowHelper.ReloadEventParam(executionContext)
                 termin = WorkflowHelper.GetParamFromWorkflow(wfi)
@@ -283,11 +283,11 @@ Public Class SendUmweltRRMails_LORVEMEX
 
         Dim ws As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
 
-        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(UwmClosed))
+        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(SendUmweltRRMails_LORVEMEX))
 
         If ws IsNot Nothing Then
 
-            Dim wfi As TORTERIO.PM.Entities.Runtime.IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
+            Dim wfi As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
             If wfi IsNot Nothing Then
                 WorkflowHelper.ReloadEventParam(executionContext)
                 termin = WorkflowHelper.GetParamFromWorkflow(wfi)

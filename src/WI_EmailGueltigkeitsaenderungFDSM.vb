@@ -32,8 +32,7 @@ Public Class WI_EmailGueltigkeitsaenderungFDSM
         If instanceService IsNot Nothing Then
             Dim ds As TORTERIODataSource = instanceService.GetOrCreateDatasource("FM")
 
-            ' Log entries are written under the AppointmentEmailData logger name.
-            Log = LogManager.GetLogger(GetType(AppointmentEmailData))
+            Log = LogManager.GetLogger(GetType(WI_EmailGueltigkeitsaenderungFDSM))
             ds.TimeOut = 600
             Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
 

@@ -1,0 +1,263 @@
+' Stand-in for the members of the host platform's TORTERIO.BLL.FMCommon that the outgoing mail jobs
+' call, all asking the data source handed in:
+' - persons: T_telvz_vwMitarbeiterErw (ID, PNR, Email, Handy, AbtId), ixuser (ID, PNR), offices
+'   T_FMS_DIENSTSTELLE (AbtId, Email), mail deputies T_PM_EMAIL_SUBSTITUTE (EMail, Substitute);
+' - the mail queue T_PM_EMAIL (pending = AutoSend set, no SendDate, no FaultDate), its parameters
+'   T_PM_EMAIL_PARAM (MailID, Name, Value; the value of parameter "DocIDs" lists ixDoc ids) and
+'   attachments T_PM_EMAIL_ATTACHMENT (MailID, Filename, FileData base64);
+' - the environmental legal register T_UMW_ITEMS (AutoID, CatalogID, Bearbeiter, Verantwortung,
+'   Umsetzung, Aktiv, Freigegeben), T_UMW_QUITTIERUNG (ItemID, PNR), T_UMW_DEFINITIONEN (AutoID, Verwalter);
+' - database objects sys.objects (name).
+' Updates are parameterised statements through the data source; the date and text helpers work for real.
+Imports System.Collections.Specialized
+Imports System.Globalization
+Imports TORTERIO.XMLStructure
+
+Namespace TORTERIO.BLL
+
+    Partial Public Class FMCommon
+
+        ' ---- persons ----
+
+        ''' <summary>The e-mail addresses (";"-joined) of the persons in pnrs (";" or "," list); a PNR
+        ''' without an address is named in errorString.</summary>
+        Public Shared Function GetEmailFromPNR(ds As TORTERIODataSource, pnrs As String, Optional withInactive As Boolean = False, Optional ByRef errorString As String = Nothing) As String
+            Dim mails As New List(Of String)
+            For Each pnr In MjSplit(pnrs)
+                Dim mail As String = MjPersonValue(ds, pnr, "Email")
+                If mail <> "" Then
+                    If Not mails.Contains(mail) Then mails.Add(mail)
+                Else
+                    errorString &= "Keine E-Mail-Adresse für PNR " & pnr & ";"
+                End If
+            Next
+            Return String.Join(";", mails)
+        End Function
+
+        ''' <summary>The department ids (";"-joined, distinct) of the persons in pnrs.</summary>
+        Public Shared Function GetAbtIdFromPNR(ds As TORTERIODataSource, pnrs As String) As String
+            Return String.Join(";", MjSplit(pnrs).Select(Function(p) MjPersonValue(ds, p, "AbtId")).Where(Function(a) a <> "").Distinct())
+        End Function
+
+        ''' <summary>The office mail addresses (";"-joined) of the departments in abtIds.</summary>
+        Public Shared Function GetDienststelleEmailFromAbtId(ds As TORTERIODataSource, abtIds As String) As String
+            Dim t As DataTable = ds.RunQuery("SELECT AbtId, Email FROM T_FMS_DIENSTSTELLE WHERE AbtId IN (@abtids)", ds.GetNewParameter("@abtids", If(abtIds, "")))
+            Dim ids = MjSplit(abtIds)
+            Return String.Join(";", MjRows(t, "AbtId", ids.ToArray()).Select(Function(r) Convert.ToString(r("Email"))).Where(Function(m) m <> "").Distinct())
+        End Function
+
+        ''' <summary>The user id (ixuser.ID) of the person pnr, 0 when there is none.</summary>
+        Public Shared Function GetUIDbyPNR(ds As TORTERIODataSource, pnr As String) As Integer
+            Dim t As DataTable = ds.RunQuery("SELECT ID, PNR FROM ixuser WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, "")))
+            Dim row = MjRows(t, "PNR", pnr).FirstOrDefault()
+            Return If(row Is Nothing, 0, CInt(Val(Convert.ToString(row("ID")))))
+        End Function
+
+        ''' <summary>The ";"-list pnrs with every virtual person replaced by its real persons.</summary>
+        Public Shared Function ResolvePnrs(ds As TORTERIODataSource, pnrs As String) As String
+            Dim ids As New HashSet(Of String)
+            Dim result As New List(Of String)
+            For Each pnr In MjSplit(pnrs)
+                ids.Clear()
+                FMPersonVirtuelle.GetZuweisungRealePersonen(ds, pnr, False, 0, ids)
+                result.AddRange(ids.Where(Function(i) Not result.Contains(i)))
+            Next
+            Return String.Join(";", result)
+        End Function
+
+        Private Shared Function MjPersonValue(ds As TORTERIODataSource, pnr As String, column As String) As String
+            Dim t As DataTable = ds.RunQuery("SELECT PNR, " & column & " FROM T_telvz_vwMitarbeiterErw WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
+            If Not t.Columns.Contains(column) Then Return ""
+            Dim row = MjRows(t, "PNR", pnr).FirstOrDefault()
+            Return If(row Is Nothing, "", Convert.ToString(row(column)).Trim())
+        End Function
+
+        ' ---- the mail queue ----
+
+        ''' <summary>The queued mails released for sending (AutoSend set) and neither sent nor failed,
+        ''' with the columns the sender reads (GroupEmails as Boolean; "" or False where the row has none).</summary>
+        Public Shared Function GetMailToSend(ds As TORTERIODataSource) As DataTable
+            Dim t As DataTable = ds.RunQuery("SELECT * FROM T_PM_EMAIL WHERE AutoSend=1 AND SendDate IS NULL AND FaultDate IS NULL")
+            For Each c In {"ID", "EmailTo", "EMailCC", "EMailBCC", "EMailFrom", "EMailReply", "Subject", "Template", "SMTPServer", "SMTPPort", "EventId", "Bereich", "AutoSend", "SendDate", "FaultDate"}
+                If Not t.Columns.Contains(c) Then t.Columns.Add(c, GetType(String))
+            Next
+            If t.Columns.Contains("GroupEmails") AndAlso t.Columns("GroupEmails").DataType IsNot GetType(Boolean) Then t.Columns("GroupEmails").ColumnName = "GroupEmailsText"
+            If Not t.Columns.Contains("GroupEmails") Then t.Columns.Add("GroupEmails", GetType(Boolean)) ' a bit column
+            If t.Columns.Contains("GroupEmailsText") Then
+                For Each r As DataRow In t.Rows
+                    r("GroupEmails") = MjTrue(r("GroupEmailsText"))
+                Next
+                t.Columns.Remove("GroupEmailsText")
+            End If
+            For Each r As DataRow In t.Rows.Cast(Of DataRow)().ToList()
+                If Not MjTrue(r("AutoSend")) OrElse Convert.ToString(r("SendDate")) <> "" OrElse Convert.ToString(r("FaultDate")) <> "" Then
+                    r.Delete()
+                Else
+                    For Each c As DataColumn In t.Columns
+                        If IsDBNull(r(c)) Then r(c) = If(c.DataType Is GetType(Boolean), CObj(False), "")
+                    Next
+                End If
+            Next
+            t.AcceptChanges()
+            Return t
+        End Function
+
+        ''' <summary>Releases (send = True) or holds back mail mailId for sending.</summary>
+        Public Shared Sub UpdateMailSend(ds As TORTERIODataSource, mailId As Integer, send As Boolean)
+            ds.ExcecuteNonQuery("UPDATE T_PM_EMAIL SET AutoSend=@autosend WHERE ID=@id", ds.GetNewParameter("@autosend", send), ds.GetNewParameter("@id", mailId))
+        End Sub
+
+        Public Shared Sub SetMailSendDate(ds As TORTERIODataSource, mailId As Integer)
+            ds.ExcecuteNonQuery("UPDATE T_PM_EMAIL SET SendDate=@date WHERE ID=@id", ds.GetNewParameter("@date", DateTime.Now), ds.GetNewParameter("@id", mailId))
+        End Sub
+
+        Public Shared Sub SetMailFaultDate(ds As TORTERIODataSource, mailId As Integer, message As String)
+            ds.ExcecuteNonQuery("UPDATE T_PM_EMAIL SET FaultDate=@date, ErrorMessage=@message WHERE ID=@id",
+                                ds.GetNewParameter("@date", DateTime.Now), ds.GetNewParameter("@message", If(message, "")), ds.GetNewParameter("@id", mailId))
+        End Sub
+
+        ''' <summary>The parameters (Name, Value) of mail mailId.</summary>
+        Public Shared Function GetMailParams(ds As TORTERIODataSource, mailId As Integer) As DataTable
+            Dim t As DataTable = ds.RunQuery("SELECT MailID, Name, Value FROM T_PM_EMAIL_PARAM WHERE MailID=@mailid", ds.GetNewParameter("@mailid", mailId))
+            Return MjMailRows(t, mailId, "Name", "Value")
+        End Function
+
+        ''' <summary>The rows of parameter "DocIDs" of mail mailId; Value is a ";"-list of document ids.</summary>
+        Public Shared Function GetMailAttachmentsDocIDs(ds As TORTERIODataSource, mailId As Integer) As DataTable
+            Dim t As DataTable = GetMailParams(ds, mailId)
+            For Each r As DataRow In t.Rows.Cast(Of DataRow)().ToList()
+                If Not String.Equals(Convert.ToString(r("Name")), "DocIDs", StringComparison.OrdinalIgnoreCase) Then r.Delete()
+            Next
+            t.AcceptChanges()
+            Return t
+        End Function
+
+        ''' <summary>The stored attachments (Filename, FileData as bytes) of mail mailId.</summary>
+        Public Shared Function GetMailAttachments(ds As TORTERIODataSource, mailId As Integer) As DataTable
+            Dim t As DataTable = ds.RunQuery("SELECT MailID, Filename, FileData FROM T_PM_EMAIL_ATTACHMENT WHERE MailID=@mailid", ds.GetNewParameter("@mailid", mailId))
+            Dim result As New DataTable("T_PM_EMAIL_ATTACHMENT")
+            result.Columns.Add("Filename", GetType(String))
+            result.Columns.Add("FileData", GetType(Byte()))
+            For Each r In MjMailRows(t, mailId, "Filename", "FileData").Rows.Cast(Of DataRow)()
+                Dim data As Object = r("FileData")
+                result.Rows.Add(r("Filename"), If(TypeOf data Is Byte(), data, Convert.FromBase64String(Convert.ToString(data))))
+            Next
+            Return result
+        End Function
+
+        ''' <summary>The deputy's address for mail (T_PM_EMAIL_SUBSTITUTE), "" when there is none.</summary>
+        Public Shared Function GetEmailSubstituteFromEmail(ds As TORTERIODataSource, mail As String) As String
+            Dim t As DataTable = ds.RunQuery("SELECT EMail, Substitute FROM T_PM_EMAIL_SUBSTITUTE WHERE EMail=@email", ds.GetNewParameter("@email", If(mail, "")))
+            Dim row = MjRows(t, "EMail", mail).FirstOrDefault()
+            Return If(row Is Nothing OrElse Not t.Columns.Contains("Substitute"), "", Convert.ToString(row("Substitute")))
+        End Function
+
+        Private Shared Function MjMailRows(t As DataTable, mailId As Integer, ParamArray columns As String()) As DataTable
+            Dim result As DataTable = t.Clone()
+            For Each c In columns
+                If Not result.Columns.Contains(c) Then result.Columns.Add(c)
+            Next
+            If t.Columns.Contains("MailID") Then
+                For Each r In MjRows(t, "MailID", mailId.ToString())
+                    result.ImportRow(r)
+                Next
+            End If
+            Return result
+        End Function
+
+        ' ---- environmental legal register ----
+
+        Public Shared Function UwmRRItemActive(ds As TORTERIODataSource, itemId As Object) As Boolean
+            Return MjTrue(MjItemValue(ds, itemId, "Aktiv"))
+        End Function
+
+        Public Shared Function UwmRRItemFreigegeben(ds As TORTERIODataSource, itemId As Object) As Boolean
+            Return MjTrue(MjItemValue(ds, itemId, "Freigegeben"))
+        End Function
+
+        ''' <summary>The item's Bearbeiter PNRs, or its Verantwortung PNRs when verantwortung is True.</summary>
+        Public Shared Function GetCatVerantwortung(ds As TORTERIODataSource, itemId As Object, Optional verantwortung As Boolean = False) As String
+            Return MjItemValue(ds, itemId, If(verantwortung, "Verantwortung", "Bearbeiter"))
+        End Function
+
+        Public Shared Function GetUmwUmsetzung(ds As TORTERIODataSource, itemId As Object) As String
+            Return MjItemValue(ds, itemId, "Umsetzung")
+        End Function
+
+        Public Shared Function GetUmwCatalogID(ds As TORTERIODataSource, itemId As Object) As Integer
+            Return CInt(Val(MjItemValue(ds, itemId, "CatalogID")))
+        End Function
+
+        ''' <summary>The PNRs of the Bearbeiter who acknowledged item itemId.</summary>
+        Public Shared Function GetBearbeiterQuittiert(ds As TORTERIODataSource, itemId As Object) As List(Of String)
+            Dim t As DataTable = ds.RunQuery("SELECT ItemID, PNR FROM T_UMW_QUITTIERUNG WHERE ItemID=@itemid", ds.GetNewParameter("@itemid", itemId))
+            Return MjRows(t, "ItemID", Convert.ToString(itemId)).Select(Function(r) Convert.ToString(r("PNR"))).ToList()
+        End Function
+
+        ''' <summary>The administrators' PNRs of catalogue catalogId for the given search area.</summary>
+        Public Shared Function GetVerwalter(ds As TORTERIODataSource, catalogId As Integer, bereich As TORTERIO.PM.Parameters.SuchbereichNumbers) As String
+            Dim t As DataTable = ds.RunQuery("SELECT AutoID, Verwalter FROM T_UMW_DEFINITIONEN WHERE AutoID=@id", ds.GetNewParameter("@id", catalogId))
+            Dim row = MjRows(t, "AutoID", catalogId.ToString()).FirstOrDefault()
+            Return If(row Is Nothing OrElse Not t.Columns.Contains("Verwalter"), "", Convert.ToString(row("Verwalter")))
+        End Function
+
+        Private Shared Function MjItemValue(ds As TORTERIODataSource, itemId As Object, column As String) As String
+            Dim t As DataTable = ds.RunQuery("SELECT AutoID, " & column & " FROM T_UMW_ITEMS WHERE AutoID=@id", ds.GetNewParameter("@id", itemId))
+            Dim row = MjRows(t, "AutoID", Convert.ToString(itemId)).FirstOrDefault()
+            Return If(row Is Nothing OrElse Not t.Columns.Contains(column), "", Convert.ToString(row(column)))
+        End Function
+
+        ' ---- database objects ----
+
+        ''' <summary>Whether a table, view, function or procedure of this name (schema and brackets
+        ''' dropped) is listed in sys.objects.</summary>
+        Public Shared Function ExistsDbObject(ds As TORTERIODataSource, name As String) As Boolean
+            Dim t As DataTable = ds.RunQuery("SELECT name FROM sys.objects WHERE object_id = OBJECT_ID(@name)", ds.GetNewParameter("@name", name))
+            Dim shortName As String = If(name, "").Split("."c).Last().Trim("["c, "]"c)
+            Return MjRows(t, "name", shortName).Any()
+        End Function
+
+        ' ---- values and dates ----
+
+        ''' <summary>False for Nothing, DBNull and empty or blank text.</summary>
+        Public Shared Function IsSomething(value As Object) As Boolean
+            Return value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso Not (TypeOf value Is String AndAlso String.IsNullOrWhiteSpace(CStr(value)))
+        End Function
+
+        ''' <summary>The day as an X14 date with the time set to zero (yyyyMMdd000000).</summary>
+        Public Shared Function ToX14DateNulled(value As DateTime) As String
+            Return value.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "000000"
+        End Function
+
+        Public Shared Function ToX8Date(value As DateTime) As String
+            Return value.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
+        End Function
+
+        Public Shared Function FromX8Date(value As Object) As DateTime
+            Return DateTime.ParseExact(Left(Convert.ToString(value), 8), "yyyyMMdd", CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>The date as dd.MM.yyyy.</summary>
+        Public Shared Function ToReadableDate(value As DateTime) As String
+            Return value.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture)
+        End Function
+
+        ' ---- helpers ----
+
+        Private Shared Function MjSplit(list As String) As List(Of String)
+            Return If(list, "").Split(";"c, ","c).Select(Function(p) p.Trim()).Where(Function(p) p <> "").ToList()
+        End Function
+
+        ''' <summary>The rows whose column equals one of the values (text, case ignored).</summary>
+        Private Shared Function MjRows(t As DataTable, column As String, ParamArray values As String()) As IEnumerable(Of DataRow)
+            If Not t.Columns.Contains(column) Then Return Enumerable.Empty(Of DataRow)()
+            Return t.Rows.Cast(Of DataRow)().Where(Function(r) values.Any(Function(v) String.Equals(Convert.ToString(r(column)).Trim(), If(v, "").Trim(), StringComparison.OrdinalIgnoreCase))).ToList()
+        End Function
+
+        Private Shared Function MjTrue(value As Object) As Boolean
+            Dim v As String = Convert.ToString(value).Trim()
+            Return String.Equals(v, "true", StringComparison.OrdinalIgnoreCase) OrElse Val(v) <> 0
+        End Function
+    End Class
+
+End Namespace
