@@ -1,14 +1,14 @@
 ' Stand-in for the members of the host platform's TORTERIO.BLL.FMCommon that the outgoing mail jobs
 ' call, all asking the data source handed in:
-' - persons: T_telvz_vwMitarbeiterErw (ID, PNR, Email, Handy, AbtId), ixuser (ID, PNR), offices
-'   T_FMS_DIENSTSTELLE (AbtId, Email), mail deputies T_PM_EMAIL_SUBSTITUTE (EMail, Substitute);
+' - persons: T_FMS_PERSON (PNR, ABT_ID), users ixuser (ID, PNR), virtual persons through
+'   FMPersonVirtuelle, mail deputies T_PM_EMAIL_SUBSTITUTE (EMail, Substitute);
 ' - the mail queue T_PM_EMAIL (pending = AutoSend set, no SendDate, no FaultDate), its parameters
 '   T_PM_EMAIL_PARAM (MailID, Name, Value; the value of parameter "DocIDs" lists ixDoc ids) and
 '   attachments T_PM_EMAIL_ATTACHMENT (MailID, Filename, FileData base64);
 ' - the environmental legal register T_UMW_ITEMS (AutoID, CatalogID, Bearbeiter, Verantwortung,
 '   Umsetzung, Aktiv, Freigegeben), T_UMW_QUITTIERUNG (ItemID, PNR), T_UMW_DEFINITIONEN (AutoID, Verwalter);
-' - database objects sys.objects (name).
-' Updates are parameterised statements through the data source; the date and text helpers work for real.
+' Updates are parameterised statements through the data source; the date helpers work for real.
+' (E-mail addresses, offices, IsSomething, ExistsDbObject, ToX14DateNulled: FMCommon.Persons*.vb, Checks.vb.)
 Imports System.Collections.Specialized
 Imports System.Globalization
 Imports TORTERIO.XMLStructure
@@ -19,31 +19,10 @@ Namespace TORTERIO.BLL
 
         ' ---- persons ----
 
-        ''' <summary>The e-mail addresses (";"-joined) of the persons in pnrs (";" or "," list); a PNR
-        ''' without an address is named in errorString.</summary>
-        Public Shared Function GetEmailFromPNR(ds As TORTERIODataSource, pnrs As String, Optional withInactive As Boolean = False, Optional ByRef errorString As String = Nothing) As String
-            Dim mails As New List(Of String)
-            For Each pnr In MjSplit(pnrs)
-                Dim mail As String = MjPersonValue(ds, pnr, "Email")
-                If mail <> "" Then
-                    If Not mails.Contains(mail) Then mails.Add(mail)
-                Else
-                    errorString &= "Keine E-Mail-Adresse für PNR " & pnr & ";"
-                End If
-            Next
-            Return String.Join(";", mails)
-        End Function
-
         ''' <summary>The department ids (";"-joined, distinct) of the persons in pnrs.</summary>
         Public Shared Function GetAbtIdFromPNR(ds As TORTERIODataSource, pnrs As String) As String
-            Return String.Join(";", MjSplit(pnrs).Select(Function(p) MjPersonValue(ds, p, "AbtId")).Where(Function(a) a <> "").Distinct())
-        End Function
-
-        ''' <summary>The office mail addresses (";"-joined) of the departments in abtIds.</summary>
-        Public Shared Function GetDienststelleEmailFromAbtId(ds As TORTERIODataSource, abtIds As String) As String
-            Dim t As DataTable = ds.RunQuery("SELECT AbtId, Email FROM T_FMS_DIENSTSTELLE WHERE AbtId IN (@abtids)", ds.GetNewParameter("@abtids", If(abtIds, "")))
-            Dim ids = MjSplit(abtIds)
-            Return String.Join(";", MjRows(t, "AbtId", ids.ToArray()).Select(Function(r) Convert.ToString(r("Email"))).Where(Function(m) m <> "").Distinct())
+            Dim t As DataTable = ds.RunQuery("SELECT PNR, ABT_ID FROM T_FMS_PERSON WHERE PNR IN (SELECT value FROM STRING_SPLIT(@pnrs, ';'))", ds.GetNewParameter("@pnrs", If(pnrs, "")))
+            Return String.Join(";", MjSplit(pnrs).SelectMany(Function(p) MjRows(t, "PNR", p)).Select(Function(r) Convert.ToString(r("ABT_ID")).Trim()).Where(Function(a) a <> "").Distinct())
         End Function
 
         ''' <summary>The user id (ixuser.ID) of the person pnr, 0 when there is none.</summary>
@@ -63,13 +42,6 @@ Namespace TORTERIO.BLL
                 result.AddRange(ids.Where(Function(i) Not result.Contains(i)))
             Next
             Return String.Join(";", result)
-        End Function
-
-        Private Shared Function MjPersonValue(ds As TORTERIODataSource, pnr As String, column As String) As String
-            Dim t As DataTable = ds.RunQuery("SELECT PNR, " & column & " FROM T_telvz_vwMitarbeiterErw WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
-            If Not t.Columns.Contains(column) Then Return ""
-            Dim row = MjRows(t, "PNR", pnr).FirstOrDefault()
-            Return If(row Is Nothing, "", Convert.ToString(row(column)).Trim())
         End Function
 
         ' ---- the mail queue ----
@@ -207,27 +179,7 @@ Namespace TORTERIO.BLL
             Return If(row Is Nothing OrElse Not t.Columns.Contains(column), "", Convert.ToString(row(column)))
         End Function
 
-        ' ---- database objects ----
-
-        ''' <summary>Whether a table, view, function or procedure of this name (schema and brackets
-        ''' dropped) is listed in sys.objects.</summary>
-        Public Shared Function ExistsDbObject(ds As TORTERIODataSource, name As String) As Boolean
-            Dim t As DataTable = ds.RunQuery("SELECT name FROM sys.objects WHERE object_id = OBJECT_ID(@name)", ds.GetNewParameter("@name", name))
-            Dim shortName As String = If(name, "").Split("."c).Last().Trim("["c, "]"c)
-            Return MjRows(t, "name", shortName).Any()
-        End Function
-
         ' ---- values and dates ----
-
-        ''' <summary>False for Nothing, DBNull and empty or blank text.</summary>
-        Public Shared Function IsSomething(value As Object) As Boolean
-            Return value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso Not (TypeOf value Is String AndAlso String.IsNullOrWhiteSpace(CStr(value)))
-        End Function
-
-        ''' <summary>The day as an X14 date with the time set to zero (yyyyMMdd000000).</summary>
-        Public Shared Function ToX14DateNulled(value As DateTime) As String
-            Return value.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "000000"
-        End Function
 
         Public Shared Function ToX8Date(value As DateTime) As String
             Return value.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
