@@ -285,9 +285,10 @@ Namespace TORTERIO.BLL
             Dim template As String = Path.Combine(reportsPath, "Unterweisung.rpt")
             If Not File.Exists(template) Then Throw New FileNotFoundException("Report template not found", template)
             log4net.LogManager.GetLogger(GetType(FMAuftragsverwaltung)).Info(String.Format("Report {0} for order {1} ({2})", template, id, nr))
+            Dim report As String = WriteReport(ds, reportsPath, "Unterweisung_" & nr, id, "Unterweisung", "Vorlage: " & template)
             ds.ExcecuteNonQuery("INSERT INTO ixDoc (NAME, Label, Path, Ext, KEY_TYPE, KEY_VALUE, CRDAT) VALUES (@name, @label, @path, @ext, @keytype, @keyvalue, @crdat)",
-                                ds.GetNewParameter("@name", "Unterweisung_" & nr), ds.GetNewParameter("@label", "Unterweisung"), ds.GetNewParameter("@path", template),
-                                ds.GetNewParameter("@ext", "pdf"), ds.GetNewParameter("@keytype", "AuftragsNummer"), ds.GetNewParameter("@keyvalue", nr),
+                                ds.GetNewParameter("@name", "Unterweisung_" & nr), ds.GetNewParameter("@label", "Unterweisung"), ds.GetNewParameter("@path", report),
+                                ds.GetNewParameter("@ext", "txt"), ds.GetNewParameter("@keytype", "AuftragsNummer"), ds.GetNewParameter("@keyvalue", nr),
                                 ds.GetNewParameter("@crdat", Date.Now))
         End Sub
     End Class

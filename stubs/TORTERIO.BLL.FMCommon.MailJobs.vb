@@ -8,7 +8,8 @@
 ' - the environmental legal register T_UMW_ITEMS (AutoID, CatalogID, Bearbeiter, Verantwortung,
 '   Umsetzung, Aktiv, Freigegeben), T_UMW_QUITTIERUNG (ItemID, PNR), T_UMW_DEFINITIONEN (AutoID, Verwalter);
 ' Updates are parameterised statements through the data source; the date helpers work for real.
-' (E-mail addresses, offices, IsSomething, ExistsDbObject, ToX14DateNulled: FMCommon.Persons*.vb, Checks.vb.)
+' (E-mail addresses, offices, IsSomething, ExistsDbObject, ToX14DateNulled, UpdateMailSend: FMCommon.Persons*.vb,
+' Checks.vb, Maintenance.vb.)
 Imports System.Collections.Specialized
 Imports System.Globalization
 Imports TORTERIO.XMLStructure
@@ -73,11 +74,6 @@ Namespace TORTERIO.BLL
             t.AcceptChanges()
             Return t
         End Function
-
-        ''' <summary>Releases (send = True) or holds back mail mailId for sending.</summary>
-        Public Shared Sub UpdateMailSend(ds As TORTERIODataSource, mailId As Integer, send As Boolean)
-            ds.ExcecuteNonQuery("UPDATE T_PM_EMAIL SET AutoSend=@autosend WHERE ID=@id", ds.GetNewParameter("@autosend", send), ds.GetNewParameter("@id", mailId))
-        End Sub
 
         Public Shared Sub SetMailSendDate(ds As TORTERIODataSource, mailId As Integer)
             ds.ExcecuteNonQuery("UPDATE T_PM_EMAIL SET SendDate=@date WHERE ID=@id", ds.GetNewParameter("@date", DateTime.Now), ds.GetNewParameter("@id", mailId))
