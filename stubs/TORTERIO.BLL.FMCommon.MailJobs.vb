@@ -1,15 +1,13 @@
 ' Stand-in for the members of the host platform's TORTERIO.BLL.FMCommon that the outgoing mail jobs
 ' call, all asking the data source handed in:
-' - persons: T_FMS_PERSON (PNR, ABT_ID), users ixuser (ID, PNR), virtual persons through
-'   FMPersonVirtuelle, mail deputies T_PM_EMAIL_SUBSTITUTE (EMail, Substitute);
+' - persons: users ixuser (ID, PNR), virtual persons through FMPersonVirtuelle, mail deputies
+'   T_PM_EMAIL_SUBSTITUTE (EMail, Substitute);
 ' - the mail queue T_PM_EMAIL (pending = AutoSend set, no SendDate, no FaultDate), its parameters
 '   T_PM_EMAIL_PARAM (MailID, Name, Value; the value of parameter "DocIDs" lists ixDoc ids) and
-'   attachments T_PM_EMAIL_ATTACHMENT (MailID, Filename, FileData base64);
-' - the environmental legal register T_UMW_ITEMS (AutoID, CatalogID, Bearbeiter, Verantwortung,
-'   Umsetzung, Aktiv, Freigegeben), T_UMW_QUITTIERUNG (ItemID, PNR), T_UMW_DEFINITIONEN (AutoID, Verwalter);
+'   attachments T_PM_EMAIL_ATTACHMENT (MailID, Filename, FileData base64).
 ' Updates are parameterised statements through the data source; the date helpers work for real.
-' (E-mail addresses, offices, IsSomething, ExistsDbObject, ToX14DateNulled, UpdateMailSend: FMCommon.Persons*.vb,
-' Checks.vb, Maintenance.vb.)
+' (E-mail addresses, departments, offices, IsSomething, ExistsDbObject, ToX14DateNulled, UpdateMailSend and
+' the environmental register: FMCommon.Persons*.vb, Checks.vb, Maintenance.vb, Cycles.Issue12.vb.)
 Imports System.Collections.Specialized
 Imports System.Globalization
 Imports TORTERIO.XMLStructure
@@ -19,12 +17,6 @@ Namespace TORTERIO.BLL
     Partial Public Class FMCommon
 
         ' ---- persons ----
-
-        ''' <summary>The department ids (";"-joined, distinct) of the persons in pnrs.</summary>
-        Public Shared Function GetAbtIdFromPNR(ds As TORTERIODataSource, pnrs As String) As String
-            Dim t As DataTable = ds.RunQuery("SELECT PNR, ABT_ID FROM T_FMS_PERSON WHERE PNR IN (SELECT value FROM STRING_SPLIT(@pnrs, ';'))", ds.GetNewParameter("@pnrs", If(pnrs, "")))
-            Return String.Join(";", MjSplit(pnrs).SelectMany(Function(p) MjRows(t, "PNR", p)).Select(Function(r) Convert.ToString(r("ABT_ID")).Trim()).Where(Function(a) a <> "").Distinct())
-        End Function
 
         ''' <summary>The user id (ixuser.ID) of the person pnr, 0 when there is none.</summary>
         Public Shared Function GetUIDbyPNR(ds As TORTERIODataSource, pnr As String) As Integer
@@ -135,44 +127,10 @@ Namespace TORTERIO.BLL
 
         ' ---- environmental legal register ----
 
-        Public Shared Function UwmRRItemActive(ds As TORTERIODataSource, itemId As Object) As Boolean
-            Return MjTrue(MjItemValue(ds, itemId, "Aktiv"))
-        End Function
-
-        Public Shared Function UwmRRItemFreigegeben(ds As TORTERIODataSource, itemId As Object) As Boolean
-            Return MjTrue(MjItemValue(ds, itemId, "Freigegeben"))
-        End Function
-
-        ''' <summary>The item's Bearbeiter PNRs, or its Verantwortung PNRs when verantwortung is True.</summary>
-        Public Shared Function GetCatVerantwortung(ds As TORTERIODataSource, itemId As Object, Optional verantwortung As Boolean = False) As String
-            Return MjItemValue(ds, itemId, If(verantwortung, "Verantwortung", "Bearbeiter"))
-        End Function
-
-        Public Shared Function GetUmwUmsetzung(ds As TORTERIODataSource, itemId As Object) As String
-            Return MjItemValue(ds, itemId, "Umsetzung")
-        End Function
-
-        Public Shared Function GetUmwCatalogID(ds As TORTERIODataSource, itemId As Object) As Integer
-            Return CInt(Val(MjItemValue(ds, itemId, "CatalogID")))
-        End Function
-
-        ''' <summary>The PNRs of the Bearbeiter who acknowledged item itemId.</summary>
-        Public Shared Function GetBearbeiterQuittiert(ds As TORTERIODataSource, itemId As Object) As List(Of String)
-            Dim t As DataTable = ds.RunQuery("SELECT ItemID, PNR FROM T_UMW_QUITTIERUNG WHERE ItemID=@itemid", ds.GetNewParameter("@itemid", itemId))
-            Return MjRows(t, "ItemID", Convert.ToString(itemId)).Select(Function(r) Convert.ToString(r("PNR"))).ToList()
-        End Function
-
-        ''' <summary>The administrators' PNRs of catalogue catalogId for the given search area.</summary>
-        Public Shared Function GetVerwalter(ds As TORTERIODataSource, catalogId As Integer, bereich As TORTERIO.PM.Parameters.SuchbereichNumbers) As String
-            Dim t As DataTable = ds.RunQuery("SELECT AutoID, Verwalter FROM T_UMW_DEFINITIONEN WHERE AutoID=@id", ds.GetNewParameter("@id", catalogId))
-            Dim row = MjRows(t, "AutoID", catalogId.ToString()).FirstOrDefault()
-            Return If(row Is Nothing OrElse Not t.Columns.Contains("Verwalter"), "", Convert.ToString(row("Verwalter")))
-        End Function
-
-        Private Shared Function MjItemValue(ds As TORTERIODataSource, itemId As Object, column As String) As String
-            Dim t As DataTable = ds.RunQuery("SELECT AutoID, " & column & " FROM T_UMW_ITEMS WHERE AutoID=@id", ds.GetNewParameter("@id", itemId))
-            Dim row = MjRows(t, "AutoID", Convert.ToString(itemId)).FirstOrDefault()
-            Return If(row Is Nothing OrElse Not t.Columns.Contains(column), "", Convert.ToString(row(column)))
+        ''' <summary>The item's Bearbeiter (handlers), as GetCatVerantwortung(ds, id, False) of
+        ''' FMCommon.Cycles.Issue12.vb gives them.</summary>
+        Public Shared Function GetCatVerantwortung(ds As TORTERIODataSource, itemId As Integer) As String
+            Return GetCatVerantwortung(ds, itemId, False)
         End Function
 
         ' ---- values and dates ----
