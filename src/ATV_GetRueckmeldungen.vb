@@ -76,7 +76,7 @@ Public Class ATV_GetRueckmeldungen
             Dim wi As IBaseWorkflowActivity = CType(WorkflowHelper.GetWorkflowFromContext(executionContext), IBaseWorkflowActivity)
             Try
                 ' One client serves every request in both passes.
-                Dim wc As New Net.WebClient
+                Dim wc As New System.Net.WebClient
                 ' An empty AcceptUrl skips the acceptance pass, and an empty Url skips the
                 ' answer pass. Both URLs must contain @answerid, which is replaced with the
                 ' row's AnswerId.

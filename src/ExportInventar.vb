@@ -109,7 +109,7 @@ Public Class ExportInventar
     Public Sub Work()
         If Not String.IsNullOrEmpty(Proxy) Then
             Dim httpClientHandler As New HttpClientHandler With {
-                .Proxy = New Net.WebProxy(Proxy, False),
+                .Proxy = New System.Net.WebProxy(Proxy, False),
                 .UseProxy = True
             }
 

@@ -159,7 +159,7 @@ Public Class GALROFEN_ExportPins_TestSystem
         ' defaults.
         Dim zmangelservice As New TORTERIO.PM.BasicActivities.GALROFEN.SAP.TEST.ZPM_RKV_WS()
         zmangelservice.Url = WebServiceUrl
-        zmangelservice.Credentials = New Net.NetworkCredential(WebServiceUser, WebServicePwd)
+        zmangelservice.Credentials = New System.Net.NetworkCredential(WebServiceUser, WebServicePwd)
 
         ' This is loaded once for all rounds. Rows added by the same transaction before this point
         ' are included.
