@@ -90,12 +90,12 @@ Public Class PIDXTemplateDevice
             Dim pidx As New PIDXEntry(Me.UID.ToString, Me.HID, 0, Me.TypeUID, Me.Name, Me.Name, 0, 10, PIDXEntryType.TemplateDevice)
             If FMCommon.IsSomething(ds.GetValue("select hid from torterio_dox.ot_it_komponente where sapmatnrtemplate = @matnr",
                                                 {ds.GetNewParameter("matnr", Me.Materialnummer)})) Then
-                Throw New Data.ConstraintException(String.Format("Vorlagegerät kann nicht angelegt werden. Materialnummer {0} existiert bereits.", Me.Materialnummer))
+                Throw New System.Data.ConstraintException(String.Format("Vorlagegerät kann nicht angelegt werden. Materialnummer {0} existiert bereits.", Me.Materialnummer))
             End If
 
             pidx.WriteToDB(ds, InsertUpateManager.Mode.INSERT)
             WriteToKomponente()
-        Catch ex As Data.ConstraintException
+        Catch ex As System.Data.ConstraintException
             Throw ex
         Catch ex As Exception
             Throw New Exception(String.Format("Konnte Vorlage {0} nicht speichern.", Me.HID), ex)
