@@ -31,7 +31,8 @@ Namespace TORTERIO.BLL
             Dim result As New List(Of String)
             For Each pnr In MjSplit(pnrs)
                 ids.Clear()
-                FMPersonVirtuelle.GetZuweisungRealePersonen(ds, pnr, False, 0, ids)
+                FMPersonVirtuelle.GetZuweisungRealePersonen(ds, pnr, True, 0, ids)
+                If ids.Count = 0 Then ids.Add(pnr) ' a real person
                 result.AddRange(ids.Where(Function(i) Not result.Contains(i)))
             Next
             Return String.Join(";", result)
