@@ -73,4 +73,18 @@ Public Class Issue13Tests
         Assert.Equal("Stammdaten Stand 2024" & vbLf, File.ReadAllText(Path.Combine(d, "stand.txt")))
         Assert.DoesNotContain("ERROR", ftpFile.MailText & ftpDir.MailText & sftp.MailText & url.MailText)
     End Sub
+    <Fact>
+    Public Sub GemdatImportsLoadTheFixedWidthExportsThenBlankSensitiveColumns()
+        Dim og As New Import_GEMDAT() With {.ImportPfad = "import"}
+        Dim nd As New Import_GEMDAT_Evtetor() With {.ImportPfadEvtetor = "import"}
+        RunAll("gemdat", og, nd)
+        Dim sql = TestHost.Statements()
+        Assert.Equal(2, sql.Where(Function(s) s = "SQL: insert into   DI_GEMDAT.[DN]( [dn_pnr],[dn_name],[dn_strasse],[dn_svnr]) values ('0102','O_Neill','Ring 7','5678020290')").Count())
+        Assert.Equal(8, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO DI_GEMDAT.TableColNames ")).Count())
+        Assert.Equal("SQL: update [DI_GEMDAT].[DN] set dn_strasse='',dn_tel='',dn_bn_blz='',dn_kto='',dn_svnr='',dn_gem_plz=''", sql.Last())
+        Assert.Contains("2 Zeilen in die Tabelle DN importiert", og.MailText)
+        Assert.Contains("File hat bei der Analyse die Prüfung nicht bestanden import/OG267_KST.txt", og.MailText)
+        Assert.Contains("2 Zeilen in die Tabelle DN importiert", nd.MailTextEvtetor)
+        Assert.DoesNotContain("ERROR", og.MailText & nd.MailTextEvtetor)
+    End Sub
 End Class
