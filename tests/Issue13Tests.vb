@@ -87,4 +87,19 @@ Public Class Issue13Tests
         Assert.Contains("2 Zeilen in die Tabelle DN importiert", nd.MailTextEvtetor)
         Assert.DoesNotContain("ERROR", og.MailText & nd.MailTextEvtetor)
     End Sub
+    <Fact>
+    Public Sub SchluesselImportReplacesTheLockingSystemFromTheSheetUpToTheBulkCopy()
+        Dim import As New Schluessel_Import() With {.ExcelPath = "schliessplan.xlsx", .SAId = "3", .HerstellerId = "2", .Mappe = "Schliessplan"}
+        RunAll("schluessel", import)
+        Dim sql = TestHost.Statements()
+        Assert.Equal("SQL: delete from t_schlm_schluessel where anlagen_id=3", sql(1))
+        Assert.Contains("SQL: insert into t_schlm_schluessel(schluessel_nr,schl_name,schl_anzahl,anlagen_id,hersteller_id,art) values('S-2','Berger Karl',1,3,2,'')", sql)
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_SCHLM_ZUWEISUNG_PERSONAL ") AndAlso s.Contains("@SCHLUESSEL_NR=S-1, @PERSONAL_ID=0004711,"))
+        Assert.Equal(3, sql.Where(Function(s) s.StartsWith("SQL: insert into t_schlm_zylinder(")).Count())
+        ' Doors: cylinder 1.02 from its own sheet (two), I999301 to every door (two), 1.01 to itself.
+        Assert.Equal(5, sql.Where(Function(s) s.StartsWith("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST")).Count())
+        ' The key/cylinder rows go by SqlBulkCopy, which needs a real SQL Server connection.
+        Assert.Equal(3, TestHost.Logged().Where(Function(e) e.RenderedMessage.Contains("Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder)")).Count())
+        Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
+    End Sub
 End Class
