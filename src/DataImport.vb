@@ -97,7 +97,7 @@ Partial Public Class DataImport
     ''' <summary>
     ''' Identifies the <see cref="Import_Objekt"/> dependency property.
     ''' </summary>
-    Public Shared Import_ObjektProperty As DependencyProperty = DependencyProperty.Register("Import_Objekt", GetType(String), GetType(DataImport), New PropertyMetadata("DI.spImport_Objektt"))
+    Public Shared Import_ObjektProperty As DependencyProperty = DependencyProperty.Register("Import_Objekt", GetType(String), GetType(DataImport), New PropertyMetadata("DI.spImport_Objekt"))
     ''' <summary>
     ''' Identifies the <see cref="Import_Positionen"/> dependency property.
     ''' </summary>

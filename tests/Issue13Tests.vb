@@ -102,4 +102,30 @@ Public Class Issue13Tests
         Assert.Equal(3, TestHost.Logged().Where(Function(e) e.RenderedMessage.Contains("Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder)")).Count())
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
     End Sub
+    <Fact>
+    Public Sub DataImportLoadsTheCsvFilesThenUpsertsWhatTheProceduresReturn()
+        Dim dir = NewFolder()
+        For Each f In Directory.GetFiles(Path.Combine(TestHost.DataPath("issue13/dataimport"), "import"))
+            File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+        Next
+        Dim import As New DataImport() With {.ImportPfad = dir, .Import_CreateBackup = True, .Import_DeleteCSVFileAfterImport = True, .ImportUseNewKostenstellenImport = True}
+        RunAll("dataimport", import)
+        Dim sql = TestHost.Statements()
+        ' CSV stage: ISO-8859-1 text into DI.CSV_<file>, a dated backup copy, the file deleted.
+        Assert.Contains("SQL: INSERT INTO DI.CSV_Import_Abteilungen (NAME, NAME_KURZ, NAME_LANG, RKV_ID) VALUES (@NAME, @NAME_KURZ, @NAME_LANG, @RKV_ID) | @NAME=Gebäude, @NAME_KURZ=GB, @NAME_LANG=Gebäudetechnik, @RKV_ID=100200", sql)
+        Assert.Equal({"persdaten.csv"}, Directory.GetFiles(Path.Combine(dir, "Backup")).Select(Function(f) Path.GetFileName(f).Substring(15)).Where(Function(f) f.StartsWith("pers")).ToArray())
+        Assert.False(File.Exists(Path.Combine(dir, "persdaten.csv")))
+        ' Procedure stage, in one transaction.
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_FMS_PERSON (") AndAlso s.Contains("@PNR=0004711, @DVERNR=1, @IDENT=Huber Anna, Dr., @FNAM=Huber"))
+        Assert.Contains("SQL: UPDATE T_KOSTEN SET Name=@Name WHERE id=@w_id | @Name=Verwaltung Nord, @w_id=K100", sql)
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_KOSTEN (") AndAlso s.Contains("@ID=K200"))
+        Assert.Contains("SQL: UPDATE T_KOSTEN SET Aktiv=0 WHERE ID=@id | @id=K300", sql)
+        Assert.Equal(1, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO T_FM_ABTEILUNG ")).Count())
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: UPDATE t_firmenverwaltung SET Firma=@Firma") AndAlso s.Contains("@w_autoid=3"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO t_fms_person (") AndAlso s.Contains("@pnr=00004713") AndAlso s.Contains("@perstype=10010"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO ATV_POS_Template ") AndAlso s.Contains("@POS_NR_GES=01.02"))
+        Assert.Contains("SQL: UPDATE t_objekt SET BEZ=@BEZ WHERE LIEGID=@w_LIEGID AND OBJID=@w_OBJID | @BEZ=Amtshaus Nord, @w_LIEGID=100200, @w_OBJID=01", sql)
+        Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
+        Assert.DoesNotContain("ERROR", import.MailText)
+    End Sub
 End Class
