@@ -669,6 +669,16 @@ Namespace System.Workflow.ComponentModel
                          If activity.ExecutionStatus <> ActivityExecutionStatus.Executing Then Return
                          Dim status = activity.Execute(New ActivityExecutionContext(activity, Me))
                          If status = ActivityExecutionStatus.Closed Then Close(activity)
+                         If status = ActivityExecutionStatus.Faulting Then ScheduleFault(activity)
+                     End Sub)
+        End Sub
+
+        ''' <summary>An activity that reports Faulting gets its HandleFault; when that closes it, it
+        ''' closes as Faulted and its parent goes on.</summary>
+        Friend Sub ScheduleFault(activity As Activity)
+            activity.SetStatus(ActivityExecutionStatus.Faulting, ActivityExecutionResult.None, Me)
+            Schedule(Sub()
+                         If activity.HandleFault(New ActivityExecutionContext(activity, Me), Nothing) = ActivityExecutionStatus.Closed Then Close(activity)
                      End Sub)
         End Sub
 

@@ -1,0 +1,259 @@
+' Issue 8: work order jobs, each run through the runtime stand-in on tests/data/issue8/orders (orders
+' 30-50, maintenance instance 502, tickets 106/110/112), rundgaenge (TaeglicheRundgaenge) and cadcafm.
+Imports System.IO
+
+Public Class Issue8Tests
+    Private Const AuftragType As String = "TORTERIO.BLL.Auftrag, Stubs"
+
+    ''' <summary>The mail and link jobs call HttpUtility; under Mono its first call would hand the
+    ''' process to System.Web's configuration (see Issue4Tests), so an encoder is set beforehand.</summary>
+    Shared Sub New()
+        System.Web.Util.HttpEncoder.Current = New System.Web.Util.HttpEncoder()
+    End Sub
+
+    ''' <summary>Runs the activity on the orders data; eventId names the T_PM_EVENT row holding the
+    ''' event parameter of type paramType.</summary>
+    Private Shared Function Run(activity As Activity, Optional eventId As String = Nothing, Optional paramType As String = AuftragType,
+                                Optional tags As String = "", Optional folder As String = "orders") As BaseSequentialWorkflowActivity
+        Return TestHost.Run(activity, "issue8/" & folder, Sub(root)
+                                                              root.EventId = eventId
+                                                              root.EventParamType = paramType
+                                                              root.CreateUserId = 7
+                                                              For Each kv In tags.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
+                                                                  root.TagData(kv.Split("="c)(0)) = kv.Split("="c)(1)
+                                                              Next
+                                                          End Sub)
+    End Function
+
+    ''' <summary>The logged statements that contain every fragment.</summary>
+    Private Shared Function Sql(ParamArray fragments As String()) As List(Of String)
+        Return TestHost.Statements().Where(Function(s) fragments.All(Function(f) s.Contains(f))).ToList()
+    End Function
+
+    <Fact>
+    Public Sub ATVAuftagToMailQueuesTheOrderMailToTheContractor()
+        Run(New ATVAuftagToMail() With {.BereichId = 2, .Url = "/Antwort?id=@answerid&nr=@Auftragsnummer&anlage=@Anlage&firma=@Firma"}, "5")
+        Dim mail = Assert.Single(Sql("INSERT INTO T_PM_EMAIL ("))
+        Assert.Contains("@to=auftrag@lufttechnik.example", mail)
+        Assert.Contains("@subject=Auftrag 2024000030", mail)
+        Assert.Single(Sql("@name=answerlinkurl", "http://localhost/RKVViewWeb/Antwort?id=", "&nr=2024000030&anlage=L%c3%bcftungsanlagen+-+L%c3%bcftungsger%c3%a4t+1&firma=Lufttechnik+Maier+GmbH"))
+        Assert.Single(Sql("@name=ATT_DocIDs1, @value=804"))
+        Assert.Single(Sql("T_PM_EMAIL_ATTACHMENT", "@filename=Auftrag.xml.txt"))
+        Assert.Single(Sql("INSERT INTO ATV_MailSend", "@atvid=30"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVAuftagToMailWithoutItsProcedureFaultsAndRaisesAnErrorEvent()
+        Dim mail As New ATVAuftagToMail() With {.BereichId = 2, .AtvMailDataProcedure = "spFehlt"}
+        Run(mail, "5")
+        Assert.Equal(ActivityExecutionResult.Faulted, mail.ExecutionResult)
+        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=Error"))
+        Assert.Empty(Sql("INSERT INTO T_PM_EMAIL"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVAuftragCreateWebLinkWritesAShortcutPerDueOrder()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "issue8-links")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder)
+        Run(New ATVAuftragCreateWebLink() With {.BereichId = 2, .LinkFilePath = folder, .Url = "http://x/?nr=@Auftragsnummer&t=@Kurztitel&k=@Kategorie"})
+        Dim file As String = Assert.Single(Directory.GetFiles(folder, "Auftrag_2024000030_*.url"))
+        Assert.Equal("[InternetShortcut]" & vbCrLf & "URL=http://x/?nr=2024000030&t=L%c3%bcftung+warten&k=Haustechnik" & vbCrLf, IO.File.ReadAllText(file))
+        Assert.Single(Sql("INSERT INTO ATV_MailSend", "@atvid=30", "@mailid=-1"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVGenerateSammelAuftraegeRunsItsProcedure()
+        Run(New ATVGenerateSammelAuftraege() With {.Bereich = 3, .Datum = "20240301000000"})
+        Assert.Single(Sql("EXEC [dbo].[spATVGenerateSammelauftraege] | @Auftragsbereich=3, @startdatex14=20240301000000"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVNewAuftragFillsLocationAndTheNotifiedProcessorsMails()
+        Dim tags = Run(New ATVNewAuftrag(), "E8", tags:="NewAuftragPNRs=8102").TagData
+        Assert.Equal("Rathaus", tags("lieg"))
+        Assert.Equal("Hauptgebäude", tags("obj"))
+        Assert.Equal("1.OG 1.12", tags("raum"))
+        Assert.Equal("eva.lang@example.org", tags("Emails"))
+    End Sub
+
+    <Fact>
+    Public Sub CADCAFMTakesSubjectAndTextFromTheParentOrder()
+        Dim tags = Run(New CADCAFM(), "E8P").TagData
+        Assert.Equal("Lüftung warten", tags("betreff"))
+        Assert.Equal("Filter tauschen", tags("text"))
+        Assert.Equal("Filter geliefert", tags("aufgabe"))
+        Assert.Equal("8102", tags("ausfpnr"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVStatusChangedNotifiesTheClientAndClosesTheTicket()
+        Dim tags = Run(New ATVStatusChanged(), "E8", tags:="WriteBackKategorie=true").TagData
+        Assert.Equal("Rathaus - Hauptgebäude - 1.12", tags("StandortText"))
+        Assert.Equal("Ing. Berger Paul", tags("auftraggeber"))
+        Assert.Equal("Ihr Auftrag ist erledigt.", tags("meldung"))
+        Assert.Equal("paul.berger@example.org", tags("email"))
+        Assert.Equal("<u>05.03.2024:</u> Filter geliefert" & vbCrLf, tags("statusmeldung"))
+        Assert.Equal("802", tags("ATT_DocIDs1"))
+        Assert.Null(tags("ATT_DocIDs2"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS SET kat='Haustechnik' WHERE AT_ID=30"))
+        Assert.Single(Sql("SET Status_Ext='Erledigt' WHERE AT_ID=30"))
+        Assert.Single(Sql("SET Status='Abgeschlossen' WHERE AT_ID=30"))
+        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@subbereich=TicketClosed", "@senderid=112"))
+    End Sub
+
+    <Fact>
+    Public Sub ATVStatusChangedWritesTheInstructionReportAndEndsThere()
+        Dim reports As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Reports")
+        Directory.CreateDirectory(reports)
+        File.WriteAllText(Path.Combine(reports, "Unterweisung.rpt"), "Layout")
+        Try
+            Dim tags = Run(New ATVStatusChanged(), "E8U").TagData
+            Assert.Contains("Unterweisung", File.ReadAllText(Path.Combine(reports, "Unterweisung_2024000050.txt")))
+            Assert.Single(Sql("UPDATE ATV_Auftrag SET StatusNum=@statusnum", "@statusnum=10050", "@id=50"))
+            Assert.Null(tags("meldung"))
+        Finally
+            Directory.Delete(reports, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CreateAuftragSavesOrderAssignmentAndFirstPositionAndGivesItsId()
+        Dim create As New CreateAuftrag() With {.Kurztitel = "Lüftung prüfen", .Beginndatum = "20240305080000", .Standort = "001111-001-101-012",
+                                                .Auftraggeber = "8101;8102", .Bereich = 2, .Firma = "3", .InsertPos = True, .PosTitel = "Filter",
+                                                .AssignValue = "504", .AssignKey = "MTID", .AssignID = "504"}
+        Run(create)
+        Dim id As Integer = create.ID
+        Dim order = Assert.Single(Sql("INSERT INTO ATV_Auftrag", "@ID=" & id & ","))
+        Assert.Contains("@Kurztitel=Lüftung prüfen", order)
+        Assert.Contains("@Auftraggeber=8101,", order)
+        Assert.Contains("@StatusNum=10", order)
+        Assert.True(id > 50)
+        Assert.Single(Sql("INSERT INTO ATV_Auftrag_Zuw", "@id=" & id & ",", "@key=MTID, @value=504"))
+        Dim pos = Assert.Single(Sql("INSERT INTO ATV_Auftrag", "@ParentID=" & id & ","))
+        Assert.Contains("@Kurztitel=Filter", pos)
+        Assert.Contains("@IsPos=True", pos)
+    End Sub
+
+    <Fact>
+    Public Sub CreateAuftragForAnAlreadyAssignedMaintenanceSavesNothing()
+        Dim create As New CreateAuftrag() With {.Kurztitel = "Doppelt", .Beginndatum = "20240305080000", .AssignValue = "502"}
+        Run(create)
+        Assert.Empty(Sql("INSERT INTO ATV_Auftrag"))
+        Assert.Equal(0, create.ID)
+    End Sub
+
+    <Fact>
+    Public Sub CloseSubAuftraegePushesTheClosedStateDownToTheSubOrders()
+        Run(New CloseSubAuftraege(), "E8S")
+        Dim update = Assert.Single(Sql("UPDATE ATV_Auftrag SET"))
+        Assert.Contains("@StatusNum=60", update)
+        Assert.EndsWith("@ID=41", update)
+    End Sub
+
+    <Fact>
+    Public Sub CloseSubAuftraegeClosesTheCollectiveOrderWithItsLastSubOrder()
+        Run(New CloseSubAuftraege(), "E8C")
+        Dim update = Assert.Single(Sql("UPDATE ATV_Auftrag SET"))
+        Assert.Contains("@StatusNum=60", update)
+        Assert.EndsWith("@ID=43", update)
+    End Sub
+
+    <Fact>
+    Public Sub AuftragFromTicketingMakesAnOrderOfEachNewTicket()
+        Run(New AuftragFromTicketing() With {.TypeUID = "a8a8a8a8-0000-4000-8000-000000000110", .AtvBereichId = 2})
+        Dim order = Assert.Single(Sql("INSERT INTO ATV_Auftrag"))
+        Assert.Contains("@Kurztitel=Störung 110", order)
+        Assert.Contains("@Langtitel=Haustechnik - Sicherung prüfen", order)
+        Assert.Contains("@Kategorie=2", order)
+        Assert.Contains("@Auftraggeber=P3", order)
+        Dim id As String = System.Text.RegularExpressions.Regex.Match(order, "@ID=(\d+),").Groups(1).Value
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ",", "@Status=Auftrag erstellt", "@ID=110"))
+        Assert.Single(Sql("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=110"))
+    End Sub
+
+    <Fact>
+    Public Sub AuftragFromTicketingSingleAlsoAssignsTheTicketsElement()
+        Run(New AuftragFromTicketing_Single() With {.TicketID = "110", .DirectTypeIDs = "a8a8a8a8-0000-4000-8000-000000000110"})
+        Dim order = Assert.Single(Sql("INSERT INTO ATV_Auftrag"))
+        Assert.Contains("@Anlage=Lüftungsgerät 1", order)
+        Dim id As String = System.Text.RegularExpressions.Regex.Match(order, "@ID=(\d+),").Groups(1).Value
+        Assert.Single(Sql("INSERT INTO ATV_AUFTRAG_HID", "@atid=" & id & ", @hid=LA-001111-0001"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ","))
+    End Sub
+
+    <Fact>
+    Public Sub CheckAuftragStatusReadsTheOrdersState()
+        Dim check As New CheckAuftragStatus() With {.ID = 40}
+        Run(check)
+        Assert.Equal("60", check.Status)
+    End Sub
+
+    <Fact>
+    Public Sub AuftragFromCADCAFMWithoutTemplateRollsBackAndMarksTheTicket()
+        Run(New AuftragFromCADCAFM() With {.TemplateID = 60, .TicketID = "110"}, folder:="cadcafm")
+        Assert.Single(Sql("ROLLBACK TRANSACTION"))
+        Assert.Empty(Sql("COMMIT TRANSACTION"))
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Fehler!!!", "@ID=110"))
+    End Sub
+
+    <Fact>
+    Public Sub SetAuftragStatusSetsTheOpenOrderOfTheMaintenanceWithTheAutoRemark()
+        TestHost.Run(New SetAuftragStatus() With {.Status = "60"}, "issue8/orders", Sub(root)
+                                                                                         root.EventId = "E8W"
+                                                                                         root.EventParamType = "TORTERIO.BLL.WIMaintain, Stubs"
+                                                                                         root.EventSenderId2 = "Ungültig"
+                                                                                     End Sub)
+        Dim update = Assert.Single(Sql("UPDATE ATV_Auftrag SET", "@ID=30"))
+        Assert.Contains("@StatusNum=60", update)
+        Assert.Contains("@StatusBem=autom. abgeschlossen - Gültigkeitsbereich der Verpflichtung abgelaufen", update)
+    End Sub
+
+    <Fact>
+    Public Sub SetAuftragStatusLeavesAClosedOrderAlone()
+        Run(New SetAuftragStatus() With {.Status = "20"}, "E8X", "TORTERIO.BLL.WIMaintain, Stubs")
+        Assert.Empty(Sql("UPDATE ATV_Auftrag"))
+    End Sub
+
+    <Fact>
+    Public Sub CopyDocumentFromMTToAuftragFilesTheOrderDocumentsAsMailAttachments()
+        Dim copy As New CopyDocumentFromMTToAuftrag() With {.MaintainID = "502"}
+        Run(copy)
+        Assert.Equal("2024000030", copy.AuftragsNummer)
+        Assert.Single(Sql("INSERT INTO ixDoc", "@Name=Wartungsprotokoll", "@RKVID=2024000030", "@Category=2001", "@Words=Auftragsdokument;Emailanhang;"))
+        Assert.Single(Sql("INSERT INTO T_DOC_BIN"))
+    End Sub
+
+    <Fact>
+    Public Sub CopyDocumentFromTicketToAuftragFilesTheTicketsDocuments()
+        Run(New CopyDocumentFromTicketToAuftrag() With {.TicketID = "106", .AuftragsID = "30"})
+        Assert.Single(Sql("INSERT INTO ixDoc", "@Name=foto", "@Ext=jpg", "@RKVID=2024000030", "@KeyType=AuftragsNummer"))
+    End Sub
+
+    <Fact>
+    Public Sub SZLExportAuftragWritesValidPositionsAndMarksTheFaultyOrder()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "issue8-szl")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder)
+        Run(New SZLExportAuftrag() With {.FileName = Path.Combine(folder, "auftrag.csv")})
+        Dim lines = File.ReadAllLines(Path.Combine(folder, "auftrag.csv"))
+        Assert.Equal(2, lines.Length)
+        Assert.StartsWith("lifnr" & vbTab & "submi" & vbTab, lines(0))
+        Assert.Equal("700123|2024000030|8102|Maier|verkauf@lufttechnik.example|Filter|10|W100|Filter F7|Taschenfilter F7||4|ST|20.03.2024|12.5|4100|Wartung", lines(1).Replace(vbTab, "|"))
+        Assert.True(File.Exists(Path.Combine(folder, "Dokumente", "2024000030_10_31_Skizze.pdf")))
+        Assert.Single(Sql("update atv_auftrag set statusnum", "@auftragid=30", "@state=Gesendet"))
+        Assert.Single(Sql("UPDATE ATV_AUFTRAG SET Bemerkung", "@Bemerkung=Position 20 hat keine Menge", "@w_ID=40"))
+        Assert.Single(Sql("update atv_auftrag set statusnum", "@auftragid=40", "@state=SendeFehler"))
+    End Sub
+
+    <Fact>
+    Public Sub TaeglicheRundgaengeClosesDueRoundsRollsUpAndMovesSubOrders()
+        Run(New TaeglicheRundgaenge(), folder:="rundgaenge")
+        Assert.Single(Sql("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=True", "@id=701"))
+        Dim saves = Sql("UPDATE ATV_Auftrag SET", "@ID=70")
+        Assert.Equal(2, saves.Count)
+        Assert.Contains("@StatusNum=200", saves(0))
+        Assert.Contains("@StatusNum=210", saves(1))
+        Assert.Single(Sql("update atv_auftrag set Auftragsnummer=@newaufnr", "@newparentid=72, @atvid=71"))
+    End Sub
+End Class
