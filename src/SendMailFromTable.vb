@@ -41,7 +41,7 @@ Public Class SendMailFromTable
         Try
             Dim Service As DefaultConfigurationService = DirectCast(executionContext.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService)
 
-            Log = log4net.LogManager.GetLogger(GetType(AuftragFromTicketing))
+            Log = log4net.LogManager.GetLogger(GetType(SendMailFromTable))
             If Service IsNot Nothing Then
                 m_ds = Service.GetOrCreateDatasource("FM")
                 Dim MailsToSend As DataTable = BLL.FMCommon.GetMailToSend(m_ds)
@@ -51,7 +51,7 @@ Public Class SendMailFromTable
                     Dim BoolString As String = WorkflowHelper.GetAppSetting("CombineMails")
                     If BoolString <> String.Empty AndAlso BoolString.ToLower = "true" Then
                         Dim CounterID As Integer = 0
-                        Dim thisActivity As BLL.WorkFlows.IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
+                        Dim thisActivity As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
                         Dim CounterValue As DataRow = BLL.FMCommon.GetCounter(m_ds, thisActivity.EventId, "EmailCount")
                         ' Without a counter row, nothing at all is sent in combine mode on
                         ' this run. The counter is still saved below with ID 0.
@@ -81,7 +81,7 @@ Public Class SendMailFromTable
                                 Next
                             End If
                             Dim Mail_UNGROUP = From Mail As DataRow In MailsToSend.Rows Where CBool(Not Mail("GroupEmails")) Select Mail
-                            For Each Mail In Mail_UNGROUP.ToList
+                            For Each Mail As DataRow In Mail_UNGROUP.ToList
                                 SendMail(Mail)
                             Next
 
@@ -156,7 +156,7 @@ Public Class SendMailFromTable
                sSMTPPass <> String.Empty AndAlso sSMTPPass.ToLower <> "false" Then
 
                 MailClient.UseDefaultCredentials = False
-                MailClient.Credentials = New Net.NetworkCredential(sSMTPUser, sSMTPPass)
+                MailClient.Credentials = New System.Net.NetworkCredential(sSMTPUser, sSMTPPass)
             End If
 
             If RowFirst.Item("EMailCC") <> String.Empty Then MailSender.CC.Add(RowFirst.Item("EMailCC"))
@@ -299,7 +299,7 @@ Public Class SendMailFromTable
                 smtp.Connect(client.Host, client.Port, client.EnableSsl)
             End If
             If client.Credentials IsNot Nothing Then
-                smtp.Authenticate(DirectCast(client.Credentials, Net.NetworkCredential).UserName, DirectCast(client.Credentials, Net.NetworkCredential).Password)
+                smtp.Authenticate(DirectCast(client.Credentials, System.Net.NetworkCredential).UserName, DirectCast(client.Credentials, System.Net.NetworkCredential).Password)
             End If
             smtp.Send(CType(mail, MimeKit.MimeMessage))
         Else
@@ -322,10 +322,10 @@ Public Class SendMailFromTable
             For Each MailDependValue In AllMailDependValues
                 Select Case MailDependValue.Kind
                     Case "EMailTo"
-                        Dim ccString As Net.Mail.MailAddressCollection() = {mail.To, mail.CC, mail.Bcc}
+                        Dim ccString As System.Net.Mail.MailAddressCollection() = {mail.To, mail.CC, mail.Bcc}
                         For i = 0 To ccString.Length - 1
                             Dim filteredAddress = ccString(i)
-                            Dim filteredAddressRemove = New List(Of Net.Mail.MailAddress)
+                            Dim filteredAddressRemove = New List(Of System.Net.Mail.MailAddress)
                             For Each address In filteredAddress
                                 Dim matchingFilter = MailDependValue.FilterStrings.FirstOrDefault(Function(f) address.ToString Like f)
                                 If Not String.IsNullOrEmpty(matchingFilter) Then
@@ -642,7 +642,7 @@ Public Class SendMailFromTable
                SMTPPass <> String.Empty AndAlso SMTPPass.ToLower <> "false" Then
 
                 MailClient.UseDefaultCredentials = False
-                MailClient.Credentials = New Net.NetworkCredential(SMTPUser, SMTPPass)
+                MailClient.Credentials = New System.Net.NetworkCredential(SMTPUser, SMTPPass)
             End If
             SendAndFilterEmail(MailSender, MailClient, iMailID)
             ' The complete body is logged at info level after every send.
