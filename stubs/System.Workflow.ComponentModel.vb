@@ -681,16 +681,6 @@ Namespace System.Workflow.ComponentModel
                              Throw New InvalidOperationException("Activity " & activity.QualifiedName & " faulted; the workflow is terminated.")
                          End If
                          If status = ActivityExecutionStatus.Closed Then Close(activity)
-                         If status = ActivityExecutionStatus.Faulting Then ScheduleFault(activity)
-                     End Sub)
-        End Sub
-
-        ''' <summary>An activity that reports Faulting gets its HandleFault; when that closes it, it
-        ''' closes as Faulted and its parent goes on.</summary>
-        Friend Sub ScheduleFault(activity As Activity)
-            activity.SetStatus(ActivityExecutionStatus.Faulting, ActivityExecutionResult.None, Me)
-            Schedule(Sub()
-                         If activity.HandleFault(New ActivityExecutionContext(activity, Me), Nothing) = ActivityExecutionStatus.Closed Then Close(activity)
                      End Sub)
         End Sub
 

@@ -5,12 +5,6 @@ Imports System.IO
 Public Class Issue8Tests
     Private Const AuftragType As String = "TORTERIO.BLL.Auftrag, Stubs"
 
-    ''' <summary>The mail and link jobs call HttpUtility; under Mono its first call would hand the
-    ''' process to System.Web's configuration (see Issue4Tests), so an encoder is set beforehand.</summary>
-    Shared Sub New()
-        System.Web.Util.HttpEncoder.Current = New System.Web.Util.HttpEncoder()
-    End Sub
-
     ''' <summary>Runs the activity on the orders data; eventId names the T_PM_EVENT row holding the
     ''' event parameter of type paramType.</summary>
     Private Shared Function Run(activity As Activity, Optional eventId As String = Nothing, Optional paramType As String = AuftragType,
@@ -45,7 +39,7 @@ Public Class Issue8Tests
     <Fact>
     Public Sub ATVAuftagToMailWithoutItsProcedureFaultsAndRaisesAnErrorEvent()
         Dim mail As New ATVAuftagToMail() With {.BereichId = 2, .AtvMailDataProcedure = "spFehlt"}
-        Run(mail, "5")
+        Assert.Throws(Of InvalidOperationException)(Sub() Run(mail, "5"))
         Assert.Equal(ActivityExecutionResult.Faulted, mail.ExecutionResult)
         Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=Error"))
         Assert.Empty(Sql("INSERT INTO T_PM_EMAIL"))
