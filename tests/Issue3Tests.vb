@@ -95,6 +95,14 @@ Public Class Issue3Tests
     End Sub
 
     <Fact>
+    Public Sub DataExportQuoteAllWithTabDelimiterQuotesEveryField()
+        Dim dir = Fresh("quoted")
+        TestHost.Run(New DataExport() With {.SQL_Statement = "SELECT * FROM V_EXPORT_FLAECHEN", .Save_Filepfad = dir, .Save_FileName = "q",
+                                            .CsvExport_Delimiter = "vbTab", .CsvExport_QuoteAll = True}, "issue3/jobs")
+        Assert.Equal("""Halle 1""" & vbTab & """0.01""" & vbTab & """120,5""" & vbTab & """A""", IO.File.ReadAllLines(Path.Combine(dir, "q.csv"))(1))
+    End Sub
+
+    <Fact>
     Public Sub DataExportFilterProcedureSplitsResultIntoMailAndXmlFile()
         Dim dir = Fresh("out")
         Dim job As New DataExport() With {.SQL_Statement = "", .Name_StoredProcedures = "spExportFlaechen", .Name_StoredProcedureFilter = "spExportMandanten",
