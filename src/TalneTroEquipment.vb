@@ -146,7 +146,7 @@ Friend Class TalneTroEquipment
     ''' </summary>
     Public Function GetParent() As HID
         Dim strsql As String = ""
-        Dim parameter As Data.Common.DbParameter
+        Dim parameter As System.Data.Common.DbParameter
         Select Case Me.Type
             Case EquipmentType.Anlage
                 strsql = "select hid from torterio_dox.pidx where hid = @hid"

@@ -154,7 +154,7 @@ Imports TORTERIO.Crypto
             Catch ex As Exception
                 ' Failures while preparing, batching or sending are logged under
                 ' HttpClientHandler's type and rethrown.
-                LogHandler.LogError(GetType(Net.Http.HttpClientHandler), ex.ToString)
+                LogHandler.LogError(GetType(System.Net.Http.HttpClientHandler), ex.ToString)
                 ds.RollbackTransaction()
                 Throw ex
             End Try
