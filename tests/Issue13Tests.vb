@@ -128,4 +128,13 @@ Public Class Issue13Tests
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
         Assert.DoesNotContain("ERROR", import.MailText)
     End Sub
+    <Fact>
+    Public Sub DataImportRollsBackEverythingWhenAProcedureLacksARequiredColumn()
+        Dim import As New DataImport() With {.ImportPfad = NewFolder()}
+        RunAll("dataimport-fehler", import)
+        Dim sql = TestHost.Statements()
+        Assert.Equal("SQL: ROLLBACK TRANSACTION", sql.Last())
+        Assert.DoesNotContain(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_FM_ABTEILUNG"))
+        Assert.Contains("Personaldtenimport - Zu wenig Daten angegeben, Feld: DSTNRK fehlt.", import.MailText)
+    End Sub
 End Class
