@@ -36,8 +36,10 @@ Namespace TORTERIO.BLL
             Dim src As DataTable = ds.RunQuery(sql, params)
             Dim t As New DataTable("ATV_Auftrag")
             For Each kv In OrderColumns
-                t.Columns.Add(kv.Key, kv.Value)
-                If kv.Value Is GetType(Boolean) Then t.Columns(kv.Key).DefaultValue = False
+                ' A column whose data do not all read as its type (e.g. a Firma "F-3") stays text.
+                Dim typed As Boolean = Not src.Columns.Contains(kv.Key) OrElse src.Rows.Cast(Of DataRow)().All(Function(r) Fits(r(kv.Key), kv.Value))
+                t.Columns.Add(kv.Key, If(typed, kv.Value, GetType(String)))
+                If typed AndAlso kv.Value Is GetType(Boolean) Then t.Columns(kv.Key).DefaultValue = False
             Next
             For Each c As DataColumn In src.Columns
                 If Not t.Columns.Contains(c.ColumnName) Then t.Columns.Add(c.ColumnName, c.DataType)
@@ -53,6 +55,16 @@ Namespace TORTERIO.BLL
             Next
             t.AcceptChanges()
             Return t
+        End Function
+
+        Private Shared Function Fits(v As Object, type As Type) As Boolean
+            If IsDBNull(v) OrElse Convert.ToString(v) = "" OrElse type Is GetType(String) Then Return True
+            Try
+                Convert.ChangeType(v, type, Globalization.CultureInfo.CurrentCulture)
+                Return True
+            Catch ex As Exception
+                Return False
+            End Try
         End Function
 
         Private Shared Function ToInt(v As Object) As Integer
