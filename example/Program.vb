@@ -72,8 +72,8 @@ Module Program
     End Function
 
     ''' <summary>
-    ''' EventParam.K and TagData.K go into the root's collections; any other name is a property of
-    ''' the activity, or else of the root. Condition=N gives a condition that holds for N passes.
+    ''' EventParam.K and TagData.K go into the root's collections; any other name is a property (or
+    ''' registered dependency property) of the activity, or else of the root. Condition=N gives a condition that holds for N passes.
     ''' </summary>
     Private Sub SetProperty(root As BaseSequentialWorkflowActivity, target As Activity, name As String, value As String)
         If name.StartsWith("EventParam.", StringComparison.OrdinalIgnoreCase) Then
@@ -87,6 +87,12 @@ Module Program
         End If
         Dim owner As Object = target
         Dim prop = FindProperty(target.GetType(), name)
+        ' A dependency property the activity registers without a property of its own.
+        Dim dp = DependencyProperty.FromType(target.GetType()).FirstOrDefault(Function(d) d.Name.Equals(name, StringComparison.OrdinalIgnoreCase))
+        If prop Is Nothing AndAlso dp IsNot Nothing Then
+            target.SetValue(dp, ConvertValue(dp.PropertyType, value))
+            Return
+        End If
         If prop Is Nothing Then
             owner = root
             prop = FindProperty(root.GetType(), name)

@@ -1,8 +1,8 @@
 ' Stand-in for the host platform's ADECommon data-logging interface (DataInterface, Node,
 ' LogValueTypes, NodeTypes): log sources (ADE_SOURCES), nodes (ADE_NODES), node-to-HID assignments
 ' (ADE_NODE_HID) and logged values (ADE_VALUES), read from and written through the data source
-' handed to InitDataSource. The data file does not change, so nodes and assignments made in this
-' process are also kept in memory and found again.
+' handed to InitDataSource. The data file does not change, so nodes and assignments made through
+' that data source are also kept in memory and found again.
 Imports TORTERIO.XMLStructure
 
 Namespace ADECommon
@@ -15,6 +15,8 @@ Namespace ADECommon
 
     Public Enum NodeTypes
         Table
+        Value
+        Index
     End Enum
 
     Partial Public Class Node
@@ -28,7 +30,9 @@ Namespace ADECommon
         Private Shared ReadOnly s_Nodes As New Dictionary(Of String, Integer)
         Private Shared ReadOnly s_Assigned As New List(Of Node)
 
+        ''' <summary>Another data source (another database) forgets what was made in the last one.</summary>
         Public Shared Sub InitDataSource(ds As TORTERIODataSource)
+            If ds IsNot s_ds Then s_Nodes.Clear() : s_Assigned.Clear() : s_Sources.Clear()
             s_ds = ds
         End Sub
 
