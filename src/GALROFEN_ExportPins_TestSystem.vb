@@ -159,7 +159,7 @@ Public Class GALROFEN_ExportPins_TestSystem
         ' defaults.
         Dim zmangelservice As New TORTERIO.PM.BasicActivities.GALROFEN.SAP.TEST.ZPM_RKV_WS()
         zmangelservice.Url = WebServiceUrl
-        zmangelservice.Credentials = New Net.NetworkCredential(WebServiceUser, WebServicePwd)
+        zmangelservice.Credentials = New System.Net.NetworkCredential(WebServiceUser, WebServicePwd)
 
         ' This is loaded once for all rounds. Rows added by the same transaction before this point
         ' are included.
@@ -202,7 +202,7 @@ Public Class GALROFEN_ExportPins_TestSystem
                         CreateErrorComment(ds, rgresult.Rgtext, "Erfolgreich", l.Pinid)
                     Next
                 End If
-                For Each err In response.EtReturn
+                For Each err As GALROFEN.SAP.TEST.Bapiret2 In response.EtReturn
                     Dim ins As New TORTERIO.BLL.InsertUpateManager(ds, "di.API_Response_EtReturn")
                     ins.AddDataParameter("RG_ID", r("ID"))
                     ins.AddDataParameter("Type", err.Type)

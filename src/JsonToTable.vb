@@ -136,7 +136,7 @@ Public Class JsonToTable
                     endpoint.GetData(consumer, False)
 
                 Catch ex As Exception
-                    LogHandler.LogError(GetType(Net.Http.HttpClientHandler), ex.ToString)
+                    LogHandler.LogError(GetType(System.Net.Http.HttpClientHandler), ex.ToString)
                 End Try
 
             End If

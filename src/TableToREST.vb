@@ -151,7 +151,7 @@ Imports TORTERIO.Crypto
             Catch ex As Exception
                 ' Any failure, even one send among many, rolls back the whole transaction and is
                 ' rethrown. It is logged under HttpClientHandler's type wherever it arose.
-                LogHandler.LogError(GetType(Net.Http.HttpClientHandler), ex.ToString)
+                LogHandler.LogError(GetType(System.Net.Http.HttpClientHandler), ex.ToString)
                 ds.RollbackTransaction()
                 Throw ex
             End Try
