@@ -2,11 +2,19 @@
 ' the SAP staging imports, each run through the runtime stand-in on a data folder of tests/data/issue5.
 Public Class Issue5Tests
     Implements IDisposable
-    Private Const Url As String = "http://127.0.0.1:18405/sap/bc/srt/rfc/sap/zpm_rkv_ws"
+    Private Shared ReadOnly Port As Integer = FreePort()
+    Private Shared ReadOnly Url As String = "http://127.0.0.1:" & Port & "/sap/bc/srt/rfc/sap/zpm_rkv_ws"
     Private Const RG1 As String = "a1000000-0000-4000-8000-000000000001"
     Private Const M1 As String = "d1000000-0000-4000-8000-000000000001"
     Private Const M2 As String = "d1000000-0000-4000-8000-000000000002"
-    Private Shared ReadOnly Sap As SapSoapServer = SapSoapServer.Start(18405)
+    Private Shared ReadOnly Sap As SapSoapServer = SapSoapServer.Start(Port)
+
+    Private Shared Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     ''' <summary>On Mono the first SOAP proxy (System.Web.Services) installs System.Web's configuration
     ''' system, which in the xunit AppDomain (no entry assembly) no longer finds Tests.dll.config; the
