@@ -226,7 +226,7 @@ Public Class ExecuteProcedure
 
 
             ds.TimeOut = Timeout
-            Log = log4net.LogManager.GetLogger(GetType(ExecuteProcedure))
+            Log = log4net.LogManager.GetLogger(GetType(CreateAuftrag))
 
             Dim tagData As NameValueCollection = Nothing
             Dim workflow As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)

@@ -37,7 +37,7 @@ Public Class GetDeferredChangetracking
         If Not config Is Nothing Then
             Dim ds As XMLStructure.TORTERIODataSource = config.GetOrCreateDatasource("FM")
 
-            Me.Log = log4net.LogManager.GetLogger(GetType(GetDeferredChangetracking))
+            Me.Log = log4net.LogManager.GetLogger(GetType(Wartung))
 
             Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
 

@@ -52,7 +52,7 @@ Partial Public Class InvalidWF
         If cfs IsNot Nothing Then
             Dim ds As TORTERIODataSource = cfs.GetOrCreateDatasource("WFS")
 
-            Log = LogManager.GetLogger(GetType(InvalidWF))
+            Log = LogManager.GetLogger(GetType(Wartung))
             Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
             If wf IsNot Nothing Then
                 m_TagData = WorkflowHelper.GetTagDataFromWorkflow(wf)

@@ -80,7 +80,7 @@ Partial Public Class LogToMail
         If cfs IsNot Nothing Then
             Dim ds As TORTERIODataSource = cfs.GetOrCreateDatasource("FM")
             Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
-            Log = LogManager.GetLogger(GetType(LogToMail))
+            Log = LogManager.GetLogger(GetType(Wartung))
             Try
 
                 LogExportStarted(ds)

@@ -16,7 +16,7 @@ Public Class PMSummary
         Dim configService As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
         If configService IsNot Nothing Then
             Dim ds As XMLStructure.TORTERIODataSource = configService.GetOrCreateDatasource("FM")
-            Me.Log = log4net.LogManager.GetLogger(GetType(PMSummary))
+            Me.Log = log4net.LogManager.GetLogger(GetType(Wartung))
 
             Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
             If wf IsNot Nothing Then

@@ -41,7 +41,7 @@ Public Class SendMailFromTable
         Try
             Dim Service As DefaultConfigurationService = DirectCast(executionContext.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService)
 
-            Log = log4net.LogManager.GetLogger(GetType(SendMailFromTable))
+            Log = log4net.LogManager.GetLogger(GetType(AuftragFromTicketing))
             If Service IsNot Nothing Then
                 m_ds = Service.GetOrCreateDatasource("FM")
                 Dim MailsToSend As DataTable = BLL.FMCommon.GetMailToSend(m_ds)

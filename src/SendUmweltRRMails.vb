@@ -29,7 +29,7 @@ Public Class SendUmweltRRMails
 
         Dim ws As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
 
-        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(SendUmweltRRMails))
+        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(UwmClosed))
         Logger.Info("Beginn Umwelt")
 
         If ws IsNot Nothing Then
@@ -283,7 +283,7 @@ Public Class SendUmweltRRMails_LORVEMEX
 
         Dim ws As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
 
-        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(SendUmweltRRMails_LORVEMEX))
+        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger(GetType(UwmClosed))
 
         If ws IsNot Nothing Then
 

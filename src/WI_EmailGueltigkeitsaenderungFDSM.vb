@@ -32,7 +32,8 @@ Public Class WI_EmailGueltigkeitsaenderungFDSM
         If instanceService IsNot Nothing Then
             Dim ds As TORTERIODataSource = instanceService.GetOrCreateDatasource("FM")
 
-            Log = LogManager.GetLogger(GetType(WI_EmailGueltigkeitsaenderungFDSM))
+            ' Log entries are written under the AppointmentEmailData logger name.
+            Log = LogManager.GetLogger(GetType(AppointmentEmailData))
             ds.TimeOut = 600
             Dim wf As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
 
