@@ -112,7 +112,7 @@ Module Program
             Dim evaluated As Integer = 0
             AddHandler condition.Condition, Sub(sender, e)
                                                 evaluated += 1
-                                                e.Result = evaluated < passes
+                                                e.Result = evaluated <= passes
                                             End Sub
             Return condition
         End If
