@@ -12,9 +12,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The rows of a table whose column equals the value (text compare, ignoring case).</summary>
         Friend Shared Function RowsWhere(ds As TORTERIODataSource, table As String, column As String, value As Object) As List(Of DataRow)
-            Dim t As DataTable = ds.RunQuery("SELECT * FROM " & table & " WHERE " & column & " = @value", ds.GetNewParameter("@value", value))
-            If Not t.Columns.Contains(column) Then Return New List(Of DataRow)
-            Return t.Rows.Cast(Of DataRow)().Where(Function(r) String.Equals(Convert.ToString(r(column)), Convert.ToString(value), StringComparison.OrdinalIgnoreCase)).ToList()
+            Return StubRows.RowsWhere(ds.RunQuery("SELECT * FROM " & table & " WHERE " & column & " = @value", ds.GetNewParameter("@value", value)), column, value).ToList()
         End Function
 
         Friend Shared Function FirstValue(ds As TORTERIODataSource, table As String, keyColumn As String, key As Object, column As String) As String

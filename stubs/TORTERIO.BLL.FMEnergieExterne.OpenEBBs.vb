@@ -8,7 +8,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The EBBs of the year whose entry is not closed (CLOSED empty, 0 or false).</summary>
         Public Shared Function SelectOpenEBBs(ds As TORTERIODataSource, year As Integer) As DataTable
-            Dim t As DataTable = MaintenanceRows.TableWhere(ds.RunQuery("SELECT EBB_ID, YEAR, CLOSED FROM EM_EXT_EBB WHERE YEAR=@year AND ISNULL(CLOSED, 0)=0", ds.GetNewParameter("@year", year)), "YEAR", year)
+            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT EBB_ID, YEAR, CLOSED FROM EM_EXT_EBB WHERE YEAR=@year AND ISNULL(CLOSED, 0)=0", ds.GetNewParameter("@year", year)), "YEAR", year)
             Dim result As DataTable = t.Clone()
             For Each r As DataRow In t.Rows
                 Dim closed As String = If(t.Columns.Contains("CLOSED"), r("CLOSED").ToString().ToLower(), "")

@@ -8,7 +8,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The T_FMS_Person rows of this PNR.</summary>
         Public Shared Function GetPersonByPNR(ds As TORTERIODataSource, pnr As String) As DataTable
-            Return Issue9Rows.TableWhere(ds.RunQuery("SELECT * FROM T_FMS_Person WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, ""))), "PNR", pnr)
+            Return StubRows.TableWhere(ds.RunQuery("SELECT * FROM T_FMS_Person WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, ""))), "PNR", pnr)
         End Function
     End Class
 

@@ -1,6 +1,6 @@
-' Not a platform class: row picking shared by the maintenance/document stand-ins. The data source
+' Not a platform class: row picking shared by the stand-ins. The data source
 ' stand-in answers a query with the whole table, so a member that needs some rows picks them here.
-Friend Module MaintenanceRows
+Friend Module StubRows
 
     ''' <summary>The rows of t whose columns equal the given values (pairs of column name and value;
     ''' compared as text, case ignored). A column the table lacks matches no row.</summary>
@@ -19,6 +19,7 @@ Friend Module MaintenanceRows
         For Each r In RowsWhere(t, pairs)
             result.ImportRow(r)
         Next
+        result.AcceptChanges()
         Return result
     End Function
 
