@@ -14,33 +14,29 @@ Public Class Issue10Tests
                                                            End Sub)
     End Function
 
-    Private Shared Function Sql(ParamArray fragments As String()) As List(Of String)
-        Return TestHost.Statements().Where(Function(s) fragments.All(Function(f) s.Contains(f))).ToList()
-    End Function
-
     Private Const Closing As String = "UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE"
     Private Const NewInstance As String = "INSERT INTO TORTERIO_DOX.MT_INSLIST"
 
     <Fact>
     Public Sub CloseMTAndWartungSchliessenCloseTheEventsInstance()
         Run(New CloseMT(), "E10", "TORTERIO.BLL.WIMaintain")
-        Assert.Single(Sql(Closing, "@state=30", "@id=5"))
-        Assert.Empty(Sql(NewInstance))
+        Assert.Single(Statements(Closing, "@state=30", "@id=5"))
+        Assert.Empty(Statements(NewInstance))
         ' WartungSchliessen asks for the follow-up instance: due one interval (12 months) later.
         Run(New WartungSchliessen(), "E10", "TORTERIO.BLL.WIMaintain")
-        Assert.Single(Sql(Closing, "@id=5"))
-        Assert.Single(Sql(NewInstance, "@ins_datemt=20250301000000"))
+        Assert.Single(Statements(Closing, "@id=5"))
+        Assert.Single(Statements(NewInstance, "@ins_datemt=20250301000000"))
     End Sub
 
     <Fact>
     Public Sub WI_IncompleteMTClosesOverdueInstancesAndMovesTheirOrders()
         Run(New WI_IncompleteMT() With {.ATVStatusNum = 30})
-        Assert.Single(Sql(Closing, "@incomplete=True", "@id=5"))
-        Assert.Single(Sql(Closing, "@incomplete=True", "@id=7"))
-        Assert.Empty(Sql(Closing, "@id=8"))
+        Assert.Single(Statements(Closing, "@incomplete=True", "@id=5"))
+        Assert.Single(Statements(Closing, "@incomplete=True", "@id=7"))
+        Assert.Empty(Statements(Closing, "@id=8"))
         ' Order 170 moves to 30; order 171 already has it and is not saved.
-        Assert.Single(Sql("UPDATE ATV_Auftrag SET"))
-        Assert.Single(Sql("UPDATE ATV_Auftrag SET", "@StatusNum=30", "@ID=170"))
+        Assert.Single(Statements("UPDATE ATV_Auftrag SET"))
+        Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=30", "@ID=170"))
     End Sub
 
     <Fact>
@@ -49,10 +45,10 @@ Public Class Issue10Tests
                                                                                  root.TagData("BemerkungTechnikerToMTComment") = "True"
                                                                                  root.TagData("UseErledigungsDTForProcessedDate") = "true"
                                                                              End Sub)
-        Assert.Single(Sql("SET COMMENT=@comment", "@comment=Filter getauscht", "@id=5"))
-        Assert.Single(Sql(Closing, "@done=03/05/2024", "@id=5"))
+        Assert.Single(Statements("SET COMMENT=@comment", "@comment=Filter getauscht", "@id=5"))
+        Assert.Single(Statements(Closing, "@done=03/05/2024", "@id=5"))
         ' Instance 8 is assigned too but not open for closing.
-        Assert.Empty(Sql(Closing, "@id=8"))
+        Assert.Empty(Statements(Closing, "@id=8"))
     End Sub
 
     <Fact>
@@ -65,7 +61,7 @@ Public Class Issue10Tests
         Assert.Equal({"Klima Service GmbH", "4700", "technik@example.org"}, {root.TagData("firma"), root.TagData("maintainstarterpnr"), root.TagData("remindemail")})
         Assert.Equal("A5000000-0000-4000-8000-000000000001", w.RootHIDAppSpaceUID)
         ' The maintenance type "Pruefung" has no order category yet.
-        Assert.Single(Sql("INSERT INTO ATV_Kategorie", "@kat=Pruefung"))
+        Assert.Single(Statements("INSERT INTO ATV_Kategorie", "@kat=Pruefung"))
     End Sub
 
     <Fact>
@@ -80,20 +76,20 @@ Public Class Issue10Tests
     Public Sub RgIgpWartungenClosesTheEarliestOpenInspection()
         Run(New RgIgpWartungen() With {.RundgangID = "RG1"}, folder:="rounds")
         ' The 3-year inspection is due first: closed on the check date, next one three years on.
-        Assert.Single(Sql(Closing, "@done=05/02/2024", "@id=13"))
-        Assert.Single(Sql(NewInstance, "@ins_datemt=20270502000000"))
+        Assert.Single(Statements(Closing, "@done=05/02/2024", "@id=13"))
+        Assert.Single(Statements(NewInstance, "@ins_datemt=20270502000000"))
     End Sub
 
     <Fact>
     Public Sub RgIgpWartungenOpensTheInternalDeviceInspection()
         Run(New RgIgpWartungen() With {.RundgangID = "RG2"}, folder:="roundnew")
-        Assert.Single(Sql(NewInstance, "@assign_uid=a1a1a1a1-0000-4000-8000-000000000001", "@ins_hid=IGP-1-B", "@datemt=20290502000000", "@comment=Toaster"))
+        Assert.Single(Statements(NewInstance, "@assign_uid=a1a1a1a1-0000-4000-8000-000000000001", "@ins_hid=IGP-1-B", "@datemt=20290502000000", "@comment=Toaster"))
     End Sub
 
     <Fact>
     Public Sub DOXElementdeaktivierenDeletesTheSendingElement()
         Run(New DOXElementdeaktivieren(), prepare:=Sub(root) root.EventSenderId = "GEB-123456-001-RLT1")
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.PIDX SET STATE", "@state=99", "@chuid=7", "@hid=GEB-123456-001-RLT1"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.PIDX SET STATE", "@state=99", "@chuid=7", "@hid=GEB-123456-001-RLT1"))
     End Sub
 
     <Fact>
@@ -116,9 +112,9 @@ Public Class Issue10Tests
         Directory.CreateDirectory(Path.Combine(folder, "docs", "31", "2", "7"))
         File.WriteAllText(Path.Combine(folder, "docs", "alt", "plan.txt"), "Grundriss")
         Run(New UpdateDocumentInformation() With {.DocumentStartID = 900})
-        Assert.Contains("<RootFolder>docs/31/2/7</RootFolder>", Sql("fnUpdateDocumentInformation").Single().Replace(Path.DirectorySeparatorChar, "/"c))
+        Assert.Contains("<RootFolder>docs/31/2/7</RootFolder>", Statements("fnUpdateDocumentInformation").Single().Replace(Path.DirectorySeparatorChar, "/"c))
         Assert.True(File.Exists(Path.Combine(folder, "docs", "31", "2", "7", "plan.txt")))
-        Assert.Single(Sql("UPDATE ixDoc SET", "@dest=docs/31/2/7/plan.txt", "@id=900"))
+        Assert.Single(Statements("UPDATE ixDoc SET", "@dest=docs/31/2/7/plan.txt", "@id=900"))
     End Sub
 
     <Fact>
@@ -128,10 +124,10 @@ Public Class Issue10Tests
         File.WriteAllText(Path.Combine(reports, "Unterweisung.rpt"), "template")
         Run(New CreateBestellscheinBericht(), prepare:=Sub(root) root.EventSenderId = "5")
         Assert.Contains("Bestellung zu Auftrag 180", File.ReadAllText(Path.Combine(reports, "Bestellschein_A-170.txt")))
-        Assert.Single(Sql("INSERT INTO ixDoc", "@keyvalue=A-170", "@cruid=7"))
+        Assert.Single(Statements("INSERT INTO ixDoc", "@keyvalue=A-170", "@cruid=7"))
         Run(New CreateUnterweisungBericht(), prepare:=Sub(root) root.EventSenderId = "170")
         Assert.Contains("TechBemerkung: Filter getauscht", File.ReadAllText(Path.Combine(reports, "Unterweisung_A-170.txt")))
-        Assert.Single(Sql("INSERT INTO ixDoc", "@label=Unterweisung", "@keyvalue=A-170"))
+        Assert.Single(Statements("INSERT INTO ixDoc", "@label=Unterweisung", "@keyvalue=A-170"))
     End Sub
 
     <Fact>
@@ -143,13 +139,13 @@ Public Class Issue10Tests
                                                                               End Sub)
         Assert.StartsWith("file:", report.Link)
         Assert.Equal("bau@example.org", report.Mail)
-        Assert.Single(Sql("INSERT INTO T_PM_EMAIL (", "@to=bau@example.org", "@template=Bericht.htm", "@smtpport=2525"))
+        Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@to=bau@example.org", "@template=Bericht.htm", "@smtpport=2525"))
         ' Status texts follow the parameter's order, defect types the lookup table's.
         For Each p In {"@name=name, @value=Bau, Martina", "@name=link, @value=" & report.Link, "@name=projectid, @value=Neubau Halle 3",
                        "@name=auftragstatusfilter, @value=erledigt, offen", "@name=mangelfilter, @value=Riss, Feuchte"}
-            Assert.Single(Sql("INSERT INTO T_PM_EMAIL_PARAM", p))
+            Assert.Single(Statements("INSERT INTO T_PM_EMAIL_PARAM", p))
         Next
-        Assert.Single(Sql("UPDATE T_PM_EMAIL SET AutoSend=@autosend", "@autosend=True"))
+        Assert.Single(Statements("UPDATE T_PM_EMAIL SET AutoSend=@autosend", "@autosend=True"))
     End Sub
 
     <Fact>
@@ -162,32 +158,32 @@ Public Class Issue10Tests
     <Fact>
     Public Sub SetCriticalSectionWritesItOntoTheEvent()
         Run(New SetCriticalSection() With {.CriticalSection = TORTERIO.PM.Runtime.ClientInterface.CriticalSections.Critical}, "E10")
-        Assert.Single(Sql("UPDATE T_PM_EVENT SET CriticalSection=@section", "@section=1", "@id=E10"))
+        Assert.Single(Statements("UPDATE T_PM_EVENT SET CriticalSection=@section", "@section=1", "@id=E10"))
     End Sub
 
     <Fact>
     Public Sub CheckEventRaisesTheMailEventOnlyWhenNoneExists()
         Run(New CheckEvent() With {.Bereich = "Import", .SubBereich = "Mail", .SenderId = "PM"})
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=System", "@subbereich=Mail", "@senderid=PM", "@cruid=7"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@bereich=System", "@subbereich=Mail", "@senderid=PM", "@cruid=7"))
         Run(New CheckEvent() With {.Bereich = "System", .SubBereich = "Mail", .SenderId = "PM"})
-        Assert.Empty(Sql("INSERT INTO T_PM_EVENT"))
+        Assert.Empty(Statements("INSERT INTO T_PM_EVENT"))
     End Sub
 
     <Fact>
     Public Sub CreateRechteEventsRaisesOnlyChangedAbsencesAndDepartments()
         Run(New CreateRechteEvents())
         ' 4711's absence already has an event with the same dates; 4712 leaves and changes department.
-        Assert.Empty(Sql("INSERT INTO T_PM_EVENT", "@senderid=4711"))
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@subbereich=Abwesend", "@senderid=4712", "<AUSDAT>20241231</AUSDAT>"))
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@subbereich=ChangeDST", "@senderid=4712", "<newDST>D20</newDST>"))
+        Assert.Empty(Statements("INSERT INTO T_PM_EVENT", "@senderid=4711"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@subbereich=Abwesend", "@senderid=4712", "<AUSDAT>20241231</AUSDAT>"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@subbereich=ChangeDST", "@senderid=4712", "<newDST>D20</newDST>"))
     End Sub
 
     <Fact>
     Public Sub EMCheckOpenRaisesEntryEventsForOpenEBBsAndTheNextYear()
         Run(New EMCheckOpen() With {.Level = 3}, "E13", "TORTERIO.BLL.EMExtEParam")
-        Assert.Single(Sql("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=101"))
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=Energiemanagement", "@senderid=101", "<Level>3</Level>"))
-        Assert.Empty(Sql("INSERT INTO T_PM_EVENT", "@senderid=102"))
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@subbereich=EventCreator", "@senderid=2025", "<Year>2025</Year>"))
+        Assert.Single(Statements("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=101"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@bereich=Energiemanagement", "@senderid=101", "<Level>3</Level>"))
+        Assert.Empty(Statements("INSERT INTO T_PM_EVENT", "@senderid=102"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@subbereich=EventCreator", "@senderid=2025", "<Year>2025</Year>"))
     End Sub
 End Class

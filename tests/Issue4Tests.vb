@@ -20,10 +20,6 @@ Public Class Issue4Tests
         m_Server.TakeRequests()
     End Sub
 
-    Private Shared Function Sql(part As String) As List(Of String)
-        Return TestHost.Statements().Where(Function(s) s.Contains(part)).ToList()
-    End Function
-
     ''' <summary>Runs the job with the stand-in server as https proxy (https_proxy, as README) and
     ''' its test CA as a trust anchor of Mono's TLS (README: XDG_CONFIG_HOME, which Mono reads once per
     ''' process); returns what the server got.</summary>
@@ -58,7 +54,7 @@ Public Class Issue4Tests
         Assert.Equal("[{""RaumNr"":""R003"",""Flaeche"":""12""}]", sent(1).Text)
         Assert.NotEqual("geheim", job.Password)
         Assert.Equal("Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes("svc:" & job.Password)), sent(0).Headers("Authorization"))
-        Assert.Equal(2, Sql("INSERT INTO di.API_out_batch_request_log").Count)
+        Assert.Equal(2, Statements("INSERT INTO di.API_out_batch_request_log").Count)
         Assert.Equal("SQL: COMMIT TRANSACTION", TestHost.Statements().Last())
     End Sub
 
@@ -80,7 +76,7 @@ Public Class Issue4Tests
         Assert.Equal({"POST", "PUT"}, sent.Select(Function(r) r.Method))
         Assert.Contains("""A-100""", sent(0).Text)
         Assert.Contains("""A-101""", sent(1).Text)
-        Assert.Contains(Sql("UPDATE DI.API_out_views_log SET API_batch_request_UID"), Function(s) s.EndsWith("@k0=5d0c7a52-1b7e-4a39-9d4e-1f0a2b3c4d02"))
+        Assert.Contains(Statements("UPDATE DI.API_out_views_log SET API_batch_request_UID"), Function(s) s.EndsWith("@k0=5d0c7a52-1b7e-4a39-9d4e-1f0a2b3c4d02"))
     End Sub
 
     <Fact>
@@ -91,7 +87,7 @@ Public Class Issue4Tests
         m_Server.TakeRequests()
         TestHost.Run(New JsonToTable With {.EndpointURL = Base & "/j2t", .EndpointTable = "T_Import"}, "issue4/rest")
         Assert.Equal({"SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R9, @Flaeche=7.5",
-                      "SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R10, @Flaeche=NULL"}, Sql("INSERT INTO T_Import"))
+                      "SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R10, @Flaeche=NULL"}, Statements("INSERT INTO T_Import"))
         Assert.Equal("GET", m_Server.TakeRequests().Single().Method)
     End Sub
 
@@ -104,7 +100,7 @@ Public Class Issue4Tests
         Assert.Contains("""project_id"":324", sent(2).Text)
         Assert.Contains("""filename"":""Grundriss.pdf"",""description"":""Aus RKV-View importiertes Dokument"",""content_type"":""pdf""", sent(2).Text)
         Assert.Contains("""contact"":{""email"":""eva.berger@example.org""", sent(2).Text)
-        Assert.StartsWith("SQL: UPDATE WEITERLEITEN_MP2 SET SendDate=@SendDate WHERE AuftragSenderID=@w_AuftragSenderID", Sql("WEITERLEITEN_MP2").Single())
+        Assert.StartsWith("SQL: UPDATE WEITERLEITEN_MP2 SET SendDate=@SendDate WHERE AuftragSenderID=@w_AuftragSenderID", Statements("WEITERLEITEN_MP2").Single())
     End Sub
 
     <Fact>
@@ -112,7 +108,7 @@ Public Class Issue4Tests
         Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "32", .APIKey = ""}, "issue4/mp2issue"))
         Assert.Equal({"/uploads.xml|401", "/issues.json|401"}, sent.Select(Function(r) r.Path & "|" & r.Status))
         Assert.Contains("{""issue"":{""project_id"":325", sent(1).Text)
-        Dim errors = Sql("UPDATE WEITERLEITEN_MP2 SET hasError")
+        Dim errors = Statements("UPDATE WEITERLEITEN_MP2 SET hasError")
         Assert.Contains("@Errormessage=Dokumente konnten nicht gespeichert werden, Error: 401", errors(0))
         Assert.Contains("@Errormessage=Ticket konnte nicht erstellt werden, Error: 401", errors(1))
     End Sub
@@ -123,8 +119,8 @@ Public Class Issue4Tests
         File.WriteAllText(data, Text.RegularExpressions.Regex.Replace(File.ReadAllText(data), "http://127\.0\.0\.1:\d+", Base))
         TestHost.Run(New ReadTeslaMileage(), "issue4/tesla")
         Assert.Equal({"/oauth2/v3/token", "/api/1/vehicles/9112500/wake_up", "/oauth2/v3/token", "/api/1/vehicles/9112500/vehicle_data"}, m_Server.TakeRequests().Select(Function(r) r.Path))
-        Assert.Contains(Sql("INSERT INTO ADE_NODES"), Function(s) s.Contains("@name=DOX_COLUMVALUE_Kilometer_FZG-7"))
-        Assert.Contains(Sql("INSERT INTO ADE_VALUES"), Function(s) s.Contains("@value=18105.12"))
+        Assert.Contains(Statements("INSERT INTO ADE_NODES"), Function(s) s.Contains("@name=DOX_COLUMVALUE_Kilometer_FZG-7"))
+        Assert.Contains(Statements("INSERT INTO ADE_VALUES"), Function(s) s.Contains("@value=18105.12"))
         Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage = "ReadTeslaMileage: 9100001 has no HID")
     End Sub
 
@@ -133,22 +129,22 @@ Public Class Issue4Tests
         TestHost.Run(New ATV_GetRueckmeldungen With {.Url = Base & "/Ticketing/GetAuftragsRueckmeldung?atvuid=@answerid", .AcceptUrl = Base & "/Ticketing/AcceptAuftrag?atvuid=@answerid",
                                                      .AuftragStatus = 50, .AuftragAcceptedStatus = 40}, "issue4/atv")
         Assert.Equal({"AcceptAuftrag", "GetAuftragsRueckmeldung"}, m_Server.TakeRequests().Select(Function(r) r.Path.Split("/"c).Last() & r.Query("atvuid").Replace("0b7e4f1c-2d3a-4c5b-8e9f-a1b2c3d4e5f6", "")))
-        Dim orders = Sql("UPDATE ATV_Auftrag")
+        Dim orders = Statements("UPDATE ATV_Auftrag")
         Assert.Contains("@StatusNum=40, @StatusBem=Angenommen", orders(0))
         Assert.Contains("@StatusNum=50, @StatusBem=Erledigt", orders(1))
         Assert.Contains("@Kosten=183, @IAntrag=True", orders(2))
-        Assert.Contains("@nr=RE-0B7E4F1C, @netto=183, @brutto=219.6", Sql("INSERT INTO T_RV_Rechnungen").Single())
+        Assert.Contains("@nr=RE-0B7E4F1C, @netto=183, @brutto=219.6", Statements("INSERT INTO T_RV_Rechnungen").Single())
         Assert.Contains("SQL: insert into ATV_Pos_Rechnung(posid,Rechnungsid) values (8,12)", TestHost.Statements())
-        Assert.Contains("@Label=Rechnung RE-0B7E4F1C, @Ext=pdf, @RKVID=2024000007, @KeyType=AuftragsNr, @Category=2001", Sql("INSERT INTO ixDoc").Single())
-        Assert.Single(Sql("UPDATE ATV_MailSend SET IsAnswered"))
+        Assert.Contains("@Label=Rechnung RE-0B7E4F1C, @Ext=pdf, @RKVID=2024000007, @KeyType=AuftragsNr, @Category=2001", Statements("INSERT INTO ixDoc").Single())
+        Assert.Single(Statements("UPDATE ATV_MailSend SET IsAnswered"))
     End Sub
 
     <Fact>
     Public Sub RueckmeldungAppliesTheTicketsFeedbackAndCopiesTheInvoiceDocument()
         TestHost.Run(New ATV_Rueckmeldung With {.TicketID = "55", .AuftragStatus = 50}, "issue4/atv")
-        Assert.Contains("@TechBemerkung=Pumpe getauscht, @Erledigungsdatum=03/12/2024 14:30:00", Sql("UPDATE ATV_Auftrag")(0))
-        Assert.Contains("@nr=RE-4711, @netto=250, @brutto=300", Sql("INSERT INTO T_RV_Rechnungen").Single())
-        Assert.Contains("@Label=Rechnung RE-4711, @Ext=pdf, @RKVID=12, @KeyType=None, @Category=2060, @Word=10", Sql("INSERT INTO ixDoc").Single())
+        Assert.Contains("@TechBemerkung=Pumpe getauscht, @Erledigungsdatum=03/12/2024 14:30:00", Statements("UPDATE ATV_Auftrag")(0))
+        Assert.Contains("@nr=RE-4711, @netto=250, @brutto=300", Statements("INSERT INTO T_RV_Rechnungen").Single())
+        Assert.Contains("@Label=Rechnung RE-4711, @Ext=pdf, @RKVID=12, @KeyType=None, @Category=2060, @Word=10", Statements("INSERT INTO ixDoc").Single())
     End Sub
 
     <Fact>
@@ -157,17 +153,17 @@ Public Class Issue4Tests
         Dim sent = m_Server.TakeRequests().Single()
         Assert.Contains("<PHYSINVENTORY>100000042</PHYSINVENTORY>", sent.Text)
         Assert.Equal(3, sent.Text.Split({"<ZALBEVEX_ZERF_Alsavex_Items>"}, StringSplitOptions.None).Length)
-        Assert.Contains("Inventurbeleg 100000042/2024: 2 Positionen übernommen", Sql("INSERT INTO di.API_out_batch_request_log").Single())
-        Assert.Contains("('c0ffee00-0000-4000-8000-000000000101','c0ffee00-0000-4000-8000-000000000102')", Sql("update di.API_out_zerf_alsavex_items").Single())
-        Assert.EndsWith("@w_API_UID=c0ffee00-0000-4000-8000-000000000001", Sql("UPDATE di.API_out_zerf_alsavex_header").Single())
+        Assert.Contains("Inventurbeleg 100000042/2024: 2 Positionen übernommen", Statements("INSERT INTO di.API_out_batch_request_log").Single())
+        Assert.Contains("('c0ffee00-0000-4000-8000-000000000101','c0ffee00-0000-4000-8000-000000000102')", Statements("update di.API_out_zerf_alsavex_items").Single())
+        Assert.EndsWith("@w_API_UID=c0ffee00-0000-4000-8000-000000000001", Statements("UPDATE di.API_out_zerf_alsavex_header").Single())
     End Sub
 
     <Fact>
     Public Sub ExportInventarWithoutEndpointMarksTheItemsWithTheReason()
         TestHost.Run(New ExportInventar(), "issue4/inventar")
         Assert.Empty(m_Server.TakeRequests())
-        Assert.Contains("@API_response=Kein Endpunkt eingetragen. Wurde nicht gesendet.", Sql("INSERT INTO di.API_out_batch_request_log").Single())
-        Assert.Single(Sql("update di.API_out_zerf_alsavex_items"))
+        Assert.Contains("@API_response=Kein Endpunkt eingetragen. Wurde nicht gesendet.", Statements("INSERT INTO di.API_out_batch_request_log").Single())
+        Assert.Single(Statements("update di.API_out_zerf_alsavex_items"))
     End Sub
 
     <Fact>
@@ -180,7 +176,7 @@ Public Class Issue4Tests
         Next
         Assert.Contains("<INVENTORYDATE>2024-03-06</INVENTORYDATE>", sent(1).Text)
         Assert.DoesNotContain("ZBARCODEX", sent(1).Text)
-        Assert.Contains("Anlage 100000001234-0001 geändert", Sql("UPDATE TORTERIO_DOX.PIDX_INVENTORY_Elements")(0))
-        Assert.Contains("@COMMENT=Inventur Amtshaus (gesendet ", Sql("UPDATE TORTERIO_DOX.PIDX_INVENTORY_HEADER").Single())
+        Assert.Contains("Anlage 100000001234-0001 geändert", Statements("UPDATE TORTERIO_DOX.PIDX_INVENTORY_Elements")(0))
+        Assert.Contains("@COMMENT=Inventur Amtshaus (gesendet ", Statements("UPDATE TORTERIO_DOX.PIDX_INVENTORY_HEADER").Single())
     End Sub
 End Class

@@ -14,17 +14,13 @@ Public Class Issue6Tests
                                               End Sub)
     End Function
 
-    Private Shared Function Sql(part As String) As List(Of String)
-        Return TestHost.Statements().Where(Function(s) s.Contains(part)).ToList()
-    End Function
-
     ''' <summary>The "to" of every mail queued (INSERT INTO T_PM_EMAIL).</summary>
     Private Shared Function QueuedTo() As List(Of String)
-        Return Sql("INSERT INTO T_PM_EMAIL (").Select(Function(s) s.Substring(s.IndexOf("@to=") + 4).Split({", @cc="}, StringSplitOptions.None)(0)).ToList()
+        Return Statements("INSERT INTO T_PM_EMAIL (").Select(Function(s) s.Substring(s.IndexOf("@to=") + 4).Split({", @cc="}, StringSplitOptions.None)(0)).ToList()
     End Function
 
     Private Shared Function Param(name As String) As List(Of String)
-        Return Sql("INSERT INTO T_PM_EMAIL_PARAM").Where(Function(s) s.Contains("@name=" & name & ",")).Select(Function(s) s.Substring(s.IndexOf("@value=") + 7)).ToList()
+        Return Statements("INSERT INTO T_PM_EMAIL_PARAM").Where(Function(s) s.Contains("@name=" & name & ",")).Select(Function(s) s.Substring(s.IndexOf("@value=") + 7)).ToList()
     End Function
 
     ''' <summary>Sending on, templates from tests/data/issue6/Template, SMTP to the sink, plus more settings.</summary>
@@ -73,7 +69,7 @@ Public Class Issue6Tests
             Assert.True(job.MailSent)
             Assert.Empty(sink.Messages)
             Assert.Equal({"anna@example.org"}, QueuedTo())
-            Assert.Contains("@pmeventid=61, @eventid=61, @wfid=WF6", Sql("INSERT INTO T_PM_EMAIL (").Single())
+            Assert.Contains("@pmeventid=61, @eventid=61, @wfid=WF6", Statements("INSERT INTO T_PM_EMAIL (").Single())
             Assert.Equal({"Anna"}, Param("name"))
         End Using
     End Sub
@@ -84,9 +80,9 @@ Public Class Issue6Tests
     Public Sub SimpleSendMailQueuesToStaffAndDirectAddressesAndReleasesIt()
         Run(New SimpleSendMail With {.PNRsTo = "1001, 7a,1002,", .MailTo = "haustechnik@example.org", .Subject = "Hinweis", .Text = "Heizung"})
         Assert.Equal({"anna@example.org,bernd@example.org,haustechnik@example.org"}, QueuedTo())
-        Assert.Contains("where id in (1001,1002)", Sql("T_telvz_vwMitarbeiterErw").Single())
+        Assert.Contains("where id in (1001,1002)", Statements("T_telvz_vwMitarbeiterErw").Single())
         Assert.Equal({"Heizung"}, Param("text"))
-        Assert.Contains("@autosend=True", Sql("UPDATE T_PM_EMAIL SET AutoSend").Single())
+        Assert.Contains("@autosend=True", Statements("UPDATE T_PM_EMAIL SET AutoSend").Single())
         ' no address at all: the job fails before it queues anything
         Assert.ThrowsAny(Of ArgumentException)(Sub() Run(New SimpleSendMail With {.PNRsTo = "7a", .Subject = "Hinweis"}))
         Assert.Empty(QueuedTo())
@@ -116,17 +112,17 @@ Public Class Issue6Tests
     Public Sub SendPMDocCheckListQueuesTheChecklistWithTheContractDocumentsAndSetsTheStates()
         Run(New SendPMDocCheckList With {.EmailTo = "vertrag@example.org", .Subject = "Jahrescheckliste", .TemplatePath = "PMDoc_Checklist.dotx"}, "62", "vertragspruefung")
         Assert.Equal({"vertrag@example.org"}, QueuedTo())
-        Assert.Contains("@subject=Jahrescheckliste - Vertrag Auftrag ID - 18", Sql("INSERT INTO T_PM_EMAIL (").Single())
+        Assert.Contains("@subject=Jahrescheckliste - Vertrag Auftrag ID - 18", Statements("INSERT INTO T_PM_EMAIL (").Single())
         Assert.Equal({"Vertrag Auftrag ID - 18.docx", "Vertrag Auftrag ID - 18__Angebot.pdf"},
-                     Sql("INSERT INTO T_PM_EMAIL_ATTACHMENT").Select(Function(s) s.Split({"@filename="}, StringSplitOptions.None)(1).Split({", @filedata"}, StringSplitOptions.None)(0)))
-        Assert.Contains("@StatusNum=230", Sql("UPDATE ATV_Auftrag SET").Single())
+                     Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Select(Function(s) s.Split({"@filename="}, StringSplitOptions.None)(1).Split({", @filedata"}, StringSplitOptions.None)(0)))
+        Assert.Contains("@StatusNum=230", Statements("UPDATE ATV_Auftrag SET").Single())
     End Sub
 
     <Fact>
     Public Sub WIEmailGueltigkeitsaenderungMailsEachFdsmItsAffectedElements()
         Dim root = Run(New WI_EmailGueltigkeitsaenderungFDSM())
         Assert.Equal({"bernd@example.org"}, QueuedTo())
-        Assert.Contains("@bcc=facility.mail@agency.example", Sql("INSERT INTO T_PM_EMAIL (").Single())
+        Assert.Contains("@bcc=facility.mail@agency.example", Statements("INSERT INTO T_PM_EMAIL (").Single())
         Assert.Contains("<td>01.01.2024</td><td>31.12.2025</td>", root.TagData("tableverpflichtungen"))
         Assert.Contains("<td>AUFZ-1</td><td>Aufzug</td><td>Haus 1</td>", Param("tablebetroffen").Single())
     End Sub
@@ -137,7 +133,7 @@ Public Class Issue6Tests
         ' item 11: overdue (stage 4) to Bearbeiter, Verantwortlicher, office and administrator;
         ' item 12: stage 4 was mailed before; item 13: reminder (stage 1) to the virtual Bearbeiter's person.
         Assert.Equal({"anna@example.org,bernd@example.org,technik@example.org,bernd@example.org", "anna@example.org"}, QueuedTo())
-        Assert.Equal({"11_UwmRR_4", "13_UwmRR_1"}, Sql("INSERT INTO T_PM_EMAIL (").Select(Function(s) s.Split({"@eventid="}, StringSplitOptions.None)(1).Split(","c)(0)))
+        Assert.Equal({"11_UwmRR_4", "13_UwmRR_1"}, Statements("INSERT INTO T_PM_EMAIL (").Select(Function(s) s.Split({"@eventid="}, StringSplitOptions.None)(1).Split(","c)(0)))
         Assert.Equal({"Sammelstelle", ""}, Param("umsetzung"))
         Assert.StartsWith("<B><FONT SIZE=2 FACE=""Arial"">HINWEIS", root.TagData("hinweis"))
     End Sub
@@ -154,7 +150,7 @@ Public Class Issue6Tests
         Run(New SendPruefungen())
         Assert.Equal({"bernd@example.org"}, QueuedTo())
         Assert.Contains("<td>Kaffeemaschine, Anna Muster,Nummer: 0042</td>" & vbCrLf & "<td>15.03.2024</td>", Param("table").Single())
-        Assert.Contains("@assignid=1a6e0000-0000-4000-8000-0000000000a1", Sql("from torterio_dox.MT_INSLIST").Single())
+        Assert.Contains("@assignid=1a6e0000-0000-4000-8000-0000000000a1", Statements("from torterio_dox.MT_INSLIST").Single())
     End Sub
 
     <Fact>
@@ -168,9 +164,9 @@ Public Class Issue6Tests
     <Fact>
     Public Sub CreateAenderungsaufforderungenRaisesAChangeEventPerDeviceThenClosesTheChanges()
         Run(New CreateAenderungsaufforderungen())
-        Dim ev As String = Sql("INSERT INTO T_PM_EVENT").Single()
+        Dim ev As String = Statements("INSERT INTO T_PM_EVENT").Single()
         Assert.Contains("@bereich=IGP, @subbereich=Change, @senderid=PRIVAT-0042, @senderid2=Haus 1 - Kaffeemaschine", ev)
-        Assert.Single(Sql("UPDATE t_fms_person_changetracking set BEARBDAT"))
+        Assert.Single(Statements("UPDATE t_fms_person_changetracking set BEARBDAT"))
     End Sub
 
     <Fact>
@@ -178,7 +174,7 @@ Public Class Issue6Tests
         Run(New BSBEigenkontrolleSMS())
         ' 7000001 stands for 0001001, who has a mobile; 0001002 has none.
         Assert.Equal({"0664111@sms.extern"}, QueuedTo())
-        Dim link As String = Sql("INSERT INTO WebShortLink").Single()
+        Dim link As String = Statements("INSERT INTO WebShortLink").Single()
         Assert.Contains("liegid=100200&jahr=2024&bstyp=eigen&objid=300", link)
         Dim uid As String = link.Split({"@uid="}, StringSplitOptions.None)(1).Split(","c)(0)
         Assert.Equal("https://rkvview.example/RKVViewWeb/SL?l=" & uid & vbNewLine & "Bitte um Durchführung der Eigenkontrolle.", Param("text").Single())
@@ -194,8 +190,8 @@ Public Class Issue6Tests
             Assert.Equal({"pm@example.org", "pm@example.org"}, sink.Messages.Select(Function(m) Addresses(m.From)))
             Assert.Contains("Hallo #name#, Meldung #eventid#: Aufzug Haus 1", sink.Messages(0).HtmlBody)
             Assert.Contains("Elektro Haus 2", sink.Messages(1).HtmlBody)
-            Assert.Equal({"@id=2", "@id=3", "@id=5"}, Sql("UPDATE T_PM_EMAIL SET SendDate").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
-            Assert.Contains("@w_id=5", Sql("UPDATE t_pm_email SET errormessage").Single())
+            Assert.Equal({"@id=2", "@id=3", "@id=5"}, Statements("UPDATE T_PM_EMAIL SET SendDate").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
+            Assert.Contains("@w_id=5", Statements("UPDATE t_pm_email SET errormessage").Single())
         End Using
     End Sub
 
@@ -207,7 +203,7 @@ Public Class Issue6Tests
             Assert.Equal("Wartung faellig 2 E-Mails zusammengefasst", m.Subject)
             Assert.Contains("Aufzug Haus 1", m.HtmlBody)
             Assert.Contains("Elektro Haus 2", m.HtmlBody)
-            Assert.Contains("@value=3, @info=, @id=2", Sql("UPDATE T_PM_COUNTER").Single())
+            Assert.Contains("@value=3, @info=, @id=2", Statements("UPDATE T_PM_COUNTER").Single())
         End Using
     End Sub
 
@@ -219,9 +215,9 @@ Public Class Issue6Tests
             Run(New LogToMail With {.EMailFrom = "pm@example.org", .EMailTo = "dataservices@mail.example", .Customer = "KUNDE1"})
         End Using
         Dim zip As String = "LogExport_KUNDE1_100_101_" & Date.Now.ToString("yyyyMMdd")
-        Assert.Contains("@subject=" & zip & ", @template=LogToMail.htm", Sql("INSERT INTO T_PM_EMAIL (").Single())
-        Assert.Contains("@filename=" & zip & ".zip", Sql("INSERT INTO T_PM_EMAIL_ATTACHMENT").Single())
-        Assert.Contains("@msg=Export von 100 bis 101, @context=101", Sql("INSERT INTO T_FM_LOG").Last())
+        Assert.Contains("@subject=" & zip & ", @template=LogToMail.htm", Statements("INSERT INTO T_PM_EMAIL (").Single())
+        Assert.Contains("@filename=" & zip & ".zip", Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Single())
+        Assert.Contains("@msg=Export von 100 bis 101, @context=101", Statements("INSERT INTO T_FM_LOG").Last())
     End Sub
 
     <Fact>
@@ -229,6 +225,6 @@ Public Class Issue6Tests
         Run(New LogMailToTable With {.MailWatchConnectionString = "Server=db;Database=mailwatch", .LoggingConnectionString = "Server=db;Database=logging;User ID=log;Password=pw"})
         Dim err = TestHost.Logged("TORTERIO.PM.Runtime.ClientInterface.PMClient").Single()
         Assert.Contains("SqlBulkCopy.WriteToServer", err.ExceptionObject.StackTrace)
-        Assert.Empty(Sql("T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID"))
+        Assert.Empty(Statements("T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID"))
     End Sub
 End Class

@@ -19,21 +19,16 @@ Public Class Issue8Tests
                                                           End Sub)
     End Function
 
-    ''' <summary>The logged statements that contain every fragment.</summary>
-    Private Shared Function Sql(ParamArray fragments As String()) As List(Of String)
-        Return TestHost.Statements().Where(Function(s) fragments.All(Function(f) s.Contains(f))).ToList()
-    End Function
-
     <Fact>
     Public Sub ATVAuftagToMailQueuesTheOrderMailToTheContractor()
         Run(New ATVAuftagToMail() With {.BereichId = 2, .Url = "/Antwort?id=@answerid&nr=@Auftragsnummer&anlage=@Anlage&firma=@Firma"}, "5")
-        Dim mail = Assert.Single(Sql("INSERT INTO T_PM_EMAIL ("))
+        Dim mail = Assert.Single(Statements("INSERT INTO T_PM_EMAIL ("))
         Assert.Contains("@to=auftrag@lufttechnik.example", mail)
         Assert.Contains("@subject=Auftrag 2024000030", mail)
-        Assert.Single(Sql("@name=answerlinkurl", "http://localhost/RKVViewWeb/Antwort?id=", "&nr=2024000030&anlage=L%c3%bcftungsanlagen+-+L%c3%bcftungsger%c3%a4t+1&firma=Lufttechnik+Maier+GmbH"))
-        Assert.Single(Sql("@name=ATT_DocIDs1, @value=804"))
-        Assert.Single(Sql("T_PM_EMAIL_ATTACHMENT", "@filename=Auftrag.xml.txt"))
-        Assert.Single(Sql("INSERT INTO ATV_MailSend", "@atvid=30"))
+        Assert.Single(Statements("@name=answerlinkurl", "http://localhost/RKVViewWeb/Antwort?id=", "&nr=2024000030&anlage=L%c3%bcftungsanlagen+-+L%c3%bcftungsger%c3%a4t+1&firma=Lufttechnik+Maier+GmbH"))
+        Assert.Single(Statements("@name=ATT_DocIDs1, @value=804"))
+        Assert.Single(Statements("T_PM_EMAIL_ATTACHMENT", "@filename=Auftrag.xml.txt"))
+        Assert.Single(Statements("INSERT INTO ATV_MailSend", "@atvid=30"))
     End Sub
 
     <Fact>
@@ -41,8 +36,8 @@ Public Class Issue8Tests
         Dim mail As New ATVAuftagToMail() With {.BereichId = 2, .AtvMailDataProcedure = "spFehlt"}
         Assert.Throws(Of InvalidOperationException)(Sub() Run(mail, "5"))
         Assert.Equal(ActivityExecutionResult.Faulted, mail.ExecutionResult)
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=Error"))
-        Assert.Empty(Sql("INSERT INTO T_PM_EMAIL"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@bereich=Error"))
+        Assert.Empty(Statements("INSERT INTO T_PM_EMAIL"))
     End Sub
 
     <Fact>
@@ -53,13 +48,13 @@ Public Class Issue8Tests
         Run(New ATVAuftragCreateWebLink() With {.BereichId = 2, .LinkFilePath = folder, .Url = "http://x/?nr=@Auftragsnummer&t=@Kurztitel&k=@Kategorie"})
         Dim file As String = Assert.Single(Directory.GetFiles(folder, "Auftrag_2024000030_*.url"))
         Assert.Equal("[InternetShortcut]" & vbCrLf & "URL=http://x/?nr=2024000030&t=L%c3%bcftung+warten&k=Haustechnik" & vbCrLf, IO.File.ReadAllText(file))
-        Assert.Single(Sql("INSERT INTO ATV_MailSend", "@atvid=30", "@mailid=-1"))
+        Assert.Single(Statements("INSERT INTO ATV_MailSend", "@atvid=30", "@mailid=-1"))
     End Sub
 
     <Fact>
     Public Sub ATVGenerateSammelAuftraegeRunsItsProcedure()
         Run(New ATVGenerateSammelAuftraege() With {.Bereich = 3, .Datum = "20240301000000"})
-        Assert.Single(Sql("EXEC [dbo].[spATVGenerateSammelauftraege] | @Auftragsbereich=3, @startdatex14=20240301000000"))
+        Assert.Single(Statements("EXEC [dbo].[spATVGenerateSammelauftraege] | @Auftragsbereich=3, @startdatex14=20240301000000"))
     End Sub
 
     <Fact>
@@ -90,10 +85,10 @@ Public Class Issue8Tests
         Assert.Equal("<u>05.03.2024:</u> Filter geliefert" & vbCrLf, tags("statusmeldung"))
         Assert.Equal("802", tags("ATT_DocIDs1"))
         Assert.Null(tags("ATT_DocIDs2"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS SET kat='Haustechnik' WHERE AT_ID=30"))
-        Assert.Single(Sql("SET Status_Ext='Erledigt' WHERE AT_ID=30"))
-        Assert.Single(Sql("SET Status='Abgeschlossen' WHERE AT_ID=30"))
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@subbereich=TicketClosed", "@senderid=112"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS SET kat='Haustechnik' WHERE AT_ID=30"))
+        Assert.Single(Statements("SET Status_Ext='Erledigt' WHERE AT_ID=30"))
+        Assert.Single(Statements("SET Status='Abgeschlossen' WHERE AT_ID=30"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@subbereich=TicketClosed", "@senderid=112"))
     End Sub
 
     <Fact>
@@ -104,7 +99,7 @@ Public Class Issue8Tests
         Try
             Dim tags = Run(New ATVStatusChanged(), "E8U").TagData
             Assert.Contains("Unterweisung", File.ReadAllText(Path.Combine(reports, "Unterweisung_2024000050.txt")))
-            Assert.Single(Sql("UPDATE ATV_Auftrag SET StatusNum=@statusnum", "@statusnum=10050", "@id=50"))
+            Assert.Single(Statements("UPDATE ATV_Auftrag SET StatusNum=@statusnum", "@statusnum=10050", "@id=50"))
             Assert.Null(tags("meldung"))
         Finally
             Directory.Delete(reports, True)
@@ -118,13 +113,13 @@ Public Class Issue8Tests
                                                 .AssignValue = "504", .AssignKey = "MTID", .AssignID = "504"}
         Run(create)
         Dim id As Integer = create.ID
-        Dim order = Assert.Single(Sql("INSERT INTO ATV_Auftrag", "@ID=" & id & ","))
+        Dim order = Assert.Single(Statements("INSERT INTO ATV_Auftrag", "@ID=" & id & ","))
         Assert.Contains("@Kurztitel=Lüftung prüfen", order)
         Assert.Contains("@Auftraggeber=8101,", order)
         Assert.Contains("@StatusNum=10", order)
         Assert.True(id > 50)
-        Assert.Single(Sql("INSERT INTO ATV_Auftrag_Zuw", "@id=" & id & ",", "@key=MTID, @value=504"))
-        Dim pos = Assert.Single(Sql("INSERT INTO ATV_Auftrag", "@ParentID=" & id & ","))
+        Assert.Single(Statements("INSERT INTO ATV_Auftrag_Zuw", "@id=" & id & ",", "@key=MTID, @value=504"))
+        Dim pos = Assert.Single(Statements("INSERT INTO ATV_Auftrag", "@ParentID=" & id & ","))
         Assert.Contains("@Kurztitel=Filter", pos)
         Assert.Contains("@IsPos=True", pos)
     End Sub
@@ -133,14 +128,14 @@ Public Class Issue8Tests
     Public Sub CreateAuftragForAnAlreadyAssignedMaintenanceSavesNothing()
         Dim create As New CreateAuftrag() With {.Kurztitel = "Doppelt", .Beginndatum = "20240305080000", .AssignValue = "502"}
         Run(create)
-        Assert.Empty(Sql("INSERT INTO ATV_Auftrag"))
+        Assert.Empty(Statements("INSERT INTO ATV_Auftrag"))
         Assert.Equal(0, create.ID)
     End Sub
 
     <Fact>
     Public Sub CloseSubAuftraegePushesTheClosedStateDownToTheSubOrders()
         Run(New CloseSubAuftraege(), "E8S")
-        Dim update = Assert.Single(Sql("UPDATE ATV_Auftrag SET"))
+        Dim update = Assert.Single(Statements("UPDATE ATV_Auftrag SET"))
         Assert.Contains("@StatusNum=60", update)
         Assert.EndsWith("@ID=41", update)
     End Sub
@@ -148,7 +143,7 @@ Public Class Issue8Tests
     <Fact>
     Public Sub CloseSubAuftraegeClosesTheCollectiveOrderWithItsLastSubOrder()
         Run(New CloseSubAuftraege(), "E8C")
-        Dim update = Assert.Single(Sql("UPDATE ATV_Auftrag SET"))
+        Dim update = Assert.Single(Statements("UPDATE ATV_Auftrag SET"))
         Assert.Contains("@StatusNum=60", update)
         Assert.EndsWith("@ID=43", update)
     End Sub
@@ -156,24 +151,24 @@ Public Class Issue8Tests
     <Fact>
     Public Sub AuftragFromTicketingMakesAnOrderOfEachNewTicket()
         Run(New AuftragFromTicketing() With {.TypeUID = "a8a8a8a8-0000-4000-8000-000000000110", .AtvBereichId = 2})
-        Dim order = Assert.Single(Sql("INSERT INTO ATV_Auftrag"))
+        Dim order = Assert.Single(Statements("INSERT INTO ATV_Auftrag"))
         Assert.Contains("@Kurztitel=Störung 110", order)
         Assert.Contains("@Langtitel=Haustechnik - Sicherung prüfen", order)
         Assert.Contains("@Kategorie=2", order)
         Assert.Contains("@Auftraggeber=P3", order)
         Dim id As String = System.Text.RegularExpressions.Regex.Match(order, "@ID=(\d+),").Groups(1).Value
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ",", "@Status=Auftrag erstellt", "@ID=110"))
-        Assert.Single(Sql("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=110"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ",", "@Status=Auftrag erstellt", "@ID=110"))
+        Assert.Single(Statements("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=110"))
     End Sub
 
     <Fact>
     Public Sub AuftragFromTicketingSingleAlsoAssignsTheTicketsElement()
         Run(New AuftragFromTicketing_Single() With {.TicketID = "110", .DirectTypeIDs = "a8a8a8a8-0000-4000-8000-000000000110"})
-        Dim order = Assert.Single(Sql("INSERT INTO ATV_Auftrag"))
+        Dim order = Assert.Single(Statements("INSERT INTO ATV_Auftrag"))
         Assert.Contains("@Anlage=Lüftungsgerät 1", order)
         Dim id As String = System.Text.RegularExpressions.Regex.Match(order, "@ID=(\d+),").Groups(1).Value
-        Assert.Single(Sql("INSERT INTO ATV_AUFTRAG_HID", "@atid=" & id & ", @hid=LA-001111-0001"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ","))
+        Assert.Single(Statements("INSERT INTO ATV_AUFTRAG_HID", "@atid=" & id & ", @hid=LA-001111-0001"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ","))
     End Sub
 
     <Fact>
@@ -186,9 +181,9 @@ Public Class Issue8Tests
     <Fact>
     Public Sub AuftragFromCADCAFMWithoutTemplateRollsBackAndMarksTheTicket()
         Run(New AuftragFromCADCAFM() With {.TemplateID = 60, .TicketID = "110"}, folder:="cadcafm")
-        Assert.Single(Sql("ROLLBACK TRANSACTION"))
-        Assert.Empty(Sql("COMMIT TRANSACTION"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Fehler!!!", "@ID=110"))
+        Assert.Single(Statements("ROLLBACK TRANSACTION"))
+        Assert.Empty(Statements("COMMIT TRANSACTION"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Fehler!!!", "@ID=110"))
     End Sub
 
     <Fact>
@@ -198,7 +193,7 @@ Public Class Issue8Tests
                                                                                          root.EventParamType = "TORTERIO.BLL.WIMaintain, Stubs"
                                                                                          root.EventSenderId2 = "Ungültig"
                                                                                      End Sub)
-        Dim update = Assert.Single(Sql("UPDATE ATV_Auftrag SET", "@ID=30"))
+        Dim update = Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@ID=30"))
         Assert.Contains("@StatusNum=60", update)
         Assert.Contains("@StatusBem=autom. abgeschlossen - Gültigkeitsbereich der Verpflichtung abgelaufen", update)
     End Sub
@@ -206,7 +201,7 @@ Public Class Issue8Tests
     <Fact>
     Public Sub SetAuftragStatusLeavesAClosedOrderAlone()
         Run(New SetAuftragStatus() With {.Status = "20"}, "E8X", "TORTERIO.BLL.WIMaintain, Stubs")
-        Assert.Empty(Sql("UPDATE ATV_Auftrag"))
+        Assert.Empty(Statements("UPDATE ATV_Auftrag"))
     End Sub
 
     <Fact>
@@ -214,14 +209,14 @@ Public Class Issue8Tests
         Dim copy As New CopyDocumentFromMTToAuftrag() With {.MaintainID = "502"}
         Run(copy)
         Assert.Equal("2024000030", copy.AuftragsNummer)
-        Assert.Single(Sql("INSERT INTO ixDoc", "@Name=Wartungsprotokoll", "@RKVID=2024000030", "@Category=2001", "@Words=Auftragsdokument;Emailanhang;"))
-        Assert.Single(Sql("INSERT INTO T_DOC_BIN"))
+        Assert.Single(Statements("INSERT INTO ixDoc", "@Name=Wartungsprotokoll", "@RKVID=2024000030", "@Category=2001", "@Words=Auftragsdokument;Emailanhang;"))
+        Assert.Single(Statements("INSERT INTO T_DOC_BIN"))
     End Sub
 
     <Fact>
     Public Sub CopyDocumentFromTicketToAuftragFilesTheTicketsDocuments()
         Run(New CopyDocumentFromTicketToAuftrag() With {.TicketID = "106", .AuftragsID = "30"})
-        Assert.Single(Sql("INSERT INTO ixDoc", "@Name=foto", "@Ext=jpg", "@RKVID=2024000030", "@KeyType=AuftragsNummer"))
+        Assert.Single(Statements("INSERT INTO ixDoc", "@Name=foto", "@Ext=jpg", "@RKVID=2024000030", "@KeyType=AuftragsNummer"))
     End Sub
 
     <Fact>
@@ -235,19 +230,19 @@ Public Class Issue8Tests
         Assert.StartsWith("lifnr" & vbTab & "submi" & vbTab, lines(0))
         Assert.Equal("700123|2024000030|8102|Maier|verkauf@lufttechnik.example|Filter|10|W100|Filter F7|Taschenfilter F7||4|ST|20.03.2024|12.5|4100|Wartung", lines(1).Replace(vbTab, "|"))
         Assert.True(File.Exists(Path.Combine(folder, "Dokumente", "2024000030_10_31_Skizze.pdf")))
-        Assert.Single(Sql("update atv_auftrag set statusnum", "@auftragid=30", "@state=Gesendet"))
-        Assert.Single(Sql("UPDATE ATV_AUFTRAG SET Bemerkung", "@Bemerkung=Position 20 hat keine Menge", "@w_ID=40"))
-        Assert.Single(Sql("update atv_auftrag set statusnum", "@auftragid=40", "@state=SendeFehler"))
+        Assert.Single(Statements("update atv_auftrag set statusnum", "@auftragid=30", "@state=Gesendet"))
+        Assert.Single(Statements("UPDATE ATV_AUFTRAG SET Bemerkung", "@Bemerkung=Position 20 hat keine Menge", "@w_ID=40"))
+        Assert.Single(Statements("update atv_auftrag set statusnum", "@auftragid=40", "@state=SendeFehler"))
     End Sub
 
     <Fact>
     Public Sub TaeglicheRundgaengeClosesDueRoundsRollsUpAndMovesSubOrders()
         Run(New TaeglicheRundgaenge(), folder:="rundgaenge")
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=True", "@id=701"))
-        Dim saves = Sql("UPDATE ATV_Auftrag SET", "@ID=70")
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=True", "@id=701"))
+        Dim saves = Statements("UPDATE ATV_Auftrag SET", "@ID=70")
         Assert.Equal(2, saves.Count)
         Assert.Contains("@StatusNum=200", saves(0))
         Assert.Contains("@StatusNum=210", saves(1))
-        Assert.Single(Sql("update atv_auftrag set Auftragsnummer=@newaufnr", "@newparentid=72, @atvid=71"))
+        Assert.Single(Statements("update atv_auftrag set Auftragsnummer=@newaufnr", "@newparentid=72, @atvid=71"))
     End Sub
 End Class

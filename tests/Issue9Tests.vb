@@ -15,11 +15,6 @@ Public Class Issue9Tests
                                                          End Sub)
     End Function
 
-    ''' <summary>The logged statements that contain every fragment.</summary>
-    Private Shared Function Sql(ParamArray fragments As String()) As List(Of String)
-        Return TestHost.Statements().Where(Function(s) fragments.All(Function(f) s.Contains(f))).ToList()
-    End Function
-
     <Fact>
     Public Sub TicketCopiesFieldsAndMailsThePropertysHandlers()
         Dim tags = Run(New Ticket(), "101").TagData
@@ -47,20 +42,20 @@ Public Class Issue9Tests
     <Fact>
     Public Sub DamageReportQueuesReportWithPhotoAndReceipt()
         Run(New Ticket_TorterioAS2016(), "106", "5")
-        Dim mails = Sql("INSERT INTO T_PM_EMAIL (")
+        Dim mails = Statements("INSERT INTO T_PM_EMAIL (")
         Assert.Equal(2, mails.Count)
         Assert.Contains("@to=rkvview@company.example", mails(0))
         Assert.Contains("NewTicket.htm", mails(0))
         Assert.Contains("@to=berta.buerger@example.org", mails(1))
         Assert.Contains("NewTicketBest.htm", mails(1))
-        Assert.Single(Sql("T_PM_EMAIL_ATTACHMENT", "@filename=foto.jpg"))
-        Assert.Equal(2, Sql("@name=locationurl, @value=http://maps.google.com/maps?z=12&q=Marktplatz 1").Count)
+        Assert.Single(Statements("T_PM_EMAIL_ATTACHMENT", "@filename=foto.jpg"))
+        Assert.Equal(2, Statements("@name=locationurl, @value=http://maps.google.com/maps?z=12&q=Marktplatz 1").Count)
     End Sub
 
     <Fact>
     Public Sub DamageReportClosedSendsOnlyTheConfirmation()
         Run(New Ticket_TorterioAS2016(), "109", "5")
-        Dim mail = Assert.Single(Sql("INSERT INTO T_PM_EMAIL ("))
+        Dim mail = Assert.Single(Statements("INSERT INTO T_PM_EMAIL ("))
         Assert.Contains("@to=berta.buerger@example.org", mail)
         Assert.Contains("TicketChanged.htm", mail)
         Assert.Contains("erfolgreich Abgeschlossen", mail)
@@ -69,14 +64,14 @@ Public Class Issue9Tests
     <Fact>
     Public Sub CreateMNAuftraegeOpensOneOrderPerMeasure()
         Run(New CreateMNAuftraege() With {.AtvBereichId = 3}, Round)
-        Dim orders = Sql("INSERT INTO ATV_Auftrag")
+        Dim orders = Statements("INSERT INTO ATV_Auftrag")
         Assert.Equal(2, orders.Count)
         Assert.All(orders, Sub(s) Assert.Contains("@StatusNum=10, @StatusBem=Offen", s))
         Assert.Contains("@Bereich=3", orders(0))
         Assert.Contains("@Kurztitel=SFK Massnahme Brandschutzbegehung Rathaus, @Standort=001111-01-0.12", orders(0))
         Assert.Contains("@Bemerkung=Fluchtweg freiräumen", orders(1))
-        Assert.Single(Sql("UPDATE [BGH].RG_ABSCHN_MASSNAHMEN", "@mnid=2"))
-        Assert.Equal(2, Sql("INSERT INTO ATV_AUFTRAG_HID", "@hid=001111-01-0.12").Count)
+        Assert.Single(Statements("UPDATE [BGH].RG_ABSCHN_MASSNAHMEN", "@mnid=2"))
+        Assert.Equal(2, Statements("INSERT INTO ATV_AUFTRAG_HID", "@hid=001111-01-0.12").Count)
     End Sub
 
     <Fact>
@@ -100,22 +95,22 @@ Public Class Issue9Tests
     <Fact>
     Public Sub CreateMNTicketsOpensOneTicketPerMeasure()
         Run(New CreateMNTickets(), Round)
-        Dim tickets = Sql("INSERT INTO TORTERIO_DOX.OT_TICKETS")
+        Dim tickets = Statements("INSERT INTO TORTERIO_DOX.OT_TICKETS")
         Assert.Equal(2, tickets.Count)
         Assert.Contains("<mnid>1</mnid>", tickets(0))
         Assert.Contains("<beschr>Fluchtweg freiräumen</beschr>", tickets(1))
         Assert.Contains("<email>maria.muster@example.org</email>", tickets(1))
-        Assert.Equal(2, Sql("INSERT INTO T_PM_EVENT", "@subbereich=Ticket_b6b7ee0e-c727-4ea8-895a-557e319ebe9c").Count)
+        Assert.Equal(2, Statements("INSERT INTO T_PM_EVENT", "@subbereich=Ticket_b6b7ee0e-c727-4ea8-895a-557e319ebe9c").Count)
     End Sub
 
     <Fact>
     Public Sub CreateTicketForHausgeraetOpensATicketForTheSite()
         Run(New CreateTicketForHausgeraet(), "HG-001111-00042")
-        Dim ticket = Assert.Single(Sql("INSERT INTO TORTERIO_DOX.OT_TICKETS"))
+        Dim ticket = Assert.Single(Statements("INSERT INTO TORTERIO_DOX.OT_TICKETS"))
         Assert.Contains("<LiegID>001111</LiegID>", ticket)
         Assert.Contains("<tel>0711 123 - 45</tel>", ticket)
         Assert.Contains("<pnr>4711</pnr>", ticket)
-        Assert.Single(Sql("INSERT INTO T_PM_EVENT", "@bereich=Ticketing"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@bereich=Ticketing"))
     End Sub
 
     <Fact>
@@ -123,11 +118,11 @@ Public Class Issue9Tests
         Dim job As New RPAppointmentFromTicket() With {.TicketID = "102"}
         Run(job)
         Assert.Equal("31", job.AppointmentID)
-        Dim insert = Assert.Single(Sql("INSERT INTO T_TP_ITEMS_POINTS"))
+        Dim insert = Assert.Single(Statements("INSERT INTO T_TP_ITEMS_POINTS"))
         Assert.Contains("@refid=21, @name=Teamsitzung Hochbau, @von=20240315090000", insert)
         Assert.Contains("@pnr=4711;", insert)
         Assert.Contains("@tel=0711 4711 12, @email=maria.muster@example.org, @var=2", insert)
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Reservierung angelegt, @Editable=False, @HID=31", "@ID=102"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Reservierung angelegt, @Editable=False, @HID=31", "@ID=102"))
     End Sub
 
     <Fact>
@@ -137,8 +132,8 @@ Public Class Issue9Tests
         Assert.Equal("raumverwaltung@firma.example;haustechnik@firma.example;catering@firma.example", tags("emails"))
         Assert.Equal("Beamer, Netzwerk, Catering", tags("ressourcen"))
         Assert.Equal("15.03.2024", tags("datum"))
-        Assert.Single(Sql("INSERT INTO T_TP_OGROUP", "001111 Rathaus - Hauptgebäude"))
-        Assert.Single(Sql("INSERT INTO T_TP_ITEMS_POINTS", "@start=03/15/2024 09:00:00, @end=03/15/2024 11:30:00"))
+        Assert.Single(Statements("INSERT INTO T_TP_OGROUP", "001111 Rathaus - Hauptgebäude"))
+        Assert.Single(Statements("INSERT INTO T_TP_ITEMS_POINTS", "@start=03/15/2024 09:00:00, @end=03/15/2024 11:30:00"))
     End Sub
 
     <Fact>
@@ -153,31 +148,31 @@ Public Class Issue9Tests
     Public Sub PrivatgeraetFromTicketRegistersTheDeviceUnderTheGroupedSite()
         Run(New PrivatgeraetFromTicket() With {.TicketID = "104", .GeraetTypeUID = "a3b1c2d4-0000-4000-8000-0000000000e1", .AssignTypeUID = "b7e6f5a4-0000-4000-8000-0000000000a5"})
         ' 001118 belongs to the guest house 001111; 00001 is in use there.
-        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.PIDX", "@hid=IGP-001111-PRIVAT-00002", "@text=Kaffeemaschine"))
-        Dim update = Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
+        Assert.Single(Statements("INSERT INTO TORTERIO_DOX.PIDX", "@hid=IGP-001111-PRIVAT-00002", "@text=Kaffeemaschine"))
+        Dim update = Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
         Assert.Contains("@PERS_NAME=Maria Muster (HBA), @PERS_PNR=4711, @GE_STATE=120, @ELART_KAFFEE=True", update)
-        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.GE_PRUEF_ELDATA", "@EL_ENERGIEEFFIZIENZKLASSE=A"))
-        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id1=IGP-001111-PRIVAT-00002, @id2=001111-01-0.12"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät angelegt", "@HID=IGP-001111-PRIVAT-00002"))
+        Assert.Single(Statements("INSERT INTO TORTERIO_DOX.GE_PRUEF_ELDATA", "@EL_ENERGIEEFFIZIENZKLASSE=A"))
+        Assert.Single(Statements("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id1=IGP-001111-PRIVAT-00002, @id2=001111-01-0.12"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät angelegt", "@HID=IGP-001111-PRIVAT-00002"))
     End Sub
 
     <Fact>
     Public Sub PrivatgeraetFromTicketWithoutPersonMarksTheTicket()
         Run(New PrivatgeraetFromTicket() With {.TicketID = "108", .GeraetTypeUID = "a3b1c2d4-0000-4000-8000-0000000000e1"})
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Keine Person angegeben!!!", "@ID=108"))
-        Assert.Empty(Sql("INSERT INTO TORTERIO_DOX.PIDX"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Keine Person angegeben!!!", "@ID=108"))
+        Assert.Empty(Statements("INSERT INTO TORTERIO_DOX.PIDX"))
     End Sub
 
     <Fact>
     Public Sub PrivatgeraetAenderungRetiresTheDeviceAndMovesIt()
         Run(New PrivatgeraetAenderungFromTicket() With {.TicketID = "105", .AssignTypeUID = "b7e6f5a4-0000-4000-8000-0000000000a5"})
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.MT_INSLIST", "@id=501"))
-        Dim update = Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST", "@id=501"))
+        Dim update = Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
         Assert.Contains("@PERS_NAME=Karl Kahl (HBA), @PERS_PNR=4712, @AORT_RAUM=Raum 0.13", update)
         Assert.Contains("@GE_AUSDAT=" & DateTime.Now.ToString("yyyyMMdd") & "000000", update)
-        Assert.Single(Sql("DELETE FROM TORTERIO_DOX.PIDX_ASSIGNS", "@id=" & Geraet))
-        Assert.Single(Sql("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id2=001111-01-0.13"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät geändert", "@ID=105"))
+        Assert.Single(Statements("DELETE FROM TORTERIO_DOX.PIDX_ASSIGNS", "@id=" & Geraet))
+        Assert.Single(Statements("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id2=001111-01-0.13"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät geändert", "@ID=105"))
     End Sub
 
     <Fact>
@@ -189,7 +184,7 @@ Public Class Issue9Tests
         Assert.Equal("Muster Maria", tags("besitzer"))
         Assert.Equal("001111 Rathaus, Hauptgebäude, Raum 0.12", tags("standort"))
         Assert.Equal("Genehmigung privates Elektrogerät", tags("betreff"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät freigegeben", "@ID=107"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät freigegeben", "@ID=107"))
     End Sub
 
     <Fact>
@@ -198,6 +193,6 @@ Public Class Issue9Tests
         Assert.Equal("false", tags("freigegeben"))
         Assert.Equal("Ablehnung privates Elektrogerät", tags("betreff"))
         Assert.Contains("""Leistung zu hoch""", tags("beschr"))
-        Assert.Single(Sql("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät abgelehnt"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät abgelehnt"))
     End Sub
 End Class

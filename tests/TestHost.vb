@@ -41,9 +41,9 @@ Public Module TestHost
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", dataFolder)
     End Function
 
-    ''' <summary>The statements the data source logged in the last run.</summary>
-    Public Function Statements() As List(Of String)
-        Return Logged("TORTERIO.XMLStructure.TORTERIODataSource").Select(Function(e) e.RenderedMessage).ToList()
+    ''' <summary>The statements the data source logged in the last run that contain every fragment.</summary>
+    Public Function Statements(ParamArray fragments As String()) As List(Of String)
+        Return Logged("TORTERIO.XMLStructure.TORTERIODataSource").Select(Function(e) e.RenderedMessage).Where(Function(s) fragments.All(Function(f) s.Contains(f))).ToList()
     End Function
 
     Public Function Logged(Optional loggerName As String = Nothing) As List(Of LoggingEvent)
