@@ -9,13 +9,6 @@ Public Class Issue4Tests
     Private Shared ReadOnly m_Server As RestServer = RestServer.Start(0)
     Private Shared ReadOnly Base As String = "http://127.0.0.1:" & m_Server.Port
 
-    ''' <summary>Under Mono the first HttpUtility call (ExportInventar, ExportInventur) would set up
-    ''' System.Web's configuration system for the whole process, after which GetSection no longer
-    ''' finds the data source section; an encoder set beforehand keeps the process's configuration.</summary>
-    Shared Sub New()
-        System.Web.Util.HttpEncoder.Current = New System.Web.Util.HttpEncoder()
-    End Sub
-
     Public Sub New()
         m_Server.TakeRequests()
     End Sub

@@ -1,7 +1,6 @@
 ' Issue 5: the SAP SOAP jobs, against the SapSoapServer stand-in on 127.0.0.1 (started here), and
 ' the SAP staging imports, each run through the runtime stand-in on a data folder of tests/data/issue5.
 Public Class Issue5Tests
-    Implements IDisposable
     Private Shared ReadOnly Port As Integer = FreePort()
     Private Shared ReadOnly Url As String = "http://127.0.0.1:" & Port & "/sap/bc/srt/rfc/sap/zpm_rkv_ws"
     Private Const RG1 As String = "a1000000-0000-4000-8000-000000000001"
@@ -15,15 +14,6 @@ Public Class Issue5Tests
         FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
         probe.Stop()
     End Function
-
-    ''' <summary>On Mono the first SOAP proxy (System.Web.Services) installs System.Web's configuration
-    ''' system, which in the xunit AppDomain (no entry assembly) no longer finds Tests.dll.config; the
-    ''' next DefaultConfigurationService would get no data sources. Each test puts the client one back.</summary>
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Dim field = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
-        Dim client = GetType(System.Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem")
-        If field IsNot Nothing AndAlso client IsNot Nothing AndAlso Not client.IsInstanceOfType(field.GetValue(Nothing)) Then field.SetValue(Nothing, Activator.CreateInstance(client, True))
-    End Sub
 
     Private Function Run(activity As Activity, folder As String, Optional statusFile As String = Nothing, Optional login As String = "rkv:geheim") As List(Of String)
         Sap.Reset(If(statusFile Is Nothing, Nothing, IO.Path.Combine(TestHost.DataPath("issue5/" & folder), statusFile)))

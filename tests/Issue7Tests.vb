@@ -91,21 +91,9 @@ Public Class Issue7Tests
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
     End Sub
 
-    ''' <summary>Mono's System.Web, on the first HttpUtility call, swaps the process's configuration
-    ''' system for its web one, which lacks the app's sections; the client one is put back after.</summary>
-    Private Shared Sub RunKeepingConfig(job As Activity, folder As String)
-        Dim field = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static)
-        Dim saved = field?.GetValue(Nothing)
-        Try
-            TestHost.Run(job, folder)
-        Finally
-            field?.SetValue(Nothing, saved)
-        End Try
-    End Sub
-
     <Fact>
     Public Sub WatchIncomingMangelEmailCommentsSavesReplyAsFlowComment()
-        RunKeepingConfig(New WatchIncomingMangelEmailComments(), "issue7/comments")
+        TestHost.Run(New WatchIncomingMangelEmailComments(), "issue7/comments")
         Dim comments = TestHost.Statements().Where(Function(s) s.StartsWith("SQL: INSERT INTO T_DOC_COMMENT (")).ToList()
         Assert.Equal(2, comments.Count)
         Assert.Contains("@key=M-4711, @type=ToFlow, @posted=03/01/2024 10:00:00, @message=Erledigt, die Tür & das Schloss., @user=12", comments(0))
@@ -116,7 +104,7 @@ Public Class Issue7Tests
 
     <Fact>
     Public Sub WatchIncomingMangelEmailCommentsSkipsMailWithoutCommentIdent()
-        RunKeepingConfig(New WatchIncomingMangelEmailComments(), "issue7/nocomment")
+        TestHost.Run(New WatchIncomingMangelEmailComments(), "issue7/nocomment")
         Assert.DoesNotContain("T_DOC_COMMENT", Joined())
         Assert.Contains("SQL: ROLLBACK TRANSACTION", Joined())
         Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage.Contains("hat aber keinen validen Identcode"))

@@ -26,6 +26,7 @@ Public Module TestHost
             root.Activities.Add(activity)
         End If
         If prepare IsNot Nothing Then prepare(root)
+        KeepClientConfiguration()
         Environment.CurrentDirectory = DataPath(dataFolder)
         s_Memory.Clear()
         Using runtime As New WorkflowRuntime()
@@ -36,6 +37,17 @@ Public Module TestHost
         End Using
         Return root
     End Function
+
+    ''' <summary>
+    ''' Under Mono a SOAP proxy (System.Web.Services) of an earlier run installs the web
+    ''' configuration system, which in the xunit AppDomain no longer finds Tests.dll.config; the
+    ''' client one is put back so that DefaultConfigurationService finds its section.
+    ''' </summary>
+    Private Sub KeepClientConfiguration()
+        Dim field = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+        Dim client = GetType(System.Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem")
+        If field IsNot Nothing AndAlso client IsNot Nothing AndAlso Not client.IsInstanceOfType(field.GetValue(Nothing)) Then field.SetValue(Nothing, Activator.CreateInstance(client, True))
+    End Sub
 
     Public Function DataPath(dataFolder As String) As String
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", dataFolder)
