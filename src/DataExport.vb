@@ -735,7 +735,7 @@ Imports System.Data.Common
 
                         'Whether or not to enclose every field with the 
                         'quote character
-                        If CsvExport_QuoteAll Then csv.Configuration.ShouldQuote = Function(field, context) True
+                        csv.Configuration.QuoteAllFields = CsvExport_QuoteAll
 
                         ' A header row from the column names comes first, then each row's
                         ' values in column order.
