@@ -1,11 +1,13 @@
 ' Stand-in for the host platform's TORTERIO.XMLStructure.TORTERIODataSource and TORTERIOSqlServerDS
-' (SQL Server data access). No database engine runs here: the "database" is a DataSet read with
-' DataSet.ReadXml from <server>/<database>.xml (relative to the working folder; no file = empty
-' database). A query answers with a copy of the DataSet table named by the statement (first name
-' after FROM, or the procedure's name, or for a statement without FROM the first dbo. function it
-' calls, else the function it SELECTs; schema prefix and brackets dropped, case ignored), with no
-' filtering and no joins. Every statement is logged through log4net (INFO) with its parameters;
-' non-queries change nothing and return 1. Transactions, open/close and time-outs are plain state.
+' (SQL Server data access). No database engine runs here: the "database" is a DataSet read once
+' with DataSet.ReadXml from <server>/<database>.xml (relative to the working folder; no file = empty
+' database) and kept in memory for the process, shared by every data source object on that file and
+' never written back. A statement is run on those tables by TableStatement (below): a query answers
+' with the rows of the table it names (first name after FROM, or the procedure's or function's name;
+' schema prefix and brackets dropped, case ignored) that meet its outer WHERE, with TOP, ORDER BY and
+' COUNT/MAX/MIN/SUM; INSERT, UPDATE and DELETE change the rows; a rollback drops what changed since
+' BeginTransaction. A statement it can't read answers with the whole table (1 for a non-query).
+' Every statement is logged through log4net (INFO) with its parameters.
 Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports System.Globalization
@@ -25,7 +27,9 @@ Namespace TORTERIO.XMLStructure
         Private Shared ReadOnly ProcName As New Regex("^\s*(?:EXEC(?:UTE)?\s+)?(" & NameChain & ")", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Parts As New Regex(NamePart)
 
-        Private m_Data As DataSet
+        ''' <summary>The in-memory databases of the process, by the full path of their data file.</summary>
+        Private Shared ReadOnly s_Databases As New Dictionary(Of String, DataSet)(StringComparer.Ordinal)
+        Private m_Snapshot As DataSet
         Private m_HasTransaction As Boolean
         Private m_Open As Boolean
 
@@ -46,7 +50,9 @@ Namespace TORTERIO.XMLStructure
         ' ---- queries ----
         Public Function RunQuery(sql As String, ParamArray params As DbParameter()) As DataTable
             LogStatement(sql, params)
-            Return Answer(If(FirstMatch(FromName, sql), If(FirstMatch(DboFunctionName, sql), FirstMatch(FunctionName, sql))))
+            SyncLock s_Databases
+                Return If(Evaluate(Function(s) s.Query(sql), params), Answer(If(FirstMatch(FromName, sql), If(FirstMatch(DboFunctionName, sql), FirstMatch(FunctionName, sql)))))
+            End SyncLock
         End Function
 
         Public Function RunQueryTimeOut(sql As String, timeout As Integer, ParamArray params As DbParameter()) As DataTable
@@ -78,17 +84,21 @@ Namespace TORTERIO.XMLStructure
 
         Public Function ExcecuteProcedureQuery(name As String, ParamArray params As DbParameter()) As DataTable
             LogStatement("EXEC " & name, params)
-            Return Answer(FirstMatch(ProcName, name))
+            SyncLock s_Databases
+                Return If(Evaluate(Function(s) s.Procedure(FirstMatch(ProcName, name), If(params, New DbParameter() {})), params), Answer(FirstMatch(ProcName, name)))
+            End SyncLock
         End Function
 
         Public Function ExcecuteProcedureQuerySetTimeOut(name As String, timeout As Integer, ParamArray params As DbParameter()) As DataTable
             Return ExcecuteProcedureQuery(name, params)
         End Function
 
-        ' ---- non-queries: logged, change nothing ----
+        ' ---- non-queries: the rows changed ----
         Public Function ExcecuteNonQuery(sql As String, ParamArray params As DbParameter()) As Integer
             LogStatement(sql, params)
-            Return 1
+            SyncLock s_Databases
+                Return If(Evaluate(Function(s) s.NonQuery(sql), params), 1)
+            End SyncLock
         End Function
 
         Public Function ExcecuteProcedure(name As String, ParamArray params As DbParameter()) As Integer
@@ -99,17 +109,25 @@ Namespace TORTERIO.XMLStructure
         ' ---- plain state ----
         Public Function BeginTransaction() As DbTransaction
             LogStatement("BEGIN TRANSACTION", Nothing)
+            SyncLock s_Databases
+                m_Snapshot = Database.Copy()
+            End SyncLock
             m_HasTransaction = True
             Return Nothing
         End Function
 
         Public Sub CommitTransaction()
             LogStatement("COMMIT TRANSACTION", Nothing)
+            m_Snapshot = Nothing
             m_HasTransaction = False
         End Sub
 
         Public Sub RollbackTransaction()
             LogStatement("ROLLBACK TRANSACTION", Nothing)
+            SyncLock s_Databases
+                If m_Snapshot IsNot Nothing Then s_Databases(DatabaseKey) = m_Snapshot
+            End SyncLock
+            m_Snapshot = Nothing
             m_HasTransaction = False
         End Sub
 
@@ -135,7 +153,17 @@ Namespace TORTERIO.XMLStructure
             Return LastPart(m.Groups(1).Value)
         End Function
 
-        Private Shared Function LastPart(name As String) As String
+        ''' <summary>The statement's answer, or Nothing when it can't be read (or fails) that way.</summary>
+        Private Function Evaluate(Of T)(work As Func(Of TableStatement, T), params As DbParameter()) As T
+            Try
+                Return work(New TableStatement(Database, params))
+            Catch ex As Exception
+                Log.Debug("Statement not read: " & ex.Message)
+                Return Nothing
+            End Try
+        End Function
+
+        Friend Shared Function LastPart(name As String) As String
             Dim ps As MatchCollection = Parts.Matches(If(name, ""))
             If ps.Count = 0 Then Return If(name, "")
             Dim p As String = ps(ps.Count - 1).Value
@@ -151,19 +179,27 @@ Namespace TORTERIO.XMLStructure
             Return New DataTable(tableName)
         End Function
 
+        Private ReadOnly Property DatabaseKey As String
+            Get
+                Return If(String.IsNullOrEmpty(DataFile), "", Path.GetFullPath(DataFile))
+            End Get
+        End Property
+
         Private ReadOnly Property Database As DataSet
             Get
-                If m_Data Is Nothing Then
-                    m_Data = New DataSet()
+                Dim data As DataSet = Nothing
+                If Not s_Databases.TryGetValue(DatabaseKey, data) Then
+                    data = New DataSet()
                     Dim file As String = DataFile
                     If Not String.IsNullOrEmpty(file) AndAlso IO.File.Exists(file) Then
-                        m_Data.ReadXml(file) ' XmlReadMode.Auto: inline schema if any, else inferred
-                        Log.Debug(String.Format("Database {0}: {1} table(s)", file, m_Data.Tables.Count))
+                        data.ReadXml(file) ' XmlReadMode.Auto: inline schema if any, else inferred
+                        Log.Debug(String.Format("Database {0}: {1} table(s)", file, data.Tables.Count))
                     Else
                         Log.Debug(String.Format("Database {0} not found: empty database", file))
                     End If
+                    s_Databases(DatabaseKey) = data
                 End If
-                Return m_Data
+                Return data
             End Get
         End Property
 
@@ -255,6 +291,646 @@ Namespace TORTERIO.XMLStructure
 
         Public Overrides Function GetNewParameter(name As String, value As Object) As DbParameter
             Return New SqlParameter(name, If(value, DBNull.Value))
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Not a platform class: reads the statement forms that src/ sends (SELECT with its outer WHERE,
+    ''' TOP, ORDER BY, GROUP BY and COUNT/MAX/MIN/SUM; INSERT ... VALUES; UPDATE ... SET ... WHERE;
+    ''' DELETE; procedures and functions) and runs them on the in-memory tables. Nothing means the
+    ''' statement could not be read this way.
+    ''' </summary>
+    Friend NotInheritable Class TableStatement
+
+        Private Structure Token
+            Public Kind As Char   ' n name (chain), s string, d number, p parameter, o operator
+            Public Text As String ' a name chain's last part
+            Public Sub New(kind As Char, text As String)
+                Me.Kind = kind : Me.Text = text
+            End Sub
+        End Structure
+
+        ''' <summary>A value the statement holds but this reader can't work out.</summary>
+        Private Shared ReadOnly Unreadable As New Object()
+        Private Shared ReadOnly Aggregates As String() = {"COUNT", "MAX", "MIN", "SUM"}
+        Private Shared ReadOnly Invariant As CultureInfo = CultureInfo.InvariantCulture
+
+        Private ReadOnly m_Db As DataSet
+        Private ReadOnly m_Params As DbParameter()
+        Private m_T As List(Of Token)
+        Private ReadOnly m_SubQueries As New Dictionary(Of Integer, List(Of Object))
+
+        Public Sub New(db As DataSet, params As DbParameter())
+            m_Db = db
+            m_Params = If(params, New DbParameter() {})
+        End Sub
+
+        ''' <summary>Runs every statement of the batch; the last SELECT's rows, or Nothing.</summary>
+        Public Function Query(sql As String) As DataTable
+            Dim answer As DataTable = Nothing
+            For Each s In Statements(sql)
+                If IsWord(s.Item1, "SELECT") Then
+                    answer = SelectRows(s.Item1, s.Item2)
+                ElseIf IsWord(s.Item1, "EXEC", "EXECUTE") AndAlso s.Item2 > s.Item1 + 1 Then
+                    answer = Procedure(m_T(s.Item1 + 1).Text, m_Params)
+                Else
+                    Change(s.Item1, s.Item2)
+                End If
+            Next
+            Return answer
+        End Function
+
+        ''' <summary>Runs every statement of the batch; the rows changed, or Nothing if none could be read.</summary>
+        Public Function NonQuery(sql As String) As Integer?
+            Dim total As Integer? = Nothing
+            For Each s In Statements(sql)
+                Dim n As Integer? = Change(s.Item1, s.Item2)
+                If n.HasValue Then total = If(total, 0) + n.Value
+            Next
+            Return total
+        End Function
+
+        ''' <summary>A procedure's or function's rows whose column named after one of its parameters equals its value.</summary>
+        Public Function Procedure(name As String, params As IEnumerable(Of DbParameter)) As DataTable
+            Dim t As DataTable = TableOf(name)
+            Dim result As DataTable = If(t Is Nothing, New DataTable(name), t.Clone())
+            If t Is Nothing Then Return result
+            For Each r As DataRow In t.Rows
+                If params.All(Function(p) p Is Nothing OrElse Not t.Columns.Contains(p.ParameterName.TrimStart("@"c)) OrElse
+                                  CompareValues(r(p.ParameterName.TrimStart("@"c)), p.Value) = 0) Then result.ImportRow(r)
+            Next
+            Return result
+        End Function
+
+        ' ---- statements ----
+        Private Iterator Function Statements(sql As String) As IEnumerable(Of Tuple(Of Integer, Integer))
+            m_T = Tokenize(If(sql, ""))
+            Dim start As Integer = 0
+            For i As Integer = 0 To m_T.Count
+                If i = m_T.Count OrElse IsOp(i, ";") Then
+                    If i > start Then Yield Tuple.Create(start, i)
+                    start = i + 1
+                ElseIf IsOp(i, "(") Then
+                    i = MatchClose(i)
+                End If
+            Next
+        End Function
+
+        Private Function Change(s As Integer, e As Integer) As Integer?
+            If IsWord(s, "INSERT") Then Return Insert(s + 1, e)
+            If IsWord(s, "UPDATE") Then Return Update(s + 1, e)
+            If IsWord(s, "DELETE") Then Return Delete(s + 1, e)
+            Return Nothing
+        End Function
+
+        Private Function SelectRows(s As Integer, e As Integer) As DataTable
+            Dim i As Integer = s + 1
+            If IsWord(i, "DISTINCT") Then i += 1
+            Dim top As Integer = -1
+            If IsWord(i, "TOP") Then
+                Dim n As Integer = If(IsOp(i + 1, "("), i + 2, i + 1)
+                If m_T(n).Kind <> "d"c Then Return Nothing
+                top = CInt(Decimal.Parse(m_T(n).Text, Invariant))
+                i = If(IsOp(i + 1, "("), MatchClose(i + 1) + 1, i + 2)
+            End If
+            Dim fromAt As Integer = FindWord(i, e, "FROM")
+            Dim items As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i, If(fromAt < 0, {FindWord(i, e, "WHERE", "ORDER", "GROUP", "UNION"), e}.Where(Function(x) x >= 0).Min(), fromAt))
+            If FindWord(i, e, "UNION") >= 0 Then Return Nothing
+            Dim t As DataTable, after As Integer
+            If fromAt < 0 Then
+                Dim fn As Integer = FunctionCall(i, If(items.Count > 0, items.Last().Item2, i))
+                If fn < 0 Then
+                    t = New DataTable() : t.Rows.Add() ' SELECT of plain values: one row
+                Else
+                    t = FunctionRows(fn)
+                End If
+                after = If(items.Count > 0, items.Last().Item2, i)
+            ElseIf IsOp(fromAt + 1, "(") AndAlso IsWord(fromAt + 2, "SELECT") Then
+                t = SelectRows(fromAt + 2, MatchClose(fromAt + 1))
+                If t Is Nothing Then Return Nothing
+                after = MatchClose(fromAt + 1) + 1
+            ElseIf m_T(fromAt + 1).Kind = "n"c Then
+                If IsOp(fromAt + 2, "(") Then
+                    t = FunctionRows(fromAt + 1)
+                    after = MatchClose(fromAt + 2) + 1
+                Else
+                    t = TableOf(m_T(fromAt + 1).Text)
+                    t = If(t Is Nothing, New DataTable(m_T(fromAt + 1).Text), t.Copy())
+                    after = fromAt + 2
+                End If
+            Else
+                Return Nothing
+            End If
+            Dim whereAt As Integer = FindWord(after, e, "WHERE")
+            Dim groupAt As Integer = FindWord(after, e, "GROUP")
+            Dim orderAt As Integer = FindWord(after, e, "ORDER")
+            Dim rows As List(Of DataRow) = t.Rows.Cast(Of DataRow)().ToList()
+            If whereAt >= 0 Then
+                Dim whereEnd As Integer = {groupAt, orderAt, FindWord(whereAt, e, "HAVING"), e}.Where(Function(x) x > whereAt).Min()
+                rows = rows.Where(Function(r) Holds(whereAt + 1, whereEnd, r)).ToList()
+            End If
+            Dim result As DataTable
+            If items.Any(Function(it) HasAggregate(it.Item1, it.Item2)) AndAlso
+               Not items.Any(Function(it) ItemAlias(it) IsNot Nothing AndAlso t.Columns.Contains(ItemAlias(it))) Then
+                Dim groups As IEnumerable(Of List(Of DataRow)) = {rows}
+                If groupAt >= 0 Then
+                    Dim keys As String() = SplitCommas(groupAt + 2, {orderAt, FindWord(groupAt, e, "HAVING"), e}.Where(Function(x) x > groupAt).Min()) _
+                        .Where(Function(k) k.Item2 = k.Item1 + 1 AndAlso m_T(k.Item1).Kind = "n"c AndAlso t.Columns.Contains(m_T(k.Item1).Text)) _
+                        .Select(Function(k) m_T(k.Item1).Text).ToArray()
+                    groups = rows.GroupBy(Function(r) String.Join(ChrW(1), keys.Select(Function(k) Convert.ToString(r(k), Invariant).ToUpperInvariant()))).Select(Function(g) g.ToList()).ToList()
+                End If
+                result = New DataTable(t.TableName)
+                For k As Integer = 0 To items.Count - 1
+                    Dim name As String = If(ItemAlias(items(k)), If(items(k).Item2 = items(k).Item1 + 1 AndAlso m_T(items(k).Item1).Kind = "n"c, m_T(items(k).Item1).Text, "Column" & (k + 1)))
+                    result.Columns.Add(If(result.Columns.Contains(name), "Column" & (k + 1), name), GetType(Object))
+                Next
+                For Each g In groups
+                    Dim values As Object() = items.Select(Function(it) Value(it.Item1, ExpressionEnd(it), g.FirstOrDefault(), g)).ToArray()
+                    result.Rows.Add(values.Select(Function(v) If(v Is Unreadable, DBNull.Value, v)).ToArray())
+                Next
+                rows = result.Rows.Cast(Of DataRow)().ToList()
+            Else
+                result = t.Clone()
+            End If
+            If orderAt >= 0 AndAlso IsWord(orderAt + 1, "BY") Then
+                Dim keys = SplitCommas(orderAt + 2, e).Where(Function(k) m_T(k.Item1).Kind = "n"c AndAlso result.Columns.Contains(m_T(k.Item1).Text)).ToList()
+                For Each k In Enumerable.Reverse(keys)
+                    Dim col As String = m_T(k.Item1).Text, desc As Boolean = IsWord(k.Item2 - 1, "DESC")
+                    Dim sorted = rows.Select(Function(r, n) Tuple.Create(r, n)).ToList()
+                    sorted.Sort(Function(a, b)
+                                    Dim c As Integer = If(CompareValues(a.Item1(col), b.Item1(col)), If(IsNull(a.Item1(col)), If(IsNull(b.Item1(col)), 0, -1), 1))
+                                    Return If(c <> 0, If(desc, -c, c), a.Item2.CompareTo(b.Item2))
+                                End Function)
+                    rows = sorted.Select(Function(x) x.Item1).ToList()
+                Next
+            End If
+            If top >= 0 Then rows = rows.Take(top).ToList()
+            Dim picked As DataTable = result.Clone()
+            For Each r In rows : picked.ImportRow(r) : Next
+            Return picked
+        End Function
+
+        Private Function Insert(i As Integer, e As Integer) As Integer?
+            If IsWord(i, "INTO") Then i += 1
+            If m_T(i).Kind <> "n"c OrElse Not IsOp(i + 1, "(") Then Return Nothing
+            Dim name As String = m_T(i).Text
+            Dim close As Integer = MatchClose(i + 1)
+            Dim columns As List(Of String) = SplitCommas(i + 2, close).Select(Function(c) m_T(c.Item1).Text).ToList()
+            If Not IsWord(close + 1, "VALUES") Then Return Nothing
+            Dim t As DataTable = TableOf(name)
+            If t Is Nothing Then t = m_Db.Tables.Add(name)
+            Dim idColumn As DataColumn = t.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) {"ID", "AUTOID"}.Contains(c.ColumnName.ToUpperInvariant()) AndAlso
+                                                                                                   Not columns.Contains(c.ColumnName, StringComparer.OrdinalIgnoreCase))
+            Dim count As Integer = 0
+            Dim j As Integer = close + 2
+            While IsOp(j, "(")
+                Dim tupleEnd As Integer = MatchClose(j)
+                Dim values = SplitCommas(j + 1, tupleEnd).Select(Function(v) Value(v.Item1, v.Item2, Nothing, Nothing)).ToList()
+                Dim row As DataRow = t.NewRow()
+                For k As Integer = 0 To Math.Min(columns.Count, values.Count) - 1
+                    If values(k) IsNot Unreadable Then SetCell(row, columns(k), values(k))
+                Next
+                If idColumn IsNot Nothing Then
+                    Dim ids = t.Rows.Cast(Of DataRow)().Select(Function(r) ToNumber(r(idColumn))).Where(Function(n) n.HasValue).Select(Function(n) n.Value)
+                    SetCell(row, idColumn.ColumnName, If(ids.Any(), ids.Max(), 0D) + 1D)
+                End If
+                t.Rows.Add(row)
+                count += 1
+                j = tupleEnd + 1
+                If IsOp(j, ",") Then j += 1
+            End While
+            Return count
+        End Function
+
+        Private Function Update(i As Integer, e As Integer) As Integer?
+            If m_T(i).Kind <> "n"c OrElse Not IsWord(i + 1, "SET") Then Return Nothing
+            Dim t As DataTable = TableOf(m_T(i).Text)
+            Dim whereAt As Integer = FindWord(i + 2, e, "WHERE")
+            Dim setEnd As Integer = If(whereAt < 0, e, whereAt)
+            If FindWord(i + 2, setEnd, "FROM", "OUTPUT") >= 0 Then Return Nothing
+            If t Is Nothing Then Return 0
+            Dim assignments = SplitCommas(i + 2, setEnd).Where(Function(a) IsOp(a.Item1 + 1, "=")).ToList()
+            Dim count As Integer = 0
+            For Each r As DataRow In t.Rows.Cast(Of DataRow)().ToList()
+                If whereAt >= 0 AndAlso Not Holds(whereAt + 1, e, r) Then Continue For
+                Dim values = assignments.Select(Function(a) Value(a.Item1 + 2, a.Item2, r, Nothing)).ToList()
+                For k As Integer = 0 To assignments.Count - 1
+                    If values(k) IsNot Unreadable Then SetCell(r, m_T(assignments(k).Item1).Text, values(k))
+                Next
+                count += 1
+            Next
+            Return count
+        End Function
+
+        Private Function Delete(i As Integer, e As Integer) As Integer?
+            If IsWord(i, "FROM") Then i += 1
+            If m_T(i).Kind <> "n"c OrElse FindWord(i + 1, e, "FROM") >= 0 Then Return Nothing
+            Dim t As DataTable = TableOf(m_T(i).Text)
+            If t Is Nothing Then Return 0
+            Dim whereAt As Integer = FindWord(i + 1, e, "WHERE")
+            Dim gone = t.Rows.Cast(Of DataRow)().Where(Function(r) whereAt < 0 OrElse Holds(whereAt + 1, e, r)).ToList()
+            For Each r In gone : t.Rows.Remove(r) : Next
+            Return gone.Count
+        End Function
+
+        ' ---- conditions: True, False, or Nothing when they can't be read (then they hold) ----
+        Private Function Holds(s As Integer, e As Integer, row As DataRow) As Boolean
+            Dim i As Integer = s
+            Dim v As Boolean? = Condition(i, e, row)
+            Return Not v.HasValue OrElse v.Value
+        End Function
+
+        Private Function Condition(ByRef i As Integer, e As Integer, row As DataRow) As Boolean?
+            Dim v As Boolean? = Conjunction(i, e, row)
+            While i < e AndAlso IsWord(i, "OR")
+                i += 1
+                Dim w As Boolean? = Conjunction(i, e, row)
+                v = v Or w
+            End While
+            Return v
+        End Function
+
+        Private Function Conjunction(ByRef i As Integer, e As Integer, row As DataRow) As Boolean?
+            Dim v As Boolean? = Predicate(i, e, row)
+            While i < e AndAlso IsWord(i, "AND")
+                i += 1
+                Dim w As Boolean? = Predicate(i, e, row)
+                v = v And w
+            End While
+            Return v
+        End Function
+
+        Private Function Predicate(ByRef i As Integer, e As Integer, row As DataRow) As Boolean?
+            If IsWord(i, "NOT") Then
+                i += 1
+                Dim v As Boolean? = Predicate(i, e, row)
+                Return Not v
+            End If
+            If IsOp(i, "(") AndAlso Not IsWord(i + 1, "SELECT") Then
+                Dim close As Integer = MatchClose(i), j As Integer = i + 1
+                Dim v As Boolean? = Condition(j, close, row)
+                If j = close AndAlso (close + 1 >= e OrElse IsWord(close + 1, "AND", "OR") OrElse IsOp(close + 1, ")")) Then
+                    i = close + 1
+                    Return v
+                End If
+            End If
+            Dim result As Boolean? = Comparison(i, e, row)
+            If i < e AndAlso Not IsWord(i, "AND", "OR") Then
+                SkipCondition(i, e)
+                Return Nothing
+            End If
+            Return result
+        End Function
+
+        Private Function Comparison(ByRef i As Integer, e As Integer, row As DataRow) As Boolean?
+            If IsWord(i, "EXISTS") Then
+                SkipCondition(i, e)
+                Return Nothing
+            End If
+            Dim left As Object = Value(i, e, row, Nothing)
+            Dim negate As Boolean = False
+            If IsWord(i, "IS") Then
+                negate = IsWord(i + 1, "NOT")
+                i += If(negate, 3, 2)
+                If left Is Unreadable Then Return Nothing
+                Return IsNull(left) Xor negate
+            End If
+            If IsWord(i, "NOT") Then negate = True : i += 1
+            Dim result As Boolean?
+            If IsWord(i, "IN") AndAlso IsOp(i + 1, "(") Then
+                Dim close As Integer = MatchClose(i + 1)
+                Dim values As List(Of Object)
+                If IsWord(i + 2, "SELECT") Then
+                    If Not m_SubQueries.TryGetValue(i + 2, values) Then
+                        Dim t As DataTable = SelectRows(i + 2, close)
+                        Dim first = SplitCommas(If(IsWord(i + 3, "DISTINCT"), i + 4, i + 3), {FindWord(i + 3, close, "FROM"), close}.Where(Function(x) x >= 0).Min()).FirstOrDefault()
+                        Dim col As String = If(first IsNot Nothing AndAlso t IsNot Nothing AndAlso t.Columns.Contains(m_T(first.Item1).Text), m_T(first.Item1).Text, Nothing)
+                        values = If(t Is Nothing, Nothing, t.Rows.Cast(Of DataRow)().Select(Function(r) If(col Is Nothing, r(0), r(col))).ToList())
+                        m_SubQueries(i + 2) = values
+                    End If
+                Else
+                    values = SplitCommas(i + 2, close).Select(Function(v) Value(v.Item1, v.Item2, row, Nothing)).ToList()
+                End If
+                i = close + 1
+                If left Is Unreadable OrElse values Is Nothing OrElse values.Contains(Unreadable) Then Return Nothing
+                result = values.Any(Function(v) CompareValues(left, v) = 0)
+            ElseIf IsWord(i, "LIKE") Then
+                i += 1
+                Dim pattern As Object = Value(i, e, row, Nothing)
+                If left Is Unreadable OrElse pattern Is Unreadable Then Return Nothing
+                If IsNull(left) OrElse IsNull(pattern) Then Return False
+                result = Regex.IsMatch(ToText(left), "^" & Regex.Replace(ToText(pattern), "%|_|\[[^\]]*\]|[^%_\[]+",
+                    Function(m) If(m.Value = "%", ".*", If(m.Value = "_", ".", If(m.Value.StartsWith("["), m.Value, Regex.Escape(m.Value))))) & "$",
+                    RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ElseIf IsWord(i, "BETWEEN") Then
+                i += 1
+                Dim low As Object = Value(i, e, row, Nothing)
+                If Not IsWord(i, "AND") Then Return Nothing
+                i += 1
+                Dim high As Object = Value(i, e, row, Nothing)
+                If left Is Unreadable OrElse low Is Unreadable OrElse high Is Unreadable Then Return Nothing
+                result = CompareValues(left, low) >= 0 AndAlso CompareValues(left, high) <= 0
+            ElseIf i < e AndAlso m_T(i).Kind = "o"c AndAlso {"=", "<>", "!=", "<", "<=", ">", ">="}.Contains(m_T(i).Text) Then
+                Dim op As String = m_T(i).Text
+                i += 1
+                Dim right As Object = Value(i, e, row, Nothing)
+                If left Is Unreadable OrElse right Is Unreadable Then Return Nothing
+                Dim c As Integer? = CompareValues(left, right)
+                If c Is Nothing Then Return False
+                Select Case op
+                    Case "=" : result = c = 0
+                    Case "<>", "!=" : result = c <> 0
+                    Case "<" : result = c < 0
+                    Case "<=" : result = c <= 0
+                    Case ">" : result = c > 0
+                    Case Else : result = c >= 0
+                End Select
+            Else
+                Return Nothing
+            End If
+            Return If(negate, Not result, result)
+        End Function
+
+        Private Sub SkipCondition(ByRef i As Integer, e As Integer)
+            While i < e AndAlso Not IsWord(i, "AND", "OR") AndAlso Not IsOp(i, ")")
+                i = If(IsOp(i, "("), MatchClose(i), i) + 1
+            End While
+        End Sub
+
+        ' ---- values: parameters, literals, columns of the row, GETDATE(), ISNULL, aggregates over the group, + - * / ----
+        Private Function Value(ByRef i As Integer, e As Integer, row As DataRow, group As IList(Of DataRow)) As Object
+            Dim v As Object = Factor(i, e, row, group)
+            While i < e AndAlso IsOp(i, "+", "-", "*", "/")
+                Dim op As String = m_T(i).Text
+                i += 1
+                Dim w As Object = Factor(i, e, row, group)
+                If v Is Unreadable OrElse w Is Unreadable Then
+                    v = Unreadable
+                ElseIf IsNull(v) OrElse IsNull(w) Then
+                    v = DBNull.Value
+                ElseIf ToNumber(v).HasValue AndAlso ToNumber(w).HasValue AndAlso Not (op = "+" AndAlso TypeOf v Is String AndAlso TypeOf w Is String) Then
+                    Dim a As Decimal = ToNumber(v).Value, b As Decimal = ToNumber(w).Value
+                    v = If(op = "+", a + b, If(op = "-", a - b, If(op = "*", a * b, a / b)))
+                ElseIf op = "+" Then
+                    v = ToText(v) & ToText(w)
+                Else
+                    v = Unreadable
+                End If
+            End While
+            Return v
+        End Function
+
+        Private Function Factor(ByRef i As Integer, e As Integer, row As DataRow, group As IList(Of DataRow)) As Object
+            If i >= e Then Return Unreadable
+            Dim t As Token = m_T(i)
+            i += 1
+            Select Case t.Kind
+                Case "p"c
+                    Dim p As DbParameter = m_Params.FirstOrDefault(Function(x) x IsNot Nothing AndAlso String.Equals(x.ParameterName.TrimStart("@"c), t.Text.TrimStart("@"c), StringComparison.OrdinalIgnoreCase))
+                    Return If(p Is Nothing, Unreadable, If(p.Value, DBNull.Value))
+                Case "s"c
+                    Return t.Text
+                Case "d"c
+                    Return Decimal.Parse(t.Text, NumberStyles.Float, Invariant)
+                Case "o"c
+                    If t.Text = "-" Then
+                        Dim v As Object = Factor(i, e, row, group)
+                        Return If(ToNumber(v).HasValue AndAlso Not IsNull(v), CObj(-ToNumber(v).Value), Unreadable)
+                    End If
+                    If t.Text <> "(" Then Return Unreadable
+                    Dim close As Integer = MatchClose(i - 1)
+                    Dim inner As Object = If(IsWord(i, "SELECT"), Unreadable, Value(i, close, row, group))
+                    If i <> close Then inner = Unreadable
+                    i = close + 1
+                    Return inner
+            End Select
+            If t.Text.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then Return DBNull.Value
+            If t.Text.Equals("CASE", StringComparison.OrdinalIgnoreCase) Then
+                Dim depth As Integer = 1
+                While i < e AndAlso depth > 0
+                    If IsWord(i, "CASE") Then depth += 1 Else If IsWord(i, "END") Then depth -= 1
+                    i += 1
+                End While
+                Return Unreadable
+            End If
+            If Not IsOp(i, "(") Then
+                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text), row(t.Text), Unreadable)
+            End If
+            Dim argsEnd As Integer = MatchClose(i)
+            Dim args As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i + 1, argsEnd)
+            i = argsEnd + 1
+            Select Case t.Text.ToUpperInvariant()
+                Case "GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP"
+                    Return DateTime.Now
+                Case "ISNULL", "COALESCE"
+                    For Each a In args
+                        Dim v As Object = Value(a.Item1, a.Item2, row, group)
+                        If v Is Unreadable OrElse Not IsNull(v) Then Return v
+                    Next
+                    Return DBNull.Value
+                Case "COUNT", "MAX", "MIN", "SUM"
+                    If group Is Nothing OrElse args.Count <> 1 Then Return Unreadable
+                    Dim a = args(0)
+                    If IsOp(a.Item1, "*") Then Return group.Count
+                    Dim values = group.Select(Function(r) Value(a.Item1, a.Item2, r, Nothing)).ToList()
+                    If values.Contains(Unreadable) Then Return Unreadable
+                    values = values.Where(Function(v) Not IsNull(v)).ToList()
+                    Select Case t.Text.ToUpperInvariant()
+                        Case "COUNT" : Return values.Count
+                        Case "SUM" : Return If(values.Count = 0, DBNull.Value, CObj(values.Sum(Function(v) If(ToNumber(v), 0D))))
+                        Case Else
+                            If values.Count = 0 Then Return DBNull.Value
+                            Dim best As Object = values(0)
+                            For Each v In values
+                                Dim c As Integer? = CompareValues(v, best)
+                                If c.HasValue AndAlso If(t.Text.ToUpperInvariant() = "MAX", c > 0, c < 0) Then best = v
+                            Next
+                            Return best
+                    End Select
+            End Select
+            Return Unreadable
+        End Function
+
+        ' ---- tables ----
+        Private Function TableOf(name As String) As DataTable
+            For Each t As DataTable In m_Db.Tables
+                If String.Equals(TORTERIODataSource.LastPart(t.TableName), name, StringComparison.OrdinalIgnoreCase) Then Return t
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>The first function call (a name followed by "(") that is not a built-in, or -1.</summary>
+        Private Function FunctionCall(s As Integer, e As Integer) As Integer
+            For i As Integer = s To e - 2
+                If m_T(i).Kind = "n"c AndAlso IsOp(i + 1, "(") AndAlso
+                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
+            Next
+            Return -1
+        End Function
+
+        Private Function FunctionRows(i As Integer) As DataTable
+            Dim close As Integer = MatchClose(i + 1)
+            Dim named = Enumerable.Range(i + 2, Math.Max(0, close - i - 2)).Where(Function(k) m_T(k).Kind = "p"c).Select(Function(k) m_T(k).Text.TrimStart("@"c))
+            Return Procedure(m_T(i).Text, m_Params.Where(Function(p) p IsNot Nothing AndAlso named.Contains(p.ParameterName.TrimStart("@"c), StringComparer.OrdinalIgnoreCase)))
+        End Function
+
+        Private Shared Sub SetCell(row As DataRow, column As String, v As Object)
+            If Not row.Table.Columns.Contains(column) Then row.Table.Columns.Add(column, GetType(String))
+            Dim c As DataColumn = row.Table.Columns(column)
+            If IsNull(v) Then
+                row(c) = DBNull.Value
+            ElseIf c.DataType Is GetType(String) Then
+                row(c) = ToText(v)
+            Else
+                row(c) = Convert.ChangeType(If(TypeOf v Is Decimal AndAlso c.DataType Is GetType(Boolean), CObj(CDec(v) <> 0), v), c.DataType, Invariant)
+            End If
+        End Sub
+
+        ' ---- comparison: as numbers, as dates, else as text ignoring case ----
+        Private Shared Function CompareValues(a As Object, b As Object) As Integer?
+            If IsNull(a) OrElse IsNull(b) Then Return Nothing
+            Dim x As Decimal? = ToNumber(a), y As Decimal? = ToNumber(b)
+            If x.HasValue AndAlso y.HasValue Then Return x.Value.CompareTo(y.Value)
+            Dim d1 As DateTime? = ToDate(a), d2 As DateTime? = ToDate(b)
+            If d1.HasValue AndAlso d2.HasValue Then Return d1.Value.CompareTo(d2.Value)
+            Return Math.Sign(String.Compare(ToText(a).TrimEnd(), ToText(b).TrimEnd(), StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        Private Shared Function IsNull(v As Object) As Boolean
+            Return v Is Nothing OrElse TypeOf v Is DBNull
+        End Function
+
+        Private Shared Function ToNumber(v As Object) As Decimal?
+            If IsNull(v) OrElse TypeOf v Is DateTime Then Return Nothing
+            If TypeOf v Is Boolean Then Return If(CBool(v), 1D, 0D)
+            If TypeOf v IsNot String Then
+                Try
+                    Return Convert.ToDecimal(v, Invariant)
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+            End If
+            Dim s As String = CStr(v).Trim(), n As Decimal
+            If Decimal.TryParse(s, NumberStyles.Float, Invariant, n) Then Return n
+            If s.Equals("true", StringComparison.OrdinalIgnoreCase) Then Return 1D
+            If s.Equals("false", StringComparison.OrdinalIgnoreCase) Then Return 0D
+            Return Nothing
+        End Function
+
+        Private Shared Function ToDate(v As Object) As DateTime?
+            If TypeOf v Is DateTime Then Return CDate(v)
+            Dim d As DateTime
+            If TypeOf v Is String AndAlso (DateTime.TryParse(CStr(v), Invariant, DateTimeStyles.None, d) OrElse
+                                           DateTime.TryParse(CStr(v), New CultureInfo("de-DE"), DateTimeStyles.None, d)) Then Return d
+            Return Nothing
+        End Function
+
+        Private Shared Function ToText(v As Object) As String
+            If TypeOf v Is DateTime Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss", Invariant)
+            Return Convert.ToString(v, Invariant)
+        End Function
+
+        ' ---- tokens ----
+        Private Function IsWord(i As Integer, ParamArray words As String()) As Boolean
+            Return i >= 0 AndAlso i < m_T.Count AndAlso m_T(i).Kind = "n"c AndAlso words.Any(Function(w) w.Equals(m_T(i).Text, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        Private Function IsOp(i As Integer, ParamArray ops As String()) As Boolean
+            Return i >= 0 AndAlso i < m_T.Count AndAlso m_T(i).Kind = "o"c AndAlso ops.Contains(m_T(i).Text)
+        End Function
+
+        Private Function MatchClose(open As Integer) As Integer
+            Dim depth As Integer = 0
+            For i As Integer = open To m_T.Count - 1
+                If IsOp(i, "(") Then depth += 1
+                If IsOp(i, ")") Then depth -= 1
+                If depth = 0 Then Return i
+            Next
+            Return m_T.Count
+        End Function
+
+        ''' <summary>The first of the words at the outer level of s..e, or -1.</summary>
+        Private Function FindWord(s As Integer, e As Integer, ParamArray words As String()) As Integer
+            Dim i As Integer = s
+            While i < e
+                If IsWord(i, words) Then Return i
+                i = If(IsOp(i, "("), MatchClose(i), i) + 1
+            End While
+            Return -1
+        End Function
+
+        Private Function SplitCommas(s As Integer, e As Integer) As List(Of Tuple(Of Integer, Integer))
+            Dim parts As New List(Of Tuple(Of Integer, Integer))
+            If e < 0 Then e = m_T.Count
+            Dim start As Integer = s, i As Integer = s
+            While i < e
+                If IsOp(i, ",") Then parts.Add(Tuple.Create(start, i)) : start = i + 1
+                i = If(IsOp(i, "("), MatchClose(i), i) + 1
+            End While
+            If e > start Then parts.Add(Tuple.Create(start, e))
+            Return parts
+        End Function
+
+        Private Function HasAggregate(s As Integer, e As Integer) As Boolean
+            For i As Integer = s To e - 2
+                If IsOp(i + 1, "(") AndAlso IsWord(i, Aggregates) Then Return True
+                If IsOp(i, "(") AndAlso IsWord(i + 1, "SELECT") Then i = MatchClose(i)
+            Next
+            Return False
+        End Function
+
+        ''' <summary>The name a select item is given ("expr AS name" or "expr name"), or Nothing.</summary>
+        Private Function ItemAlias(item As Tuple(Of Integer, Integer)) As String
+            Dim last As Integer = item.Item2 - 1
+            If last > item.Item1 AndAlso m_T(last).Kind = "n"c AndAlso (IsWord(last - 1, "AS") OrElse IsOp(last - 1, ")") OrElse m_T(last - 1).Kind <> "o"c) Then Return m_T(last).Text
+            Return Nothing
+        End Function
+
+        Private Function ExpressionEnd(item As Tuple(Of Integer, Integer)) As Integer
+            If ItemAlias(item) Is Nothing Then Return item.Item2
+            Return If(IsWord(item.Item2 - 2, "AS"), item.Item2 - 2, item.Item2 - 1)
+        End Function
+
+        Private Shared Function Tokenize(sql As String) As List(Of Token)
+            Dim list As New List(Of Token)
+            Dim i As Integer = 0
+            While i < sql.Length
+                Dim c As Char = sql(i)
+                If Char.IsWhiteSpace(c) Then
+                    i += 1
+                ElseIf sql.Substring(i).StartsWith("--") Then
+                    i = If(sql.IndexOf(vbLf, i) < 0, sql.Length, sql.IndexOf(vbLf, i))
+                ElseIf sql.Substring(i).StartsWith("/*") Then
+                    i = If(sql.IndexOf("*/", i) < 0, sql.Length, sql.IndexOf("*/", i) + 2)
+                ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < sql.Length AndAlso sql(i + 1) = "'"c) Then
+                    i = sql.IndexOf("'"c, i) + 1
+                    Dim text As New Text.StringBuilder()
+                    While i < sql.Length AndAlso Not (sql(i) = "'"c AndAlso (i + 1 >= sql.Length OrElse sql(i + 1) <> "'"c))
+                        text.Append(sql(i))
+                        i += If(sql(i) = "'"c, 2, 1)
+                    End While
+                    i += 1
+                    list.Add(New Token("s"c, text.ToString()))
+                ElseIf Char.IsDigit(c) Then
+                    Dim m As Match = Regex.Match(sql.Substring(i), "^\d+(\.\d+)?")
+                    list.Add(New Token("d"c, m.Value))
+                    i += m.Length
+                ElseIf c = "@"c Then
+                    Dim m As Match = Regex.Match(sql.Substring(i), "^@@?\w*")
+                    list.Add(New Token("p"c, m.Value))
+                    i += m.Length
+                ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "["c Then
+                    Dim m As Match = Regex.Match(sql.Substring(i), "^(?:\[(?:[^\]]|\]\])*\]|[\w#$]+)(?:\s*\.+\s*(?:\[(?:[^\]]|\]\])*\]|[\w#$]+|\*))*")
+                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value)))
+                    i += m.Length
+                Else
+                    Dim two As String = If(i + 1 < sql.Length, sql.Substring(i, 2), "")
+                    Dim op As String = If({"<>", "!=", "<=", ">="}.Contains(two), two, c.ToString())
+                    list.Add(New Token("o"c, op))
+                    i += op.Length
+                End If
+            End While
+            Return list
         End Function
     End Class
 

@@ -27,6 +27,8 @@ Public Module TestHost
         End If
         If prepare IsNot Nothing Then prepare(root)
         KeepClientConfiguration()
+        ' Every run starts from its data file: the data source keeps one in-memory database per file.
+        CType(GetType(TORTERIO.XMLStructure.TORTERIODataSource).GetField("s_Databases", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), IDictionary).Clear()
         Environment.CurrentDirectory = DataPath(dataFolder)
         s_Memory.Clear()
         Using runtime As New WorkflowRuntime()
