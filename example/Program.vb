@@ -42,6 +42,8 @@ Module Program
 
         Using runtime As New WorkflowRuntime()
             runtime.AddService(New DefaultConfigurationService())
+            ' The host's data source for the code that reads WorkflowHelper.m_ds (Counter.Dict).
+            WorkflowHelper.m_ds = runtime.GetService(Of DefaultConfigurationService)().GetOrCreateDatasource("FM")
             runtime.AddService(New DelayConfigurationService())
             runtime.StartRuntime()
             Try
@@ -127,7 +129,7 @@ Module Program
             Dim shown As String
             Try
                 Dim value = prop.GetValue(activity)
-                shown = If(value Is Nothing, "(nothing)", If(TypeOf value Is Byte(), Text.Encoding.UTF8.GetString(DirectCast(value, Byte())), value.ToString()))
+                shown = If(value Is Nothing, "(nothing)", If(TypeOf value Is Byte(), Text.Encoding.UTF8.GetString(DirectCast(value, Byte())), If(TypeOf value Is Collections.IDictionary, String.Join(", ", DirectCast(value, Collections.IDictionary).Cast(Of Object)()), value.ToString())))
             Catch ex As Exception
                 shown = "(" & If(ex.InnerException, ex).GetType().Name & ")"
             End Try

@@ -42,7 +42,7 @@ Public Class Counter
 
             Dim oList As New Dictionary(Of String, Integer)
             If Not _system Is Nothing Then
-                Dim eventId As String = EventID
+                Dim eventId As String = Me.EventID
                 If eventId = String.Empty Then
                     ' The root activity must implement IBaseWorkflowActivity, or DirectCast throws
                     ' InvalidCastException.

@@ -145,8 +145,13 @@ Public Class BasicJobsTests
 
     <Fact>
     Public Sub CounterStartsIncrementsAndClears()
-        TestHost.Run(New Counter() With {.EventID = "E1", .Key = "Mahnung"}, "counter")
+        Dim counter As New Counter() With {.EventID = "E1", .Key = "Mahnung"}
+        TestHost.Run(counter, "counter", Sub(root) root.EventId = "ROOT")
         Assert.Contains(TestHost.Statements(), Function(s) s.Contains("UPDATE") AndAlso s.Contains("=5"))
+        ' Dict reads the activity's EventID (not the root's) through the host's data source.
+        WorkflowHelper.m_ds = New DefaultConfigurationService().GetOrCreateDatasource("FM")
+        Assert.True(counter.Dict.ContainsKey("Mahnung"))
+        Assert.Equal(2, TestHost.Statements("FROM T_PM_COUNTER", "@eventid=E1").Count)
         TestHost.Run(New Counter() With {.EventID = "E2", .Key = "Mahnung", .Start = 3}, "counter")
         Assert.Contains(TestHost.Statements(), Function(s) s.Contains("INSERT") AndAlso s.Contains("=3"))
         TestHost.Run(New Counter() With {.EventID = "E1", .Key = "Mahnung", .ClearCount = True}, "counter")
