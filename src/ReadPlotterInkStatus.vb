@@ -12,7 +12,7 @@ Public Class ReadPlotterInkStatus
     Protected Overrides Function Execute(executionContext As ActivityExecutionContext) As ActivityExecutionStatus
         Dim _ConfigurationService As DefaultConfigurationService = executionContext.GetService(GetType(DefaultConfigurationService))
         If _ConfigurationService IsNot Nothing Then
-            If PlotterHIDProperty Is Nothing OrElse IPAddressProperty Is Nothing OrElse SNMPEndpointProperty Is Nothing Then
+            If GetValue(PlotterHIDProperty) = "" OrElse GetValue(IPAddressProperty) = "" OrElse GetValue(SNMPEndpointProperty) = "" Then
                 LogHandler.LogError(GetType(ReadPlotterInkStatus), "ReadPlotterInkStatus: PlotterHID, IPAddress or SNMPEndpoint is not set")
                 Return ActivityExecutionStatus.Faulting
             End If

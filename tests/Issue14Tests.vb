@@ -116,5 +116,12 @@ Public Class Issue14Tests
                      Values().Select(Function(v) v.Replace("@node=" & v.Split(","c)(1).Split("="c)(1) & ", ", "").Split({", @info"}, StringSplitOptions.None)(0)))
         ' Cartridge 7 is counted in liters (unit 13), the others in ml (12).
         Assert.Equal({12, 12, 12, 12, 12, 12, 12, 13}.Select(Function(u) "@unit=" & u), Params("SET UNIT_ID").Select(Function(p) p.Split(","c)(0)))
+        ' Without a PlotterHID the job logs that and faults, before it asks the plotter.
+        Dim noHid As New ReadPlotterInkStatus()
+        noHid.SetValue(ReadPlotterInkStatus.IPAddressProperty, "127.0.0.1")
+        noHid.SetValue(ReadPlotterInkStatus.SNMPEndpointProperty, oid)
+        Assert.Throws(Of InvalidOperationException)(Function() TestHost.Run(noHid, Jobs))
+        Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage.EndsWith("is not set"))
+        Assert.Empty(Params("INSERT INTO ADE_NODES"))
     End Sub
 End Class
