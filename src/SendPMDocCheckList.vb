@@ -79,10 +79,10 @@ Public Class SendPMDocCheckList
 
 			Try
 				If subbereich = "vertragspruefung" Then
-					Bestandsvertrag(ds, drevent, workflow, smptServer, smptport, emailbcc, emailbcc, autosend)
+					Bestandsvertrag(ds, drevent, workflow, smptServer, smptport, emailcc, emailbcc, autosend)
 					VersicherungAuftraege(ds)
 					Betriebskosten(ds)
-					Auflagen(ds, drevent, workflow, smptServer, smptport, emailbcc, emailbcc, autosend)
+					Auflagen(ds, drevent, workflow, smptServer, smptport, emailcc, emailbcc, autosend)
 				ElseIf subbereich = "bearbeitererinnerung" Then
 					Dim datatable As DataTable = SelectListForBearbeiter(ds)
 

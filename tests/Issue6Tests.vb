@@ -110,8 +110,11 @@ Public Class Issue6Tests
 
     <Fact>
     Public Sub SendPMDocCheckListQueuesTheChecklistWithTheContractDocumentsAndSetsTheStates()
-        Run(New SendPMDocCheckList With {.EmailTo = "vertrag@example.org", .Subject = "Jahrescheckliste", .TemplatePath = "PMDoc_Checklist.dotx"}, "62", "vertragspruefung")
+        Using New AppSettingsScope("MailCC", "kopie@example.org", "MailBCC", "archiv@example.org")
+            Run(New SendPMDocCheckList With {.EmailTo = "vertrag@example.org", .Subject = "Jahrescheckliste", .TemplatePath = "PMDoc_Checklist.dotx"}, "62", "vertragspruefung")
+        End Using
         Assert.Equal({"vertrag@example.org"}, QueuedTo())
+        Assert.Contains("@cc=kopie@example.org, @bcc=archiv@example.org,", Statements("INSERT INTO T_PM_EMAIL (").Single())
         Assert.Contains("@subject=Jahrescheckliste - Vertrag Auftrag ID - 18", Statements("INSERT INTO T_PM_EMAIL (").Single())
         Assert.Equal({"Vertrag Auftrag ID - 18.docx", "Vertrag Auftrag ID - 18__Angebot.pdf"},
                      Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Select(Function(s) s.Split({"@filename="}, StringSplitOptions.None)(1).Split({", @filedata"}, StringSplitOptions.None)(0)))
