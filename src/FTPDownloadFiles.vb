@@ -313,7 +313,7 @@ Public Class FTPDownloadFiles
             If Not _LocalPath.StartsWith(_BasePath, StringComparison.OrdinalIgnoreCase) Then
                 Throw New IOException("Ungültiger Dateiname: " & _FileName)
             End If
-            _OutputStream = New System.IO.FileStream(_LocalPath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite)
+            _OutputStream = New System.IO.FileStream(_LocalPath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite)
             Dim _ReadCount As Int32
             Do
                 _ReadCount = _FileStream.Read(Buffer, 0, Buffer.Length)

@@ -66,7 +66,9 @@ Public Class Issue13Tests
         Dim sftp As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.sftp, .Name_FTPServer = "127.0.0.1", .FTPPort = "2222", .WritePreFTP = False, .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
             .OrdnerDownload = "export", .DownloadFilename = "personal.csv", .DestinationPath = c}
         Dim url As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.DirektDownload, .DownloadFilename = "http://127.0.0.1:8413/stand.txt", .DestinationPath = d}
+        File.WriteAllText(Path.Combine(b, "kosten.csv"), New String("x"c, 100))  ' an older, longer copy
         RunAll("servers", ftpFile, ftpDir, sftp, url)
+        Assert.Equal("ID;NAME" & vbLf & "K100;Verwaltung" & vbLf, File.ReadAllText(Path.Combine(b, "kosten.csv")))
         Assert.Equal("ID;NAME" & vbLf & "A1;Technik" & vbLf, File.ReadAllText(Path.Combine(a, "stammdaten", "abteilung.csv")))
         Assert.Equal({"kosten.csv", "personal.csv"}, Directory.GetFiles(b).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
         Assert.StartsWith("PNR;FNAM;VNAM", File.ReadAllText(Path.Combine(c, "personal.csv")))
