@@ -75,7 +75,7 @@ Partial Public Class DataImport
                         tblPersonal.Columns.Add("DVERNR", GetType(String), "'1'")
                     End If
                     If Not tblPersonal.Columns.Contains("ATITK") Then
-                        tblPersonal.Columns.Add("ATITK", GetType(String))
+                        tblPersonal.Columns.Add("ATITK", GetType(String), "''")
                     End If
 
                     If Not tblPersonal.Columns.Contains("IDENT") Then

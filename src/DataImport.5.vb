@@ -320,7 +320,8 @@ Partial Public Class DataImport
                     bezirkID = AbfrageBezirk(ds, bundeslandID, row.Item("bezirknr"), row.Item("bezirk"))
                     gemeindeID = AbfrageGemeinde(ds, bundeslandID, bezirkID, row.Item("gemeindenr"), row.Item("gemeinde"))
                     katGemID = AbfrageKatastralGemeinde(ds, bundeslandID, bezirkID, gemeindeID, row.Item("gnrkg").ToString(), row.Item("kgname").ToString())
-                    gbID = InsertGrundbuch(ds, katGemID, katGemID, "", "")
+                    gbID = katGemID
+                    InsertGrundbuch(ds, katGemID, gbID, "", "")
 
                     ' Parcel and EZ are created only for a new parcel, while the usage section
                     ' with the fixed number "00001" is inserted in both branches.

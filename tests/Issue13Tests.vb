@@ -129,6 +129,11 @@ Public Class Issue13Tests
         Assert.Contains("SQL: UPDATE t_objekt SET BEZ=@BEZ WHERE LIEGID=@w_LIEGID AND OBJID=@w_OBJID | @BEZ=Amtshaus Nord, @w_LIEGID=100200, @w_OBJID=01", sql)
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
         Assert.DoesNotContain("ERROR", import.MailText)
+        ' A delivery without ATITK: IDENT "FNAM VNAM". A parcel: its EZ under the register number (the KG number).
+        RunAll("dataimport-gst", New DataImport() With {.ImportPfad = NewFolder()})
+        Assert.Single(TestHost.Statements("INSERT INTO T_FMS_PERSON (", "@IDENT=Lang Eva, @FNAM=Lang"))
+        Assert.Single(TestHost.Statements("from ldb_tblez where", "@gbnr=01004, @eznr=77"))
+        Assert.Single(TestHost.Statements("INSERT INTO LDB_TBLEZ", "@GBNR=01004, @EZNR=77"))
     End Sub
     <Fact>
     Public Sub DataImportRollsBackEverythingWhenAProcedureLacksARequiredColumn()
