@@ -32,7 +32,7 @@ Namespace TORTERIO.BLL
                 Dim opts = If(entry.Value, New Dictionary(Of ZuweisungsmodulOption, String))
                 Select Case entry.Key
                     Case Zuweisungsmodul.Auftragsmanagement
-                        Dim excluded = If(opts.ContainsKey(ZuweisungsmodulOption.AuftragStatusNumsToExclude), opts(ZuweisungsmodulOption.AuftragStatusNumsToExclude), "").Split(";"c).Select(Function(s) s.Trim()).ToList()
+                        Dim excluded = If(If(opts.ContainsKey(ZuweisungsmodulOption.AuftragStatusNumsToExclude), opts(ZuweisungsmodulOption.AuftragStatusNumsToExclude), Nothing), "").Split(";"c).Select(Function(s) s.Trim()).ToList()
                         For Each r As DataRow In ds.RunQuery("SELECT PNR, Auftragsnummer, StatusNum FROM ATV_AUFTRAG").Rows
                             If pnrs.Contains(Convert.ToString(r("PNR"))) AndAlso Not excluded.Contains(Convert.ToString(r("StatusNum"))) Then
                                 result.Rows.Add(r("PNR"), entry.Key.ToString(), "Auftrag " & Convert.ToString(r("Auftragsnummer")))

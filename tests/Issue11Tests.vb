@@ -23,10 +23,12 @@ Public Class Issue11Tests
     <Fact>
     Public Sub GetAusgetreteneZugewiesenePersonenListsWhatIsStillAssigned()
         Dim report As New GetAusgetreteneZugewiesenePersonen() With {.ModuleList = "Auftragsmanagement;SchluessselManagement", .AuftragStatusNumsToExclude = "90"}
-        RunAll(report)
+        Dim unset As New GetAusgetreteneZugewiesenePersonen() With {.ModuleList = "Auftragsmanagement"}
+        RunAll(report, unset)
         Dim csv = Text.Encoding.Default.GetString(report.OutCSVFile)
         Assert.Contains("P1;Auftragsmanagement;Auftrag A-100", csv)
         Assert.DoesNotContain("A-101", csv)
+        Assert.Contains("A-101", Text.Encoding.Default.GetString(unset.OutCSVFile))  ' no status excluded
         Assert.Contains("P1;SchluessselManagement;Schluessel S-17", csv)
     End Sub
 
