@@ -66,7 +66,9 @@ Public Class Issue13Tests
         Dim sftp As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.sftp, .Name_FTPServer = "127.0.0.1", .FTPPort = "2222", .WritePreFTP = False, .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
             .OrdnerDownload = "export", .DownloadFilename = "personal.csv", .DestinationPath = c}
         Dim url As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.DirektDownload, .DownloadFilename = "http://127.0.0.1:8413/stand.txt", .DestinationPath = d}
+        File.WriteAllText(Path.Combine(b, "kosten.csv"), New String("x"c, 100))  ' an older, longer copy
         RunAll("servers", ftpFile, ftpDir, sftp, url)
+        Assert.Equal("ID;NAME" & vbLf & "K100;Verwaltung" & vbLf, File.ReadAllText(Path.Combine(b, "kosten.csv")))
         Assert.Equal("ID;NAME" & vbLf & "A1;Technik" & vbLf, File.ReadAllText(Path.Combine(a, "stammdaten", "abteilung.csv")))
         Assert.Equal({"kosten.csv", "personal.csv"}, Directory.GetFiles(b).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
         Assert.StartsWith("PNR;FNAM;VNAM", File.ReadAllText(Path.Combine(c, "personal.csv")))
@@ -127,6 +129,11 @@ Public Class Issue13Tests
         Assert.Contains("SQL: UPDATE t_objekt SET BEZ=@BEZ WHERE LIEGID=@w_LIEGID AND OBJID=@w_OBJID | @BEZ=Amtshaus Nord, @w_LIEGID=100200, @w_OBJID=01", sql)
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
         Assert.DoesNotContain("ERROR", import.MailText)
+        ' A delivery without ATITK: IDENT "FNAM VNAM". A parcel: its EZ under the register number (the KG number).
+        RunAll("dataimport-gst", New DataImport() With {.ImportPfad = NewFolder()})
+        Assert.Single(TestHost.Statements("INSERT INTO T_FMS_PERSON (", "@IDENT=Lang Eva, @FNAM=Lang"))
+        Assert.Single(TestHost.Statements("from ldb_tblez where", "@gbnr=01004, @eznr=77"))
+        Assert.Single(TestHost.Statements("INSERT INTO LDB_TBLEZ", "@GBNR=01004, @EZNR=77"))
     End Sub
     <Fact>
     Public Sub DataImportRollsBackEverythingWhenAProcedureLacksARequiredColumn()
