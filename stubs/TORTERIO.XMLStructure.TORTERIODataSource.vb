@@ -411,6 +411,7 @@ Namespace TORTERIO.XMLStructure
                 after = MatchClose(fromAt + 1) + 1
             ElseIf m_T(fromAt + 1).Kind = "n"c Then
                 If IsOp(fromAt + 2, "(") Then
+                    If TableOf(m_T(fromAt + 1).Text) Is Nothing Then Return Nothing ' no rows of that name (a built-in such as STRING_SPLIT): not read
                     t = FunctionRows(fromAt + 1)
                     after = MatchClose(fromAt + 2) + 1
                 Else
