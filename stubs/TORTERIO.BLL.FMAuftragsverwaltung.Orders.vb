@@ -1,8 +1,8 @@
 ' Stand-in for the order-saving members of the host platform's TORTERIO.BLL.FMAuftragsverwaltung:
 ' work orders are rows of ATV_Auftrag (ID, Auftragsnummer, ... as the data file has them), their
 ' assigned elements rows of ATV_AUFTRAG_HID (AT_ID, HID, Bemerkung, Info). Numbers and IDs are
-' computed from the data and from what this process handed out before; saves are parameterised
-' INSERT/UPDATE statements through the data source handed in.
+' computed from the rows the data source holds (orders saved before included); saves are
+' parameterised INSERT/UPDATE statements through the data source handed in.
 Imports System.Data.Common
 Imports System.Globalization
 Imports TORTERIO.XMLStructure
@@ -11,12 +11,8 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMAuftragsverwaltung
 
-        Private Shared ReadOnly OrderLock As New Object
-        Private Shared LastOrderId As Integer
-        Private Shared LastOrderNr As Long
-
         ''' <summary>The next order number yyyyNNNNNN: one above the highest number of this year in
-        ''' ATV_Auftrag and above every number this process handed out before.</summary>
+        ''' ATV_Auftrag.</summary>
         Public Shared Function NextAuftragsNr(ds As TORTERIODataSource) As String
             Dim year As String = DateTime.Now.Year.ToString(CultureInfo.InvariantCulture)
             Dim t As DataTable = ds.RunQuery("SELECT Auftragsnummer FROM ATV_Auftrag WHERE Auftragsnummer LIKE @year + '%'", ds.GetNewParameter("@year", year))
@@ -28,15 +24,11 @@ Namespace TORTERIO.BLL
                     If Long.TryParse(Convert.ToString(r("Auftragsnummer")), n) AndAlso n \ 1000000L = CLng(year) Then max = Math.Max(max, n)
                 Next
             End If
-            SyncLock OrderLock
-                LastOrderNr = Math.Max(max, If(LastOrderNr \ 1000000L = CLng(year), LastOrderNr, first)) + 1
-                Return LastOrderNr.ToString(CultureInfo.InvariantCulture)
-            End SyncLock
+            Return (max + 1).ToString(CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>Saves the order row: a row with an ID above 0 is updated, any other is inserted
-        ''' with a new ID (one above the highest in ATV_Auftrag and above every ID handed out before),
-        ''' written back into the row.
+        ''' with a new ID (one above the highest in ATV_Auftrag), written back into the row.
         ''' Only columns that ATV_Auftrag has are written. Returns the order's ID.</summary>
         Public Shared Function SaveAuftrag(ds As TORTERIODataSource, row As DataRow, Optional userId As Integer = 0) As Integer
             Dim existing As DataTable = ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID=@id", ds.GetNewParameter("@id", If(row.Table.Columns.Contains("ID"), row("ID"), DBNull.Value)))
@@ -52,12 +44,7 @@ Namespace TORTERIO.BLL
                 ds.ExcecuteNonQuery("UPDATE ATV_Auftrag SET " & String.Join(", ", columns.Select(Function(c) c.ColumnName & "=@" & c.ColumnName).Concat({"CHUID=@CHUID", "CHDAT=@CHDAT"})) & " WHERE ID=@ID", params.ToArray())
                 Return id
             End If
-            Dim all As DataTable = ds.RunQuery("SELECT MAX(ID) AS ID FROM ATV_Auftrag")
-            Dim maxId As Integer = If(all.Columns.Contains("ID"), all.Rows.Cast(Of DataRow)().Select(Function(r) CInt(Val(Convert.ToString(r("ID"))))).DefaultIfEmpty(0).Max(), 0)
-            SyncLock OrderLock
-                id = Math.Max(maxId, LastOrderId) + 1
-                LastOrderId = id
-            End SyncLock
+            id = CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(ID) AS MaxID FROM ATV_Auftrag")))) + 1
             params.Add(ds.GetNewParameter("@ID", id))
             params.Add(ds.GetNewParameter("@CRUID", userId))
             params.Add(ds.GetNewParameter("@CRDAT", DateTime.Now))

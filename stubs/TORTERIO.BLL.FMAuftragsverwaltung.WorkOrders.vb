@@ -5,8 +5,8 @@
 ' mails rows of ATV_MailSend (ID, AtvId, SendDate, MailId, AnswerId), contractors rows of
 ' T_FIRMENVERWALTUNG (AUTOID, FIRMA, EMAIL), assigned elements rows of ATV_AUFTRAG_HID (AT_ID, HID).
 ' Reads pick their rows in VB from the tables the data source answers with; writes are parameterised
-' statements through the data source. Sub-order numbers continue from the highest in the data and
-' from those handed out before. (Head numbers and SaveAuftrag: FMAuftragsverwaltung.Orders.vb;
+' statements through the data source. Sub-order numbers continue from the highest in the data
+' (orders saved before included). (Head numbers and SaveAuftrag: FMAuftragsverwaltung.Orders.vb;
 ' GetAuftragFromID and GetStatusByNum: FMAuftragsverwaltung.Rueckmeldung.vb.)
 Imports System.IO
 Imports TORTERIO.XMLStructure
@@ -24,11 +24,6 @@ Namespace TORTERIO.BLL
             {"IsSammelAuftrag", GetType(Boolean)}, {"Bereich", GetType(Integer)}, {"Anlage", GetType(String)}, {"GenTyp", GetType(String)},
             {"Dienststelle", GetType(String)}, {"Kostenstelle", GetType(String)}, {"Antragnr", GetType(String)}, {"gendat", GetType(Date)},
             {"Typ", GetType(String)}, {"CHUID", GetType(Integer)}, {"CRUID", GetType(Integer)}}
-        Private Shared ReadOnly Handed As New Dictionary(Of String, Integer)
-        ''' <summary>Numbers of the orders this process saved (new ones are not in the data).</summary>
-        Private Shared ReadOnly SavedNumbers As New Dictionary(Of Integer, String)
-        ''' <summary>The order rows this process made (SaveAuftrag writes their new ID into them).</summary>
-        Private Shared ReadOnly Created As New List(Of DataRow)
 
         ' ---- reading orders ----
         ''' <summary>ATV_Auftrag as the query answers it, with the order columns typed.</summary>
@@ -87,7 +82,7 @@ Namespace TORTERIO.BLL
         Public Shared Function GetAuftraege(ds As TORTERIODataSource, id As Object, isPos As Boolean, s1 As String, s2 As String, b1 As Boolean, bereich As Object,
                                             Optional b2 As Boolean = False, Optional filter As String = "", Optional b3 As Boolean = False, Optional top As Integer = -1,
                                             Optional b4 As Boolean = False, Optional b5 As Boolean = False, Optional i1 As Integer = 0) As DataTable
-            Dim t As DataTable = Orders(ds, "SELECT auftrag.* FROM ATV_Auftrag auftrag WHERE auftrag.ParentID=@id AND auftrag.IsPos=@ispos AND auftrag.Bereich=@bereich" &
+            Dim t As DataTable = Orders(ds, "SELECT auftrag.* FROM ATV_Auftrag auftrag WHERE (@id='' OR auftrag.ParentID=@id AND ISNULL(auftrag.IsPos, 0)=@ispos) AND (ISNULL(@bereich, 0)=0 OR auftrag.Bereich=@bereich)" &
                                         If(String.IsNullOrEmpty(filter), "", " AND " & filter),
                                         ds.GetNewParameter("@id", If(id, "")), ds.GetNewParameter("@ispos", isPos), ds.GetNewParameter("@bereich", bereich))
             Dim keep As IEnumerable(Of DataRow) = If(String.IsNullOrEmpty(filter), t.Select(), t.Select(Text.RegularExpressions.Regex.Replace(filter, "\bauftrag\.", "", Text.RegularExpressions.RegexOptions.IgnoreCase)))
@@ -101,23 +96,11 @@ Namespace TORTERIO.BLL
         End Function
 
         ' ---- creating and saving ----
-        Private Shared Function NextNumber(key As String, highest As Integer) As Integer
-            SyncLock Handed
-                Dim last As Integer = 0
-                Handed.TryGetValue(key, last)
-                Handed(key) = Math.Max(last, highest) + 1
-                Return Handed(key)
-            End SyncLock
-        End Function
-
         ''' <summary>The next number of a sub-order of parentId: the parent's number with ".n"; a head
         ''' order number for no parent.</summary>
         Public Shared Function NextAuftragsNr(ds As TORTERIODataSource, parentId As Integer) As String
             If parentId <= 0 Then Return NextAuftragsNr(ds)
-            Dim parentNr As String = Nothing
-            Dim made As DataRow = Created.LastOrDefault(Function(r) ToInt(r("ID")) = parentId)
-            If made IsNot Nothing Then parentNr = Convert.ToString(made("Auftragsnummer"))
-            If parentNr Is Nothing AndAlso Not SavedNumbers.TryGetValue(parentId, parentNr) Then parentNr = Convert.ToString(GetAuftragsNummerFromID(ds, parentId))
+            Dim parentNr As String = Convert.ToString(GetAuftragsNummerFromID(ds, parentId))
             Dim prefix As String = If(parentNr = "", parentId.ToString(), parentNr) & "."
             Dim t As DataTable = ds.RunQuery("SELECT Auftragsnummer FROM ATV_Auftrag WHERE Auftragsnummer LIKE @prefix", ds.GetNewParameter("@prefix", prefix & "%"))
             Dim highest As Integer = 0
@@ -127,7 +110,7 @@ Namespace TORTERIO.BLL
                     If nr.StartsWith(prefix) AndAlso Integer.TryParse(nr.Substring(prefix.Length), n) Then highest = Math.Max(highest, n)
                 Next
             End If
-            Return prefix & NextNumber(prefix, highest).ToString()
+            Return prefix & (highest + 1).ToString()
         End Function
 
         ''' <summary>A new head order row (status 10) carrying the next order number.</summary>
@@ -138,9 +121,6 @@ Namespace TORTERIO.BLL
             r("Auftragsnummer") = NextAuftragsNr(ds)
             r("StatusNum") = 10
             t.Rows.Add(r)
-            SyncLock Created
-                Created.Add(r)
-            End SyncLock
             Return r
         End Function
 
@@ -154,11 +134,9 @@ Namespace TORTERIO.BLL
         End Function
 
         ''' <summary>SaveAuftrag without telling the process manager; the stand-in's SaveAuftrag raises
-        ''' no event either, so this saves the same way and remembers the number of the order.</summary>
+        ''' no event either, so this saves the same way.</summary>
         Public Shared Function SaveAuftragIgnorePM(ds As TORTERIODataSource, row As DataRow, userId As Integer) As Integer
-            Dim id As Integer = SaveAuftrag(ds, row, userId)
-            If row.Table.Columns.Contains("Auftragsnummer") Then SavedNumbers(id) = Convert.ToString(row("Auftragsnummer"))
-            Return id
+            Return SaveAuftrag(ds, row, userId)
         End Function
 
         Public Shared Sub UpdateAuftragStatus(ds As TORTERIODataSource, id As Integer, statusNum As Integer, userId As Object)
