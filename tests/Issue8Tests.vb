@@ -1,5 +1,5 @@
 ' Issue 8: work order jobs, each run through the runtime stand-in on tests/data/issue8/orders (orders
-' 30-50, maintenance instance 502, tickets 106/110/112), rundgaenge (TaeglicheRundgaenge) and cadcafm.
+' 30-50, maintenance instance 502, tickets 110-112), rundgaenge (TaeglicheRundgaenge) and cadcafm.
 Imports System.IO
 
 Public Class Issue8Tests
@@ -17,6 +17,11 @@ Public Class Issue8Tests
                                                                   root.TagData(kv.Split("="c)(0)) = kv.Split("="c)(1)
                                                               Next
                                                           End Sub)
+    End Function
+
+    ''' <summary>The logged value of parameter @name in a statement ("" when it has none).</summary>
+    Private Shared Function Param(statement As String, name As String) As String
+        Return Text.RegularExpressions.Regex.Match(statement, "[|,] @" & name & "=([^,]*)").Groups(1).Value
     End Function
 
     <Fact>
@@ -151,14 +156,21 @@ Public Class Issue8Tests
     <Fact>
     Public Sub AuftragFromTicketingMakesAnOrderOfEachNewTicket()
         Run(New AuftragFromTicketing() With {.TypeUID = "a8a8a8a8-0000-4000-8000-000000000110", .AtvBereichId = 2})
-        Dim order = Assert.Single(Statements("INSERT INTO ATV_Auftrag"))
-        Assert.Contains("@Kurztitel=Störung 110", order)
-        Assert.Contains("@Langtitel=Haustechnik - Sicherung prüfen", order)
-        Assert.Contains("@Kategorie=2", order)
-        Assert.Contains("@Auftraggeber=P3", order)
-        Dim id As String = System.Text.RegularExpressions.Regex.Match(order, "@ID=(\d+),").Groups(1).Value
-        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ",", "@Status=Auftrag erstellt", "@ID=110"))
-        Assert.Single(Statements("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=110"))
+        Dim orders = Statements("INSERT INTO ATV_Auftrag")
+        Assert.Equal(2, orders.Count)
+        Assert.Contains("@Kurztitel=Störung 110", orders(0))
+        Assert.Contains("@Langtitel=Haustechnik - Sicherung prüfen", orders(0))
+        Assert.Contains("@Kategorie=2", orders(0))
+        Assert.Contains("@Auftraggeber=P3", orders(0))
+        Assert.Contains("@Kurztitel=Defekt 111", orders(1))
+        Assert.NotEqual(Param(orders(0), "Auftragsnummer"), Param(orders(1), "Auftragsnummer"))
+        ' Each ticket is linked to its own order, and its documents are filed under that order's number.
+        For Each t In {Tuple.Create(orders(0), "110", 2), Tuple.Create(orders(1), "111", 1)}
+            Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & Param(t.Item1, "ID") & ",", "@Status=Auftrag erstellt", "@ID=" & t.Item2))
+            Assert.Equal(t.Item3, Statements("INSERT INTO ixDoc", "@RKVID=" & Param(t.Item1, "Auftragsnummer") & ",").Count)
+            Assert.Single(Statements("UPDATE T_PM_EVENT SET Aborted=1", "@senderid=" & t.Item2))
+        Next
+        Assert.Equal({"805", "806", "807"}, Statements("INSERT INTO ixDoc").Select(Function(d) Param(d, "ID")))
     End Sub
 
     <Fact>
@@ -166,9 +178,11 @@ Public Class Issue8Tests
         Run(New AuftragFromTicketing_Single() With {.TicketID = "110", .DirectTypeIDs = "a8a8a8a8-0000-4000-8000-000000000110"})
         Dim order = Assert.Single(Statements("INSERT INTO ATV_Auftrag"))
         Assert.Contains("@Anlage=Lüftungsgerät 1", order)
-        Dim id As String = System.Text.RegularExpressions.Regex.Match(order, "@ID=(\d+),").Groups(1).Value
+        Dim id As String = Param(order, "ID")
         Assert.Single(Statements("INSERT INTO ATV_AUFTRAG_HID", "@atid=" & id & ", @hid=LA-001111-0001"))
         Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ","))
+        Dim docs = Statements("INSERT INTO ixDoc", "@RKVID=" & Param(order, "Auftragsnummer") & ",")
+        Assert.Equal({"805:foto", "806:plan"}, docs.Select(Function(d) Param(d, "ID") & ":" & Param(d, "Name")))
     End Sub
 
     <Fact>
@@ -179,8 +193,18 @@ Public Class Issue8Tests
     End Sub
 
     <Fact>
-    Public Sub AuftragFromCADCAFMWithoutTemplateRollsBackAndMarksTheTicket()
+    Public Sub AuftragFromCADCAFMCopiesTheTemplateTreeOnceAndWithoutTemplateRollsBack()
         Run(New AuftragFromCADCAFM() With {.TemplateID = 60, .TicketID = "110"}, folder:="cadcafm")
+        Dim copies = Statements("INSERT INTO ATV_Auftrag")
+        Dim nr As String = Param(copies(0), "Auftragsnummer"), id As String = Param(copies(0), "ID")
+        Assert.Contains("@Kurztitel=Licht prüfen", copies(0))
+        Assert.Equal({nr, nr & ".1", nr & ".2", nr & ".2.1"}, copies.Select(Function(c) Param(c, "Auftragsnummer")))
+        Assert.Equal({"NULL", id, id, Param(copies(2), "ID")}, copies.Select(Function(c) Param(c, "ParentID")))
+        Assert.Contains("@Kurztitel=Leuchtmittel bestellen", copies(3))
+        Assert.Equal(2, Statements("INSERT INTO ixDoc", "@RKVID=" & nr & ",").Count)
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Auftrag erstellt", "@AT_ID=" & id & ",", "@ID=110"))
+        Assert.Single(Statements("COMMIT TRANSACTION"))
+        Run(New AuftragFromCADCAFM() With {.TemplateID = 99, .TicketID = "110"}, folder:="cadcafm")
         Assert.Single(Statements("ROLLBACK TRANSACTION"))
         Assert.Empty(Statements("COMMIT TRANSACTION"))
         Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=!!!Fehler!!!", "@ID=110"))
@@ -215,8 +239,9 @@ Public Class Issue8Tests
 
     <Fact>
     Public Sub CopyDocumentFromTicketToAuftragFilesTheTicketsDocuments()
-        Run(New CopyDocumentFromTicketToAuftrag() With {.TicketID = "106", .AuftragsID = "30"})
-        Assert.Single(Statements("INSERT INTO ixDoc", "@Name=foto", "@Ext=jpg", "@RKVID=2024000030", "@KeyType=AuftragsNummer"))
+        Run(New CopyDocumentFromTicketToAuftrag() With {.TicketID = "110", .AuftragsID = "30"})
+        Dim docs = Statements("INSERT INTO ixDoc", "@RKVID=2024000030", "@KeyType=AuftragsNummer")
+        Assert.Equal({"805:foto.jpg", "806:plan.pdf"}, docs.Select(Function(d) Param(d, "ID") & ":" & Param(d, "Name") & "." & Param(d, "Ext")))
     End Sub
 
     <Fact>
@@ -238,11 +263,13 @@ Public Class Issue8Tests
     <Fact>
     Public Sub TaeglicheRundgaengeClosesDueRoundsRollsUpAndMovesSubOrders()
         Run(New TaeglicheRundgaenge(), folder:="rundgaenge")
+        ' Pass 1: open sub-order 71 becomes incomplete, 81 (in progress) stays; each closes its own instance.
         Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=True", "@id=701"))
-        Dim saves = Statements("UPDATE ATV_Auftrag SET", "@ID=70")
-        Assert.Equal(2, saves.Count)
-        Assert.Contains("@StatusNum=200", saves(0))
-        Assert.Contains("@StatusNum=210", saves(1))
-        Assert.Single(Statements("update atv_auftrag set Auftragsnummer=@newaufnr", "@newparentid=72, @atvid=71"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=False", "@id=801"))
+        ' Pass 2: the open rounds 70 and 80 (the stand-in answers the roll-up's self-join with the round's own row).
+        Assert.Equal({"71:200", "70:200", "80:200"}, Statements("UPDATE ATV_Auftrag SET").Select(Function(s) Param(s, "ID") & ":" & Param(s, "StatusNum")))
+        ' Pass 3: only the weekly sub-orders move, each numbered by the children the Friday round has then.
+        Assert.Equal({"2024000080.2.1, @newparentid=90, @atvid=82", "2024000070.2.2, @newparentid=90, @atvid=72"},
+                     Statements("update atv_auftrag set Auftragsnummer=@newaufnr").Select(Function(s) s.Substring(s.IndexOf("@newaufnr=", s.IndexOf("|")) + 10)))
     End Sub
 End Class
