@@ -305,6 +305,7 @@ Namespace TORTERIO.XMLStructure
         Private Structure Token
             Public Kind As Char   ' n name (chain), s string, d number, p parameter, o operator
             Public Text As String ' a name chain's last part
+            Public Qualifier As String ' the part before it (a table or alias), or Nothing
             Public Sub New(kind As Char, text As String)
                 Me.Kind = kind : Me.Text = text
             End Sub
@@ -319,6 +320,8 @@ Namespace TORTERIO.XMLStructure
         Private ReadOnly m_Params As DbParameter()
         Private m_T As List(Of Token)
         Private ReadOnly m_SubQueries As New Dictionary(Of Integer, List(Of Object))
+        ''' <summary>The names and aliases of the tables the statement joins: their columns are not the named table's.</summary>
+        Private ReadOnly m_Joined As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub New(db As DataSet, params As DbParameter())
             m_Db = db
@@ -365,6 +368,9 @@ Namespace TORTERIO.XMLStructure
         ' ---- statements ----
         Private Iterator Function Statements(sql As String) As IEnumerable(Of Tuple(Of Integer, Integer))
             m_T = Tokenize(If(sql, ""))
+            For j As Integer = 0 To m_T.Count - 2
+                If IsWord(j, "JOIN") Then m_Joined.Add(m_T(j + 1).Text) : m_Joined.Add(m_T(Math.Min(m_T.Count - 1, If(IsWord(j + 2, "AS"), j + 3, j + 2))).Text)
+            Next
             Dim start As Integer = 0
             For i As Integer = 0 To m_T.Count
                 If i = m_T.Count OrElse IsOp(i, ";") Then
@@ -714,7 +720,7 @@ Namespace TORTERIO.XMLStructure
                 Return Unreadable
             End If
             If Not IsOp(i, "(") Then
-                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text), row(t.Text), Unreadable)
+                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text) AndAlso Not m_Joined.Contains(If(t.Qualifier, "")), row(t.Text), Unreadable)
             End If
             Dim argsEnd As Integer = MatchClose(i)
             Dim args As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i + 1, argsEnd)
@@ -921,7 +927,8 @@ Namespace TORTERIO.XMLStructure
                     i += m.Length
                 ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "["c Then
                     Dim m As Match = Regex.Match(sql.Substring(i), "^(?:\[(?:[^\]]|\]\])*\]|[\w#$]+)(?:\s*\.+\s*(?:\[(?:[^\]]|\]\])*\]|[\w#$]+|\*))*")
-                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value)))
+                    Dim q As Match = Regex.Match(m.Value, "(\[(?:[^\]]|\]\])*\]|[\w#$]+)\s*\.+\s*[^.\s]+$")
+                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value)) With {.Qualifier = If(q.Success, TORTERIODataSource.LastPart(q.Groups(1).Value), Nothing)})
                     i += m.Length
                 Else
                     Dim two As String = If(i + 1 < sql.Length, sql.Substring(i, 2), "")
