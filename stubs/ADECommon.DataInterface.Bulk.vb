@@ -26,17 +26,15 @@ Namespace ADECommon
             Public Property Sequence As Integer
         End Class
 
-        Private Shared ReadOnly s_Sources As New Dictionary(Of Guid, Integer)
         Private Shared s_Bulk As Dictionary(Of Node, BulkNodeInfo)
 
         Public Shared Function CreateLogSource(name As String, valueType As LogValueTypes, description As String, sourceUid As Guid) As Integer
-            If s_Sources.ContainsKey(sourceUid) Then Return s_Sources(sourceUid)
-            Dim known As List(Of DataRow) = Rows("SELECT ID, SOURCE_UID FROM ADE_SOURCES")
-            Dim id As Integer = 1 + known.Select(Function(r) CInt(r("ID"))).Concat(s_Sources.Values).DefaultIfEmpty(0).Max()
+            Dim known As DataRow = Rows("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid)).FirstOrDefault()
+            If known IsNot Nothing Then Return CInt(known("ID"))
+            Dim id As Integer = NextId("ADE_SOURCES")
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_SOURCES (ID, SOURCE_UID, NAME, VALUE_TYPE, DESCRIPTION) VALUES (@id, @uid, @name, @vtype, @descr)",
                                   s_ds.GetNewParameter("@id", id), s_ds.GetNewParameter("@uid", sourceUid), s_ds.GetNewParameter("@name", name),
                                   s_ds.GetNewParameter("@vtype", valueType.ToString()), s_ds.GetNewParameter("@descr", description))
-            s_Sources(sourceUid) = id
             Return id
         End Function
 

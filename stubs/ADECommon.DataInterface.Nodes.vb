@@ -1,8 +1,7 @@
 ' Stand-in for the host platform's ADECommon data-logging interface (DataInterface, Node,
 ' LogValueTypes, NodeTypes): log sources (ADE_SOURCES), nodes (ADE_NODES), node-to-HID assignments
 ' (ADE_NODE_HID) and logged values (ADE_VALUES), read from and written through the data source
-' handed to InitDataSource. The data file does not change, so nodes and assignments made through
-' that data source are also kept in memory and found again.
+' handed to InitDataSource, which sees what was written through it before.
 Imports TORTERIO.XMLStructure
 
 Namespace ADECommon
@@ -27,34 +26,25 @@ Namespace ADECommon
 
     Partial Public Class DataInterface
         Private Shared s_ds As TORTERIODataSource
-        Private Shared ReadOnly s_Nodes As New Dictionary(Of String, Integer)
-        Private Shared ReadOnly s_Assigned As New List(Of Node)
 
-        ''' <summary>Another data source (another database) forgets what was made in the last one.</summary>
         Public Shared Sub InitDataSource(ds As TORTERIODataSource)
-            If ds IsNot s_ds Then s_Nodes.Clear() : s_Assigned.Clear() : s_Sources.Clear()
             s_ds = ds
         End Sub
 
         Public Shared Function GetSourceId(sourceUid As Guid) As Integer
-            Dim row As DataRow = Rows("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid)).
-                FirstOrDefault(Function(r) String.Equals(r("SOURCE_UID").ToString(), sourceUid.ToString(), StringComparison.OrdinalIgnoreCase))
+            Dim row As DataRow = Rows("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid)).FirstOrDefault()
             If row Is Nothing Then Throw New ArgumentException("No ADE log source " & sourceUid.ToString())
             Return CInt(row("ID"))
         End Function
 
         ''' <summary>The id of the source's node of that name; a new node if there is none.</summary>
         Public Shared Function CreateNode(sourceId As Integer, name As String, unit As String, description As String, valueType As LogValueTypes, nodeType As NodeTypes) As Integer
-            Dim nodes As List(Of DataRow) = Rows("SELECT ID, SOURCE_ID, NAME FROM ADE_NODES WHERE SOURCE_ID = @source AND NAME = @name", s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name))
-            Dim found As DataRow = nodes.FirstOrDefault(Function(r) CInt(r("SOURCE_ID")) = sourceId AndAlso r("NAME").ToString() = name)
+            Dim found As DataRow = Rows("SELECT ID, SOURCE_ID, NAME FROM ADE_NODES WHERE SOURCE_ID = @source AND NAME = @name", s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name)).FirstOrDefault()
             If found IsNot Nothing Then Return CInt(found("ID"))
-            Dim key As String = sourceId & "|" & name
-            If s_Nodes.ContainsKey(key) Then Return s_Nodes(key)
-            Dim id As Integer = 1 + nodes.Select(Function(r) CInt(r("ID"))).Concat(s_Nodes.Values).DefaultIfEmpty(0).Max()
+            Dim id As Integer = NextId("ADE_NODES")
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_NODES (ID, SOURCE_ID, NAME, UNIT, DESCRIPTION, VALUE_TYPE, NODE_TYPE) VALUES (@id, @source, @name, @unit, @descr, @vtype, @ntype)",
                                   s_ds.GetNewParameter("@id", id), s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name), s_ds.GetNewParameter("@unit", unit),
                                   s_ds.GetNewParameter("@descr", description), s_ds.GetNewParameter("@vtype", valueType.ToString()), s_ds.GetNewParameter("@ntype", nodeType.ToString()))
-            s_Nodes(key) = id
             Return id
         End Function
 
@@ -63,16 +53,13 @@ Namespace ADECommon
             If current IsNot Nothing AndAlso current.NodeId = nodeId Then Return
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_NODE_HID (SOURCE_ID, NODE_ID, HID, ASSIGN_TYPE) VALUES (@source, @node, @hid, @type)",
                                   s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@node", nodeId), s_ds.GetNewParameter("@hid", hid), s_ds.GetNewParameter("@type", assignType))
-            s_Assigned.Add(New Node With {.NodeId = nodeId, .SourceId = sourceId, .HID = hid & "|" & assignType})
         End Sub
 
+        ''' <summary>The node last assigned to the HID with that type, or Nothing.</summary>
         Public Shared Function GetAssignedNode(sourceId As Integer, hid As String, assignType As Integer) As Node
             Dim row As DataRow = Rows("SELECT SOURCE_ID, NODE_ID, HID, ASSIGN_TYPE FROM ADE_NODE_HID WHERE SOURCE_ID = @source AND HID = @hid AND ASSIGN_TYPE = @type",
-                                      s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@hid", hid), s_ds.GetNewParameter("@type", assignType)).
-                FirstOrDefault(Function(r) CInt(r("SOURCE_ID")) = sourceId AndAlso r("HID").ToString() = hid AndAlso CInt(r("ASSIGN_TYPE")) = assignType)
-            If row IsNot Nothing Then Return New Node With {.NodeId = CInt(row("NODE_ID")), .SourceId = sourceId, .HID = hid}
-            Dim made As Node = s_Assigned.LastOrDefault(Function(n) n.SourceId = sourceId AndAlso n.HID = hid & "|" & assignType)
-            Return If(made Is Nothing, Nothing, New Node With {.NodeId = made.NodeId, .SourceId = sourceId, .HID = hid})
+                                      s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@hid", hid), s_ds.GetNewParameter("@type", assignType)).LastOrDefault()
+            Return If(row Is Nothing, Nothing, New Node With {.NodeId = CInt(row("NODE_ID")), .SourceId = sourceId, .HID = hid})
         End Function
 
         Public Shared Sub SetNodeUnit(sourceUid As Guid, nodeId As Integer, unitId As Integer)
@@ -84,6 +71,12 @@ Namespace ADECommon
                                   s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@node", nodeId), s_ds.GetNewParameter("@vtype", valueType.ToString()),
                                   s_ds.GetNewParameter("@value", value), s_ds.GetNewParameter("@info", info), s_ds.GetNewParameter("@ts", timestamp))
         End Sub
+
+        ''' <summary>One above the largest ID the table holds (1 for none).</summary>
+        Private Shared Function NextId(table As String) As Integer
+            Dim last As Object = s_ds.GetValue("SELECT MAX(ID) AS LAST_ID FROM " & table)
+            Return If(last Is Nothing OrElse IsDBNull(last), 0, CInt(last)) + 1
+        End Function
 
         Private Shared Function Rows(sql As String, ParamArray prms As Common.DbParameter()) As List(Of DataRow)
             Dim t As DataTable = s_ds.RunQuery(sql, prms)

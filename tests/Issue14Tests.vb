@@ -51,7 +51,8 @@ Public Class Issue14Tests
                      Params("INSERT INTO ADE_NODES").Select(Function(p) p.Split({", "}, StringSplitOptions.None)(2).Substring(6)))
         Assert.Equal({"@value=1250, @ts=01/15/2024 00:00:00", "@value=1310, @ts=01/16/2024 00:00:00", "@value=42, @ts=01/15/2024 00:15:00"},
                      Values().Select(Function(v) v.Substring(v.IndexOf("@value"))))
-        ' A mail name shorter than 33 characters fails, is warned about and stays unflagged.
+        ' A mail name shorter than 33 characters fails, is warned about and stays unflagged; attachment 4,
+        ' flagged imported=1 already, is not read again.
         Assert.Equal({"@imported=1, @w_ID=1", "@imported=1, @w_ID=2"}, Params("UPDATE T_PM_EMAIL_ATTACHEMENT_GRAPH"))
         Assert.Contains(TestHost.Logged(), Function(e) e.Level = log4net.Core.Level.Warn AndAlso e.RenderedMessage.Contains("""kurz.csv"""))
     End Sub
@@ -80,14 +81,17 @@ Public Class Issue14Tests
 
     <Fact>
     Public Sub BSRundgangFromADEOpensATaskAtTheAlarmCountAndStoresTheLastSequences()
+        ' Node 11 (count 2) opens its task at its first alarm, node 12 (count 1) at its second; each
+        ' with its own HID, each counting on from the count written before.
         TestHost.Run(New BSRundgangFromADE(), Jobs)
-        Assert.Contains("@ins_hid=BMZ-01", Params("INSERT INTO TORTERIO_DOX.MT_INSLIST").Single())
-        Assert.Equal({"@sid=3, @nid=11"}, Params("SET Count = 0"))
-        Assert.Equal({"@sid=3, @nid=11, @seq=43", "@sid=3, @nid=12, @seq=41", "@sid=3, @nid=13, @seq=41"}, Params("INSERT INTO T_ADE_LogValues_LastSequence"))
+        Assert.Equal({"BMZ-01", "BMZ-02"}, Params("INSERT INTO TORTERIO_DOX.MT_INSLIST").Select(Function(p) p.Split({"@ins_hid="}, StringSplitOptions.None)(1).Split(","c)(0)))
+        Assert.Equal({"@sid=3, @nid=11", "@sid=3, @nid=12"}, Params("SET Count = 0"))
+        Assert.Equal({"@sid=3, @nid=11", "@sid=3, @nid=12"}, Params("SET Count = Count + 1"))
+        Assert.Equal({"@sid=3, @nid=11, @seq=43", "@sid=3, @nid=12, @seq=44"}, Params("INSERT INTO T_ADE_LogValues_LastSequence"))
         ' Below MTAlarmCount - 1 the counter only goes up.
         TestHost.Run(New BSRundgangFromADE() With {.MTAlarmCount = 5}, Jobs)
         Assert.Empty(Params("MT_INSLIST ("))
-        Assert.Equal({"@sid=3, @nid=11"}, Params("SET Count = Count + 1"))
+        Assert.Equal({"@sid=3, @nid=11", "@sid=3, @nid=11", "@sid=3, @nid=12", "@sid=3, @nid=12"}, Params("SET Count = Count + 1"))
     End Sub
 
     <Fact>
