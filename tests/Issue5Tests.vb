@@ -125,13 +125,16 @@ Public Class Issue5Tests
     End Sub
 
     <Fact>
-    Public Sub ItImportCreatesTemplateAndDeviceFromGoodsIssue()
+    Public Sub ItImportUpdatesOneDeviceAndRetiresAnotherFromGoodsIssues()
         Dim s = Run(New IT_API_Import(), "itimport")
-        Assert.Equal(1, Count(s, "INSERT INTO TORTERIO_DOX.PIDX", "@HID=@IT-NB-MAT-4711,", "@HID_TYPEID=2"))
-        Assert.Equal(1, Count(s, "INSERT INTO TORTERIO_DOX.OT_IT_KOMPONENTE", "@Abteilung=JALVOTIA", "@ANWENDER_PNR=P77", "@ANWENDER_NAME=Anna Berg",
-                              "@TICKETNUMMER=123456789", "@inventarnummer=87654321", "@SERIENNUMMER=SN-778899", "@kom_komponente=NB-0042"))
-        Assert.Equal(1, Count(s, "INSERT INTO TORTERIO_DOX.PIDX", "@HID=@IT-NB-MAT-4711-9a000000_0000_4000_8000_000000000001", "@serialnr=SN-778899"))
-        Assert.Equal(1, Count(s, "UPDATE DI.API_JALVOTIA_ITDoc SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000001"))
+        ' MAT-4711 has components already, so no template is made for it.
+        Assert.Equal(0, Count(s, "INSERT INTO TORTERIO_DOX.PIDX"))
+        Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.OT_IT_KOMPONENTE", "@Abteilung=JALVOTIA", "@ANWENDER_PNR=P77", "@ANWENDER_NAME=Anna Berg",
+                              "@TICKETNUMMER=123456789", "@inventarnummer=87654321", "@SERIENNUMMER=SN-778899", "@w_UID=9b000000-0000-4000-8000-000000000011"))
+        Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.PIDX SET", "@serialnr=SN-778899", "@w_UID=9b000000-0000-4000-8000-000000000011"))
+        Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.PIDX SET STATE=@STATE WHERE", "@w_UID=9b000000-0000-4000-8000-000000000012"))
+        Assert.Equal(1, Count(s, "SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000001"))
+        Assert.Equal(1, Count(s, "SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000003"))
         Assert.EndsWith("COMMIT TRANSACTION", s.Last())
     End Sub
 
