@@ -827,6 +827,7 @@ Namespace TORTERIO.XMLStructure
 
         Private Shared Function ToText(v As Object) As String
             If TypeOf v Is DateTime Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss", Invariant)
+            If TypeOf v Is Byte() Then Return Convert.ToBase64String(CType(v, Byte())) ' binary as a data file holds it
             Return Convert.ToString(v, Invariant)
         End Function
 
