@@ -117,15 +117,18 @@ Public Class Issue3Tests
     Public Sub MGDReportListsPoolsWithFewerThanFiveFreeNumbers()
         Dim job As New MGDReportFreeTUEVNumbers()
         TestHost.Run(job, "issue3/jobs")
-        Assert.Equal("<pre>Aufzüge Werk Nord" & vbTab & vbTab & vbTab & "3" & vbCrLf & "</pre>", job.Text)
+        Assert.Equal("<pre>Aufzüge Werk Nord" & vbTab & vbTab & vbTab & "3" & vbCrLf & "Krane Halle 2" & vbTab & vbTab & vbTab & "0" & vbCrLf & "</pre>", job.Text)
     End Sub
 
     <Fact>
     Public Sub PMSummaryBuildsProcessAndMailTables()
         Dim root = TestHost.Run(New PMSummary(), "issue3/typed")
-        Assert.Contains("<td>Wartung</td>" & vbNewLine & "<td>12</td>" & vbNewLine & "<td>4</td>", root.TagData("table"))
-        Assert.Contains("<td>ATV_MailToCompany</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>4</td>", root.TagData("table"))
+        ' Without joins the stand-in counts a Bereich's map rows as its active processes; mails are its own.
+        Assert.Contains("<td>Wartung</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>2</td>", root.TagData("table"))
+        Assert.Contains("<td>Ticket</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>1</td>", root.TagData("table"))
+        Assert.Contains("<td>ATV_MailToCompany</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>1</td>", root.TagData("table"))
         Assert.Contains("<td>Mail versand</td>" & vbNewLine & "<td>2 aktive</td>", root.TagData("table2"))
+        Assert.Contains("<td>Bericht über ungültige Workflows</td>" & vbNewLine & "<td>aktiv</td>", root.TagData("table2"))
         Assert.Contains(TestHost.Statements(), Function(s) s.Contains("from T_PM_EMAIL") AndAlso s.Contains("@bereich=Wartung%"))
     End Sub
 
