@@ -86,8 +86,8 @@ Namespace TORTERIO.BLL
 
         ''' <summary>Stores the document (its Data, else the bytes of its SourceFile) and returns its new id.</summary>
         Public Shared Function InsertDocument(ds As TORTERIODataSource, doc As Documents.Document, userId As Integer, transaction As Object) As Integer
-            Dim ids As DataTable = ds.RunQuery("SELECT MAX(ID) FROM ixDoc")
-            Dim id As Integer = 1 + If(ids.Columns.Contains("ID"), ids.Rows.Cast(Of DataRow)().Select(Function(r) CInt(r("ID"))).DefaultIfEmpty(0).Max(), 0)
+            Dim maxId As Object = ds.GetValue("SELECT MAX(ID) AS MaxID FROM ixDoc")
+            Dim id As Integer = 1 + If(maxId Is Nothing OrElse IsDBNull(maxId), 0, CInt(maxId))
             Dim data As Byte() = If(doc.Data, If(Not String.IsNullOrEmpty(doc.SourceFile) AndAlso File.Exists(doc.SourceFile), File.ReadAllBytes(doc.SourceFile), New Byte() {}))
             Dim insert As New InsertUpateManager(ds, "ixDoc")
             insert.AddDataParameter("ID", id)

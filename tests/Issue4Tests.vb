@@ -127,8 +127,11 @@ Public Class Issue4Tests
         Assert.Contains("@StatusNum=50, @StatusBem=Erledigt", orders(1))
         Assert.Contains("@Kosten=183, @IAntrag=True", orders(2))
         Assert.Contains("@nr=RE-0B7E4F1C, @netto=183, @brutto=219.6", Statements("INSERT INTO T_RV_Rechnungen").Single())
-        Assert.Contains("SQL: insert into ATV_Pos_Rechnung(posid,Rechnungsid) values (8,12)", TestHost.Statements())
-        Assert.Contains("@Label=Rechnung RE-0B7E4F1C, @Ext=pdf, @RKVID=2024000007, @KeyType=AuftragsNr, @Category=2001", Statements("INSERT INTO ixDoc").Single())
+        Assert.Contains("SQL: insert into ATV_Pos_Rechnung(posid,Rechnungsid) values (8,13)", TestHost.Statements())
+        ' The answer's invoice document is stored under the order and, as the new invoice's document, copied under the invoice.
+        Dim docs = Statements("INSERT INTO ixDoc")
+        Assert.Contains("@ID=901, @Name=Rechnung_RE-0B7E4F1C.pdf, @Label=Rechnung RE-0B7E4F1C, @Ext=pdf, @RKVID=2024000007, @KeyType=AuftragsNr, @Category=2001", docs(0))
+        Assert.Contains("@ID=902, @Name=Rechnung_RE-0B7E4F1C.pdf, @Label=Rechnung RE-0B7E4F1C, @Ext=pdf, @RKVID=13, @KeyType=AuftragsNr, @Category=2060", docs(1))
         Assert.Single(Statements("UPDATE ATV_MailSend SET IsAnswered"))
     End Sub
 
@@ -137,26 +140,32 @@ Public Class Issue4Tests
         TestHost.Run(New ATV_Rueckmeldung With {.TicketID = "55", .AuftragStatus = 50}, "issue4/atv")
         Assert.Contains("@TechBemerkung=Pumpe getauscht, @Erledigungsdatum=03/12/2024 14:30:00", Statements("UPDATE ATV_Auftrag")(0))
         Assert.Contains("@nr=RE-4711, @netto=250, @brutto=300", Statements("INSERT INTO T_RV_Rechnungen").Single())
-        Assert.Contains("@Label=Rechnung RE-4711, @Ext=pdf, @RKVID=12, @KeyType=None, @Category=2060, @Word=10", Statements("INSERT INTO ixDoc").Single())
+        Assert.Contains("@Label=Rechnung RE-4711, @Ext=pdf, @RKVID=13, @KeyType=None, @Category=2060, @Word=10", Statements("INSERT INTO ixDoc").Single())
     End Sub
 
     <Fact>
     Public Sub ExportInventarPostsTheHeaderWithItsItemsAndMarksThemProcessed()
         TestHost.Run(New ExportInventar With {.EndPoint = Base & "/sap/zalbevex", .Username = "rfc_inv", .Password = "pw"}, "issue4/inventar")
-        Dim sent = m_Server.TakeRequests().Single()
-        Assert.Contains("<PHYSINVENTORY>100000042</PHYSINVENTORY>", sent.Text)
-        Assert.Equal(3, sent.Text.Split({"<ZALBEVEX_ZERF_Alsavex_Items>"}, StringSplitOptions.None).Length)
-        Assert.Contains("Inventurbeleg 100000042/2024: 2 Positionen übernommen", Statements("INSERT INTO di.API_out_batch_request_log").Single())
-        Assert.Contains("('c0ffee00-0000-4000-8000-000000000101','c0ffee00-0000-4000-8000-000000000102')", Statements("update di.API_out_zerf_alsavex_items").Single())
-        Assert.EndsWith("@w_API_UID=c0ffee00-0000-4000-8000-000000000001", Statements("UPDATE di.API_out_zerf_alsavex_header").Single())
+        ' Each header goes with its own items.
+        Dim sent = m_Server.TakeRequests()
+        Assert.Equal(2, sent.Count)
+        Assert.Contains("<PHYSINVENTORY>100000042</PHYSINVENTORY>", sent(0).Text)
+        Assert.Contains("<MATERIAL>MAT-5000</MATERIAL>", sent(1).Text)
+        Dim logs = Statements("INSERT INTO di.API_out_batch_request_log")
+        Assert.Contains("Inventurbeleg 100000042/2024: 2 Positionen übernommen", logs(0))
+        Assert.Contains("Inventurbeleg 100000043/2024: 1 Positionen übernommen", logs(1))
+        Dim items = Statements("update di.API_out_zerf_alsavex_items")
+        Assert.Contains("('c0ffee00-0000-4000-8000-000000000101','c0ffee00-0000-4000-8000-000000000102')", items(0))
+        Assert.Contains("('c0ffee00-0000-4000-8000-000000000201')", items(1))
+        Assert.EndsWith("@w_API_UID=c0ffee00-0000-4000-8000-000000000002", Statements("UPDATE di.API_out_zerf_alsavex_header")(1))
     End Sub
 
     <Fact>
     Public Sub ExportInventarWithoutEndpointMarksTheItemsWithTheReason()
         TestHost.Run(New ExportInventar(), "issue4/inventar")
         Assert.Empty(m_Server.TakeRequests())
-        Assert.Contains("@API_response=Kein Endpunkt eingetragen. Wurde nicht gesendet.", Statements("INSERT INTO di.API_out_batch_request_log").Single())
-        Assert.Single(Statements("update di.API_out_zerf_alsavex_items"))
+        Assert.All(Statements("INSERT INTO di.API_out_batch_request_log"), Sub(l) Assert.Contains("@API_response=Kein Endpunkt eingetragen. Wurde nicht gesendet.", l))
+        Assert.Equal(2, Statements("update di.API_out_zerf_alsavex_items").Count)
     End Sub
 
     <Fact>
@@ -167,9 +176,15 @@ Public Class Issue4Tests
         For Each part In {"Z_ELIN_ANLAGE_CHG01", "<ZZIDE>4711</ZZIDE>", "<ASSET>100000001234</ASSET>", "<ZBARCODEX>X</ZBARCODEX>", "<KOSTL>0000004711</KOSTL>", "<LOCATION>AMTN 1.001</LOCATION>", "<USER_CHG>JHUBER</USER_CHG>"}
             Assert.Contains(part, sent(0).Text)
         Next
-        Assert.Contains("<INVENTORYDATE>2024-03-06</INVENTORYDATE>", sent(1).Text)
+        ' Each element sends its own data; the inventory in state 10 is not sent.
+        For Each part In {"<ZBARCODE>BC-2002</ZBARCODE>", "<LOCATION>AMTN 2.015</LOCATION>", "<INVENTORYDATE>2024-03-06</INVENTORYDATE>", "<USER_CHG>MGRUBER</USER_CHG>"}
+            Assert.Contains(part, sent(1).Text)
+        Next
         Assert.DoesNotContain("ZBARCODEX", sent(1).Text)
-        Assert.Contains("Anlage 100000001234-0001 geändert", Statements("UPDATE TORTERIO_DOX.PIDX_INVENTORY_Elements")(0))
+        Assert.DoesNotContain("KOSTL", sent(1).Text)
+        Dim elements = Statements("UPDATE TORTERIO_DOX.PIDX_INVENTORY_Elements")
+        Assert.Contains("Anlage 100000001234-0001 geändert", elements(0))
+        Assert.Contains("Inventar BC-2002 erfasst", elements(1))
         Assert.Contains("@COMMENT=Inventur Amtshaus (gesendet ", Statements("UPDATE TORTERIO_DOX.PIDX_INVENTORY_HEADER").Single())
     End Sub
 End Class
