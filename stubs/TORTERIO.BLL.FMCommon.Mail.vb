@@ -10,22 +10,11 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
 
-        Private Shared ReadOnly MailIdLock As New Object
-        Private Shared LastMailId As Integer
-
-        ''' <summary>Queues a mail and returns its new ID: one above the highest ID in T_PM_EMAIL
-        ''' and above every ID this process handed out before.</summary>
+        ''' <summary>Queues a mail and returns its new ID: one above the highest ID in T_PM_EMAIL.</summary>
         Public Shared Function InsertMail(ds As TORTERIODataSource, eventRowId As Integer, eventId As String, wfId As String,
                                           mailTo As String, mailCC As String, mailBCC As String, mailFrom As String, mailReply As String,
                                           subject As String, template As String, smtpServer As String, smtpPort As Integer, autoSend As Boolean) As Integer
-            Dim t As DataTable = ds.RunQuery("SELECT MAX(ID) AS ID FROM T_PM_EMAIL")
-            Dim maxId As Integer = 0
-            If t.Columns.Contains("ID") Then maxId = t.Rows.Cast(Of DataRow)().Select(Function(r) CInt(Val(Convert.ToString(r("ID"))))).DefaultIfEmpty(0).Max()
-            Dim id As Integer
-            SyncLock MailIdLock
-                id = Math.Max(maxId, LastMailId) + 1
-                LastMailId = id
-            End SyncLock
+            Dim id As Integer = CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(ID) AS MaxID FROM T_PM_EMAIL")))) + 1
             ds.ExcecuteNonQuery("INSERT INTO T_PM_EMAIL (ID, PMEventId, EventId, WFId, EMailTo, EMailCC, EMailBCC, EMailFrom, EMailReply, Subject, Template, SMTPServer, SMTPPort, AutoSend, CRDATE) " &
                                 "VALUES (@id, @pmeventid, @eventid, @wfid, @to, @cc, @bcc, @from, @reply, @subject, @template, @smtpserver, @smtpport, @autosend, @crdate)",
                                 ds.GetNewParameter("@id", id), ds.GetNewParameter("@pmeventid", eventRowId), ds.GetNewParameter("@eventid", MailDbValue(eventId)),
