@@ -14,6 +14,24 @@ Public Class Issue6Tests
                                               End Sub)
     End Function
 
+    ''' <summary>Runs the job after an UPDATE that dates the rows of its time window (@value) for the day of the run.</summary>
+    Private Shared Function RunDated(job As Activity, sql As String, value As Object) As BaseSequentialWorkflowActivity
+        Dim root As New BaseSequentialWorkflowActivity()
+        root.Activities.Add(New Dated With {.Sql = sql, .Value = value})
+        root.Activities.Add(job)
+        Return Run(root)
+    End Function
+
+    Private Class Dated
+        Inherits Activity
+        Public Sql As String, Value As Object
+        Protected Overrides Function Execute(context As ActivityExecutionContext) As ActivityExecutionStatus
+            Dim ds = CType(context.GetService(GetType(DefaultConfigurationService)), DefaultConfigurationService).GetOrCreateDatasource("FM")
+            ds.ExcecuteNonQuery(Sql, ds.GetNewParameter("@value", Value))
+            Return ActivityExecutionStatus.Closed
+        End Function
+    End Class
+
     ''' <summary>The "to" of every mail queued (INSERT INTO T_PM_EMAIL).</summary>
     Private Shared Function QueuedTo() As List(Of String)
         Return Statements("INSERT INTO T_PM_EMAIL (").Select(Function(s) s.Substring(s.IndexOf("@to=") + 4).Split({", @cc="}, StringSplitOptions.None)(0)).ToList()
@@ -97,34 +115,42 @@ Public Class Issue6Tests
         Assert.Equal("0001001;0001002", job.PNRs)
         Assert.Equal("anna@example.org;bernd@example.org", job.Emails)
         Assert.Equal("D1;D2", job.Dienststellen)
-        Assert.Equal("technik@example.org", job.DienstEmails)
+        Assert.Equal("technik@example.org;bau@example.org", job.DienstEmails)
     End Sub
 
     <Fact>
     Public Sub SendResizeableTableEmailQueuesOneNoticePerChangedPerson()
         Run(New SendResizeableTableEmail With {.EmailTo = "facility@example.org"})
-        Assert.Equal({"facility@example.org"}, QueuedTo())
-        Assert.Equal({"Anna Muster", "0001001", "TISCH-0042"}, {Param("Name").Single(), Param("PNR").Single(), Param("HID").Single()})
+        Assert.Equal({"facility@example.org", "facility@example.org"}, QueuedTo())
+        Assert.Equal({"Anna Muster", "Bernd Berger"}, Param("Name"))
+        Assert.Equal({"0001001", "0001002"}, Param("PNR"))
+        Assert.Equal({"TISCH-0042", "TISCH-0043"}, Param("HID"))
         Assert.Equal("SQL: COMMIT TRANSACTION", TestHost.Statements().Last())
     End Sub
 
     <Fact>
     Public Sub SendPMDocCheckListQueuesTheChecklistWithTheContractDocumentsAndSetsTheStates()
         Run(New SendPMDocCheckList With {.EmailTo = "vertrag@example.org", .Subject = "Jahrescheckliste", .TemplatePath = "PMDoc_Checklist.dotx"}, "62", "vertragspruefung")
-        Assert.Equal({"vertrag@example.org"}, QueuedTo())
-        Assert.Contains("@subject=Jahrescheckliste - Vertrag Auftrag ID - 18", Statements("INSERT INTO T_PM_EMAIL (").Single())
-        Assert.Equal({"Vertrag Auftrag ID - 18.docx", "Vertrag Auftrag ID - 18__Angebot.pdf"},
+        ' orders 18 and 19: one mail each, with its own checklist and contract documents
+        Assert.Equal({"vertrag@example.org", "vertrag@example.org"}, QueuedTo())
+        Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@subject=Jahrescheckliste - Vertrag Auftrag ID - 18"))
+        Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@subject=Jahrescheckliste - Vertrag Auftrag ID - 19"))
+        Assert.Equal({"Vertrag Auftrag ID - 18.docx", "Vertrag Auftrag ID - 18__Angebot.pdf", "Vertrag Auftrag ID - 19.docx", "Vertrag Auftrag ID - 19__Wartungsvertrag.pdf"},
                      Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Select(Function(s) s.Split({"@filename="}, StringSplitOptions.None)(1).Split({", @filedata"}, StringSplitOptions.None)(0)))
-        Assert.Contains("@StatusNum=230", Statements("UPDATE ATV_Auftrag SET").Single())
+        Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=230", "@ID=18"))
+        Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=230", "@ID=19"))
     End Sub
 
     <Fact>
     Public Sub WIEmailGueltigkeitsaenderungMailsEachFdsmItsAffectedElements()
         Dim root = Run(New WI_EmailGueltigkeitsaenderungFDSM())
-        Assert.Equal({"bernd@example.org"}, QueuedTo())
-        Assert.Contains("@bcc=facility.mail@agency.example", Statements("INSERT INTO T_PM_EMAIL (").Single())
+        Assert.Equal({"bernd@example.org", "anna@example.org"}, QueuedTo())
+        Assert.All(Statements("INSERT INTO T_PM_EMAIL ("), Sub(s) Assert.Contains("@bcc=facility.mail@agency.example", s))
         Assert.Contains("<td>01.01.2024</td><td>31.12.2025</td>", root.TagData("tableverpflichtungen"))
-        Assert.Contains("<td>AUFZ-1</td><td>Aufzug</td><td>Haus 1</td>", Param("tablebetroffen").Single())
+        Dim tables As List(Of String) = Param("tablebetroffen")
+        Assert.Contains("<td>AUFZ-1</td><td>Aufzug</td><td>Haus 1</td>", tables(0))
+        Assert.DoesNotContain("AUFZ-2", tables(0))
+        Assert.Contains("<td>AUFZ-2</td><td>Aufzug</td><td>Haus 2</td>", tables(1))
     End Sub
 
     <Fact>
@@ -147,37 +173,51 @@ Public Class Issue6Tests
 
     <Fact>
     Public Sub SendPruefungenMailsEachResponsibleTheDevicesDue()
-        Run(New SendPruefungen())
-        Assert.Equal({"bernd@example.org"}, QueuedTo())
-        Assert.Contains("<td>Kaffeemaschine, Anna Muster,Nummer: 0042</td>" & vbCrLf & "<td>15.03.2024</td>", Param("table").Single())
+        ' both inspections fall due within the month: Anna's device to Bernd, Bernd's to Anna
+        Dim due As Date = Date.Today.AddDays(7)
+        RunDated(New SendPruefungen(), "UPDATE MT_INSLIST SET INS_DATEMT=@value", due.ToString("yyyyMMdd") & "000000")
+        Assert.Equal({"bernd@example.org", "anna@example.org"}, QueuedTo())
+        Dim tables As List(Of String) = Param("table")
+        Assert.Contains("<td>Kaffeemaschine, Anna Muster,Nummer: 0042</td>" & vbCrLf & "<td>" & due.ToString("dd.MM.yyyy") & "</td>", tables(0))
+        Assert.DoesNotContain("0043", tables(0))
+        Assert.Contains("<td>Wasserkocher, Bernd Berger,Nummer: 0043</td>", tables(1))
         Assert.Contains("@assignid=1a6e0000-0000-4000-8000-0000000000a1", Statements("from torterio_dox.MT_INSLIST").Single())
     End Sub
 
     <Fact>
     Public Sub SendAenderungsaufforderungMailsTheChangesAndMarksThemProcessed()
         Run(New SendAenderungsaufforderung())
-        Assert.Equal({"bernd@example.org"}, QueuedTo())
-        Assert.Contains("Abteilungswechsel</th></tr><tr>" & vbCrLf & "<td>Kaffeemaschine, Anna Muster,Nummer: 0042</td>" & vbCrLf & "<td>20 - Einkauf</td>", Param("table").Single())
+        ' Anna's department change goes to Bernd, Bernd's room change to Anna
+        Assert.Equal({"bernd@example.org", "anna@example.org"}, QueuedTo())
+        Dim tables As List(Of String) = Param("table")
+        Assert.Contains("Abteilungswechsel</th></tr><tr>" & vbCrLf & "<td>Kaffeemaschine, Anna Muster,Nummer: 0042</td>" & vbCrLf & "<td>20 - Einkauf</td>", tables(0))
+        Assert.DoesNotContain("0043", tables(0))
+        Assert.Contains("Raumwechsel</th></tr><tr>" & vbCrLf & "<td>Wasserkocher, Bernd Berger,Nummer: 0043</td>" & vbCrLf & "<td>2.14 - Teekueche</td>", tables(1))
         Assert.Equal({"SQL: UPDATE t_fms_person_changetracking set BEARBDAT = GETDATE() WHERE BEARBDAT is NULL", "SQL: COMMIT TRANSACTION"}, TestHost.Statements().Skip(TestHost.Statements().Count - 2))
     End Sub
 
     <Fact>
     Public Sub CreateAenderungsaufforderungenRaisesAChangeEventPerDeviceThenClosesTheChanges()
         Run(New CreateAenderungsaufforderungen())
-        Dim ev As String = Statements("INSERT INTO T_PM_EVENT").Single()
-        Assert.Contains("@bereich=IGP, @subbereich=Change, @senderid=PRIVAT-0042, @senderid2=Haus 1 - Kaffeemaschine", ev)
+        Dim ev As List(Of String) = Statements("INSERT INTO T_PM_EVENT")
+        Assert.Equal(2, ev.Count)
+        Assert.Contains("@bereich=IGP, @subbereich=Change, @senderid=PRIVAT-0042, @senderid2=Haus 1 - Kaffeemaschine", ev(0))
+        Assert.Contains("@bereich=IGP, @subbereich=Change, @senderid=PRIVAT-0043, @senderid2=Haus 2 - Wasserkocher", ev(1))
         Assert.Single(Statements("UPDATE t_fms_person_changetracking set BEARBDAT"))
     End Sub
 
     <Fact>
     Public Sub BSBEigenkontrolleSmsQueuesAShortLinkToTheMobileOfEachRealPerson()
-        Run(New BSBEigenkontrolleSMS())
-        ' 7000001 stands for 0001001, who has a mobile; 0001002 has none.
-        Assert.Equal({"0664111@sms.extern"}, QueuedTo())
-        Dim link As String = Statements("INSERT INTO WebShortLink").Single()
-        Assert.Contains("liegid=100200&jahr=2024&bstyp=eigen&objid=300", link)
-        Dim uid As String = link.Split({"@uid="}, StringSplitOptions.None)(1).Split(","c)(0)
-        Assert.Equal("https://rkvview.example/RKVViewWeb/SL?l=" & uid & vbNewLine & "Bitte um Durchführung der Eigenkontrolle.", Param("text").Single())
+        ' the open self-checks of this year: 7000001 stands for 0001001 (object 300), 7000002 for 0001002 (object 301)
+        RunDated(New BSBEigenkontrolleSMS(), "UPDATE fnGetOpenBSEigenkontrollenPersonen SET jahr=@value", Date.Today.Year)
+        Assert.Equal({"0664111@sms.extern", "0664222@sms.extern"}, QueuedTo())
+        Dim links As List(Of String) = Statements("INSERT INTO WebShortLink")
+        Assert.Equal(2, links.Count)
+        For i = 0 To 1
+            Assert.Contains("liegid=100200&jahr=" & Date.Today.Year & "&bstyp=eigen&objid=30" & i, links(i))
+            Dim uid As String = links(i).Split({"@uid="}, StringSplitOptions.None)(1).Split(","c)(0)
+            Assert.Equal("https://rkvview.example/RKVViewWeb/SL?l=" & uid & vbNewLine & "Bitte um Durchführung der Eigenkontrolle.", Param("text")(i))
+        Next
     End Sub
 
     ' ---- SendMailFromTable ----
@@ -203,7 +243,9 @@ Public Class Issue6Tests
             Assert.Equal("Wartung faellig 2 E-Mails zusammengefasst", m.Subject)
             Assert.Contains("Aufzug Haus 1", m.HtmlBody)
             Assert.Contains("Elektro Haus 2", m.HtmlBody)
-            Assert.Contains("@value=3, @info=, @id=2", Statements("UPDATE T_PM_COUNTER").Single())
+            ' Bernd's group (mail 3) and his single mail 5 are filtered; nothing is left pending
+            Assert.Equal({"@w_id=0", "@w_id=5"}, Statements("UPDATE t_pm_email SET errormessage").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
+            Assert.Contains("@value=0, @info=, @id=2", Statements("UPDATE T_PM_COUNTER").Single())
         End Using
     End Sub
 
@@ -214,10 +256,11 @@ Public Class Issue6Tests
         Using New AppSettingsScope("SMTPServer", "127.0.0.1", "SMTPPort", "2525")
             Run(New LogToMail With {.EMailFrom = "pm@example.org", .EMailTo = "dataservices@mail.example", .Customer = "KUNDE1"})
         End Using
-        Dim zip As String = "LogExport_KUNDE1_100_101_" & Date.Now.ToString("yyyyMMdd")
+        ' rows 100 and 101, and the two trace rows the run writes first (102, 103)
+        Dim zip As String = "LogExport_KUNDE1_100_103_" & Date.Now.ToString("yyyyMMdd")
         Assert.Contains("@subject=" & zip & ", @template=LogToMail.htm", Statements("INSERT INTO T_PM_EMAIL (").Single())
         Assert.Contains("@filename=" & zip & ".zip", Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Single())
-        Assert.Contains("@msg=Export von 100 bis 101, @context=101", Statements("INSERT INTO T_FM_LOG").Last())
+        Assert.Contains("@msg=Export von 100 bis 103, @context=103", Statements("INSERT INTO T_FM_LOG").Last())
     End Sub
 
     <Fact>
