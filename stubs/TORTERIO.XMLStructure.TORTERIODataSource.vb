@@ -305,8 +305,9 @@ Namespace TORTERIO.XMLStructure
         Private Structure Token
             Public Kind As Char   ' n name (chain), s string, d number, p parameter, o operator
             Public Text As String ' a name chain's last part
-            Public Sub New(kind As Char, text As String)
-                Me.Kind = kind : Me.Text = text
+            Public Qualifier As String ' the part before it (table or alias), if any
+            Public Sub New(kind As Char, text As String, Optional qualifier As String = Nothing)
+                Me.Kind = kind : Me.Text = text : Me.Qualifier = qualifier
             End Sub
         End Structure
 
@@ -319,6 +320,8 @@ Namespace TORTERIO.XMLStructure
         Private ReadOnly m_Params As DbParameter()
         Private m_T As List(Of Token)
         Private ReadOnly m_SubQueries As New Dictionary(Of Integer, List(Of Object))
+        ''' <summary>Names and aliases of JOINed tables: their columns are not the FROM table's.</summary>
+        Private ReadOnly m_Joined As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub New(db As DataSet, params As DbParameter())
             m_Db = db
@@ -417,6 +420,9 @@ Namespace TORTERIO.XMLStructure
                     t = TableOf(m_T(fromAt + 1).Text)
                     t = If(t Is Nothing, New DataTable(m_T(fromAt + 1).Text), t.Copy())
                     after = fromAt + 2
+                    For k As Integer = after To e - 3
+                        If IsWord(k, "JOIN") Then m_Joined.UnionWith({m_T(k + 1).Text, m_T(If(IsWord(k + 2, "AS"), k + 3, k + 2)).Text})
+                    Next
                 End If
             Else
                 Return Nothing
@@ -714,7 +720,7 @@ Namespace TORTERIO.XMLStructure
                 Return Unreadable
             End If
             If Not IsOp(i, "(") Then
-                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text), row(t.Text), Unreadable)
+                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text) AndAlso Not m_Joined.Contains(If(t.Qualifier, "")), row(t.Text), Unreadable)
             End If
             Dim argsEnd As Integer = MatchClose(i)
             Dim args As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i + 1, argsEnd)
@@ -921,7 +927,8 @@ Namespace TORTERIO.XMLStructure
                     i += m.Length
                 ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "["c Then
                     Dim m As Match = Regex.Match(sql.Substring(i), "^(?:\[(?:[^\]]|\]\])*\]|[\w#$]+)(?:\s*\.+\s*(?:\[(?:[^\]]|\]\])*\]|[\w#$]+|\*))*")
-                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value)))
+                    Dim cut As Integer = m.Value.LastIndexOf("."c, If(m.Value.EndsWith("]"), Math.Max(0, m.Value.LastIndexOf("["c)), m.Value.Length - 1))
+                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value), If(cut > 0, TORTERIODataSource.LastPart(m.Value.Substring(0, cut)), Nothing)))
                     i += m.Length
                 Else
                     Dim two As String = If(i + 1 < sql.Length, sql.Substring(i, 2), "")
