@@ -332,12 +332,21 @@ Namespace TORTERIO.XMLStructure
         Public Function Query(sql As String) As DataTable
             Dim answer As DataTable = Nothing
             For Each s In Statements(sql)
-                If IsWord(s.Item1, "SELECT") Then
-                    answer = SelectRows(s.Item1, s.Item2)
-                ElseIf IsWord(s.Item1, "EXEC", "EXECUTE") AndAlso s.Item2 > s.Item1 + 1 Then
-                    answer = Procedure(m_T(s.Item1 + 1).Text, m_Params)
+                Dim st As Integer = s.Item1
+                If IsWord(st, "IF") AndAlso IsWord(st + 1, "EXISTS") AndAlso IsOp(st + 2, "(") AndAlso IsWord(st + 3, "SELECT") Then
+                    ' IF EXISTS (SELECT ...) statement: the statement runs only when the sub-query has rows
+                    Dim found As DataTable = SelectRows(st + 3, MatchClose(st + 2))
+                    If found Is Nothing Then Return Nothing
+                    answer = If(answer, New DataTable())
+                    If found.Rows.Count = 0 Then Continue For
+                    st = MatchClose(st + 2) + 1
+                End If
+                If IsWord(st, "SELECT") Then
+                    answer = SelectRows(st, s.Item2)
+                ElseIf IsWord(st, "EXEC", "EXECUTE") AndAlso s.Item2 > st + 1 Then
+                    answer = Procedure(m_T(st + 1).Text, m_Params)
                 Else
-                    Change(s.Item1, s.Item2)
+                    Change(st, s.Item2)
                 End If
             Next
             Return answer
