@@ -446,7 +446,8 @@ Namespace TORTERIO.XMLStructure
             End If
             Dim result As DataTable
             If items.Any(Function(it) HasAggregate(it.Item1, it.Item2)) AndAlso
-               Not items.Any(Function(it) ItemAlias(it) IsNot Nothing AndAlso t.Columns.Contains(ItemAlias(it))) Then
+               Not items.Any(Function(it) ItemAlias(it) IsNot Nothing AndAlso t.Columns.Contains(ItemAlias(it)) AndAlso
+                                 Not (IsWord(it.Item1, Aggregates) AndAlso IsOp(it.Item1 + 1, "(") AndAlso m_T(it.Item1 + 2).Text.Equals(ItemAlias(it), StringComparison.OrdinalIgnoreCase))) Then
                 Dim groups As IEnumerable(Of List(Of DataRow)) = {rows}
                 If groupAt >= 0 Then
                     Dim keys As String() = SplitCommas(groupAt + 2, {orderAt, FindWord(groupAt, e, "HAVING"), e}.Where(Function(x) x > groupAt).Min()) _
