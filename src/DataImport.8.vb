@@ -158,7 +158,7 @@ Partial Public Class DataImport
 
                 ''' Firma / Ansprechpartner update 
             ElseIf IdentCount > 0 Then
-                sql = "select  convert(nvarchar(max),pnr) as pnr from t_fms_person where DZWK='" & FirmenIDAnsprechID & "'"
+                sql = "select  convert(nvarchar(max),pnr) as pnr from t_fms_person where DZWK='" & FirmenIDAnsprechID & "' and  PersType ='" & Replace(PersType, "'", "''") & "'"
                 ' The pnr is converted to nvarchar, so MitarbID is a string, as on the insert
                 ' path.
                 MitarbID = ds.GetFirstRow(sql)("pnr")

@@ -49,7 +49,9 @@ Public Class Issue13Tests
         Dim sql = TestHost.Statements()
         Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ")).Count())
         Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Wien ")).Count())
-        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ") AndAlso s.Contains("=cn=Anna Huber,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=4711;4712"))
+        ' The data file's LDAPConfig rule stores each entry's surname (sn) Base64-encoded.
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ") AndAlso s.Contains("=cn=Anna Huber,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=4711;4712") AndAlso s.Contains("=SHViZXI=,"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ") AndAlso s.Contains("=cn=Karl Berger,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=QmVyZ2Vy,"))
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: CREATE TABLE LDAP_Graz "))
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Graz ") AndAlso s.Contains("=eva.lang@example.org"))
         Assert.Equal(2, sql.Where(Function(s) s = "SQL: COMMIT TRANSACTION").Count())
@@ -80,7 +82,7 @@ Public Class Issue13Tests
         RunAll("gemdat", og, nd)
         Dim sql = TestHost.Statements()
         Assert.Equal(2, sql.Where(Function(s) s = "SQL: insert into   DI_GEMDAT.[DN]( [dn_pnr],[dn_name],[dn_strasse],[dn_svnr]) values ('0102','O_Neill','Ring 7','5678020290')").Count())
-        Assert.Equal(8, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO DI_GEMDAT.TableColNames ")).Count())
+        Assert.Equal(9, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO DI_GEMDAT.TableColNames ")).Count())
         Assert.Equal("SQL: update [DI_GEMDAT].[DN] set dn_strasse='',dn_tel='',dn_bn_blz='',dn_kto='',dn_svnr='',dn_gem_plz=''", sql.Last())
         Assert.Contains("2 Zeilen in die Tabelle DN importiert", og.MailText)
         Assert.Contains("File hat bei der Analyse die Prüfung nicht bestanden import/OG267_KST.txt", og.MailText)
@@ -91,13 +93,16 @@ Public Class Issue13Tests
     Public Sub SchluesselImportReplacesTheLockingSystemFromTheSheetUpToTheBulkCopy()
         Dim import As New Schluessel_Import() With {.ExcelPath = "schliessplan.xlsx", .SAId = "3", .HerstellerId = "2", .Mappe = "Schliessplan"}
         RunAll("schluessel", import)
-        Dim sql = TestHost.Statements()
+        Dim sql = TestHost.Statements("SQL: ")
         Assert.Equal("SQL: delete from t_schlm_schluessel where anlagen_id=3", sql(1))
         Assert.Contains("SQL: insert into t_schlm_schluessel(schluessel_nr,schl_name,schl_anzahl,anlagen_id,hersteller_id,art) values('S-2','Berger Karl',1,3,2,'')", sql)
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_SCHLM_ZUWEISUNG_PERSONAL ") AndAlso s.Contains("@SCHLUESSEL_NR=S-1, @PERSONAL_ID=0004711,"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_SCHLM_ZUWEISUNG_PERSONAL ") AndAlso s.Contains("@SCHLUESSEL_NR=S-2, @PERSONAL_ID=0004712,"))
         Assert.Equal(3, sql.Where(Function(s) s.StartsWith("SQL: insert into t_schlm_zylinder(")).Count())
-        ' Doors: cylinder 1.02 from its own sheet (two), I999301 to every door (two), 1.01 to itself.
-        Assert.Equal(5, sql.Where(Function(s) s.StartsWith("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST")).Count())
+        ' Doors: cylinder 1.02 from its own sheet (two), I999301 to every door (three), 1.01 to itself.
+        Assert.Equal(6, sql.Where(Function(s) s.StartsWith("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST")).Count())
+        Assert.Contains("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST(ZYLINDER_NR,TUER_ID,ANLAGEN_ID) values('1.02','502','3')", sql)
+        Assert.Contains("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST(ZYLINDER_NR,TUER_ID,ANLAGEN_ID) values('1.01','503','3')", sql)
         ' The key/cylinder rows go by SqlBulkCopy, which needs a real SQL Server connection.
         Assert.Equal(3, TestHost.Logged().Where(Function(e) e.RenderedMessage.Contains("Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder)")).Count())
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
@@ -121,10 +126,18 @@ Public Class Issue13Tests
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_KOSTEN (") AndAlso s.Contains("@ID=K200"))
         Assert.Contains("SQL: UPDATE T_KOSTEN SET Aktiv=0 WHERE ID=@id | @id=K300", sql)
         Assert.Equal(1, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO T_FM_ABTEILUNG ")).Count())
+        ' Rooms: 100200-01-001 is on record (re-stamped), 100200-01-002 is new.
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: UPDATE T_FM_BELEGFLAECHE SET CHUID=@CHUID, CHDAT=@CHDAT WHERE ROW_ID=@w_ROW_ID") AndAlso s.EndsWith("@w_ROW_ID=1"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_FM_BELEGFLAECHE ") AndAlso s.Contains("@RKV_ID=100200-01-002,"))
+        ' Companies: F-3 is autoid 3 (updated, its persons 00004690/00004691 too); F-4 is new as autoid 6 with two new persons.
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: UPDATE t_firmenverwaltung SET Firma=@Firma") AndAlso s.Contains("@w_autoid=3"))
-        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO t_fms_person (") AndAlso s.Contains("@pnr=00004713") AndAlso s.Contains("@perstype=10010"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: update t_fms_person set ident=") AndAlso s.Contains("@identneu=Max Maier,") AndAlso s.Contains("@pnr=00004691, @perstype=10010"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_FIRMENVERWALTUNG_ANSPRECHPARTNER ") AndAlso s.Contains("@Email=eva.berger@kaelte.example,") AndAlso s.EndsWith("@FirmenId=6"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO t_fms_person (") AndAlso s.Contains("@pnr=00004713, @dvernr=1, @ident=Kältetechnik Berger KG,") AndAlso s.Contains("@DZWK=6,"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO t_fms_person (") AndAlso s.Contains("@pnr=00004714, @dvernr=1, @ident=Eva Berger (Firma: Kältetechnik Berger KG),"))
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO ATV_POS_Template ") AndAlso s.Contains("@POS_NR_GES=01.02"))
         Assert.Contains("SQL: UPDATE t_objekt SET BEZ=@BEZ WHERE LIEGID=@w_LIEGID AND OBJID=@w_OBJID | @BEZ=Amtshaus Nord, @w_LIEGID=100200, @w_OBJID=01", sql)
+        Assert.Contains("SQL: INSERT INTO t_objekt (LIEGID, OBJID, BEZ) VALUES (@LIEGID, @OBJID, @BEZ) | @LIEGID=100200, @OBJID=02, @BEZ=Werkstatt", sql)
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
         Assert.DoesNotContain("ERROR", import.MailText)
     End Sub
