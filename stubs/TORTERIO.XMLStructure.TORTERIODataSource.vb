@@ -322,6 +322,7 @@ Namespace TORTERIO.XMLStructure
         Private ReadOnly m_SubQueries As New Dictionary(Of Integer, List(Of Object))
         ''' <summary>The names and aliases of the tables the statement joins: their columns are not the named table's.</summary>
         Private ReadOnly m_Joined As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Private m_SelectList As Boolean
 
         Public Sub New(db As DataSet, params As DbParameter())
             m_Db = db
@@ -462,7 +463,9 @@ Namespace TORTERIO.XMLStructure
                     result.Columns.Add(If(result.Columns.Contains(name), "Column" & (k + 1), name), GetType(Object))
                 Next
                 For Each g In groups
+                    m_SelectList = True ' a select item takes a joined table's column from the row, as its name says
                     Dim values As Object() = items.Select(Function(it) Value(it.Item1, ExpressionEnd(it), g.FirstOrDefault(), g)).ToArray()
+                    m_SelectList = False
                     result.Rows.Add(values.Select(Function(v) If(v Is Unreadable, DBNull.Value, v)).ToArray())
                 Next
                 rows = result.Rows.Cast(Of DataRow)().ToList()
@@ -731,7 +734,7 @@ Namespace TORTERIO.XMLStructure
                 Return Unreadable
             End If
             If Not IsOp(i, "(") Then
-                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text) AndAlso Not m_Joined.Contains(If(t.Qualifier, "")), row(t.Text), Unreadable)
+                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text) AndAlso (m_SelectList OrElse Not m_Joined.Contains(If(t.Qualifier, ""))), row(t.Text), Unreadable)
             End If
             Dim argsEnd As Integer = MatchClose(i)
             Dim args As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i + 1, argsEnd)
