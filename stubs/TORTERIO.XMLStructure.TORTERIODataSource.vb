@@ -613,7 +613,8 @@ Namespace TORTERIO.XMLStructure
                 End If
                 i = close + 1
                 If left Is Unreadable OrElse values Is Nothing OrElse values.Contains(Unreadable) Then Return Nothing
-                result = values.Any(Function(v) CompareValues(left, v) = 0)
+                If IsNull(left) Then Return False ' NULL [NOT] IN (...) is unknown
+                result = values.Any(Function(v) CompareValues(left, v).GetValueOrDefault(1) = 0)
             ElseIf IsWord(i, "LIKE") Then
                 i += 1
                 Dim pattern As Object = Value(i, e, row, Nothing)
