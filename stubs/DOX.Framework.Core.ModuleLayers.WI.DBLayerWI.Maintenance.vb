@@ -36,12 +36,7 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
         Public Shared Function InsertMaintainInstance(ds As TORTERIODataSource, assignUid As Guid, hid As String, dateStart As DateTime, dateMaintenance As DateTime,
                                                       dateRemind As DateTime, remindPnr As String, remindMail As String, comment As String, state As Integer,
                                                       creatorType As String, creatorId As String, userId As Integer) As Integer
-            Dim all As DataTable = ds.RunQuery("SELECT MAX(INS_ID) AS INS_ID FROM TORTERIO_DOX.MT_INSLIST")
-            Dim newId As Integer
-            SyncLock GetType(DBLayerWI)
-                newId = Math.Max(LastInstanceId, If(all.Columns.Contains("INS_ID"), all.Rows.Cast(Of DataRow)().Select(Function(r) CInt(Val(Convert.ToString(r("INS_ID"))))).DefaultIfEmpty(0).Max(), 0)) + 1
-                LastInstanceId = newId
-            End SyncLock
+            Dim newId As Integer = NextInstanceId(ds)
             Dim x14 = Function(d As DateTime) d.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)
             ds.ExcecuteNonQuery("INSERT INTO TORTERIO_DOX.MT_INSLIST (INS_ID, ASSIGN_UID, INS_HID, INS_DATESTART, INS_DATEMT, INS_DATEREMIND, INS_REMINDPNR, INS_REMINDMAIL, COMMENT, INS_STATE, CREATOR_TYPE, CREATOR_ID, CRUID, CRDAT) " &
                                 "VALUES (@id, @assign_uid, @ins_hid, @start, @datemt, @remind, @remindpnr, @remindmail, @comment, @state, @creatortype, @creatorid, @cruid, @crdat)",

@@ -10,14 +10,16 @@ Namespace DOX.Framework.Core
         Public Property TableName As String
         ''' <summary>How a new HID is made: "SQL: ..." giving the highest number in use below @parenthid at @intend.</summary>
         Public Property NewHid As String
+        Private Const DefaultSql As String = "SELECT HID, INTEND, STATE FROM TORTERIO_DOX.PIDX WHERE HID LIKE @parenthid + '%' AND INTEND = @intend AND STATE <> 99"
 
         ''' <summary>A new HID below parentHid: one above the highest number in use at that level
         ''' (elements of state 99 left out), as wide as that number; "00001" when none.</summary>
         Public Function GetNewHid(ds As TORTERIODataSource, parentHid As String) As String
             Dim intend As Integer = HID.GetIntend(parentHid) + 1
-            Dim sql As String = If(NewHid IsNot Nothing AndAlso NewHid.StartsWith("SQL:", StringComparison.OrdinalIgnoreCase), NewHid.Substring(4).Trim(),
-                                   "SELECT HID, INTEND, STATE FROM TORTERIO_DOX.PIDX WHERE HID LIKE @parenthid + '%' AND INTEND = @intend AND STATE <> 99")
+            Dim sql As String = If(NewHid IsNot Nothing AndAlso NewHid.StartsWith("SQL:", StringComparison.OrdinalIgnoreCase), NewHid.Substring(4).Trim(), DefaultSql)
             Dim t As DataTable = ds.RunQuery(sql, ds.GetNewParameter("@parenthid", parentHid), ds.GetNewParameter("@intend", intend))
+            ' The data source can't run the platform's SQL functions (gethidpart): the numbers come from the PIDX rows.
+            If Not t.Columns.Contains("HID") Then t = ds.RunQuery(DefaultSql, ds.GetNewParameter("@parenthid", parentHid), ds.GetNewParameter("@intend", intend))
             Dim max As String = "00000"
             If t.Columns.Contains("HID") Then
                 For Each r As DataRow In t.Rows

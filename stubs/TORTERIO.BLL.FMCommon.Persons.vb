@@ -11,7 +11,7 @@ Namespace TORTERIO.BLL
         ''' <summary>The e-mail addresses of the ";"-separated PNRs, joined by ";". A PNR without a
         ''' person or address is named in errorText. withEmpty keeps a ";" for each of them.</summary>
         Public Shared Function GetEmailFromPNR(ds As TORTERIODataSource, pnrs As String, Optional withEmpty As Boolean = False, Optional ByRef errorText As String = Nothing) As String
-            Dim t As DataTable = ds.RunQuery("SELECT PNR, EMAIL FROM T_FMS_Person WHERE PNR IN (SELECT value FROM STRING_SPLIT(@pnrs, ';'))", ds.GetNewParameter("@pnrs", If(pnrs, "")))
+            Dim t As DataTable = ds.RunQuery("SELECT PNR, EMAIL FROM T_FMS_Person WHERE ';' + @pnrs + ';' LIKE '%;' + PNR + ';%'", ds.GetNewParameter("@pnrs", If(pnrs, "")))
             Dim mails As New List(Of String)
             For Each pnr As String In If(pnrs, "").Split(";"c).Select(Function(p) p.Trim()).Where(Function(p) p <> "")
                 Dim row As DataRow = StubRows.RowWhere(t, "PNR", pnr)
