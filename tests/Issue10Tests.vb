@@ -55,29 +55,40 @@ Public Class Issue10Tests
     Public Sub WartungLoadsTheInstanceForTheOrder()
         Dim w As New Wartung() With {.ResponsibleType = "10", .LeiterType = "20"}
         Dim root = Run(w, "E10", "TORTERIO.BLL.WIMaintain")
-        Assert.Equal({"Wartung Lueftungsanlage RLT 1", "31", "123456-001", "4711", "4712", "4700", "Filter tauschen"},
+        Assert.Equal({"Wartung Lueftungsanlage RLT 1", "31", "123456-001-0.05", "4711", "4712", "4700", "Filter tauschen"},
                      {w.AuftragLangtitel, w.AuftragKategorie, w.Standort, w.Responsible, w.Stellvertreter, w.Leiter, w.WICOMMENTDESC})
         Assert.Equal("Lueftung RLT 1(GEB-123456-001-RLT1)" & vbNewLine & "Filter tauschen", w.AuftragBemerkung)
         Assert.Equal({"Klima Service GmbH", "4700", "technik@example.org"}, {root.TagData("firma"), root.TagData("maintainstarterpnr"), root.TagData("remindemail")})
         Assert.Equal("A5000000-0000-4000-8000-000000000001", w.RootHIDAppSpaceUID)
         ' The maintenance type "Pruefung" has no order category yet.
         Assert.Single(Statements("INSERT INTO ATV_Kategorie", "@kat=Pruefung"))
+        ' The second element (event E16, instance 9) gets its own title and room.
+        Dim w2 As New Wartung() With {.ResponsibleType = "10", .LeiterType = "20"}
+        Run(w2, "E16", "TORTERIO.BLL.WIMaintain")
+        Assert.Equal({"Wartung Lueftungsanlage RLT 2", "123456-001-1.10"}, {w2.AuftragLangtitel, w2.Standort})
     End Sub
 
     <Fact>
     Public Sub GetDOXInfoCopiesTheInstanceIntoTagData()
-        Dim info As New GetDOXInfo() With {.ID = "5"}
+        Dim info As New GetDOXInfo() With {.ID = "91"}
         Dim root = Run(info)
         Assert.Equal({"4711", "technik@example.org"}, {info.PNR, info.Mail})
         Assert.Equal({"20240101000000", "12", "Monate", "SN-4711", ""}, {root.TagData("startdt"), root.TagData("intervall"), root.TagData("intervalltype"), root.TagData("snr"), root.TagData("desc")})
+        info = New GetDOXInfo() With {.ID = "92"}
+        root = Run(info)
+        Assert.Equal({"4712", "aufzug@example.org"}, {info.PNR, info.Mail})
+        Assert.Equal({"20240201000000", "1", "Jahre", "SN-0815", "TUEV"}, {root.TagData("startdt"), root.TagData("intervall"), root.TagData("intervalltype"), root.TagData("snr"), root.TagData("desc")})
     End Sub
 
     <Fact>
     Public Sub RgIgpWartungenClosesTheEarliestOpenInspection()
         Run(New RgIgpWartungen() With {.RundgangID = "RG1"}, folder:="rounds")
-        ' The 3-year inspection is due first: closed on the check date, next one three years on.
+        ' IGP-1-A: the 3-year inspection is due first: closed on the check date, next one three years on.
         Assert.Single(Statements(Closing, "@done=05/02/2024", "@id=13"))
-        Assert.Single(Statements(NewInstance, "@ins_datemt=20270502000000"))
+        Assert.Single(Statements(NewInstance, "@ins_hid=IGP-1-A, @ins_datemt=20270502000000"))
+        ' IGP-1-C: its only (1-year) inspection, from its own check date.
+        Assert.Single(Statements(Closing, "@done=05/03/2024", "@id=21"))
+        Assert.Single(Statements(NewInstance, "@ins_hid=IGP-1-C, @ins_datemt=20250503000000"))
     End Sub
 
     <Fact>
@@ -110,11 +121,16 @@ Public Class Issue10Tests
         If Directory.Exists(Path.Combine(folder, "docs")) Then Directory.Delete(Path.Combine(folder, "docs"), True)
         Directory.CreateDirectory(Path.Combine(folder, "docs", "alt"))
         Directory.CreateDirectory(Path.Combine(folder, "docs", "31", "2", "7"))
-        File.WriteAllText(Path.Combine(folder, "docs", "alt", "plan.txt"), "Grundriss")
+        Directory.CreateDirectory(Path.Combine(folder, "docs", "31", "2", "8"))
+        For Each f In {"plan.txt", "schnitt.txt"}
+            File.WriteAllText(Path.Combine(folder, "docs", "alt", f), f)
+        Next
         Run(New UpdateDocumentInformation() With {.DocumentStartID = 900})
-        Assert.Contains("<RootFolder>docs/31/2/7</RootFolder>", Statements("fnUpdateDocumentInformation").Single().Replace(Path.DirectorySeparatorChar, "/"c))
         Assert.True(File.Exists(Path.Combine(folder, "docs", "31", "2", "7", "plan.txt")))
+        Assert.True(File.Exists(Path.Combine(folder, "docs", "31", "2", "8", "schnitt.txt")))
         Assert.Single(Statements("UPDATE ixDoc SET", "@dest=docs/31/2/7/plan.txt", "@id=900"))
+        Assert.Single(Statements("UPDATE ixDoc SET", "@dest=docs/31/2/8/schnitt.txt", "@id=901"))
+        Assert.Empty(Statements("@id=899")) ' below DocumentStartID
     End Sub
 
     <Fact>

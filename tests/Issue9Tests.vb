@@ -69,9 +69,12 @@ Public Class Issue9Tests
         Assert.All(orders, Sub(s) Assert.Contains("@StatusNum=10, @StatusBem=Offen", s))
         Assert.Contains("@Bereich=3", orders(0))
         Assert.Contains("@Kurztitel=SFK Massnahme Brandschutzbegehung Rathaus, @Standort=001111-01-0.12", orders(0))
+        ' The second measure's element is an installation: the round's building is the site, the installation is assigned.
+        Assert.Contains("@Standort=001111-01, @Auftraggeber=4711, @Beginndatum=", orders(1))
         Assert.Contains("@Bemerkung=Fluchtweg freiräumen", orders(1))
         Assert.Single(Statements("UPDATE [BGH].RG_ABSCHN_MASSNAHMEN", "@mnid=2"))
-        Assert.Equal(2, Statements("INSERT INTO ATV_AUFTRAG_HID", "@hid=001111-01-0.12").Count)
+        Assert.Single(Statements("INSERT INTO ATV_AUFTRAG_HID", "@hid=001111-01-0.12"))
+        Assert.Single(Statements("INSERT INTO ATV_AUFTRAG_HID", "@hid=LA-001111-0001"))
     End Sub
 
     <Fact>
@@ -97,10 +100,12 @@ Public Class Issue9Tests
         Run(New CreateMNTickets(), Round)
         Dim tickets = Statements("INSERT INTO TORTERIO_DOX.OT_TICKETS")
         Assert.Equal(2, tickets.Count)
-        Assert.Contains("<mnid>1</mnid>", tickets(0))
-        Assert.Contains("<beschr>Fluchtweg freiräumen</beschr>", tickets(1))
+        Assert.Contains("<raum>001111-01-0.12</raum><anlage>001111-01-0.12</anlage><beschr>Feuerlöscher prüfen</beschr>", tickets(0))
+        Assert.Contains("<raum></raum><anlage>LA-001111-0001</anlage><beschr>Fluchtweg freiräumen</beschr>", tickets(1))
         Assert.Contains("<email>maria.muster@example.org</email>", tickets(1))
-        Assert.Equal(2, Statements("INSERT INTO T_PM_EVENT", "@subbereich=Ticket_b6b7ee0e-c727-4ea8-895a-557e319ebe9c").Count)
+        ' Each event names its own new ticket (109 is the last one in the file).
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@subbereich=Ticket_b6b7ee0e-c727-4ea8-895a-557e319ebe9c, @senderid=110"))
+        Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@subbereich=Ticket_b6b7ee0e-c727-4ea8-895a-557e319ebe9c, @senderid=111"))
     End Sub
 
     <Fact>
@@ -117,12 +122,12 @@ Public Class Issue9Tests
     Public Sub RPAppointmentFromTicketReservesTheRoomAndClosesTheTicket()
         Dim job As New RPAppointmentFromTicket() With {.TicketID = "102"}
         Run(job)
-        Assert.Equal("31", job.AppointmentID)
+        Assert.Equal("32", job.AppointmentID) ' booking 31 is in the file
         Dim insert = Assert.Single(Statements("INSERT INTO T_TP_ITEMS_POINTS"))
         Assert.Contains("@refid=21, @name=Teamsitzung Hochbau, @von=20240315090000", insert)
         Assert.Contains("@pnr=4711;", insert)
         Assert.Contains("@tel=0711 4711 12, @email=maria.muster@example.org, @var=2", insert)
-        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Reservierung angelegt, @Editable=False, @HID=31", "@ID=102"))
+        Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Reservierung angelegt, @Editable=False, @HID=32", "@ID=102"))
     End Sub
 
     <Fact>
@@ -141,7 +146,7 @@ Public Class Issue9Tests
         Dim tags = Run(New AppointmentEmailData() With {.AppointmentID = "31"}).TagData
         Assert.Equal("Raum 0.12", tags("itemname"))
         Assert.Equal("Stadtwerke", tags("teilnehmer_firma_name"))
-        Assert.Equal("Kaffee" & vbNewLine & "Beamer", tags("leistungen_gesamt"))
+        Assert.Equal("Kaffee", tags("leistungen_gesamt")) ' the booking row carries its joined columns, one service
     End Sub
 
     <Fact>
