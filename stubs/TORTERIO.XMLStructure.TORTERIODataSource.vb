@@ -421,6 +421,7 @@ Namespace TORTERIO.XMLStructure
             Else
                 Return Nothing
             End If
+            If t Is Nothing Then Return Nothing ' a function the database lacks: not read
             Dim whereAt As Integer = FindWord(after, e, "WHERE")
             Dim groupAt As Integer = FindWord(after, e, "GROUP")
             Dim orderAt As Integer = FindWord(after, e, "ORDER")
@@ -763,12 +764,13 @@ Namespace TORTERIO.XMLStructure
         Private Function FunctionCall(s As Integer, e As Integer) As Integer
             For i As Integer = s To e - 2
                 If m_T(i).Kind = "n"c AndAlso IsOp(i + 1, "(") AndAlso
-                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
+                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
             Next
             Return -1
         End Function
 
         Private Function FunctionRows(i As Integer) As DataTable
+            If TableOf(m_T(i).Text) Is Nothing Then Return Nothing
             Dim close As Integer = MatchClose(i + 1)
             Dim named = Enumerable.Range(i + 2, Math.Max(0, close - i - 2)).Where(Function(k) m_T(k).Kind = "p"c).Select(Function(k) m_T(k).Text.TrimStart("@"c))
             Return Procedure(m_T(i).Text, m_Params.Where(Function(p) p IsNot Nothing AndAlso named.Contains(p.ParameterName.TrimStart("@"c), StringComparer.OrdinalIgnoreCase)))
