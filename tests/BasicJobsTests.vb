@@ -67,9 +67,13 @@ Public Class BasicJobsTests
     Public Sub DoWhileRunsItsChildWhileTheConditionHolds()
         Dim loopActivity As New DoWhileActivity() With {.Condition = Passes(2)}
         loopActivity.Activities.Add(New Counter() With {.EventID = "7"})
-        TestHost.Run(loopActivity)
-        ' The first pass runs unconditionally, then two more while the condition holds.
-        Assert.Equal(3, TestHost.Statements().Where(Function(s) s.Contains("INSERT") AndAlso s.Contains("T_PM_COUNTER")).Count)
+        TestHost.Run(loopActivity, "counter")
+        ' The first pass runs unconditionally, then two more while the condition holds; each counts on from the last.
+        Dim writes = TestHost.Statements("T_PM_COUNTER").Where(Function(s) Not s.StartsWith("SQL: SELECT")).ToList()
+        Assert.Equal(3, writes.Count)
+        Assert.Matches("^SQL: INSERT INTO T_PM_COUNTER .*@eventid=7, @key=Count, @value=1,", writes(0))
+        Assert.EndsWith("UPDATE T_PM_COUNTER SET CounterValue=@value, Info=@info WHERE ID=@id | @value=2, @info=, @id=2", writes(1))
+        Assert.EndsWith("@value=3, @info=, @id=2", writes(2))
     End Sub
 
     <Fact>

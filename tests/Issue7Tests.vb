@@ -83,11 +83,16 @@ Public Class Issue7Tests
     Public Sub WatchIncomingAufragMailsCreatesOrderFromMailWithCcToMail()
         TestHost.Run(New WatchIncomingAufragMails(), "issue7/orders")
         Dim sql = TestHost.Statements()
-        Dim insert = sql.Single(Function(s) s.StartsWith("SQL: INSERT INTO atv_auftrag"))
-        Assert.Contains("@kurztitel=Fenster klemmt, @bemerkung=Raum 2.14, @ausfuehrende=0004711;, @auftraggeber=0001234, @bereich=1, @ispos=0, @statusnum=1", insert)
-        Assert.Contains("@CRUID=12", insert)
-        Assert.Matches("@auftragsnummer=" & Now.Year & "\d{6},", insert)
-        Assert.Equal("SQL: insert into T_PM_EMAIL_INBOX_HANDLED (email_id, handled_date) values (@mailid, getdate()) | mailid=5", sql.Single(Function(s) s.Contains("T_PM_EMAIL_INBOX_HANDLED (")))
+        ' Mails 5 and 7 become orders, each with its own number and people; 4 is already handled, 6 has another CC.
+        Dim inserts = TestHost.Statements("SQL: INSERT INTO atv_auftrag")
+        Assert.Equal(2, inserts.Count)
+        Assert.Contains("@kurztitel=Fenster klemmt, @bemerkung=Raum 2.14, @ausfuehrende=0004711;, @auftraggeber=0001234, @bereich=1, @ispos=0, @statusnum=1", inserts(0))
+        Assert.Contains("@CRUID=12", inserts(0))
+        Assert.Contains("@kurztitel=Licht defekt, @bemerkung=Flur 3, @ausfuehrende=0004712, @auftraggeber=0002345,", inserts(1))
+        Assert.Contains("@CRUID=14", inserts(1))
+        Dim first = CLng(Text.RegularExpressions.Regex.Match(inserts(0), "@auftragsnummer=(" & Now.Year & "\d{6}),").Groups(1).Value)
+        Assert.Contains("@auftragsnummer=" & (first + 1) & ",", inserts(1))
+        Assert.Equal({"mailid=5", "mailid=7"}, TestHost.Statements("T_PM_EMAIL_INBOX_HANDLED (").Select(Function(s) s.Split("|"c)(1).Trim()))
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
     End Sub
 
@@ -97,8 +102,12 @@ Public Class Issue7Tests
         Dim comments = TestHost.Statements().Where(Function(s) s.StartsWith("SQL: INSERT INTO T_DOC_COMMENT (")).ToList()
         Assert.Equal(2, comments.Count)
         Assert.Contains("@key=M-4711, @type=ToFlow, @posted=03/01/2024 10:00:00, @message=Erledigt, die Tür & das Schloss., @user=12", comments(0))
-        Assert.Contains("@message=>> Von gast@example.org:" & vbNewLine & "Danke, @user=2", comments(1))
-        Assert.Contains("@file=foto.png, @data=System.Byte[], @context=8, @label=Schulz@Example.org", Joined())
+        ' Each mail gets its own key and attachment; mail 7 is already handled.
+        Assert.Contains("@key=M-4712, @type=ToFlow, @posted=03/02/2024 11:00:00, @message=>> Von gast@example.org:" & vbNewLine & "Danke, @user=2", comments(1))
+        Dim files = TestHost.Statements("INSERT INTO T_DOC_COMMENT_ATTACHMENT")
+        Assert.Equal(2, files.Count)
+        Assert.Contains("@key=M-4711, @file=foto.png, @data=System.Byte[], @context=8, @label=Schulz@Example.org", files(0))
+        Assert.Contains("@key=M-4712, @file=plan.pdf, @data=System.Byte[], @context=9, @label=gast@example.org", files(1))
         Assert.Equal(2, TestHost.Statements().Where(Function(s) s = "SQL: COMMIT TRANSACTION").Count())
     End Sub
 
