@@ -10,14 +10,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The inbox mails whose ID is not listed as handled.</summary>
         Public Shared Function SelectUnhandledInboxMails(ds As TORTERIODataSource) As DataTable
-            Dim mails As DataTable = ds.RunQuery("SELECT * FROM T_PM_EMAIL_INBOX WHERE ID NOT IN (SELECT EMAIL_ID FROM T_PM_EMAIL_INBOX_HANDLED)")
-            Dim handled As DataTable = ds.RunQuery("SELECT EMAIL_ID FROM T_PM_EMAIL_INBOX_HANDLED")
-            If Not mails.Columns.Contains("ID") OrElse Not handled.Columns.Contains("EMAIL_ID") Then Return mails
-            Dim done As New HashSet(Of String)(handled.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToString(r("EMAIL_ID"))))
-            For Each row As DataRow In mails.Rows.Cast(Of DataRow)().ToList()
-                If done.Contains(Convert.ToString(row("ID"))) Then mails.Rows.Remove(row)
-            Next
-            Return mails
+            Return ds.RunQuery("SELECT * FROM T_PM_EMAIL_INBOX WHERE ID NOT IN (SELECT EMAIL_ID FROM T_PM_EMAIL_INBOX_HANDLED)")
         End Function
     End Class
 

@@ -1,6 +1,6 @@
 ' Stand-in for the host platform's person and responsibility look-ups (TORTERIO.BLL.FMCommon and
-' neighbours, DOX.Framework.Core.DataSec). Each reads the data source it is handed; as the data source answers with whole
-' tables, the matching rows are picked here. Tables: T_FMS_PERSON (PNR, UID, NAME, EMAIL, AKTIV,
+' neighbours, DOX.Framework.Core.DataSec). Each reads the matching rows from the data source it is
+' handed. Tables: T_FMS_PERSON (PNR, UID, NAME, EMAIL, AKTIV,
 ' ABT_ID), T_FM_PERSONZUWEISUNG (RKV_ID, GRUPPE, PNR), T_DIENSTSTELLE (ABT_ID, EMAIL, LEITER_PNR),
 ' T_PROJEKT (ID, PROJEKTNR, RKV_ID, NAME, BEARBEITER, BAUPROJEKTLEITER, ABGESCHLOSSEN and the
 ' *_vollstaendig flags), T_PROCESS_DOC (ID, BEARBEITER, PROJEKTLEITER, ASSIGNED, OBJ_ASSIGNED).
