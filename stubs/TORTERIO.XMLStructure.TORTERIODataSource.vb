@@ -379,7 +379,8 @@ Namespace TORTERIO.XMLStructure
         Private Iterator Function Statements(sql As String) As IEnumerable(Of Tuple(Of Integer, Integer))
             m_T = Tokenize(If(sql, ""))
             For j As Integer = 0 To m_T.Count - 2
-                If IsWord(j, "JOIN") Then m_Joined.Add(m_T(j + 1).Text) : m_Joined.Add(m_T(Math.Min(m_T.Count - 1, If(IsWord(j + 2, "AS"), j + 3, j + 2))).Text)
+                ' A joined table of the data file has its own columns; one the file lacks has them carried in the named table's rows.
+                If IsWord(j, "JOIN") AndAlso TableOf(m_T(j + 1).Text) IsNot Nothing Then m_Joined.UnionWith({m_T(j + 1).Text, m_T(Math.Min(m_T.Count - 1, If(IsWord(j + 2, "AS"), j + 3, j + 2))).Text})
             Next
             Dim start As Integer = 0
             For i As Integer = 0 To m_T.Count
@@ -427,7 +428,6 @@ Namespace TORTERIO.XMLStructure
                 after = MatchClose(fromAt + 1) + 1
             ElseIf m_T(fromAt + 1).Kind = "n"c Then
                 If IsOp(fromAt + 2, "(") Then
-                    If TableOf(m_T(fromAt + 1).Text) Is Nothing Then Return Nothing ' no rows of that name (a built-in such as STRING_SPLIT): not read
                     t = FunctionRows(fromAt + 1)
                     after = MatchClose(fromAt + 2) + 1
                 Else
