@@ -6,8 +6,9 @@
 ' with the rows of the table it names (first name after FROM, or the procedure's or function's name;
 ' schema prefix and brackets dropped, case ignored) that meet its outer WHERE, with TOP, ORDER BY and
 ' COUNT/MAX/MIN/SUM (no joins: a condition on a joined table of the file holds); IF EXISTS; INSERT,
-' UPDATE and DELETE change the rows; a rollback drops what changed since BeginTransaction. A statement it can't read answers with the whole table (1 for a non-query).
-' Every statement is logged through log4net (INFO) with its parameters.
+' UPDATE and DELETE change the rows; a rollback drops what changed since BeginTransaction. A
+' statement it can't read answers with the whole table (1 for a non-query). Every statement is
+' logged through log4net (INFO) with its parameters.
 Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports System.Globalization
