@@ -388,6 +388,9 @@ Namespace TORTERIO.XMLStructure
                 If i = m_T.Count OrElse IsOp(i, ";") Then
                     If i > start Then Yield Tuple.Create(start, i)
                     start = i + 1
+                ElseIf i > start AndAlso IsWord(i, "INSERT", "UPDATE", "DELETE") AndAlso Not IsWord(start, "IF", "MERGE") Then
+                    Yield Tuple.Create(start, i) ' T-SQL needs no ";" between statements
+                    start = i
                 ElseIf IsOp(i, "(") Then
                     i = MatchClose(i)
                 End If
