@@ -9,12 +9,12 @@ Namespace Begehung.Core
 
         ''' <summary>The round with this GUID (one row, or none).</summary>
         Public Shared Function SelectRundgang(ds As TORTERIODataSource, rgGuid As Guid) As DataTable
-            Return StubRows.TableWhere(ds.RunQuery("SELECT * FROM BGH.RG_RUNDGANG WHERE RG_GUID=@guid", ds.GetNewParameter("@guid", rgGuid)), "RG_GUID", rgGuid)
+            Return ds.RunQuery("SELECT * FROM BGH.RG_RUNDGANG WHERE RG_GUID=@guid", ds.GetNewParameter("@guid", rgGuid))
         End Function
 
         ''' <summary>The measures recorded in the round.</summary>
         Public Shared Function SelectMassnahmenForRundgang(ds As TORTERIODataSource, rgGuid As Guid) As DataTable
-            Return StubRows.TableWhere(ds.RunQuery("SELECT * FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE RG_GUID=@guid", ds.GetNewParameter("@guid", rgGuid)), "RG_GUID", rgGuid)
+            Return ds.RunQuery("SELECT * FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE RG_GUID=@guid", ds.GetNewParameter("@guid", rgGuid))
         End Function
 
         ''' <summary>Column field of the round's element data (its row in BGH.RG_RUNDGANG); the type's

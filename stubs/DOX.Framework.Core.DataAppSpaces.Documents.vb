@@ -14,7 +14,7 @@ Namespace DOX.Framework.Core
 
         ''' <summary>The app space with this UID (Nothing when there is none).</summary>
         Public Shared Function SelectAppSpace(ds As TORTERIODataSource, uid As Guid) As ApplicationSpace
-            Dim r As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT UID, NAME, DocumentRootFolder FROM TORTERIO_DOX.APPSPACES WHERE UID=@uid", ds.GetNewParameter("@uid", uid)), "UID", uid)
+            Dim r As DataRow = ds.GetFirstRow("SELECT UID, NAME, DocumentRootFolder FROM TORTERIO_DOX.APPSPACES WHERE UID=@uid", ds.GetNewParameter("@uid", uid))
             If r Is Nothing Then Return Nothing
             Return New ApplicationSpace With {.UID = uid, .Name = If(r.Table.Columns.Contains("NAME"), r("NAME").ToString(), ""),
                                               .DocumentRootFolder = r("DocumentRootFolder").ToString()}

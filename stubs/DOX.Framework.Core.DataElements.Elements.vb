@@ -18,7 +18,7 @@ Namespace DOX.Framework.Core
 
         ''' <summary>The PIDX entry of element hid, or Nothing.</summary>
         Public Shared Function SelectElement(ds As TORTERIODataSource, hid As String, filter As String) As PIDXEntry
-            Dim row As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT * FROM TORTERIO_DOX.PIDX WHERE HID = @hid", ds.GetNewParameter("@hid", hid)), "HID", hid)
+            Dim row As DataRow = ds.GetFirstRow("SELECT * FROM TORTERIO_DOX.PIDX WHERE HID = @hid", ds.GetNewParameter("@hid", hid))
             If row Is Nothing Then Return Nothing
             Dim col = Function(name As String) If(row.Table.Columns.Contains(name), Convert.ToString(row(name)), "")
             Return New PIDXEntry With {.UID = New Guid(col("UID")), .HID = New HID(col("HID")), .TypeUID = If(col("TYPE_UID") = "", Guid.Empty, New Guid(col("TYPE_UID"))),
@@ -29,8 +29,9 @@ Namespace DOX.Framework.Core
         Public Shared Function SelectFullElement(ds As TORTERIODataSource, entry As PIDXEntry) As DataRow
             Dim table As String = entry.TableName
             If String.IsNullOrEmpty(table) Then table = DataTypes.SelectObjectType(ds, New InfrastructureContainer(), entry.TypeUID).TableName
-            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT * FROM " & table & " WHERE UID = @uid", ds.GetNewParameter("@uid", entry.UID)), "UID", entry.UID)
+            Dim t As DataTable = ds.RunQuery("SELECT * FROM " & table & " WHERE UID = @uid", ds.GetNewParameter("@uid", entry.UID))
             t.TableName = table
+            t.AcceptChanges() ' the row as loaded, so that UpdateDataElements writes only what changes
             Return t.Rows.Cast(Of DataRow)().FirstOrDefault()
         End Function
 

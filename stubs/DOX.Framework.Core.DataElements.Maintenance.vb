@@ -7,7 +7,7 @@ Namespace DOX.Framework.Core
     Partial Public Class DataElements
 
         Private Shared Function ElementRow(ds As TORTERIODataSource, hid As String) As DataRow
-            Return StubRows.RowWhere(ds.RunQuery("SELECT * FROM TORTERIO_DOX.PIDX WHERE HID=@hid", ds.GetNewParameter("@hid", hid)), "HID", hid)
+            Return ds.GetFirstRow("SELECT * FROM TORTERIO_DOX.PIDX WHERE HID=@hid", ds.GetNewParameter("@hid", hid))
         End Function
 
         ''' <summary>Sets the element's state, recorded under the user.</summary>
@@ -19,7 +19,7 @@ Namespace DOX.Framework.Core
 
         ''' <summary>The ID of the assignment type of this name, or Guid.Empty.</summary>
         Public Shared Function SelectAssignID(ds As TORTERIODataSource, name As String) As Guid
-            Dim r As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT ID, NAME FROM TORTERIO_DOX.PIDX_ASSIGN_TYPES WHERE NAME=@name", ds.GetNewParameter("@name", name)), "NAME", name)
+            Dim r As DataRow = ds.GetFirstRow("SELECT ID, NAME FROM TORTERIO_DOX.PIDX_ASSIGN_TYPES WHERE NAME=@name", ds.GetNewParameter("@name", name))
             Return If(r Is Nothing, Guid.Empty, New Guid(r("ID").ToString()))
         End Function
 

@@ -9,7 +9,7 @@ Namespace DOX.Framework.Core
         ''' <summary>The UID of the app space assigned to this HID, or "".</summary>
         Public Shared Function SelectAssignedAppSpaceByRootHID(ds As TORTERIODataSource, rootHid As HID) As String
             Dim key As String = If(rootHid Is Nothing, "", rootHid.ToString())
-            Dim r As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT HID, APPSPACE_UID FROM TORTERIO_DOX.SEC_APPSPACE_HIDS WHERE HID=@hid", ds.GetNewParameter("@hid", key)), "HID", key)
+            Dim r As DataRow = ds.GetFirstRow("SELECT HID, APPSPACE_UID FROM TORTERIO_DOX.SEC_APPSPACE_HIDS WHERE HID=@hid", ds.GetNewParameter("@hid", key))
             Return If(r Is Nothing, "", r("APPSPACE_UID").ToString())
         End Function
     End Class

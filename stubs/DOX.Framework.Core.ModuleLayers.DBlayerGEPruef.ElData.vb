@@ -13,7 +13,8 @@ Namespace DOX.Framework.Core.ModuleLayers
 
         ''' <summary>The inspection data rows of device uid (with every column, also when there are none).</summary>
         Public Shared Function SelectGeElData(ds As TORTERIODataSource, uid As Object) As DataTable
-            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT * FROM TORTERIO_DOX.GE_PRUEF_ELDATA WHERE PIDX_UID=@uid", ds.GetNewParameter("@uid", uid)), "PIDX_UID", uid)
+            Dim t As DataTable = ds.RunQuery("SELECT * FROM TORTERIO_DOX.GE_PRUEF_ELDATA WHERE PIDX_UID=@uid", ds.GetNewParameter("@uid", uid))
+            t.AcceptChanges() ' the rows as loaded, so that InsertUpdateGePruefElData updates them
             For Each c As String In ElDataColumns.Where(Function(name) Not t.Columns.Contains(name))
                 t.Columns.Add(c)
             Next

@@ -18,10 +18,8 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
 
         ''' <summary>The instances of element hid in the given state (of maintenance type mtUid unless Guid.Empty).</summary>
         Public Shared Function SelectMaintainInstances(ds As TORTERIODataSource, hid As String, mtUid As Guid, state As MTStates, withClosed As Boolean, withOpen As Boolean, withTemplates As Boolean) As DataTable
-            Dim t As DataTable = ds.RunQuery("SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE INS_HID=@hid AND (@mtuid IS NULL OR ASSIGN_UID=@mtuid) AND INS_STATE=@state",
-                                             ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@mtuid", If(mtUid = Guid.Empty, Nothing, CObj(mtUid))), ds.GetNewParameter("@state", CInt(state)))
-            t = StubRows.TableWhere(StubRows.TableWhere(t, "INS_HID", hid), "INS_STATE", CInt(state))
-            Return If(mtUid = Guid.Empty, t, StubRows.TableWhere(t, "ASSIGN_UID", mtUid))
+            Return ds.RunQuery("SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE INS_HID=@hid AND (@mtuid IS NULL OR ASSIGN_UID=@mtuid) AND INS_STATE=@state",
+                               ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@mtuid", If(mtUid = Guid.Empty, Nothing, CObj(mtUid))), ds.GetNewParameter("@state", CInt(state)))
         End Function
 
         ''' <summary>Sets instance insId to the aborted state.</summary>

@@ -28,7 +28,7 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
 
         Public Shared Sub UpdateMaintainInstanceComment(ds As TORTERIODataSource, id As Integer, comment As String)
             ds.ExcecuteNonQuery("UPDATE TORTERIO_DOX.MT_INSLIST SET COMMENT=@comment WHERE INS_ID=@id",
-                                ds.GetNewParameter("@comment", StubRows.DbValue(comment)), ds.GetNewParameter("@id", id))
+                                ds.GetNewParameter("@comment", comment), ds.GetNewParameter("@id", id))
         End Sub
 
         ''' <summary>Opens a new instance of the assignment for the element; returns its id (one above
@@ -42,8 +42,8 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
                                 "VALUES (@id, @assign_uid, @ins_hid, @start, @datemt, @remind, @remindpnr, @remindmail, @comment, @state, @creatortype, @creatorid, @cruid, @crdat)",
                                 ds.GetNewParameter("@id", newId), ds.GetNewParameter("@assign_uid", assignUid.ToString()), ds.GetNewParameter("@ins_hid", hid),
                                 ds.GetNewParameter("@start", x14(dateStart)), ds.GetNewParameter("@datemt", x14(dateMaintenance)), ds.GetNewParameter("@remind", x14(dateRemind)),
-                                ds.GetNewParameter("@remindpnr", StubRows.DbValue(remindPnr)), ds.GetNewParameter("@remindmail", StubRows.DbValue(remindMail)),
-                                ds.GetNewParameter("@comment", StubRows.DbValue(comment)), ds.GetNewParameter("@state", state), ds.GetNewParameter("@creatortype", creatorType),
+                                ds.GetNewParameter("@remindpnr", remindPnr), ds.GetNewParameter("@remindmail", remindMail),
+                                ds.GetNewParameter("@comment", comment), ds.GetNewParameter("@state", state), ds.GetNewParameter("@creatortype", creatorType),
                                 ds.GetNewParameter("@creatorid", creatorId), ds.GetNewParameter("@cruid", userId), ds.GetNewParameter("@crdat", Date.Now))
             Return newId
         End Function
@@ -51,9 +51,8 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
         ''' <summary>An extended assignment value (e.g. "Firma") of the assignment for the element;
         ''' Nothing when not set.</summary>
         Public Shared Function SelectErweiterteZuweisung(ds As TORTERIODataSource, assignUid As Guid, hid As String, key As String) As Object
-            Dim r As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT ASSIGN_UID, HID, [KEY], VALUE FROM TORTERIO_DOX.OT_MT_ASSIGN_EXT WHERE ASSIGN_UID=@assign AND HID=@hid AND [KEY]=@key",
-                                                                    ds.GetNewParameter("@assign", assignUid), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@key", key)),
-                                                        "ASSIGN_UID", assignUid, "HID", hid, "KEY", key)
+            Dim r As DataRow = ds.GetFirstRow("SELECT ASSIGN_UID, HID, [KEY], VALUE FROM TORTERIO_DOX.OT_MT_ASSIGN_EXT WHERE ASSIGN_UID=@assign AND HID=@hid AND [KEY]=@key",
+                                              ds.GetNewParameter("@assign", assignUid), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@key", key))
             Return If(r Is Nothing, Nothing, r("VALUE"))
         End Function
     End Class

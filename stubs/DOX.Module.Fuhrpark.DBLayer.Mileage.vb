@@ -8,8 +8,7 @@ Namespace DOX.Module.Fuhrpark
 
         ''' <summary>The latest odometer reading of the vehicle, or Nothing.</summary>
         Public Shared Function SelectKMStand(ds As TORTERIODataSource, hid As String) As Object
-            Dim r As DataRow = StubRows.RowsWhere(ds.RunQuery("SELECT TOP 1 HID, DATUM, KMSTAND FROM TORTERIO_DOX.FPM_KMSTAND WHERE HID=@hid ORDER BY DATUM DESC", ds.GetNewParameter("@hid", hid)), "HID", hid).
-                OrderByDescending(Function(x) If(x.Table.Columns.Contains("DATUM"), x("DATUM").ToString(), "")).FirstOrDefault()
+            Dim r As DataRow = ds.GetFirstRow("SELECT TOP 1 HID, DATUM, KMSTAND FROM TORTERIO_DOX.FPM_KMSTAND WHERE HID=@hid ORDER BY DATUM DESC", ds.GetNewParameter("@hid", hid))
             Return If(r Is Nothing, Nothing, r("KMSTAND"))
         End Function
     End Class

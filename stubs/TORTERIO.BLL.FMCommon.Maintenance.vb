@@ -18,8 +18,7 @@ Namespace TORTERIO.BLL
         ''' <summary>The lookup values of a category and key, with the columns asked for ("ID,
         ''' VALUE_STR as WERT": aliases become columns of their own).</summary>
         Public Shared Function SelectLookupValues(ds As TORTERIODataSource, category As String, key As String, columns As String) As DataTable
-            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT " & columns & " FROM LOOKUP_VALUES WHERE CATEGORY=@cat AND [KEY]=@key",
-                                                        ds.GetNewParameter("@cat", category), ds.GetNewParameter("@key", key)), "CATEGORY", category, "KEY", key)
+            Dim t As DataTable = ds.RunQuery("SELECT " & columns & " FROM LOOKUP_VALUES WHERE CATEGORY=@cat AND [KEY]=@key", ds.GetNewParameter("@cat", category), ds.GetNewParameter("@key", key))
             For Each m As Match In Regex.Matches(columns, "(\w+)\s+as\s+(\w+)", RegexOptions.IgnoreCase)
                 If t.Columns.Contains(m.Groups(1).Value) AndAlso Not t.Columns.Contains(m.Groups(2).Value) Then
                     t.Columns.Add(m.Groups(2).Value, t.Columns(m.Groups(1).Value).DataType, "[" & m.Groups(1).Value & "]")

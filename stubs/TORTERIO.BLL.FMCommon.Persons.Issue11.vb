@@ -10,9 +10,9 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
 
-        ''' <summary>The rows of a table whose column equals the value (text compare, ignoring case).</summary>
+        ''' <summary>The rows of a table whose column equals the value.</summary>
         Friend Shared Function RowsWhere(ds As TORTERIODataSource, table As String, column As String, value As Object) As List(Of DataRow)
-            Return StubRows.RowsWhere(ds.RunQuery("SELECT * FROM " & table & " WHERE " & column & " = @value", ds.GetNewParameter("@value", value)), column, value).ToList()
+            Return ds.RunQuery("SELECT * FROM " & table & " WHERE " & column & " = @value", ds.GetNewParameter("@value", value)).Rows.Cast(Of DataRow)().ToList()
         End Function
 
         Friend Shared Function FirstValue(ds As TORTERIODataSource, table As String, keyColumn As String, key As Object, column As String) As String
@@ -138,7 +138,7 @@ Namespace TORTERIO.BLL
     Partial Public Class FMProjektLayer
         ''' <summary>The handler of the project, if it is still open.</summary>
         Public Shared Function SelectOpenProjectBearbeiter(ds As TORTERIODataSource, id As Integer) As String
-            Dim row = FMCommon.RowsWhere(ds, "T_PROJEKT", "ID", id).FirstOrDefault(Function(r) Not r.Table.Columns.Contains("ABGESCHLOSSEN") OrElse Convert.ToString(r("ABGESCHLOSSEN")).ToLower() <> "true")
+            Dim row = ds.GetFirstRow("SELECT ID, BEARBEITER FROM T_PROJEKT WHERE ID=@id AND ISNULL(ABGESCHLOSSEN, 0)=0", ds.GetNewParameter("@id", id))
             Return If(row Is Nothing, String.Empty, Convert.ToString(row("BEARBEITER")))
         End Function
     End Class

@@ -14,7 +14,7 @@ Namespace TORTERIO.BLL
             Dim mails As New List(Of String)
             For Each pnr As String In If(pnrs, "").Split(";"c).Select(Function(p) p.Trim()).Where(Function(p) p <> "")
                 Dim t As DataTable = ds.RunQuery("SELECT PNR, EMAIL FROM T_FMS_Person WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
-                Dim row As DataRow = StubRows.RowWhere(t, "PNR", pnr)
+                Dim row As DataRow = t.Select().FirstOrDefault(Function(r) FMPerson.SamePnr(r, pnr))
                 Dim mail As String = If(row Is Nothing OrElse Not t.Columns.Contains("EMAIL"), "", Convert.ToString(row("EMAIL")))
                 If mail = "" Then
                     errorText &= String.Format(CultureInfo.InvariantCulture, "Keine E-Mail-Adresse für PNR {0}. ", pnr)
@@ -33,7 +33,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The PNR of user uid (ixuser), "" when unknown.</summary>
         Public Shared Function GetPNRbyUID(ds As TORTERIODataSource, uid As Integer) As String
-            Dim row As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT ID, PNR FROM ixuser WHERE ID=@id", ds.GetNewParameter("@id", uid)), "ID", uid)
+            Dim row As DataRow = ds.GetFirstRow("SELECT ID, PNR FROM ixuser WHERE ID=@id", ds.GetNewParameter("@id", uid))
             Return If(row Is Nothing, "", Convert.ToString(row("PNR")))
         End Function
 

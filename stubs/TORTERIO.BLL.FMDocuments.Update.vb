@@ -9,8 +9,8 @@ Namespace TORTERIO.BLL
 
         Public Shared Sub UpdateDocument(ds As TORTERIODataSource, doc As Document, userId As Integer)
             ds.ExcecuteNonQuery("UPDATE ixDoc SET AppSpaceUid=@appspace, RootFolder=@root, Name=@dest, CHUID=@chuid, CHDATE=@chdate WHERE ID=@id",
-                                ds.GetNewParameter("@appspace", StubRows.DbValue(doc.AppSpaceUid)), ds.GetNewParameter("@root", StubRows.DbValue(doc.RootFolder)),
-                                ds.GetNewParameter("@dest", StubRows.DbValue(doc.DestFile)), ds.GetNewParameter("@chuid", userId),
+                                ds.GetNewParameter("@appspace", doc.AppSpaceUid), ds.GetNewParameter("@root", doc.RootFolder),
+                                ds.GetNewParameter("@dest", doc.DestFile), ds.GetNewParameter("@chuid", userId),
                                 ds.GetNewParameter("@chdate", DateTime.Now), ds.GetNewParameter("@id", doc.Id))
         End Sub
     End Class

@@ -8,13 +8,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The EBBs of the year whose entry is not closed (CLOSED empty, 0 or false).</summary>
         Public Shared Function SelectOpenEBBs(ds As TORTERIODataSource, year As Integer) As DataTable
-            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT EBB_ID, YEAR, CLOSED FROM EM_EXT_EBB WHERE YEAR=@year AND ISNULL(CLOSED, 0)=0", ds.GetNewParameter("@year", year)), "YEAR", year)
-            Dim result As DataTable = t.Clone()
-            For Each r As DataRow In t.Rows
-                Dim closed As String = If(t.Columns.Contains("CLOSED"), r("CLOSED").ToString().ToLower(), "")
-                If closed = "" OrElse closed = "0" OrElse closed = "false" Then result.ImportRow(r)
-            Next
-            Return result
+            Return ds.RunQuery("SELECT EBB_ID, YEAR, CLOSED FROM EM_EXT_EBB WHERE YEAR=@year AND ISNULL(CLOSED, 0)=0", ds.GetNewParameter("@year", year))
         End Function
     End Class
 

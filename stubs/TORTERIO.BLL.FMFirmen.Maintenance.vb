@@ -8,7 +8,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The company row, or Nothing.</summary>
         Public Shared Function SelectFirma(ds As TORTERIODataSource, id As Integer) As DataRow
-            Return StubRows.RowWhere(ds.RunQuery("SELECT * FROM FIRMEN WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
+            Return ds.GetFirstRow("SELECT * FROM FIRMEN WHERE ID=@id", ds.GetNewParameter("@id", id))
         End Function
     End Class
 

@@ -8,7 +8,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The PNR of the user with this ID, or "".</summary>
         Public Shared Function GetPersonByID(ds As TORTERIODataSource, id As Integer) As String
-            Dim r As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT ID, PNR FROM ixuser WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
+            Dim r As DataRow = ds.GetFirstRow("SELECT ID, PNR FROM ixuser WHERE ID=@id", ds.GetNewParameter("@id", id))
             Return If(r Is Nothing, "", r("PNR").ToString())
         End Function
     End Class

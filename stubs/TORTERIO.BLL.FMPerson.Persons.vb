@@ -8,7 +8,17 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The T_FMS_Person rows of this PNR.</summary>
         Public Shared Function GetPersonByPNR(ds As TORTERIODataSource, pnr As String) As DataTable
-            Return StubRows.TableWhere(ds.RunQuery("SELECT * FROM T_FMS_Person WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, ""))), "PNR", pnr)
+            Dim t As DataTable = ds.RunQuery("SELECT * FROM T_FMS_Person WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, "")))
+            For Each r In t.Select().Where(Function(x) Not SamePnr(x, pnr))
+                t.Rows.Remove(r)
+            Next
+            Return t
+        End Function
+
+        ''' <summary>Whether the row's PNR is pnr. PNRs are text (0004711 and 4711 are two persons),
+        ''' while the data source compares digit strings as numbers.</summary>
+        Friend Shared Function SamePnr(r As DataRow, pnr As String) As Boolean
+            Return String.Equals(Convert.ToString(r("PNR")), If(pnr, ""), StringComparison.OrdinalIgnoreCase)
         End Function
     End Class
 

@@ -17,32 +17,29 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The ticket row with this ID, or Nothing.</summary>
         Public Shared Function GetTicketByID(ds As TORTERIODataSource, id As Integer) As DataRow
-            Return StubRows.RowWhere(ds.RunQuery(TicketSelect & " WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
+            Return ds.GetFirstRow(TicketSelect & " WHERE ID=@id", ds.GetNewParameter("@id", id))
         End Function
 
         ''' <summary>The ticket row whose HID is hid (the element it created), or Nothing.</summary>
         Public Shared Function GetTicketByHID(ds As TORTERIODataSource, hid As String) As DataRow
-            Return StubRows.RowWhere(ds.RunQuery(TicketSelect & " WHERE HID=@hid", ds.GetNewParameter("@hid", hid)), "HID", hid)
+            Return ds.GetFirstRow(TicketSelect & " WHERE HID=@hid", ds.GetNewParameter("@hid", hid))
         End Function
 
         ''' <summary>The tickets of type typeUid (all types for Guid.Empty), only ticket ticketId when it is not 0.</summary>
         Public Shared Function GetTicketsQuery(ds As TORTERIODataSource, typeUid As Guid, status As Object, groupId As Object, ticketId As Integer) As DataTable
-            Dim t As DataTable = ds.RunQuery(TicketSelect & " WHERE (@typeuid IS NULL OR TYPE_UID=@typeuid) AND (@id=0 OR ID=@id)",
-                                             ds.GetNewParameter("@typeuid", If(typeUid = Guid.Empty, Nothing, CObj(typeUid))), ds.GetNewParameter("@id", ticketId))
-            If typeUid <> Guid.Empty Then t = StubRows.TableWhere(t, "TYPE_UID", typeUid)
-            If ticketId <> 0 Then t = StubRows.TableWhere(t, "ID", ticketId)
-            Return t
+            Return ds.RunQuery(TicketSelect & " WHERE (@typeuid IS NULL OR TYPE_UID=@typeuid) AND (@id=0 OR ID=@id)",
+                               ds.GetNewParameter("@typeuid", If(typeUid = Guid.Empty, Nothing, CObj(typeUid))), ds.GetNewParameter("@id", ticketId))
         End Function
 
         ''' <summary>The TYPE_UID of ticket ticketId (Nothing when there is no such ticket).</summary>
         Public Shared Function GetTicketType(ds As TORTERIODataSource, ticketId As Integer) As Object
-            Dim row As DataRow = StubRows.RowWhere(ds.RunQuery("SELECT ID, TYPE_UID FROM TORTERIO_DOX.OT_TICKETS WHERE ID=@id", ds.GetNewParameter("@id", ticketId)), "ID", ticketId)
+            Dim row As DataRow = ds.GetFirstRow("SELECT ID, TYPE_UID FROM TORTERIO_DOX.OT_TICKETS WHERE ID=@id", ds.GetNewParameter("@id", ticketId))
             Return If(row Is Nothing, Nothing, row("TYPE_UID"))
         End Function
 
         ''' <summary>The documents (Filename, Datei) of the ticket with this GUID; Datei as bytes (base64 in the data file).</summary>
         Public Shared Function GetDoc(ds As TORTERIODataSource, ticketGuid As String) As DataTable
-            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT TicketGUID, Filename, Datei FROM TORTERIO_DOX.OT_TICKETS_DOC WHERE TicketGUID=@guid", ds.GetNewParameter("@guid", ticketGuid)), "TicketGUID", ticketGuid)
+            Dim t As DataTable = ds.RunQuery("SELECT TicketGUID, Filename, Datei FROM TORTERIO_DOX.OT_TICKETS_DOC WHERE TicketGUID=@guid", ds.GetNewParameter("@guid", ticketGuid))
             Dim result As New DataTable("OT_TICKETS_DOC")
             result.Columns.Add("Filename", GetType(String))
             result.Columns.Add("Datei", GetType(Byte()))
@@ -56,7 +53,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The handlers (PNR) of property liegId.</summary>
         Public Shared Function GetBearbeiterForLiegID(ds As TORTERIODataSource, liegId As String) As DataTable
-            Return StubRows.TableWhere(ds.RunQuery("SELECT LiegID, PNR FROM T_TICKET_BEARBEITER WHERE LiegID=@liegid", ds.GetNewParameter("@liegid", liegId)), "LiegID", liegId)
+            Return ds.RunQuery("SELECT LiegID, PNR FROM T_TICKET_BEARBEITER WHERE LiegID=@liegid", ds.GetNewParameter("@liegid", liegId))
         End Function
 
         ''' <summary>Writes the changed columns of the ticket row (all for a new row) as an UPDATE of

@@ -9,7 +9,7 @@ Namespace TORTERIO.BLL
         ''' <summary>The project row with a column Fullname ("Nummer Name", or the name alone when
         ''' withNumber is False); Nothing when there is no such project.</summary>
         Public Shared Function GetProjectWithName(ds As TORTERIODataSource, id As Integer, withNumber As Boolean) As DataRow
-            Dim t As DataTable = StubRows.TableWhere(ds.RunQuery("SELECT ID, Nummer, Name FROM FMS_PROJEKT WHERE ID=@id", ds.GetNewParameter("@id", id)), "ID", id)
+            Dim t As DataTable = ds.RunQuery("SELECT ID, Nummer, Name FROM FMS_PROJEKT WHERE ID=@id", ds.GetNewParameter("@id", id))
             If t.Rows.Count = 0 Then Return Nothing
             t.Columns.Add("Fullname", GetType(String))
             Dim r As DataRow = t.Rows(0)

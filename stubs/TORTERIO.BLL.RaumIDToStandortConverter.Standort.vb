@@ -13,7 +13,7 @@ Namespace TORTERIO.BLL
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object
             Dim id As String = System.Convert.ToString(value)
             If Ds Is Nothing Then Return id
-            Dim row As DataRow = StubRows.RowWhere(Ds.RunQuery("SELECT * FROM T_FMS_RAUM WHERE RaumID=@id", Ds.GetNewParameter("@id", id)), "RaumID", id)
+            Dim row As DataRow = Ds.GetFirstRow("SELECT * FROM T_FMS_RAUM WHERE RaumID=@id", Ds.GetNewParameter("@id", id))
             If row Is Nothing Then Return id
             Dim lines As New List(Of String)
             If row.Table.Columns.Contains("LiegID") Then lines.Add(FMCommon.TranslateRKVID(Ds, System.Convert.ToString(row("LiegID"))))

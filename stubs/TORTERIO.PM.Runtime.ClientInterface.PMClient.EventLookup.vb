@@ -10,10 +10,9 @@ Namespace TORTERIO.PM.Runtime.ClientInterface
     Partial Public Class PMClient
 
         Private Shared Function EventsOf(ds As TORTERIODataSource, bereich As String, subBereich As String, senderId As String) As DataRow()
-            Return StubRows.RowsWhere(ds.RunQuery("SELECT * FROM T_PM_EVENT WHERE Bereich=@bereich AND SubBereich=@subbereich AND EventSenderId=@senderid",
-                                         ds.GetNewParameter("@bereich", If(bereich, "")), ds.GetNewParameter("@subbereich", If(subBereich, "")),
-                                         ds.GetNewParameter("@senderid", If(senderId, ""))),
-                             "Bereich", If(bereich, ""), "SubBereich", If(subBereich, ""), "EventSenderId", If(senderId, ""))
+            Return ds.RunQuery("SELECT * FROM T_PM_EVENT WHERE Bereich=@bereich AND SubBereich=@subbereich AND EventSenderId=@senderid",
+                               ds.GetNewParameter("@bereich", If(bereich, "")), ds.GetNewParameter("@subbereich", If(subBereich, "")),
+                               ds.GetNewParameter("@senderid", If(senderId, ""))).Select()
         End Function
 
         ''' <summary>The events of this area, sub-area and sender.</summary>
