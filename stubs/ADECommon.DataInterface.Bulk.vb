@@ -29,7 +29,7 @@ Namespace ADECommon
         Private Shared s_Bulk As Dictionary(Of Node, BulkNodeInfo)
 
         Public Shared Function CreateLogSource(name As String, valueType As LogValueTypes, description As String, sourceUid As Guid) As Integer
-            Dim known As DataRow = Rows("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid)).FirstOrDefault()
+            Dim known As DataRow = s_ds.GetFirstRow("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid))
             If known IsNot Nothing Then Return CInt(known("ID"))
             Dim id As Integer = NextId("ADE_SOURCES")
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_SOURCES (ID, SOURCE_UID, NAME, VALUE_TYPE, DESCRIPTION) VALUES (@id, @uid, @name, @vtype, @descr)",
@@ -54,7 +54,7 @@ Namespace ADECommon
 
         ''' <summary>Each node's bulk state; its sequence starts at the highest stored one.</summary>
         Public Shared Function BeginBulkInsert(nodes As IEnumerable(Of Node)) As Dictionary(Of Node, BulkNodeInfo)
-            Dim stored As List(Of DataRow) = Rows("SELECT SOURCE_ID, NODE_ID, MAX(SEQUENCE) AS SEQUENCE FROM ADE_VALUES GROUP BY SOURCE_ID, NODE_ID")
+            Dim stored As DataRow() = s_ds.RunQuery("SELECT SOURCE_ID, NODE_ID, MAX(SEQUENCE) AS SEQUENCE FROM ADE_VALUES GROUP BY SOURCE_ID, NODE_ID").Select()
             s_Bulk = New Dictionary(Of Node, BulkNodeInfo)
             For Each n As Node In nodes
                 Dim last As Integer = stored.Where(Function(r) r.Table.Columns.Contains("SEQUENCE") AndAlso CInt(r("SOURCE_ID")) = n.SourceId AndAlso CInt(r("NODE_ID")) = n.NodeId).

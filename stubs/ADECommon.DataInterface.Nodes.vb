@@ -32,14 +32,14 @@ Namespace ADECommon
         End Sub
 
         Public Shared Function GetSourceId(sourceUid As Guid) As Integer
-            Dim row As DataRow = Rows("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid)).FirstOrDefault()
+            Dim row As DataRow = s_ds.GetFirstRow("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid))
             If row Is Nothing Then Throw New ArgumentException("No ADE log source " & sourceUid.ToString())
             Return CInt(row("ID"))
         End Function
 
         ''' <summary>The id of the source's node of that name; a new node if there is none.</summary>
         Public Shared Function CreateNode(sourceId As Integer, name As String, unit As String, description As String, valueType As LogValueTypes, nodeType As NodeTypes) As Integer
-            Dim found As DataRow = Rows("SELECT ID, SOURCE_ID, NAME FROM ADE_NODES WHERE SOURCE_ID = @source AND NAME = @name", s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name)).FirstOrDefault()
+            Dim found As DataRow = s_ds.GetFirstRow("SELECT ID, SOURCE_ID, NAME FROM ADE_NODES WHERE SOURCE_ID = @source AND NAME = @name", s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name))
             If found IsNot Nothing Then Return CInt(found("ID"))
             Dim id As Integer = NextId("ADE_NODES")
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_NODES (ID, SOURCE_ID, NAME, UNIT, DESCRIPTION, VALUE_TYPE, NODE_TYPE) VALUES (@id, @source, @name, @unit, @descr, @vtype, @ntype)",
@@ -57,8 +57,8 @@ Namespace ADECommon
 
         ''' <summary>The node last assigned to the HID with that type, or Nothing.</summary>
         Public Shared Function GetAssignedNode(sourceId As Integer, hid As String, assignType As Integer) As Node
-            Dim row As DataRow = Rows("SELECT SOURCE_ID, NODE_ID, HID, ASSIGN_TYPE FROM ADE_NODE_HID WHERE SOURCE_ID = @source AND HID = @hid AND ASSIGN_TYPE = @type",
-                                      s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@hid", hid), s_ds.GetNewParameter("@type", assignType)).LastOrDefault()
+            Dim row As DataRow = s_ds.RunQuery("SELECT SOURCE_ID, NODE_ID, HID, ASSIGN_TYPE FROM ADE_NODE_HID WHERE SOURCE_ID = @source AND HID = @hid AND ASSIGN_TYPE = @type",
+                                               s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@hid", hid), s_ds.GetNewParameter("@type", assignType)).Select().LastOrDefault()
             Return If(row Is Nothing, Nothing, New Node With {.NodeId = CInt(row("NODE_ID")), .SourceId = sourceId, .HID = hid})
         End Function
 
@@ -76,11 +76,6 @@ Namespace ADECommon
         Private Shared Function NextId(table As String) As Integer
             Dim last As Object = s_ds.GetValue("SELECT MAX(ID) AS LAST_ID FROM " & table)
             Return If(last Is Nothing OrElse IsDBNull(last), 0, CInt(last)) + 1
-        End Function
-
-        Private Shared Function Rows(sql As String, ParamArray prms As Common.DbParameter()) As List(Of DataRow)
-            Dim t As DataTable = s_ds.RunQuery(sql, prms)
-            Return If(t.Columns.Count = 0, New List(Of DataRow), t.Rows.Cast(Of DataRow)().ToList())
         End Function
     End Class
 End Namespace

@@ -20,15 +20,9 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
 
         Private Const ClosedState As Integer = 30
 
-        Private Shared Function Rows(ds As TORTERIODataSource, sql As String, key As String, value As Object, ParamArray columns As String()) As IEnumerable(Of DataRow)
-            Dim t As DataTable = ds.RunQuery(sql, ds.GetNewParameter("@" & key.ToLower(), Convert.ToString(value)))
-            If Not columns.All(Function(c) t.Columns.Contains(c)) Then Return New DataRow() {}
-            Return t.Rows.Cast(Of DataRow)().Where(Function(r) Convert.ToString(r(key)) = Convert.ToString(value))
-        End Function
-
         ''' <summary>The instance row id, or Nothing.</summary>
         Public Shared Function SelectMaintainInstance(ds As TORTERIODataSource, id As Integer) As DataRow
-            Return Rows(ds, "SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE INS_ID=@ins_id", "INS_ID", id, "INS_ID").FirstOrDefault()
+            Return ds.GetFirstRow("SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE INS_ID=@ins_id", ds.GetNewParameter("@ins_id", id))
         End Function
 
         ''' <summary>The date interval units of the given type after fromDate; Nothing for no interval.</summary>
@@ -54,12 +48,12 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
                                 ds.GetNewParameter("@chuid", Convert.ToString(userId)), ds.GetNewParameter("@chdat", Date.Now), ds.GetNewParameter("@id", id))
             If Not createNext Then Return 0
             Dim assignUid As String = Convert.ToString(ins("ASSIGN_UID")), due As String = Convert.ToString(ins("INS_DATEMT"))
-            Dim follow As DataRow = Rows(ds, "SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE ASSIGN_UID=@assign_uid", "ASSIGN_UID", assignUid, "INS_ID", "ASSIGN_UID", "INS_DATEMT") _
-                .Where(Function(r) String.CompareOrdinal(Convert.ToString(r("INS_DATEMT")), due) > 0).OrderBy(Function(r) Convert.ToString(r("INS_DATEMT"))).FirstOrDefault()
+            Dim follow As DataRow = ds.GetFirstRow("SELECT TOP 1 * FROM TORTERIO_DOX.MT_INSLIST WHERE ASSIGN_UID=@assign_uid AND INS_DATEMT>@due ORDER BY INS_DATEMT",
+                                                   ds.GetNewParameter("@assign_uid", assignUid), ds.GetNewParameter("@due", due))
             If follow IsNot Nothing Then Return CInt(follow("INS_ID"))
             If Not nextDate.HasValue Then
-                Dim asg As DataRow = Rows(ds, "SELECT ASSIGN_UID, DEF_UID FROM TORTERIO_DOX.OT_MT_ASSIGN WHERE ASSIGN_UID=@assign_uid", "ASSIGN_UID", assignUid, "DEF_UID").FirstOrDefault()
-                Dim def As DataRow = If(asg Is Nothing, Nothing, Rows(ds, "SELECT DEF_UID, INTERVALL, INTERVALL_TYPE_ID FROM TORTERIO_DOX.OT_MT_DEFINITIONS WHERE DEF_UID=@def_uid", "DEF_UID", asg("DEF_UID"), "INTERVALL", "INTERVALL_TYPE_ID").FirstOrDefault())
+                Dim asg As DataRow = ds.GetFirstRow("SELECT ASSIGN_UID, DEF_UID FROM TORTERIO_DOX.OT_MT_ASSIGN WHERE ASSIGN_UID=@assign_uid", ds.GetNewParameter("@assign_uid", assignUid))
+                Dim def As DataRow = If(asg Is Nothing, Nothing, ds.GetFirstRow("SELECT DEF_UID, INTERVALL, INTERVALL_TYPE_ID FROM TORTERIO_DOX.OT_MT_DEFINITIONS WHERE DEF_UID=@def_uid", ds.GetNewParameter("@def_uid", asg("DEF_UID"))))
                 If def Is Nothing Then Throw New InvalidOperationException("No interval for maintenance instance " & id)
                 nextDate = CalculateNextDate(ds, CSng(Val(def("INTERVALL"))), CType(CInt(Val(def("INTERVALL_TYPE_ID"))), MTIntervalTypes), Date.ParseExact(Left(due & "000000", 14), "yyyyMMddHHmmss", CultureInfo.InvariantCulture), "", "")
             End If

@@ -1,8 +1,8 @@
 ' Stand-in for members of the host platform's DOX.Framework.Core.ModuleLayers.WI.DBLayerWI
 ' (maintenance instances) besides those of DBLayerWI.Closing.vb, on the same rows of
 ' TORTERIO_DOX.MT_INSLIST (INS_ID, INS_STATE, INS_DATEMT and INS_DATEREMIND as X14 dates, ...); extended
-' assignment values are rows of TORTERIO_DOX.OT_MT_ASSIGN_EXT (ASSIGN_UID, HID, KEY, VALUE). Reads pick
-' their rows in VB; writes are parameterised statements through the data source handed in.
+' assignment values are rows of TORTERIO_DOX.OT_MT_ASSIGN_EXT (ASSIGN_UID, HID, KEY, VALUE). Reads and
+' writes are parameterised statements through the data source handed in.
 Imports System.Globalization
 Imports TORTERIO.XMLStructure
 
@@ -15,15 +15,8 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
         Public Shared Function SelectIncompleteMaintains(ds As TORTERIODataSource, useDateRemind As Boolean) As DataTable
             Dim dateColumn As String = If(useDateRemind, "INS_DATEREMIND", "INS_DATEMT")
             Dim today As String = Date.Today.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)
-            Dim t As DataTable = ds.RunQuery("SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE INS_STATE<@closed AND " & dateColumn & "<@today",
-                                             ds.GetNewParameter("@closed", ClosedState), ds.GetNewParameter("@today", today))
-            Dim result As DataTable = t.Clone()
-            If Not t.Columns.Contains("INS_STATE") OrElse Not t.Columns.Contains(dateColumn) Then Return result
-            For Each r As DataRow In t.Rows
-                Dim due As String = Convert.ToString(r(dateColumn))
-                If Val(Convert.ToString(r("INS_STATE"))) < ClosedState AndAlso due <> "" AndAlso String.CompareOrdinal(due, today) < 0 Then result.ImportRow(r)
-            Next
-            Return result
+            Return ds.RunQuery("SELECT * FROM TORTERIO_DOX.MT_INSLIST WHERE INS_STATE<@closed AND " & dateColumn & "<@today",
+                               ds.GetNewParameter("@closed", ClosedState), ds.GetNewParameter("@today", today))
         End Function
 
         Public Shared Sub UpdateMaintainInstanceComment(ds As TORTERIODataSource, id As Integer, comment As String)

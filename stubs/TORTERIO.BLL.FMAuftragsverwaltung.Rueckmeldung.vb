@@ -1,18 +1,18 @@
 ' Stand-in for the host platform's order layer TORTERIO.BLL.FMAuftragsverwaltung, the members the
 ' contractor-feedback jobs call: orders (ATV_Auftrag), their positions (ATV_Auftrag rows with the
 ' order as ParentID), status texts (ATV_Status) and the order mails awaiting acceptance or an
-' answer (ATV_MailSend: AtvId, AnswerId, IsAccepted, IsAnswered). Reads pick the matching rows of
-' the data source's answer; the marks are parameterised UPDATEs.
+' answer (ATV_MailSend: AtvId, AnswerId, IsAccepted, IsAnswered). Reads and marks are
+' parameterised statements through the data source.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
     Partial Public Class FMAuftragsverwaltung
         Public Shared Function GetUnAcceptedATV(ds As TORTERIODataSource) As DataTable
-            Return MailSends(ds.RunQuery("SELECT AnswerId, AtvId, IsAccepted FROM ATV_MailSend WHERE ISNULL(IsAccepted, 0) = 0"), "IsAccepted")
+            Return MailSends(ds.RunQuery("SELECT AnswerId, AtvId, IsAccepted FROM ATV_MailSend WHERE ISNULL(IsAccepted, 0) = 0"))
         End Function
 
         Public Shared Function GetUnAnsweredATV(ds As TORTERIODataSource) As DataTable
-            Return MailSends(ds.RunQuery("SELECT AnswerId, AtvId, IsAnswered FROM ATV_MailSend WHERE ISNULL(IsAnswered, 0) = 0"), "IsAnswered")
+            Return MailSends(ds.RunQuery("SELECT AnswerId, AtvId, IsAnswered FROM ATV_MailSend WHERE ISNULL(IsAnswered, 0) = 0"))
         End Function
 
         Public Shared Sub UpdateAtvMailSendIsAccepted(ds As TORTERIODataSource, answerId As Guid, value As Boolean)
@@ -25,45 +25,28 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The order with that ID, or Nothing.</summary>
         Public Shared Function GetAuftragFromID(ds As TORTERIODataSource, id As Integer) As DataRowView
-            Dim t As DataTable = Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id)), "ID", id)
+            Dim t As DataTable = ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ID = @id", ds.GetNewParameter("@id", id))
             Return If(t.Rows.Count = 0, Nothing, t.DefaultView(0))
         End Function
 
         Public Shared Function GetStatusByNum(ds As TORTERIODataSource, statusNum As Integer) As String
-            Dim t As DataTable = Pick(ds.RunQuery("SELECT StatusNum, Bezeichnung FROM ATV_Status WHERE StatusNum = @num", ds.GetNewParameter("@num", statusNum)), "StatusNum", statusNum)
-            Return If(t.Rows.Count = 0, String.Empty, t.Rows(0)("Bezeichnung").ToString())
+            Dim r As DataRow = ds.GetFirstRow("SELECT StatusNum, Bezeichnung FROM ATV_Status WHERE StatusNum = @num", ds.GetNewParameter("@num", statusNum))
+            Return If(r Is Nothing, String.Empty, r("Bezeichnung").ToString())
         End Function
 
         ''' <summary>The positions of the order: the ATV_Auftrag rows whose ParentID is the order.</summary>
         Public Shared Function GetPositions(ds As TORTERIODataSource, atvId As String) As DataTable
-            Return Pick(ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ParentID = @id", ds.GetNewParameter("@id", atvId)), "ParentID", atvId)
+            Return ds.RunQuery("SELECT * FROM ATV_Auftrag WHERE ParentID = @id", ds.GetNewParameter("@id", atvId))
         End Function
 
-        ''' <summary>The mails not yet flagged, typed as the database gives them (AnswerId a uniqueidentifier).</summary>
-        Private Shared Function MailSends(all As DataTable, flagColumn As String) As DataTable
+        ''' <summary>The mails, typed as the database gives them (AnswerId a uniqueidentifier).</summary>
+        Private Shared Function MailSends(mails As DataTable) As DataTable
             Dim result As New DataTable("ATV_MailSend")
             result.Columns.Add("AnswerId", GetType(Guid))
             result.Columns.Add("AtvId", GetType(Integer))
-            If all.Columns.Contains("AnswerId") Then
-                For Each r As DataRow In all.Rows
-                    If Not Flag(r, flagColumn) Then result.Rows.Add(New Guid(r("AnswerId").ToString()), CInt(r("AtvId")))
-                Next
-            End If
-            Return result
-        End Function
-
-        Private Shared Function Flag(r As DataRow, column As String) As Boolean
-            Return r.Table.Columns.Contains(column) AndAlso Not IsDBNull(r(column)) AndAlso CBool(r(column))
-        End Function
-
-        ''' <summary>A table of the rows that match (the data source answers with the whole table).</summary>
-        Private Shared Function Pick(all As DataTable, column As String, value As Object) As DataTable
-            Dim result As DataTable = all.Clone()
-            If all.Columns.Contains(column) Then
-                For Each r As DataRow In all.Rows
-                    If r(column).ToString() = Convert.ToString(value) Then result.ImportRow(r)
-                Next
-            End If
+            For Each r As DataRow In mails.Rows
+                result.Rows.Add(New Guid(r("AnswerId").ToString()), CInt(r("AtvId")))
+            Next
             Return result
         End Function
     End Class

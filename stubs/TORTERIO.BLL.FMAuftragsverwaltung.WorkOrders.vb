@@ -184,9 +184,7 @@ Namespace TORTERIO.BLL
 
         Private Shared Function Flag(ds As TORTERIODataSource, statusNum As Object, column As String) As Boolean
             Dim r As DataRow = StatusRow(ds, statusNum)
-            If r Is Nothing OrElse Not r.Table.Columns.Contains(column) Then Return False
-            Dim v As String = Convert.ToString(r(column)).Trim()
-            Return String.Equals(v, "true", StringComparison.OrdinalIgnoreCase) OrElse Val(v) <> 0
+            Return r IsNot Nothing AndAlso r.Table.Columns.Contains(column) AndAlso FMCommon.IsTrue(r(column))
         End Function
 
         Public Shared Function IsClosedState(ds As TORTERIODataSource, statusNum As Object) As Boolean

@@ -1,6 +1,6 @@
 ' Stand-in for the host platform's look-ups behind the rights, environment, waste and property-report
 ' cycles (TORTERIO.BLL.FMCommon, FMAbfallLayer and the event parameters AbfallEingabe, LIGInvEingabe,
-' Termin.ZuID). Each reads the data source it is handed and picks the matching rows itself. Tables:
+' Termin.ZuID). Each asks the data source it is handed for the matching rows. Tables:
 ' T_FMS_PERSON (PNR, IDENT, ORGBEZ, ABT_ID, DSTNRZK, DSTNRZK_ALT, ABWVON, ABWBIS, AUSDAT, PENSDT),
 ' ixuser (ID, PNR), T_DIENSTSTELLE (ABT_ID, AbtNameKurz, NAME, AbtNameLang, EMAIL), T_RECHTE (PNR,
 ' Description), T_FM_PERSONZUWEISUNG (RKV_ID, GRUPPE, PNR), T_UWM_ITEM (ID, CLOSED, ACTIVE,
@@ -14,17 +14,8 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
 
-        Private Shared Function Matching(ds As TORTERIODataSource, table As String, ParamArray keys As Object()) As List(Of DataRow)
-            Dim where = String.Join(" AND ", Enumerable.Range(0, keys.Length \ 2).Select(Function(i) keys(2 * i) & "=@p" & i))
-            Dim t = ds.RunQuery("SELECT * FROM " & table & " WHERE " & where, Enumerable.Range(0, keys.Length \ 2).Select(Function(i) ds.GetNewParameter("@p" & i, keys(2 * i + 1))).ToArray())
-            Return t.Rows.Cast(Of DataRow)().Where(Function(r) Enumerable.Range(0, keys.Length \ 2).All(Function(i) t.Columns.Contains(CStr(keys(2 * i))) AndAlso
-                String.Equals(Convert.ToString(r(CStr(keys(2 * i)))).Trim(), Convert.ToString(keys(2 * i + 1)), StringComparison.OrdinalIgnoreCase))).ToList()
-        End Function
-
         Private Shared Function Flag(row As DataRow, column As String) As Boolean
-            If row Is Nothing OrElse Not row.Table.Columns.Contains(column) Then Return False
-            Dim text = Convert.ToString(row(column)).Trim().ToLower()
-            Return text = "true" OrElse text = "1"
+            Return row IsNot Nothing AndAlso row.Table.Columns.Contains(column) AndAlso IsTrue(row(column))
         End Function
 
         Private Shared Function Text(row As DataRow, column As String) As String
@@ -38,7 +29,7 @@ Namespace TORTERIO.BLL
 
         ' ---- persons and departments ----
         Public Shared Function PersonInixUser(ds As TORTERIODataSource, pnr As String) As Boolean
-            Return Matching(ds, "ixuser", "PNR", pnr).Any()
+            Return RowsWhere(ds, "ixuser", "PNR", pnr).Any()
         End Function
 
         Public Shared Function GetIdentFromPNR(ds As TORTERIODataSource, pnr As String) As String
@@ -51,15 +42,15 @@ Namespace TORTERIO.BLL
         End Function
 
         Public Shared Function GetDienststelleNameFromAbtId(ds As TORTERIODataSource, abtId As String) As String
-            Return Text(Matching(ds, "T_DIENSTSTELLE", "ABT_ID", abtId).FirstOrDefault(), "NAME")
+            Return Text(RowsWhere(ds, "T_DIENSTSTELLE", "ABT_ID", abtId).FirstOrDefault(), "NAME")
         End Function
 
         Public Shared Function GetDienststelleLongNameFromAbtId(ds As TORTERIODataSource, abtId As String) As String
-            Return Text(Matching(ds, "T_DIENSTSTELLE", "ABT_ID", abtId).FirstOrDefault(), "AbtNameLang")
+            Return Text(RowsWhere(ds, "T_DIENSTSTELLE", "ABT_ID", abtId).FirstOrDefault(), "AbtNameLang")
         End Function
 
         Public Shared Function GetDSTbyShortName(ds As TORTERIODataSource, shortName As String) As DataRow
-            Return Matching(ds, "T_DIENSTSTELLE", "AbtNameKurz", shortName).FirstOrDefault()
+            Return RowsWhere(ds, "T_DIENSTSTELLE", "AbtNameKurz", shortName).FirstOrDefault()
         End Function
 
         ''' <summary>Whether the person's department code differs from the one recorded before.</summary>
@@ -69,19 +60,14 @@ Namespace TORTERIO.BLL
         End Function
 
         Public Shared Function GetRightsByPNR(ds As TORTERIODataSource, pnr As String) As DataTable
-            Dim t = ds.RunQuery("SELECT PNR, Description FROM T_RECHTE WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
-            Dim result = t.Clone()
-            For Each r In Matching(ds, "T_RECHTE", "PNR", pnr)
-                result.ImportRow(r)
-            Next
-            Return result
+            Return ds.RunQuery("SELECT PNR, Description FROM T_RECHTE WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
         End Function
 
         ''' <summary>The properties (Name) the person is assigned to.</summary>
         Public Shared Function GetProjectsByPNR(ds As TORTERIODataSource, pnr As String) As DataTable
             Dim result As New DataTable("Projects")
             result.Columns.Add("Name")
-            For Each rkvId In Matching(ds, "T_FM_PERSONZUWEISUNG", "PNR", pnr).Select(Function(r) Convert.ToString(r("RKV_ID"))).Distinct()
+            For Each rkvId In RowsWhere(ds, "T_FM_PERSONZUWEISUNG", "PNR", pnr).Select(Function(r) Convert.ToString(r("RKV_ID"))).Distinct()
                 result.Rows.Add(FMLiegenschaftsLayer.GetLiegDaten(ds, rkvId, True, False))
             Next
             Return result
@@ -89,7 +75,7 @@ Namespace TORTERIO.BLL
 
         ' ---- environmental management ----
         Private Shared Function UwmItem(ds As TORTERIODataSource, zuId As Integer) As DataRow
-            Return Matching(ds, "T_UWM_ITEM", "ID", zuId).FirstOrDefault()
+            Return RowsWhere(ds, "T_UWM_ITEM", "ID", zuId).FirstOrDefault()
         End Function
 
         Public Shared Function UwmItemClosed(ds As TORTERIODataSource, zuId As Integer, katalog As Boolean) As Boolean
@@ -114,15 +100,15 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The responsibles (verantwortlich True) or the handlers (False) of the item.</summary>
         Public Shared Function GetCatVerantwortung(ds As TORTERIODataSource, zuId As Integer, verantwortlich As Boolean) As String
-            Return PnrList(Matching(ds, "T_UWM_VERANTWORTUNG", "ZU_ID", zuId).Where(Function(r) Flag(r, "VERANTWORTLICH") = verantwortlich))
+            Return PnrList(RowsWhere(ds, "T_UWM_VERANTWORTUNG", "ZU_ID", zuId, "VERANTWORTLICH", verantwortlich))
         End Function
 
         Public Shared Function GetBearbeiterQuittiert(ds As TORTERIODataSource, zuId As Integer) As List(Of String)
-            Return Matching(ds, "T_UWM_QUITTUNG", "ZU_ID", zuId).Select(Function(r) Convert.ToString(r("PNR"))).ToList()
+            Return RowsWhere(ds, "T_UWM_QUITTUNG", "ZU_ID", zuId).Select(Function(r) Convert.ToString(r("PNR"))).ToList()
         End Function
 
         Public Shared Function GetVerwalter(ds As TORTERIODataSource, catalogId As Integer, rolle As Integer) As String
-            Return PnrList(Matching(ds, "T_UWM_VERWALTER", "CATALOG_ID", catalogId, "ROLLE", rolle))
+            Return PnrList(RowsWhere(ds, "T_UWM_VERWALTER", "CATALOG_ID", catalogId, "ROLLE", rolle))
         End Function
 
         ' ---- waste and property-report submissions ----
@@ -143,16 +129,16 @@ Namespace TORTERIO.BLL
             Dim xml As New IO.StringWriter()
             Call New Xml.Serialization.XmlSerializer(param.GetType()).Serialize(xml, param)
             Dim wanted = XElement.Parse(xml.ToString()).Elements().Select(Function(e) e.Name.LocalName & "=" & e.Value).ToList()
-            Return Matching(ds, "T_PM_EVENT", "Bereich", bereich, "SubBereich", "Submission", "EventSenderId", rkvId).Any(
+            Return RowsWhere(ds, "T_PM_EVENT", "Bereich", bereich, "SubBereich", "Submission", "EventSenderId", rkvId).Any(
                 Function(r) Text(r, "EventParam") <> "" AndAlso XElement.Parse(Text(r, "EventParam")).Elements().Select(Function(e) e.Name.LocalName & "=" & e.Value).SequenceEqual(wanted))
         End Function
 
         Public Shared Function InventSubClosed(ds As TORTERIODataSource, rkvId As String, year As Integer, quartal As Integer) As Boolean
-            Return Flag(Matching(ds, "T_LIGINV_EINGABE", "RKV_ID", rkvId, "JAHR", year, "QUARTAL", quartal).FirstOrDefault(), "CLOSED")
+            Return Flag(RowsWhere(ds, "T_LIGINV_EINGABE", "RKV_ID", rkvId, "JAHR", year, "QUARTAL", quartal).FirstOrDefault(), "CLOSED")
         End Function
 
         Public Shared Function GetLIGInvBeauftragter(ds As TORTERIODataSource, rkvId As String, year As Integer, quartal As Integer) As Object
-            Return Text(Matching(ds, "T_LIGINV_EINGABE", "RKV_ID", rkvId, "JAHR", year, "QUARTAL", quartal).FirstOrDefault(), "BEAUFTRAGTER")
+            Return Text(RowsWhere(ds, "T_LIGINV_EINGABE", "RKV_ID", rkvId, "JAHR", year, "QUARTAL", quartal).FirstOrDefault(), "BEAUFTRAGTER")
         End Function
     End Class
 
@@ -169,7 +155,7 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
         Friend Shared Function GetAbfallEingabe(ds As TORTERIODataSource, rkvId As String, year As Integer?, column As String) As String
-            Dim rows = If(year.HasValue, Matching(ds, "T_ABFALL_EINGABE", "RKV_ID", rkvId, "JAHR", year.Value), Matching(ds, "T_ABFALL_EINGABE", "RKV_ID", rkvId))
+            Dim rows = If(year.HasValue, RowsWhere(ds, "T_ABFALL_EINGABE", "RKV_ID", rkvId, "JAHR", year.Value), RowsWhere(ds, "T_ABFALL_EINGABE", "RKV_ID", rkvId))
             Dim row = rows.OrderByDescending(Function(r) Val(Text(r, "JAHR"))).FirstOrDefault()
             If column = "CLOSED" Then Return If(Flag(row, column), "true", "false")
             Return Text(row, column)

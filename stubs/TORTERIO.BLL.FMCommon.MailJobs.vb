@@ -20,8 +20,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The user id (ixuser.ID) of the person pnr, 0 when there is none.</summary>
         Public Shared Function GetUIDbyPNR(ds As TORTERIODataSource, pnr As String) As Integer
-            Dim t As DataTable = ds.RunQuery("SELECT ID, PNR FROM ixuser WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, "")))
-            Dim row = MjRows(t, "PNR", pnr).FirstOrDefault()
+            Dim row As DataRow = ds.GetFirstRow("SELECT ID, PNR FROM ixuser WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, "")))
             Return If(row Is Nothing, 0, CInt(Val(Convert.ToString(row("ID")))))
         End Function
 
@@ -43,28 +42,21 @@ Namespace TORTERIO.BLL
         ''' <summary>The queued mails released for sending (AutoSend set) and neither sent nor failed,
         ''' with the columns the sender reads (GroupEmails as Boolean; "" or False where the row has none).</summary>
         Public Shared Function GetMailToSend(ds As TORTERIODataSource) As DataTable
-            Dim t As DataTable = ds.RunQuery("SELECT * FROM T_PM_EMAIL WHERE AutoSend=1 AND SendDate IS NULL AND FaultDate IS NULL")
-            For Each c In {"ID", "EmailTo", "EMailCC", "EMailBCC", "EMailFrom", "EMailReply", "Subject", "Template", "SMTPServer", "SMTPPort", "EventId", "Bereich", "AutoSend", "SendDate", "FaultDate"}
-                If Not t.Columns.Contains(c) Then t.Columns.Add(c, GetType(String))
-            Next
+            Dim t As DataTable = MjColumns(ds.RunQuery("SELECT * FROM T_PM_EMAIL WHERE AutoSend=1 AND SendDate IS NULL AND FaultDate IS NULL"),
+                                           "ID", "EmailTo", "EMailCC", "EMailBCC", "EMailFrom", "EMailReply", "Subject", "Template", "SMTPServer", "SMTPPort", "EventId", "Bereich", "AutoSend", "SendDate", "FaultDate")
             If t.Columns.Contains("GroupEmails") AndAlso t.Columns("GroupEmails").DataType IsNot GetType(Boolean) Then t.Columns("GroupEmails").ColumnName = "GroupEmailsText"
             If Not t.Columns.Contains("GroupEmails") Then t.Columns.Add("GroupEmails", GetType(Boolean)) ' a bit column
             If t.Columns.Contains("GroupEmailsText") Then
                 For Each r As DataRow In t.Rows
-                    r("GroupEmails") = MjTrue(r("GroupEmailsText"))
+                    r("GroupEmails") = IsTrue(r("GroupEmailsText"))
                 Next
                 t.Columns.Remove("GroupEmailsText")
             End If
-            For Each r As DataRow In t.Rows.Cast(Of DataRow)().ToList()
-                If Not MjTrue(r("AutoSend")) OrElse Convert.ToString(r("SendDate")) <> "" OrElse Convert.ToString(r("FaultDate")) <> "" Then
-                    r.Delete()
-                Else
-                    For Each c As DataColumn In t.Columns
-                        If IsDBNull(r(c)) Then r(c) = If(c.DataType Is GetType(Boolean), CObj(False), "")
-                    Next
-                End If
+            For Each r As DataRow In t.Rows
+                For Each c As DataColumn In t.Columns
+                    If IsDBNull(r(c)) Then r(c) = If(c.DataType Is GetType(Boolean), CObj(False), "")
+                Next
             Next
-            t.AcceptChanges()
             Return t
         End Function
 
@@ -79,27 +71,22 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The parameters (Name, Value) of mail mailId.</summary>
         Public Shared Function GetMailParams(ds As TORTERIODataSource, mailId As Integer) As DataTable
-            Dim t As DataTable = ds.RunQuery("SELECT MailID, Name, Value FROM T_PM_EMAIL_PARAM WHERE MailID=@mailid", ds.GetNewParameter("@mailid", mailId))
-            Return MjMailRows(t, mailId, "Name", "Value")
+            Return MjColumns(ds.RunQuery("SELECT MailID, Name, Value FROM T_PM_EMAIL_PARAM WHERE MailID=@mailid", ds.GetNewParameter("@mailid", mailId)), "Name", "Value")
         End Function
 
         ''' <summary>The rows of parameter "DocIDs" of mail mailId; Value is a ";"-list of document ids.</summary>
         Public Shared Function GetMailAttachmentsDocIDs(ds As TORTERIODataSource, mailId As Integer) As DataTable
-            Dim t As DataTable = GetMailParams(ds, mailId)
-            For Each r As DataRow In t.Rows.Cast(Of DataRow)().ToList()
-                If Not String.Equals(Convert.ToString(r("Name")), "DocIDs", StringComparison.OrdinalIgnoreCase) Then r.Delete()
-            Next
-            t.AcceptChanges()
-            Return t
+            Return MjColumns(ds.RunQuery("SELECT MailID, Name, Value FROM T_PM_EMAIL_PARAM WHERE MailID=@mailid AND Name=@name",
+                                         ds.GetNewParameter("@mailid", mailId), ds.GetNewParameter("@name", "DocIDs")), "Name", "Value")
         End Function
 
         ''' <summary>The stored attachments (Filename, FileData as bytes) of mail mailId.</summary>
         Public Shared Function GetMailAttachments(ds As TORTERIODataSource, mailId As Integer) As DataTable
-            Dim t As DataTable = ds.RunQuery("SELECT MailID, Filename, FileData FROM T_PM_EMAIL_ATTACHMENT WHERE MailID=@mailid", ds.GetNewParameter("@mailid", mailId))
+            Dim t As DataTable = MjColumns(ds.RunQuery("SELECT MailID, Filename, FileData FROM T_PM_EMAIL_ATTACHMENT WHERE MailID=@mailid", ds.GetNewParameter("@mailid", mailId)), "Filename", "FileData")
             Dim result As New DataTable("T_PM_EMAIL_ATTACHMENT")
             result.Columns.Add("Filename", GetType(String))
             result.Columns.Add("FileData", GetType(Byte()))
-            For Each r In MjMailRows(t, mailId, "Filename", "FileData").Rows.Cast(Of DataRow)()
+            For Each r As DataRow In t.Rows
                 Dim data As Object = r("FileData")
                 result.Rows.Add(r("Filename"), If(TypeOf data Is Byte(), data, Convert.FromBase64String(Convert.ToString(data))))
             Next
@@ -108,22 +95,16 @@ Namespace TORTERIO.BLL
 
         ''' <summary>The deputy's address for mail (T_PM_EMAIL_SUBSTITUTE), "" when there is none.</summary>
         Public Shared Function GetEmailSubstituteFromEmail(ds As TORTERIODataSource, mail As String) As String
-            Dim t As DataTable = ds.RunQuery("SELECT EMail, Substitute FROM T_PM_EMAIL_SUBSTITUTE WHERE EMail=@email", ds.GetNewParameter("@email", If(mail, "")))
-            Dim row = MjRows(t, "EMail", mail).FirstOrDefault()
-            Return If(row Is Nothing OrElse Not t.Columns.Contains("Substitute"), "", Convert.ToString(row("Substitute")))
+            Dim row As DataRow = ds.GetFirstRow("SELECT EMail, Substitute FROM T_PM_EMAIL_SUBSTITUTE WHERE EMail=@email", ds.GetNewParameter("@email", If(mail, "")))
+            Return If(row Is Nothing OrElse Not row.Table.Columns.Contains("Substitute"), "", Convert.ToString(row("Substitute")))
         End Function
 
-        Private Shared Function MjMailRows(t As DataTable, mailId As Integer, ParamArray columns As String()) As DataTable
-            Dim result As DataTable = t.Clone()
-            For Each c In columns
-                If Not result.Columns.Contains(c) Then result.Columns.Add(c)
+        ''' <summary>The table with every given column (text where the data have none).</summary>
+        Private Shared Function MjColumns(t As DataTable, ParamArray columns As String()) As DataTable
+            For Each c In columns.Where(Function(name) Not t.Columns.Contains(name))
+                t.Columns.Add(c, GetType(String))
             Next
-            If t.Columns.Contains("MailID") Then
-                For Each r In MjRows(t, "MailID", mailId.ToString())
-                    result.ImportRow(r)
-                Next
-            End If
-            Return result
+            Return t
         End Function
 
         ' ---- environmental legal register ----
@@ -153,17 +134,6 @@ Namespace TORTERIO.BLL
 
         Private Shared Function MjSplit(list As String) As List(Of String)
             Return If(list, "").Split(";"c, ","c).Select(Function(p) p.Trim()).Where(Function(p) p <> "").ToList()
-        End Function
-
-        ''' <summary>The rows whose column equals one of the values (text, case ignored).</summary>
-        Private Shared Function MjRows(t As DataTable, column As String, ParamArray values As String()) As IEnumerable(Of DataRow)
-            If Not t.Columns.Contains(column) Then Return Enumerable.Empty(Of DataRow)()
-            Return t.Rows.Cast(Of DataRow)().Where(Function(r) values.Any(Function(v) String.Equals(Convert.ToString(r(column)).Trim(), If(v, "").Trim(), StringComparison.OrdinalIgnoreCase))).ToList()
-        End Function
-
-        Private Shared Function MjTrue(value As Object) As Boolean
-            Dim v As String = Convert.ToString(value).Trim()
-            Return String.Equals(v, "true", StringComparison.OrdinalIgnoreCase) OrElse Val(v) <> 0
         End Function
     End Class
 

@@ -10,9 +10,11 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMCommon
 
-        ''' <summary>The rows of a table whose column equals the value.</summary>
-        Friend Shared Function RowsWhere(ds As TORTERIODataSource, table As String, column As String, value As Object) As List(Of DataRow)
-            Return ds.RunQuery("SELECT * FROM " & table & " WHERE " & column & " = @value", ds.GetNewParameter("@value", value)).Rows.Cast(Of DataRow)().ToList()
+        ''' <summary>The rows of a table whose columns equal the values (pairs of column name and value).</summary>
+        Friend Shared Function RowsWhere(ds As TORTERIODataSource, table As String, ParamArray keys As Object()) As List(Of DataRow)
+            Dim where = String.Join(" AND ", Enumerable.Range(0, keys.Length \ 2).Select(Function(i) keys(2 * i) & "=@p" & i))
+            Return ds.RunQuery("SELECT * FROM " & table & " WHERE " & where, Enumerable.Range(0, keys.Length \ 2).Select(Function(i) ds.GetNewParameter("@p" & i, keys(2 * i + 1))).ToArray()).
+                Rows.Cast(Of DataRow)().ToList()
         End Function
 
         Friend Shared Function FirstValue(ds As TORTERIODataSource, table As String, keyColumn As String, key As Object, column As String) As String
@@ -23,11 +25,6 @@ Namespace TORTERIO.BLL
 
         Private Shared Function SplitList(text As String, ParamArray separators As Char()) As List(Of String)
             Return If(text, "").Split(separators).Select(Function(s) s.Trim()).Where(Function(s) s <> "").ToList()
-        End Function
-
-        Private Shared Function IsTrue(value As Object) As Boolean
-            Dim text = Convert.ToString(value).Trim().ToLower()
-            Return text = "true" OrElse text = "1"
         End Function
 
         ''' <summary>PNRs assigned to the RKV ids in the groups (all groups if none given), less the excluded ones.</summary>
@@ -126,12 +123,7 @@ Namespace TORTERIO.BLL
     Partial Public Class FMObjektLayer
         ''' <summary>The responsible persons (PNR) of the object in the category.</summary>
         Public Shared Function GetObjektVerantwortlicheByKategorie(ds As TORTERIODataSource, kategorie As String, rkvId As String) As DataTable
-            Dim t = ds.RunQuery("SELECT RKV_ID, GRUPPE, PNR FROM T_FM_PERSONZUWEISUNG WHERE RKV_ID=@rkvid AND GRUPPE=@kat", ds.GetNewParameter("@rkvid", rkvId), ds.GetNewParameter("@kat", kategorie))
-            Dim result = t.Clone()
-            For Each r In t.Rows.Cast(Of DataRow)().Where(Function(x) Convert.ToString(x("RKV_ID")) = rkvId AndAlso Convert.ToString(x("GRUPPE")) = kategorie)
-                result.ImportRow(r)
-            Next
-            Return result
+            Return ds.RunQuery("SELECT RKV_ID, GRUPPE, PNR FROM T_FM_PERSONZUWEISUNG WHERE RKV_ID=@rkvid AND GRUPPE=@kat", ds.GetNewParameter("@rkvid", rkvId), ds.GetNewParameter("@kat", kategorie))
         End Function
     End Class
 

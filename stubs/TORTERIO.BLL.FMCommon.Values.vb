@@ -1,6 +1,6 @@
 ' Stand-in for the host platform's TORTERIO.BLL.FMCommon value helpers: the highest value of a
-' numeric column of a table (computed here from the table the data source answers with), and the
-' null test for database values.
+' numeric column of a table (computed here from the table the data source answers with), the
+' null test for database values, and (not a platform member) how the stand-ins read a flag value.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
@@ -14,6 +14,13 @@ Namespace TORTERIO.BLL
 
         Public Shared Function IsDBNullOrNothing(value As Object) As Boolean
             Return value Is Nothing OrElse IsDBNull(value)
+        End Function
+
+        ''' <summary>A flag (bit) value: True for True, "true" (any case) or a number other than 0;
+        ''' False for NULL, "", "false" and 0.</summary>
+        Friend Shared Function IsTrue(value As Object) As Boolean
+            Dim v As String = Convert.ToString(value).Trim()
+            Return String.Equals(v, "true", StringComparison.OrdinalIgnoreCase) OrElse Val(v) <> 0
         End Function
     End Class
 End Namespace

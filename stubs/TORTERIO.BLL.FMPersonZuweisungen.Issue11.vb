@@ -1,7 +1,5 @@
 ' Stand-in for the host platform's person assignments (TORTERIO.BLL.FMPersonZuweisungen): what is
-' still assigned to persons, per module (orders in ATV_AUFTRAG, keys in T_SA_SCHLUESSEL_PERSON),
-' and the platform's DataTable join helper (TORTERIO.BLL.Extensions).
-Imports System.Runtime.CompilerServices
+' still assigned to persons, per module (orders in ATV_AUFTRAG, keys in T_SA_SCHLUESSEL_PERSON).
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
@@ -51,31 +49,4 @@ Namespace TORTERIO.BLL
         End Function
     End Class
 
-End Namespace
-
-Namespace TORTERIO.BLL.Extensions
-    Public Module DataTableExtensions
-        ''' <summary>
-        ''' Joins in place: keeps the rows of table whose key has a row in other, and adds the
-        ''' other columns with that row's values.
-        ''' </summary>
-        <Extension>
-        Public Function InnerJoin(table As DataTable, other As DataTable, key As String) As DataTable
-            Dim added = other.Columns.Cast(Of DataColumn)().Where(Function(c) Not table.Columns.Contains(c.ColumnName)).ToList()
-            For Each c In added
-                table.Columns.Add(c.ColumnName, c.DataType)
-            Next
-            For Each row In table.Rows.Cast(Of DataRow)().ToList()
-                Dim match = other.Rows.Cast(Of DataRow)().FirstOrDefault(Function(o) Convert.ToString(o(key)) = Convert.ToString(row(key)))
-                If match Is Nothing Then
-                    table.Rows.Remove(row)
-                Else
-                    For Each c In added
-                        row(c.ColumnName) = match(c.ColumnName)
-                    Next
-                End If
-            Next
-            Return table
-        End Function
-    End Module
 End Namespace

@@ -1,6 +1,6 @@
 ' Stand-in for the order members of the host platform's ticket layer (TORTERIO.BLL.FMTicketLayer):
 ' tickets are rows of TORTERIO_DOX.OT_TICKETS (see FMTicketLayer.Tickets.vb) of the data source handed
-' in, picked in VB; a ticket's documents (OT_TICKETS_DOC) are filed as documents of the order.
+' in; a ticket's documents (OT_TICKETS_DOC) are filed as documents of the order.
 Imports TORTERIO.BLL.Documents
 Imports TORTERIO.XMLStructure
 
@@ -8,29 +8,16 @@ Namespace TORTERIO.BLL
 
     Partial Public Class FMTicketLayer
 
-        Private Shared Function Only(t As DataTable, keep As Func(Of DataRow, Boolean)) As DataTable
-            For Each r In t.Rows.Cast(Of DataRow)().Where(Function(x) Not keep(x)).ToList()
-                t.Rows.Remove(r)
-            Next
-            t.AcceptChanges()
-            Return t
-        End Function
-
-        Private Shared Function OfType(r As DataRow, typeUid As Guid) As Boolean
-            Return typeUid = Guid.Empty OrElse r.Table.Columns.Contains("TYPE_UID") AndAlso String.Equals(Convert.ToString(r("TYPE_UID")), typeUid.ToString(), StringComparison.OrdinalIgnoreCase)
-        End Function
-
         ''' <summary>Tickets of type typeUid whose Status is one of statuses.</summary>
         Public Shared Function GetTicketsQuery_WithStatusFilter(ds As TORTERIODataSource, typeUid As Guid, fromDate As Object, toDate As Object, statuses As List(Of String), user As Object, onlyOwn As Boolean, mode As Integer) As DataTable
-            Return Only(ds.RunQuery("SELECT * FROM TORTERIO_DOX.OT_TICKETS WHERE TYPE_UID=@typeuid AND Status IN ('" & String.Join("','", statuses.Select(Function(s) s.Replace("'", "''"))) & "')",
-                                ds.GetNewParameter("@typeuid", typeUid)),
-                        Function(r) OfType(r, typeUid) AndAlso r.Table.Columns.Contains("Status") AndAlso statuses.Contains(Convert.ToString(r("Status"))))
+            Dim names As String() = statuses.Select(Function(s, i) "@status" & i).ToArray()
+            Return ds.RunQuery("SELECT * FROM TORTERIO_DOX.OT_TICKETS WHERE TYPE_UID=@typeuid AND Status IN (" & String.Join(", ", names) & ")",
+                               {ds.GetNewParameter("@typeuid", typeUid)}.Concat(statuses.Select(Function(s, i) ds.GetNewParameter(names(i), s))).ToArray())
         End Function
 
         ''' <summary>The ticket linked to order atId, or Nothing.</summary>
         Public Shared Function GetTicketByAuftragID(ds As TORTERIODataSource, atId As Integer) As DataRow
-            Return Only(ds.RunQuery("SELECT * FROM TORTERIO_DOX.OT_TICKETS WHERE AT_ID=@atid", ds.GetNewParameter("@atid", atId)),
-                        Function(r) r.Table.Columns.Contains("AT_ID") AndAlso Convert.ToString(r("AT_ID")) = atId.ToString()).Rows.Cast(Of DataRow)().FirstOrDefault()
+            Return ds.GetFirstRow("SELECT * FROM TORTERIO_DOX.OT_TICKETS WHERE AT_ID=@atid", ds.GetNewParameter("@atid", atId))
         End Function
 
         ''' <summary>Files each document of the ticket (OT_TICKETS_DOC of its GUID) as a document of

@@ -30,14 +30,9 @@ Namespace TORTERIO.PM.Runtime.ClientInterface
         ''' <summary>The AutoSend flag (bit, "true" or a number) of the first event of this area and
         ''' sub-area; False when there is none.</summary>
         Public Shared Function AutoSend(ds As TORTERIODataSource, bereich As String, subBereich As String) As Boolean
-            Dim t As DataTable = ds.RunQuery("SELECT TOP 1 Bereich, SubBereich, AutoSend FROM T_PM_EVENT WHERE Bereich=@bereich AND SubBereich=@subbereich",
-                                             ds.GetNewParameter("@bereich", If(bereich, "")), ds.GetNewParameter("@subbereich", If(subBereich, "")))
-            If Not {"Bereich", "SubBereich", "AutoSend"}.All(Function(c) t.Columns.Contains(c)) Then Return False
-            Dim row As DataRow = t.Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) String.Equals(Convert.ToString(r("Bereich")), bereich, StringComparison.OrdinalIgnoreCase) AndAlso
-                                                                             String.Equals(Convert.ToString(r("SubBereich")), subBereich, StringComparison.OrdinalIgnoreCase))
-            If row Is Nothing OrElse IsDBNull(row("AutoSend")) Then Return False
-            Dim v As String = Convert.ToString(row("AutoSend")).Trim()
-            Return String.Equals(v, "true", StringComparison.OrdinalIgnoreCase) OrElse Val(v) <> 0
+            Dim row As DataRow = ds.GetFirstRow("SELECT TOP 1 Bereich, SubBereich, AutoSend FROM T_PM_EVENT WHERE Bereich=@bereich AND SubBereich=@subbereich",
+                                                ds.GetNewParameter("@bereich", If(bereich, "")), ds.GetNewParameter("@subbereich", If(subBereich, "")))
+            Return row IsNot Nothing AndAlso row.Table.Columns.Contains("AutoSend") AndAlso TORTERIO.BLL.FMCommon.IsTrue(row("AutoSend"))
         End Function
     End Class
 
