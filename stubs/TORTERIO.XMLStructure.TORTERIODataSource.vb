@@ -371,7 +371,7 @@ Namespace TORTERIO.XMLStructure
             If t Is Nothing Then Return result
             For Each r As DataRow In t.Rows
                 If params.All(Function(p) p Is Nothing OrElse Not t.Columns.Contains(p.ParameterName.TrimStart("@"c)) OrElse
-                                  CompareValues(r(p.ParameterName.TrimStart("@"c)), p.Value) = 0) Then result.ImportRow(r)
+                                  CompareValues(r(p.ParameterName.TrimStart("@"c)), p.Value).GetValueOrDefault(1) = 0) Then result.ImportRow(r)
             Next
             Return result
         End Function
