@@ -31,7 +31,7 @@ Namespace ADECommon
         Public Shared Function CreateLogSource(name As String, valueType As LogValueTypes, description As String, sourceUid As Guid) As Integer
             Dim known As DataRow = s_ds.GetFirstRow("SELECT ID, SOURCE_UID FROM ADE_SOURCES WHERE SOURCE_UID = @uid", s_ds.GetNewParameter("@uid", sourceUid))
             If known IsNot Nothing Then Return CInt(known("ID"))
-            Dim id As Integer = NextId("ADE_SOURCES")
+            Dim id As Integer = TORTERIO.BLL.FMCommon.GetMaxAutoIDFromTable(s_ds, "ADE_SOURCES", "ID") + 1
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_SOURCES (ID, SOURCE_UID, NAME, VALUE_TYPE, DESCRIPTION) VALUES (@id, @uid, @name, @vtype, @descr)",
                                   s_ds.GetNewParameter("@id", id), s_ds.GetNewParameter("@uid", sourceUid), s_ds.GetNewParameter("@name", name),
                                   s_ds.GetNewParameter("@vtype", valueType.ToString()), s_ds.GetNewParameter("@descr", description))

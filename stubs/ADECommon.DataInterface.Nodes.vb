@@ -41,7 +41,7 @@ Namespace ADECommon
         Public Shared Function CreateNode(sourceId As Integer, name As String, unit As String, description As String, valueType As LogValueTypes, nodeType As NodeTypes) As Integer
             Dim found As DataRow = s_ds.GetFirstRow("SELECT ID, SOURCE_ID, NAME FROM ADE_NODES WHERE SOURCE_ID = @source AND NAME = @name", s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name))
             If found IsNot Nothing Then Return CInt(found("ID"))
-            Dim id As Integer = NextId("ADE_NODES")
+            Dim id As Integer = TORTERIO.BLL.FMCommon.GetMaxAutoIDFromTable(s_ds, "ADE_NODES", "ID") + 1
             s_ds.ExcecuteNonQuery("INSERT INTO ADE_NODES (ID, SOURCE_ID, NAME, UNIT, DESCRIPTION, VALUE_TYPE, NODE_TYPE) VALUES (@id, @source, @name, @unit, @descr, @vtype, @ntype)",
                                   s_ds.GetNewParameter("@id", id), s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@name", name), s_ds.GetNewParameter("@unit", unit),
                                   s_ds.GetNewParameter("@descr", description), s_ds.GetNewParameter("@vtype", valueType.ToString()), s_ds.GetNewParameter("@ntype", nodeType.ToString()))
@@ -71,11 +71,5 @@ Namespace ADECommon
                                   s_ds.GetNewParameter("@source", sourceId), s_ds.GetNewParameter("@node", nodeId), s_ds.GetNewParameter("@vtype", valueType.ToString()),
                                   s_ds.GetNewParameter("@value", value), s_ds.GetNewParameter("@info", info), s_ds.GetNewParameter("@ts", timestamp))
         End Sub
-
-        ''' <summary>One above the largest ID the table holds (1 for none).</summary>
-        Private Shared Function NextId(table As String) As Integer
-            Dim last As Object = s_ds.GetValue("SELECT MAX(ID) AS LAST_ID FROM " & table)
-            Return If(last Is Nothing OrElse IsDBNull(last), 0, CInt(last)) + 1
-        End Function
     End Class
 End Namespace

@@ -57,18 +57,12 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
                 If def Is Nothing Then Throw New InvalidOperationException("No interval for maintenance instance " & id)
                 nextDate = CalculateNextDate(ds, CSng(Val(def("INTERVALL"))), CType(CInt(Val(def("INTERVALL_TYPE_ID"))), MTIntervalTypes), Date.ParseExact(Left(due & "000000", 14), "yyyyMMddHHmmss", CultureInfo.InvariantCulture), "", "")
             End If
-            Dim newId As Integer = NextInstanceId(ds)
+            Dim newId As Integer = TORTERIO.BLL.FMCommon.GetMaxAutoIDFromTable(ds, "TORTERIO_DOX.MT_INSLIST", "INS_ID") + 1
             ds.ExcecuteNonQuery("INSERT INTO TORTERIO_DOX.MT_INSLIST (INS_ID, ASSIGN_UID, INS_HID, INS_DATEMT, INS_STATE, CRUID, CRDAT) VALUES (@id, @assign_uid, @ins_hid, @ins_datemt, @state, @cruid, @crdat)",
                                 ds.GetNewParameter("@id", newId), ds.GetNewParameter("@assign_uid", assignUid), ds.GetNewParameter("@ins_hid", Convert.ToString(ins("INS_HID"))),
                                 ds.GetNewParameter("@ins_datemt", nextDate.Value.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)), ds.GetNewParameter("@state", CInt(MTStates.User)),
                                 ds.GetNewParameter("@cruid", Convert.ToString(userId)), ds.GetNewParameter("@crdat", Date.Now))
             Return newId
-        End Function
-
-        ''' <summary>One above the highest INS_ID in MT_INSLIST (instances written before included).</summary>
-        Private Shared Function NextInstanceId(ds As TORTERIODataSource) As Integer
-            Dim all As DataTable = ds.RunQuery("SELECT MAX(INS_ID) AS INS_ID FROM TORTERIO_DOX.MT_INSLIST")
-            Return If(all.Columns.Contains("INS_ID"), all.Rows.Cast(Of DataRow)().Select(Function(r) CInt(Val(Convert.ToString(r("INS_ID"))))).DefaultIfEmpty(0).Max(), 0) + 1
         End Function
     End Class
 

@@ -25,11 +25,11 @@ Namespace DOX.Framework.Core.ModuleLayers.WI
         End Sub
 
         ''' <summary>Opens a new instance of the assignment for the element; returns its id (one above
-        ''' the highest in the data and every id handed out before).</summary>
+        ''' the highest INS_ID in MT_INSLIST, instances written before included).</summary>
         Public Shared Function InsertMaintainInstance(ds As TORTERIODataSource, assignUid As Guid, hid As String, dateStart As DateTime, dateMaintenance As DateTime,
                                                       dateRemind As DateTime, remindPnr As String, remindMail As String, comment As String, state As Integer,
                                                       creatorType As String, creatorId As String, userId As Integer) As Integer
-            Dim newId As Integer = NextInstanceId(ds)
+            Dim newId As Integer = TORTERIO.BLL.FMCommon.GetMaxAutoIDFromTable(ds, "TORTERIO_DOX.MT_INSLIST", "INS_ID") + 1
             Dim x14 = Function(d As DateTime) d.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)
             ds.ExcecuteNonQuery("INSERT INTO TORTERIO_DOX.MT_INSLIST (INS_ID, ASSIGN_UID, INS_HID, INS_DATESTART, INS_DATEMT, INS_DATEREMIND, INS_REMINDPNR, INS_REMINDMAIL, COMMENT, INS_STATE, CREATOR_TYPE, CREATOR_ID, CRUID, CRDAT) " &
                                 "VALUES (@id, @assign_uid, @ins_hid, @start, @datemt, @remind, @remindpnr, @remindmail, @comment, @state, @creatortype, @creatorid, @cruid, @crdat)",

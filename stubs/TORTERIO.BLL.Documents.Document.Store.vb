@@ -86,7 +86,7 @@ Namespace TORTERIO.BLL
 
         ''' <summary>Stores the document (its Data, else the bytes of its SourceFile) and returns its new id.</summary>
         Public Shared Function InsertDocument(ds As TORTERIODataSource, doc As Documents.Document, userId As Integer, transaction As Object) As Integer
-            Dim id As Integer = 1 + CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(ID) AS MaxID FROM ixDoc"))))
+            Dim id As Integer = FMCommon.GetMaxAutoIDFromTable(ds, "ixDoc", "ID") + 1
             Dim data As Byte() = If(doc.Data, If(Not String.IsNullOrEmpty(doc.SourceFile) AndAlso File.Exists(doc.SourceFile), File.ReadAllBytes(doc.SourceFile), New Byte() {}))
             Dim insert As New InsertUpateManager(ds, "ixDoc")
             insert.AddDataParameter("ID", id)

@@ -44,7 +44,7 @@ Namespace TORTERIO.BLL
                 ds.ExcecuteNonQuery("UPDATE ATV_Auftrag SET " & String.Join(", ", columns.Select(Function(c) c.ColumnName & "=@" & c.ColumnName).Concat({"CHUID=@CHUID", "CHDAT=@CHDAT"})) & " WHERE ID=@ID", params.ToArray())
                 Return id
             End If
-            id = CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(ID) AS MaxID FROM ATV_Auftrag")))) + 1
+            id = FMCommon.GetMaxAutoIDFromTable(ds, "ATV_Auftrag", "ID") + 1
             params.Add(ds.GetNewParameter("@ID", id))
             params.Add(ds.GetNewParameter("@CRUID", userId))
             params.Add(ds.GetNewParameter("@CRDAT", DateTime.Now))

@@ -14,7 +14,7 @@ Namespace TORTERIO.BLL
         Public Shared Function InsertMail(ds As TORTERIODataSource, eventRowId As Integer, eventId As String, wfId As String,
                                           mailTo As String, mailCC As String, mailBCC As String, mailFrom As String, mailReply As String,
                                           subject As String, template As String, smtpServer As String, smtpPort As Integer, autoSend As Boolean) As Integer
-            Dim id As Integer = CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(ID) AS MaxID FROM T_PM_EMAIL")))) + 1
+            Dim id As Integer = GetMaxAutoIDFromTable(ds, "T_PM_EMAIL", "ID") + 1
             ds.ExcecuteNonQuery("INSERT INTO T_PM_EMAIL (ID, PMEventId, EventId, WFId, EMailTo, EMailCC, EMailBCC, EMailFrom, EMailReply, Subject, Template, SMTPServer, SMTPPort, AutoSend, CRDATE) " &
                                 "VALUES (@id, @pmeventid, @eventid, @wfid, @to, @cc, @bcc, @from, @reply, @subject, @template, @smtpserver, @smtpport, @autosend, @crdate)",
                                 ds.GetNewParameter("@id", id), ds.GetNewParameter("@pmeventid", eventRowId), ds.GetNewParameter("@eventid", MailDbValue(eventId)),

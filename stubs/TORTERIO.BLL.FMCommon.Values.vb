@@ -1,15 +1,12 @@
 ' Stand-in for the host platform's TORTERIO.BLL.FMCommon value helpers: the highest value of a
-' numeric column of a table (computed here from the table the data source answers with), the
+' numeric column of a table (0 for none; the stand-ins add 1 for a new row's id), the
 ' null test for database values, and (not a platform member) how the stand-ins read a flag value.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
     Partial Public Class FMCommon
         Public Shared Function GetMaxAutoIDFromTable(ds As TORTERIODataSource, table As String, column As String) As Integer
-            Dim t As DataTable = ds.RunQuery(String.Format("SELECT MAX({0}) AS {0} FROM {1}", column, table))
-            Dim c As DataColumn = t.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(x) x.ColumnName.Equals(column, StringComparison.OrdinalIgnoreCase))
-            If c Is Nothing Then Return 0
-            Return t.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(c))).Select(Function(r) CInt(r(c))).DefaultIfEmpty(0).Max()
+            Return CInt(Val(Convert.ToString(ds.GetValue(String.Format("SELECT MAX({0}) AS {0} FROM {1}", column, table)))))
         End Function
 
         Public Shared Function IsDBNullOrNothing(value As Object) As Boolean
