@@ -415,7 +415,7 @@ Namespace TORTERIO.XMLStructure
                 i = If(IsOp(i + 1, "("), MatchClose(i + 1) + 1, i + 2)
             End If
             Dim fromAt As Integer = FindWord(i, e, "FROM")
-            Dim items As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i, If(fromAt < 0, {FindWord(i, e, "WHERE", "ORDER", "GROUP", "UNION"), e}.Where(Function(x) x >= 0).Min(), fromAt))
+            Dim items As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i, If(fromAt < 0, ClauseEnd(i, e, "WHERE", "ORDER", "GROUP", "UNION"), fromAt))
             If FindWord(i, e, "UNION") >= 0 Then Return Nothing
             Dim t As DataTable, after As Integer
             If fromAt < 0 Then
@@ -428,7 +428,6 @@ Namespace TORTERIO.XMLStructure
                 after = If(items.Count > 0, items.Last().Item2, i)
             ElseIf IsOp(fromAt + 1, "(") AndAlso IsWord(fromAt + 2, "SELECT") Then
                 t = SelectRows(fromAt + 2, MatchClose(fromAt + 1))
-                If t Is Nothing Then Return Nothing
                 after = MatchClose(fromAt + 1) + 1
             ElseIf m_T(fromAt + 1).Kind = "n"c Then
                 If IsOp(fromAt + 2, "(") Then
@@ -442,13 +441,13 @@ Namespace TORTERIO.XMLStructure
             Else
                 Return Nothing
             End If
-            If t Is Nothing Then Return Nothing ' a function the database lacks: not read
+            If t Is Nothing Then Return Nothing ' a function the database lacks, or a sub-query that can't be read
             Dim whereAt As Integer = FindWord(after, e, "WHERE")
             Dim groupAt As Integer = FindWord(after, e, "GROUP")
             Dim orderAt As Integer = FindWord(after, e, "ORDER")
             Dim rows As List(Of DataRow) = t.Rows.Cast(Of DataRow)().ToList()
             If whereAt >= 0 Then
-                Dim whereEnd As Integer = {groupAt, orderAt, FindWord(whereAt, e, "HAVING"), e}.Where(Function(x) x > whereAt).Min()
+                Dim whereEnd As Integer = ClauseEnd(whereAt, e, "GROUP", "ORDER", "HAVING")
                 rows = rows.Where(Function(r) Holds(whereAt + 1, whereEnd, r)).ToList()
             End If
             Dim result As DataTable
@@ -457,7 +456,7 @@ Namespace TORTERIO.XMLStructure
                                  Not (IsWord(it.Item1, Aggregates) AndAlso IsOp(it.Item1 + 1, "(") AndAlso m_T(it.Item1 + 2).Text.Equals(ItemAlias(it), StringComparison.OrdinalIgnoreCase))) Then
                 Dim groups As IEnumerable(Of List(Of DataRow)) = {rows}
                 If groupAt >= 0 Then
-                    Dim keys As String() = SplitCommas(groupAt + 2, {orderAt, FindWord(groupAt, e, "HAVING"), e}.Where(Function(x) x > groupAt).Min()) _
+                    Dim keys As String() = SplitCommas(groupAt + 2, ClauseEnd(groupAt, e, "ORDER", "HAVING")) _
                         .Where(Function(k) k.Item2 = k.Item1 + 1 AndAlso m_T(k.Item1).Kind = "n"c AndAlso t.Columns.Contains(m_T(k.Item1).Text)) _
                         .Select(Function(k) m_T(k.Item1).Text).ToArray()
                     groups = rows.GroupBy(Function(r) String.Join(ChrW(1), keys.Select(Function(k) Convert.ToString(r(k), Invariant).ToUpperInvariant()))).Select(Function(g) g.ToList()).ToList()
@@ -531,7 +530,7 @@ Namespace TORTERIO.XMLStructure
             If m_T(i).Kind <> "n"c OrElse Not IsWord(i + 1, "SET") Then Return Nothing
             Dim t As DataTable = TableOf(m_T(i).Text)
             Dim whereAt As Integer = FindWord(i + 2, e, "WHERE")
-            Dim setEnd As Integer = If(whereAt < 0, e, whereAt)
+            Dim setEnd As Integer = ClauseEnd(i + 2, e, "WHERE")
             If FindWord(i + 2, setEnd, "FROM", "OUTPUT") >= 0 Then Return Nothing
             If t Is Nothing Then Return 0
             Dim assignments = SplitCommas(i + 2, setEnd).Where(Function(a) IsOp(a.Item1 + 1, "=")).ToList()
@@ -628,7 +627,7 @@ Namespace TORTERIO.XMLStructure
                 If IsWord(i + 2, "SELECT") Then
                     If Not m_SubQueries.TryGetValue(i + 2, values) Then
                         Dim t As DataTable = SelectRows(i + 2, close)
-                        Dim first = SplitCommas(If(IsWord(i + 3, "DISTINCT"), i + 4, i + 3), {FindWord(i + 3, close, "FROM"), close}.Where(Function(x) x >= 0).Min()).FirstOrDefault()
+                        Dim first = SplitCommas(If(IsWord(i + 3, "DISTINCT"), i + 4, i + 3), ClauseEnd(i + 3, close, "FROM")).FirstOrDefault()
                         Dim col As String = If(first IsNot Nothing AndAlso t IsNot Nothing AndAlso t.Columns.Contains(m_T(first.Item1).Text), m_T(first.Item1).Text, Nothing)
                         values = If(t Is Nothing, Nothing, t.Rows.Cast(Of DataRow)().Select(Function(r) If(col Is Nothing, r(0), r(col))).ToList())
                         m_SubQueries(i + 2) = values
@@ -885,6 +884,12 @@ Namespace TORTERIO.XMLStructure
                 i = If(IsOp(i, "("), MatchClose(i), i) + 1
             End While
             Return -1
+        End Function
+
+        ''' <summary>Where the first of the words stands at the outer level of s..e, else e.</summary>
+        Private Function ClauseEnd(s As Integer, e As Integer, ParamArray words As String()) As Integer
+            Dim at As Integer = FindWord(s, e, words)
+            Return If(at < 0, e, at)
         End Function
 
         Private Function SplitCommas(s As Integer, e As Integer) As List(Of Tuple(Of Integer, Integer))
