@@ -73,9 +73,9 @@ Namespace TORTERIO.XMLStructure
 
         Private Shared ReadOnly SelectedColumn As New Regex("^\s*SELECT\s+(?:DISTINCT\s+)?(?:TOP\s*\(?\s*\d+\s*\)?\s+)?((?:\[[^\]]+\]|\w+)(?:\.(?:\[[^\]]+\]|\w+))*)\s*(?:,|\s+FROM\b|\s+AS\b|$)", RegexOptions.IgnoreCase)
 
-        ''' <summary>The given column of the first row of the answer, or Nothing.</summary>
+        ''' <summary>The given column of the first row of the answer; throws when there is no row.</summary>
         Public Function GetValue(sql As String, column As Integer) As Object
-            Return CellOf(RunQuery(sql), column)
+            Return RunQuery(sql).Rows(0)(column)
         End Function
 
         Public Function GetFirstRow(sql As String, ParamArray params As DbParameter()) As DataRow
@@ -318,12 +318,15 @@ Namespace TORTERIO.XMLStructure
         Private Shared ReadOnly Invariant As CultureInfo = CultureInfo.InvariantCulture
 
         Private ReadOnly m_Db As DataSet
-        Private ReadOnly m_Params As DbParameter()
+        Private m_Params As DbParameter()
         Private m_T As List(Of Token)
         Private ReadOnly m_SubQueries As New Dictionary(Of Integer, List(Of Object))
-        ''' <summary>The names and aliases of the tables the statement joins: their columns are not the named table's.</summary>
-        Private ReadOnly m_Joined As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        Private m_SelectList As Boolean
+        ''' <summary>The names and aliases of the tables of the data file that the statement reads: a column they lack is unknown.</summary>
+        Private ReadOnly m_Held As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>The rows a query's ROW_NUMBER() numbers.</summary>
+        Private m_Window As List(Of DataRow)
+        ''' <summary>The common table expressions (WITH x AS (...)) of the statement, by name.</summary>
+        Private ReadOnly m_Ctes As New Dictionary(Of String, DataTable)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub New(db As DataSet, params As DbParameter())
             m_Db = db
@@ -343,7 +346,27 @@ Namespace TORTERIO.XMLStructure
                     If found.Rows.Count = 0 Then Continue For
                     st = MatchClose(st + 2) + 1
                 End If
-                If IsWord(st, "SELECT") Then
+                If IsWord(st, "WITH") Then
+                    ' WITH x AS (SELECT ...)[, y AS (...)] SELECT ...: each inner query is read as a table of that name
+                    Do
+                        If Not IsWord(st + 2, "AS") OrElse Not IsOp(st + 3, "(") Then Return Nothing
+                        Dim t As DataTable = SelectRows(st + 4, MatchClose(st + 3))
+                        If t Is Nothing Then Return Nothing
+                        m_Ctes(m_T(st + 1).Text) = t
+                        st = MatchClose(st + 3) + 1
+                    Loop While IsOp(st, ",")
+                End If
+                If IsWord(st, "DECLARE") AndAlso m_T(st + 1).Kind = "p"c Then
+                    ' DECLARE @x type = value: a parameter from here on
+                    Dim j As Integer = st + 2
+                    While j < s.Item2 AndAlso Not IsOp(j, "=")
+                        j += 1
+                    End While
+                    j += 1
+                    Dim v As Object = Value(j, s.Item2, Nothing, Nothing)
+                    If IsWord(st + 2, "DATE") AndAlso TypeOf v Is DateTime Then v = CDate(v).Date
+                    m_Params = m_Params.Concat({New SqlParameter(m_T(st + 1).Text, If(v Is Unreadable, DBNull.Value, v))}).ToArray()
+                ElseIf IsWord(st, "SELECT") Then
                     answer = SelectRows(st, s.Item2)
                 ElseIf IsWord(st, "EXEC", "EXECUTE") AndAlso s.Item2 > st + 1 Then
                     answer = Procedure(m_T(st + 1).Text, m_Params)
@@ -379,10 +402,6 @@ Namespace TORTERIO.XMLStructure
         ' ---- statements ----
         Private Iterator Function Statements(sql As String) As IEnumerable(Of Tuple(Of Integer, Integer))
             m_T = Tokenize(If(sql, ""))
-            For j As Integer = 0 To m_T.Count - 2
-                ' A joined table of the data file has its own columns; one the file lacks has them carried in the named table's rows.
-                If IsWord(j, "JOIN") AndAlso TableOf(m_T(j + 1).Text) IsNot Nothing Then m_Joined.UnionWith({m_T(j + 1).Text, m_T(Math.Min(m_T.Count - 1, If(IsWord(j + 2, "AS"), j + 3, j + 2))).Text})
-            Next
             Dim start As Integer = 0
             For i As Integer = 0 To m_T.Count
                 If i = m_T.Count OrElse IsOp(i, ";") Then
@@ -406,7 +425,8 @@ Namespace TORTERIO.XMLStructure
 
         Private Function SelectRows(s As Integer, e As Integer) As DataTable
             Dim i As Integer = s + 1
-            If IsWord(i, "DISTINCT") Then i += 1
+            Dim distinct As Boolean = IsWord(i, "DISTINCT")
+            If distinct Then i += 1
             Dim top As Integer = -1
             If IsWord(i, "TOP") Then
                 Dim n As Integer = If(IsOp(i + 1, "("), i + 2, i + 1)
@@ -417,81 +437,191 @@ Namespace TORTERIO.XMLStructure
             Dim fromAt As Integer = FindWord(i, e, "FROM")
             Dim items As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i, If(fromAt < 0, ClauseEnd(i, e, "WHERE", "ORDER", "GROUP", "UNION"), fromAt))
             If FindWord(i, e, "UNION") >= 0 Then Return Nothing
-            Dim t As DataTable, after As Integer
+            Dim work As DataTable, rows As List(Of DataRow) = Nothing, after As Integer
             If fromAt < 0 Then
                 Dim fn As Integer = FunctionCall(i, If(items.Count > 0, items.Last().Item2, i))
-                If fn < 0 Then
-                    t = New DataTable() : t.Rows.Add() ' SELECT of plain values: one row
-                Else
-                    t = FunctionRows(fn)
-                End If
+                work = If(fn < 0, New DataTable(), FunctionRows(fn, Nothing))
+                If work Is Nothing Then Return Nothing ' a function the database lacks
+                If work.Rows.Count = 0 Then work.Rows.Add() ' plain values, or a scalar function without a row for its arguments: one row (NULL)
+                rows = work.Rows.Cast(Of DataRow)().ToList()
                 after = If(items.Count > 0, items.Last().Item2, i)
-            ElseIf IsOp(fromAt + 1, "(") AndAlso IsWord(fromAt + 2, "SELECT") Then
-                t = SelectRows(fromAt + 2, MatchClose(fromAt + 1))
-                after = MatchClose(fromAt + 1) + 1
-            ElseIf m_T(fromAt + 1).Kind = "n"c Then
-                If IsOp(fromAt + 2, "(") Then
-                    t = FunctionRows(fromAt + 1)
-                    after = MatchClose(fromAt + 2) + 1
-                Else
-                    t = TableOf(m_T(fromAt + 1).Text)
-                    t = If(t Is Nothing, New DataTable(m_T(fromAt + 1).Text), t.Copy())
-                    after = fromAt + 2
-                End If
             Else
-                Return Nothing
+                work = FromRows(fromAt + 1, e, after, rows)
+                If work Is Nothing Then Return Nothing ' a function the database lacks, or a sub-query that can't be read
             End If
-            If t Is Nothing Then Return Nothing ' a function the database lacks, or a sub-query that can't be read
             Dim whereAt As Integer = FindWord(after, e, "WHERE")
             Dim groupAt As Integer = FindWord(after, e, "GROUP")
             Dim orderAt As Integer = FindWord(after, e, "ORDER")
-            Dim rows As List(Of DataRow) = t.Rows.Cast(Of DataRow)().ToList()
             If whereAt >= 0 Then
                 Dim whereEnd As Integer = ClauseEnd(whereAt, e, "GROUP", "ORDER", "HAVING")
                 rows = rows.Where(Function(r) Holds(whereAt + 1, whereEnd, r)).ToList()
             End If
-            Dim result As DataTable
-            If items.Any(Function(it) HasAggregate(it.Item1, it.Item2)) AndAlso
-               Not items.Any(Function(it) ItemAlias(it) IsNot Nothing AndAlso t.Columns.Contains(ItemAlias(it)) AndAlso
-                                 Not (IsWord(it.Item1, Aggregates) AndAlso IsOp(it.Item1 + 1, "(") AndAlso m_T(it.Item1 + 2).Text.Equals(ItemAlias(it), StringComparison.OrdinalIgnoreCase))) Then
-                Dim groups As IEnumerable(Of List(Of DataRow)) = {rows}
-                If groupAt >= 0 Then
-                    Dim keys As String() = SplitCommas(groupAt + 2, ClauseEnd(groupAt, e, "ORDER", "HAVING")) _
-                        .Where(Function(k) k.Item2 = k.Item1 + 1 AndAlso m_T(k.Item1).Kind = "n"c AndAlso t.Columns.Contains(m_T(k.Item1).Text)) _
-                        .Select(Function(k) m_T(k.Item1).Text).ToArray()
-                    groups = rows.GroupBy(Function(r) String.Join(ChrW(1), keys.Select(Function(k) Convert.ToString(r(k), Invariant).ToUpperInvariant()))).Select(Function(g) g.ToList()).ToList()
-                End If
-                result = New DataTable(t.TableName)
-                For k As Integer = 0 To items.Count - 1
-                    Dim name As String = If(ItemAlias(items(k)), If(items(k).Item2 = items(k).Item1 + 1 AndAlso m_T(items(k).Item1).Kind = "n"c, m_T(items(k).Item1).Text, "Column" & (k + 1)))
-                    result.Columns.Add(If(result.Columns.Contains(name), "Column" & (k + 1), name), GetType(Object))
-                Next
-                For Each g In groups
-                    m_SelectList = True ' a select item takes a joined table's column from the row, as its name says
-                    Dim values As Object() = items.Select(Function(it) Value(it.Item1, ExpressionEnd(it), g.FirstOrDefault(), g)).ToArray()
-                    m_SelectList = False
-                    result.Rows.Add(values.Select(Function(v) If(v Is Unreadable, DBNull.Value, v)).ToArray())
-                Next
-                rows = result.Rows.Cast(Of DataRow)().ToList()
-            Else
-                result = t.Clone()
+            Dim aggregate As Boolean = items.Any(Function(it) HasAggregate(it.Item1, it.Item2))
+            Dim groups As List(Of List(Of DataRow)) = rows.Select(Function(r) New List(Of DataRow) From {r}).ToList()
+            If aggregate AndAlso groupAt < 0 Then groups = New List(Of List(Of DataRow)) From {rows}
+            If aggregate AndAlso groupAt >= 0 Then
+                Dim keys = SplitCommas(groupAt + 2, ClauseEnd(groupAt, e, "ORDER", "HAVING"))
+                groups = rows.GroupBy(Function(r) KeyOf(keys, r)).Select(Function(g) g.ToList()).ToList()
+            End If
+            ' The answer: the select items, computed per row (per group with aggregates), then the row's other columns.
+            Dim outerWindow As List(Of DataRow) = m_Window
+            m_Window = rows
+            Dim specs As New List(Of Tuple(Of String, Object)) ' a column's name and a DataColumn of the row or a select item's tokens
+            For k As Integer = 0 To items.Count - 1
+                Dim it = items(k)
+                If IsOp(it.Item1, "*") OrElse m_T(it.Item1).Text = "*" Then
+                    Dim q As String = If(IsOp(it.Item1, "*"), Nothing, m_T(it.Item1).Qualifier & ".")
+                    specs.AddRange(work.Columns.Cast(Of DataColumn)().Where(Function(c) q Is Nothing OrElse c.ColumnName.StartsWith(q, StringComparison.OrdinalIgnoreCase)).Select(Function(c) Tuple.Create(Unqualified(c.ColumnName), CObj(c))))
+                ElseIf groups.Count = 0 OrElse Value(it.Item1, ExpressionEnd(it), groups(0).FirstOrDefault(), groups(0)) IsNot Unreadable Then
+                    specs.Add(Tuple.Create(If(ItemAlias(it), If(it.Item2 = it.Item1 + 1 AndAlso m_T(it.Item1).Kind = "n"c, m_T(it.Item1).Text, "Column" & (k + 1))), CObj(it)))
+                End If ' an item that can't be computed: the row's own column of that name stays
+            Next
+            Dim itemCount As Integer = specs.Count
+            If Not aggregate Then specs.AddRange(work.Columns.Cast(Of DataColumn)().Select(Function(c) Tuple.Create(Unqualified(c.ColumnName), CObj(c))))
+            Dim answers = groups.Select(Function(g) Tuple.Create(specs.Select(Function(sp) CellValue(sp.Item2, g)).ToArray(), g)).ToList()
+            If distinct OrElse (groupAt >= 0 AndAlso Not aggregate) Then
+                answers = answers.GroupBy(Function(a) String.Join(ChrW(1), a.Item1.Take(itemCount).Select(Function(v) ToText(v).ToUpperInvariant()))).Select(Function(g) g.First()).ToList()
             End If
             If orderAt >= 0 AndAlso IsWord(orderAt + 1, "BY") Then
-                Dim keys = SplitCommas(orderAt + 2, e).Where(Function(k) m_T(k.Item1).Kind = "n"c AndAlso result.Columns.Contains(m_T(k.Item1).Text)).ToList()
-                For Each k In Enumerable.Reverse(keys)
-                    Dim col As String = m_T(k.Item1).Text, desc As Boolean = IsWord(k.Item2 - 1, "DESC")
-                    Dim sorted = rows.Select(Function(r, n) Tuple.Create(r, n)).ToList()
-                    sorted.Sort(Function(a, b)
-                                    Dim c As Integer = If(CompareValues(a.Item1(col), b.Item1(col)), If(IsNull(a.Item1(col)), If(IsNull(b.Item1(col)), 0, -1), 1))
-                                    Return If(c <> 0, If(desc, -c, c), a.Item2.CompareTo(b.Item2))
-                                End Function)
-                    rows = sorted.Select(Function(x) x.Item1).ToList()
-                Next
+                answers = Sorted(answers, SplitCommas(orderAt + 2, e),
+                                 Function(a, k)
+                                     Dim v As Object = Value(k.Item1, k.Item2, a.Item2.FirstOrDefault(), a.Item2)
+                                     Dim named As Integer = specs.FindIndex(Function(sp) sp.Item1.Equals(m_T(k.Item1).Text, StringComparison.OrdinalIgnoreCase))
+                                     Return If(v Is Unreadable AndAlso named >= 0 AndAlso k.Item2 = k.Item1 + 1, a.Item1(named), v)
+                                 End Function)
             End If
-            If top >= 0 Then rows = rows.Take(top).ToList()
-            Dim picked As DataTable = result.Clone()
-            For Each r In rows : picked.ImportRow(r) : Next
-            Return picked
+            m_Window = outerWindow
+            If top >= 0 Then answers = answers.Take(top).ToList()
+            Dim result As New DataTable(work.TableName)
+            Dim used As New List(Of Integer) ' the specs that become columns: an item's name once, a row's column when no item has its name
+            For n As Integer = 0 To specs.Count - 1
+                Dim name As String = specs(n).Item1
+                If result.Columns.Contains(name) Then
+                    If n >= itemCount Then Continue For
+                    name = "Column" & (n + 1)
+                End If
+                result.Columns.Add(name, If(TypeOf specs(n).Item2 Is DataColumn, CType(specs(n).Item2, DataColumn).DataType, GetType(Object)))
+                used.Add(n)
+            Next
+            For Each a In answers
+                result.Rows.Add(used.Select(Function(n) a.Item1(n)).ToArray())
+            Next
+            Return result
+        End Function
+
+        ''' <summary>A column's value in the group's first row, or a select item's value over the group (NULL where it can't be computed).</summary>
+        Private Function CellValue(spec As Object, group As List(Of DataRow)) As Object
+            Dim row As DataRow = group.FirstOrDefault()
+            If TypeOf spec Is DataColumn Then Return If(row Is Nothing, DBNull.Value, row(CType(spec, DataColumn)))
+            Dim it = CType(spec, Tuple(Of Integer, Integer))
+            Dim v As Object = Value(it.Item1, ExpressionEnd(it), row, group)
+            Return If(v Is Unreadable, DBNull.Value, v)
+        End Function
+
+        Private Shared Function Unqualified(column As String) As String
+            Return column.Substring(column.IndexOf("."c) + 1)
+        End Function
+
+        ''' <summary>The values of the expressions in a row, as one text (GROUP BY, PARTITION BY).</summary>
+        Private Function KeyOf(keys As List(Of Tuple(Of Integer, Integer)), row As DataRow) As String
+            Return String.Join(ChrW(1), keys.Select(Function(k) ToText(Value(k.Item1, k.Item2, row, Nothing)).ToUpperInvariant()))
+        End Function
+
+        ''' <summary>The list stably sorted by ORDER BY keys (an expression, then ASC or DESC); NULL first.</summary>
+        Private Function Sorted(Of TItem)(list As List(Of TItem), keys As List(Of Tuple(Of Integer, Integer)), key As Func(Of TItem, Tuple(Of Integer, Integer), Object)) As List(Of TItem)
+            For Each k In Enumerable.Reverse(keys)
+                Dim desc As Boolean = IsWord(k.Item2 - 1, "DESC")
+                Dim range = Tuple.Create(k.Item1, If(IsWord(k.Item2 - 1, "ASC", "DESC"), k.Item2 - 1, k.Item2))
+                Dim ranked = list.Select(Function(x, n) Tuple.Create(x, key(x, range), n)).ToList()
+                ranked.Sort(Function(a, b)
+                                Dim c As Integer = If(CompareValues(a.Item2, b.Item2), If(IsNull(a.Item2), If(IsNull(b.Item2), 0, -1), 1))
+                                Return If(c <> 0, If(desc, -c, c), a.Item3.CompareTo(b.Item3))
+                            End Function)
+                list = ranked.Select(Function(x) x.Item1).ToList()
+            Next
+            Return list
+        End Function
+
+        ''' <summary>
+        ''' The FROM clause at i: a table, function or sub-query with its alias, then [INNER|LEFT [OUTER]] JOIN ... ON ...
+        ''' and CROSS/OUTER APPLY. A table with a column "alias.column" for each column of each table the data file
+        ''' holds, and the clause's rows (a joined table the file lacks has its columns in the rows before it, and
+        ''' its ON conditions act on them); Nothing when it can't be read. after: where the clause ends.
+        ''' </summary>
+        Private Function FromRows(i As Integer, e As Integer, ByRef after As Integer, ByRef rows As List(Of DataRow)) As DataTable
+            Dim work As New DataTable()
+            rows = New List(Of DataRow) From {work.Rows.Add()}
+            Dim first As Boolean = True
+            Do
+                Dim outer As Boolean = IsWord(i, "LEFT", "OUTER")
+                If Not first Then
+                    If IsWord(i, "LEFT", "INNER", "CROSS") Then i += 1
+                    If IsWord(i, "OUTER") Then i += 1
+                    If Not IsWord(i, "JOIN", "APPLY") Then Exit Do
+                    i += 1
+                End If
+                Dim t As DataTable = Nothing, name As String = Nothing, fn As Integer = -1
+                If IsOp(i, "(") AndAlso IsWord(i + 1, "SELECT") Then
+                    t = SelectRows(i + 1, MatchClose(i))
+                    i = MatchClose(i) + 1
+                    If t Is Nothing Then Return Nothing
+                ElseIf i < e AndAlso m_T(i).Kind = "n"c Then
+                    name = m_T(i).Text
+                    If IsOp(i + 1, "(") Then fn = i Else t = TableOf(name)
+                    i = If(fn >= 0, MatchClose(i + 1), i) + 1
+                    If fn >= 0 Then t = TableOf(name)
+                    If first AndAlso t Is Nothing Then
+                        If fn >= 0 Then Return Nothing
+                        t = New DataTable(name)
+                    End If
+                Else
+                    Return Nothing
+                End If
+                If IsWord(i, "AS") Then i += 1
+                If i < e AndAlso m_T(i).Kind = "n"c AndAlso Not IsWord(i, "WHERE", "GROUP", "ORDER", "HAVING", "UNION", "ON", "JOIN", "INNER", "LEFT", "CROSS", "OUTER", "OPTION", "WITH") Then name = m_T(i).Text : i += 1
+                If IsWord(i, "WITH") AndAlso IsOp(i + 1, "(") Then i = MatchClose(i + 1) + 1 ' table hints
+                Dim onAt As Integer = If(IsWord(i, "ON"), i + 1, -1)
+                If onAt >= 0 Then i = JoinEnd(onAt, e)
+                If first Then work.TableName = If(name, "")
+                If t IsNot Nothing Then
+                    m_Held.Add(If(name, ""))
+                    For Each c As DataColumn In t.Columns
+                        If Not work.Columns.Contains(name & "." & c.ColumnName) Then work.Columns.Add(name & "." & c.ColumnName, c.DataType)
+                    Next
+                End If
+                Dim joined As New List(Of DataRow)
+                For Each r As DataRow In rows
+                    If t Is Nothing Then ' the file lacks it: its columns are the row's
+                        If outer OrElse onAt < 0 OrElse Holds(onAt, i, r) Then joined.Add(r)
+                        Continue For
+                    End If
+                    Dim matches As Integer = 0
+                    For Each jr As DataRow In If(fn >= 0, FunctionRows(fn, r), t).Rows
+                        Dim c As DataRow = work.NewRow()
+                        c.ItemArray = r.ItemArray
+                        For Each col As DataColumn In jr.Table.Columns
+                            c(name & "." & col.ColumnName) = jr(col)
+                        Next
+                        work.Rows.Add(c)
+                        If onAt < 0 OrElse Holds(onAt, i, c) Then joined.Add(c) : matches += 1
+                    Next
+                    If matches = 0 AndAlso outer Then joined.Add(r) ' LEFT JOIN: the joined columns stay NULL
+                Next
+                rows = joined
+                first = False
+            Loop
+            after = i
+            Return work
+        End Function
+
+        ''' <summary>Where a JOIN's ON condition ends: the next join, or the query's next clause.</summary>
+        Private Function JoinEnd(s As Integer, e As Integer) As Integer
+            Dim i As Integer = s
+            While i < e
+                If IsWord(i, "JOIN", "INNER", "CROSS", "WHERE", "GROUP", "ORDER", "HAVING", "UNION", "OPTION") OrElse (IsWord(i, "LEFT", "OUTER") AndAlso Not IsOp(i + 1, "(")) Then Return i
+                i = If(IsOp(i, "("), MatchClose(i), i) + 1
+            End While
+            Return e
         End Function
 
         Private Function Insert(i As Integer, e As Integer) As Integer?
@@ -625,13 +755,7 @@ Namespace TORTERIO.XMLStructure
                 Dim close As Integer = MatchClose(i + 1)
                 Dim values As List(Of Object)
                 If IsWord(i + 2, "SELECT") Then
-                    If Not m_SubQueries.TryGetValue(i + 2, values) Then
-                        Dim t As DataTable = SelectRows(i + 2, close)
-                        Dim first = SplitCommas(If(IsWord(i + 3, "DISTINCT"), i + 4, i + 3), ClauseEnd(i + 3, close, "FROM")).FirstOrDefault()
-                        Dim col As String = If(first IsNot Nothing AndAlso t IsNot Nothing AndAlso t.Columns.Contains(m_T(first.Item1).Text), m_T(first.Item1).Text, Nothing)
-                        values = If(t Is Nothing, Nothing, t.Rows.Cast(Of DataRow)().Select(Function(r) If(col Is Nothing, r(0), r(col))).ToList())
-                        m_SubQueries(i + 2) = values
-                    End If
+                    values = SubQuery(i + 2, close)
                 Else
                     values = SplitCommas(i + 2, close).Select(Function(v) Value(v.Item1, v.Item2, row, Nothing)).ToList()
                 End If
@@ -676,6 +800,17 @@ Namespace TORTERIO.XMLStructure
             Return If(negate, Not result, result)
         End Function
 
+        ''' <summary>The first column of a sub-query's rows (read once per statement), or Nothing when it can't be read.</summary>
+        Private Function SubQuery(s As Integer, e As Integer) As List(Of Object)
+            Dim values As List(Of Object) = Nothing
+            If Not m_SubQueries.TryGetValue(s, values) Then
+                Dim t As DataTable = SelectRows(s, e)
+                values = If(t Is Nothing OrElse t.Columns.Count = 0, Nothing, t.Rows.Cast(Of DataRow)().Select(Function(r) r(0)).ToList())
+                m_SubQueries(s) = values
+            End If
+            Return values
+        End Function
+
         Private Sub SkipCondition(ByRef i As Integer, e As Integer)
             While i < e AndAlso Not IsWord(i, "AND", "OR") AndAlso Not IsOp(i, ")")
                 i = If(IsOp(i, "("), MatchClose(i), i) + 1
@@ -693,6 +828,8 @@ Namespace TORTERIO.XMLStructure
                     v = Unreadable
                 ElseIf IsNull(v) OrElse IsNull(w) Then
                     v = DBNull.Value
+                ElseIf TypeOf v Is DateTime AndAlso ToNumber(w).HasValue AndAlso (op = "+" OrElse op = "-") Then
+                    v = CDate(v).AddDays(If(op = "+", 1, -1) * ToNumber(w).Value) ' a date plus or minus days
                 ElseIf ToNumber(v).HasValue AndAlso ToNumber(w).HasValue AndAlso Not (op = "+" AndAlso TypeOf v Is String AndAlso TypeOf w Is String) Then
                     Dim a As Decimal = ToNumber(v).Value, b As Decimal = ToNumber(w).Value
                     v = If(op = "+", a + b, If(op = "-", a - b, If(op = "*", a * b, a / b)))
@@ -724,29 +861,96 @@ Namespace TORTERIO.XMLStructure
                     End If
                     If t.Text <> "(" Then Return Unreadable
                     Dim close As Integer = MatchClose(i - 1)
-                    Dim inner As Object = If(IsWord(i, "SELECT"), Unreadable, Value(i, close, row, group))
+                    Dim inner As Object
+                    If IsWord(i, "SELECT") Then ' a sub-query as a value: its first row's first column, or NULL
+                        Dim values As List(Of Object) = SubQuery(i, close)
+                        inner = If(values Is Nothing, Unreadable, If(values.Count = 0, DBNull.Value, values(0)))
+                        i = close
+                    Else
+                        inner = Value(i, close, row, group)
+                    End If
                     If i <> close Then inner = Unreadable
                     i = close + 1
                     Return inner
             End Select
             If t.Text.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then Return DBNull.Value
             If t.Text.Equals("CASE", StringComparison.OrdinalIgnoreCase) Then
-                Dim depth As Integer = 1
-                While i < e AndAlso depth > 0
-                    If IsWord(i, "CASE") Then depth += 1 Else If IsWord(i, "END") Then depth -= 1
-                    i += 1
+                ' CASE [x] WHEN condition (or value) THEN value ... [ELSE value] END
+                Dim endAt As Integer = CaseWord(i, e, "END")
+                Dim subject As Object = If(IsWord(i, "WHEN"), Nothing, Value(i, endAt, row, group))
+                Dim result As Object = DBNull.Value
+                While IsWord(i, "WHEN")
+                    Dim thenAt As Integer = CaseWord(i + 1, endAt, "THEN"), j As Integer = i + 1
+                    Dim holds As Boolean? = If(subject Is Nothing, Condition(j, thenAt, row), CompareValues(subject, Value(j, thenAt, row, group)) = 0)
+                    i = CaseWord(thenAt + 1, endAt, "WHEN", "ELSE", "END")
+                    If subject Is Unreadable OrElse Not holds.HasValue Then result = Unreadable : Exit While
+                    If holds.Value Then
+                        j = thenAt + 1
+                        result = Value(j, i, row, group)
+                        Exit While
+                    End If
                 End While
-                Return Unreadable
+                If IsWord(i, "ELSE") Then
+                    Dim j As Integer = i + 1
+                    result = Value(j, endAt, row, group)
+                End If
+                i = endAt + 1
+                Return result
             End If
             If Not IsOp(i, "(") Then
-                Return If(row IsNot Nothing AndAlso row.Table.Columns.Contains(t.Text) AndAlso (m_SelectList OrElse Not m_Joined.Contains(If(t.Qualifier, ""))), row(t.Text), Unreadable)
+                Dim c As DataColumn = If(row Is Nothing, Nothing, ColumnOf(row.Table, t))
+                Return If(c Is Nothing, Unreadable, row(c))
             End If
             Dim argsEnd As Integer = MatchClose(i)
             Dim args As List(Of Tuple(Of Integer, Integer)) = SplitCommas(i + 1, argsEnd)
             i = argsEnd + 1
+            Dim arg = Function(k As Integer) If(k < args.Count, Value(args(k).Item1, args(k).Item2, row, group), Unreadable)
             Select Case t.Text.ToUpperInvariant()
                 Case "GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP"
                     Return DateTime.Now
+                Case "NULLIF"
+                    Return If(arg(0) Is Unreadable OrElse arg(1) Is Unreadable, Unreadable, If(CompareValues(arg(0), arg(1)) = 0, DBNull.Value, arg(0)))
+                Case "LEFT", "RIGHT", "LEN"
+                    Dim v As Object = arg(0), n As Object = If(args.Count > 1, arg(1), 0)
+                    If v Is Unreadable OrElse n Is Unreadable OrElse IsNull(v) OrElse IsNull(n) Then Return If(v Is Unreadable OrElse n Is Unreadable, Unreadable, DBNull.Value)
+                    Dim text As String = ToText(v), k As Integer = Math.Min(text.Length, CInt(ToNumber(n)))
+                    Return If(t.Text.ToUpperInvariant() = "LEN", CObj(text.TrimEnd().Length), If(t.Text.ToUpperInvariant() = "LEFT", text.Substring(0, k), text.Substring(text.Length - k)))
+                Case "CONVERT", "CAST"
+                    ' CONVERT(type, value[, style]) or CAST(value AS type)
+                    If args.Count = 0 Then Return Unreadable
+                    Dim asAt As Integer = FindWord(args(0).Item1, args(0).Item2, "AS")
+                    If t.Text.ToUpperInvariant() = "CAST" Then
+                        If asAt < 0 Then Return Unreadable
+                        Dim j As Integer = args(0).Item1
+                        Return Converted(Value(j, asAt, row, group), m_T(asAt + 1).Text, Nothing)
+                    End If
+                    Return Converted(arg(1), m_T(args(0).Item1).Text, If(args.Count > 2, arg(2), Nothing))
+                Case "DATEADD", "DATEPART"
+                    Dim d As DateTime? = ToDate(arg(args.Count - 1)), n As Decimal? = If(args.Count > 2, ToNumber(arg(1)), 0D)
+                    If Not d.HasValue OrElse Not n.HasValue OrElse args.Count < 2 Then Return If(IsNull(arg(args.Count - 1)), DBNull.Value, Unreadable)
+                    Dim k As Integer = CInt(n.Value)
+                    Select Case m_T(args(0).Item1).Text.ToUpperInvariant()
+                        Case "YEAR", "YY", "YYYY" : Return If(args.Count > 2, CObj(d.Value.AddYears(k)), d.Value.Year)
+                        Case "MONTH", "MM", "M" : Return If(args.Count > 2, CObj(d.Value.AddMonths(k)), d.Value.Month)
+                        Case "WEEK", "WK", "WW" : Return If(args.Count > 2, CObj(d.Value.AddDays(7 * k)), Unreadable)
+                        Case "DAY", "DD", "D" : Return If(args.Count > 2, CObj(d.Value.AddDays(k)), d.Value.Day)
+                        Case "WEEKDAY", "DW" : Return If(args.Count > 2, CObj(d.Value.AddDays(k)), CInt(d.Value.DayOfWeek) + 1) ' DATEFIRST 7: Sunday is 1
+                        Case "HOUR", "HH" : Return If(args.Count > 2, CObj(d.Value.AddHours(k)), d.Value.Hour)
+                        Case "MINUTE", "MI", "N" : Return If(args.Count > 2, CObj(d.Value.AddMinutes(k)), d.Value.Minute)
+                    End Select
+                    Return Unreadable
+                Case "ROW_NUMBER"
+                    ' ROW_NUMBER() OVER ([PARTITION BY ...] [ORDER BY ...]): the row's place among the query's rows of its partition
+                    If Not IsWord(i, "OVER") OrElse Not IsOp(i + 1, "(") Then Return Unreadable
+                    Dim close As Integer = MatchClose(i + 1)
+                    Dim orderAt As Integer = FindWord(i + 2, close, "ORDER"), partitionAt As Integer = FindWord(i + 2, close, "PARTITION")
+                    i = close + 1
+                    If row Is Nothing OrElse m_Window Is Nothing Then Return Unreadable
+                    Dim keys = If(partitionAt < 0, New List(Of Tuple(Of Integer, Integer)), SplitCommas(partitionAt + 2, If(orderAt < 0, close, orderAt)))
+                    Dim mine As String = KeyOf(keys, row)
+                    Dim peers As List(Of DataRow) = m_Window.Where(Function(r) KeyOf(keys, r) = mine).ToList()
+                    If orderAt >= 0 Then peers = Sorted(peers, SplitCommas(orderAt + 2, close), Function(r, k) Value(k.Item1, k.Item2, r, Nothing))
+                    Return peers.IndexOf(row) + 1
                 Case "ISNULL", "COALESCE"
                     For Each a In args
                         Dim v As Object = Value(a.Item1, a.Item2, row, group)
@@ -778,6 +982,7 @@ Namespace TORTERIO.XMLStructure
 
         ' ---- tables ----
         Private Function TableOf(name As String) As DataTable
+            If m_Ctes.ContainsKey(name) Then Return m_Ctes(name)
             For Each t As DataTable In m_Db.Tables
                 If String.Equals(TORTERIODataSource.LastPart(t.TableName), name, StringComparison.OrdinalIgnoreCase) Then Return t
             Next
@@ -788,16 +993,74 @@ Namespace TORTERIO.XMLStructure
         Private Function FunctionCall(s As Integer, e As Integer) As Integer
             For i As Integer = s To e - 2
                 If m_T(i).Kind = "n"c AndAlso IsOp(i + 1, "(") AndAlso
-                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
+                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE", "NULLIF", "LEFT", "RIGHT", "LEN", "DATEADD", "DATEPART", "ROW_NUMBER"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
             Next
             Return -1
         End Function
 
-        Private Function FunctionRows(i As Integer) As DataTable
-            If TableOf(m_T(i).Text) Is Nothing Then Return Nothing
-            Dim close As Integer = MatchClose(i + 1)
-            Dim named = Enumerable.Range(i + 2, Math.Max(0, close - i - 2)).Where(Function(k) m_T(k).Kind = "p"c).Select(Function(k) m_T(k).Text.TrimStart("@"c))
-            Return Procedure(m_T(i).Text, m_Params.Where(Function(p) p IsNot Nothing AndAlso named.Contains(p.ParameterName.TrimStart("@"c), StringComparer.OrdinalIgnoreCase)))
+        ''' <summary>
+        ''' The rows of the function called at i whose column named after a parameter argument (without @) equals its
+        ''' value, and whose column at the place of any other argument equals that; Nothing if the data file lacks it.
+        ''' </summary>
+        Private Function FunctionRows(i As Integer, row As DataRow) As DataTable
+            Dim t As DataTable = TableOf(m_T(i).Text)
+            If t Is Nothing Then Return Nothing
+            Dim args = SplitCommas(i + 2, MatchClose(i + 1))
+            Dim columns = args.Select(Function(a, k) If(m_T(a.Item1).Kind = "p"c AndAlso a.Item2 = a.Item1 + 1, m_T(a.Item1).Text.TrimStart("@"c), If(k < t.Columns.Count, t.Columns(k).ColumnName, ""))).ToList()
+            Dim values = args.Select(Function(a) Value(a.Item1, a.Item2, row, Nothing)).ToList()
+            Dim result As DataTable = t.Clone()
+            For Each r As DataRow In t.Rows
+                If Enumerable.Range(0, args.Count).All(Function(k) values(k) Is Unreadable OrElse Not t.Columns.Contains(columns(k)) OrElse
+                                                              CompareValues(r(columns(k)), values(k)).GetValueOrDefault(1) = 0) Then result.ImportRow(r)
+            Next
+            Return result
+        End Function
+
+        ''' <summary>The column a name means: "alias.column" of a query's row, or the table's own; Nothing if none.</summary>
+        Private Function ColumnOf(table As DataTable, t As Token) As DataColumn
+            Dim cols As DataColumnCollection = table.Columns
+            If t.Qualifier IsNot Nothing AndAlso cols.Contains(t.Qualifier & "." & t.Text) Then Return cols(t.Qualifier & "." & t.Text)
+            If cols.Contains(t.Text) Then Return cols(t.Text)
+            If t.Qualifier IsNot Nothing AndAlso m_Held.Contains(t.Qualifier) Then Return Nothing
+            ' unqualified, or qualified by a joined table the file lacks: the first table's that has it
+            Return cols.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.ColumnName.EndsWith("." & t.Text, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        ''' <summary>CONVERT or CAST to a date, a number or text; a date as text by its style (102 yyyy.mm.dd, 103 dd/mm/yyyy, 104 dd.mm.yyyy).</summary>
+        Private Shared Function Converted(v As Object, type As String, style As Object) As Object
+            If v Is Unreadable OrElse style Is Unreadable OrElse IsNull(v) Then Return v
+            Dim format As String = Nothing
+            If Not IsNull(style) Then format = If(ToNumber(style) = 102, "yyyy.MM.dd", If(ToNumber(style) = 103, "dd/MM/yyyy", If(ToNumber(style) = 104, "dd.MM.yyyy", Nothing)))
+            Dim d As DateTime, n As Decimal? = ToNumber(v)
+            Select Case type.ToUpperInvariant()
+                Case "DATE", "DATETIME", "DATETIME2", "SMALLDATETIME"
+                    If format IsNot Nothing AndAlso TypeOf v Is String AndAlso DateTime.TryParseExact(CStr(v).Trim(), format, Invariant, DateTimeStyles.None, d) Then
+                    ElseIf ToDate(v).HasValue Then
+                        d = ToDate(v).Value
+                    Else
+                        Return Unreadable
+                    End If
+                    Return If(type.ToUpperInvariant() = "DATE", d.Date, d)
+                Case "INT", "BIGINT", "SMALLINT", "TINYINT"
+                    Return If(n.HasValue, CObj(Decimal.Truncate(n.Value)), Unreadable)
+                Case "DECIMAL", "NUMERIC", "FLOAT", "REAL", "MONEY"
+                    Return If(n.HasValue, CObj(n.Value), Unreadable)
+                Case "NVARCHAR", "VARCHAR", "NCHAR", "CHAR"
+                    Return If(format IsNot Nothing AndAlso ToDate(v).HasValue AndAlso Not n.HasValue, ToDate(v).Value.ToString(format, Invariant), ToText(v))
+            End Select
+            Return Unreadable
+        End Function
+
+        ''' <summary>The first of the words at the level of the CASE that starts before s (nested CASE ... END skipped), else e.</summary>
+        Private Function CaseWord(s As Integer, e As Integer, ParamArray words As String()) As Integer
+            Dim depth As Integer = 0, i As Integer = s
+            While i < e
+                If depth = 0 AndAlso IsWord(i, words) Then Return i
+                If IsWord(i, "CASE") Then depth += 1
+                If IsWord(i, "END") Then depth -= 1
+                i = If(IsOp(i, "("), MatchClose(i), i) + 1
+            End While
+            Return e
         End Function
 
         Private Shared Sub SetCell(row As DataRow, column As String, v As Object)
