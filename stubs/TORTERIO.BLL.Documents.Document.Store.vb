@@ -74,7 +74,6 @@ Namespace TORTERIO.BLL
         Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As Documents.DocumentHelper.DocumentKeyType, key As String) As DataTable
             Dim all As DataTable = ds.RunQuery("SELECT ID, Name, Label, Ext, RKVID, Words AS Schlagwoerter FROM ixDoc WHERE RKVID = @key", ds.GetNewParameter("@key", key))
             Dim result As DataTable = all.Clone()
-            If all.Columns.Contains("Words") Then result.Columns.Add("Schlagwoerter", GetType(String), "Words")
             If all.Columns.Contains("RKVID") Then
                 For Each r As DataRow In all.Rows
                     Dim kt As String = If(all.Columns.Contains("KeyType"), r("KeyType").ToString(), "") ' a row without key type matches any

@@ -463,7 +463,7 @@ Namespace TORTERIO.XMLStructure
                 Dim keys = SplitCommas(groupAt + 2, ClauseEnd(groupAt, e, "ORDER", "HAVING"))
                 groups = rows.GroupBy(Function(r) KeyOf(keys, r)).Select(Function(g) g.ToList()).ToList()
             End If
-            ' The answer: the select items, computed per row (per group with aggregates), then the row's other columns.
+            ' The answer: the select items, computed per row (per group with aggregates), then the first table's other columns.
             Dim outerWindow As List(Of DataRow) = m_Window
             m_Window = rows
             Dim specs As New List(Of Tuple(Of String, Object)) ' a column's name and a DataColumn of the row or a select item's tokens
@@ -477,7 +477,7 @@ Namespace TORTERIO.XMLStructure
                 End If ' an item that can't be computed: the row's own column of that name stays
             Next
             Dim itemCount As Integer = specs.Count
-            If Not aggregate Then specs.AddRange(work.Columns.Cast(Of DataColumn)().Select(Function(c) Tuple.Create(Unqualified(c.ColumnName), CObj(c))))
+            If Not aggregate Then specs.AddRange(work.Columns.Cast(Of DataColumn)().Where(Function(c) Not c.ColumnName.Contains(".") OrElse c.ColumnName.StartsWith(work.TableName & ".", StringComparison.OrdinalIgnoreCase)).Select(Function(c) Tuple.Create(Unqualified(c.ColumnName), CObj(c))))
             Dim answers = groups.Select(Function(g) Tuple.Create(specs.Select(Function(sp) CellValue(sp.Item2, g)).ToArray(), g)).ToList()
             If distinct OrElse (groupAt >= 0 AndAlso Not aggregate) Then
                 answers = answers.GroupBy(Function(a) String.Join(ChrW(1), a.Item1.Take(itemCount).Select(Function(v) ToText(v).ToUpperInvariant()))).Select(Function(g) g.First()).ToList()
