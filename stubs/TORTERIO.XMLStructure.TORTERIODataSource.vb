@@ -2,11 +2,11 @@
 ' (SQL Server data access). No database engine runs here: the "database" is a DataSet read once
 ' with DataSet.ReadXml from <server>/<database>.xml (relative to the working folder; no file = empty
 ' database) and kept in memory for the process, shared by every data source object on that file and
-' never written back. A statement is run on those tables by TableStatement (below): a query answers
-' with the rows of the table it names (first name after FROM, or the procedure's or function's name;
-' schema prefix and brackets dropped, case ignored) that meet its outer WHERE, with TOP, ORDER BY and
-' COUNT/MAX/MIN/SUM (no joins: a condition on a joined table of the file holds); IF EXISTS; INSERT,
-' UPDATE and DELETE change the rows; a rollback drops what changed since BeginTransaction. A
+' never written back. A statement is run on those tables by TableStatement (below): a query reads
+' the table it names (schema prefix and brackets dropped, case ignored), its joins, sub-queries and
+' WITH tables, keeps the rows that meet its WHERE and computes its select items, with DISTINCT,
+' GROUP BY, COUNT/MAX/MIN/SUM, ORDER BY and TOP; IF EXISTS; INSERT, UPDATE and DELETE change the
+' rows; a rollback drops what changed since BeginTransaction. A
 ' statement it can't read answers with the whole table (1 for a non-query). Every statement is
 ' logged through log4net (INFO) with its parameters.
 Imports System.Data.Common
@@ -296,8 +296,9 @@ Namespace TORTERIO.XMLStructure
     End Class
 
     ''' <summary>
-    ''' Not a platform class: reads the statement forms that src/ sends (SELECT with its outer WHERE,
-    ''' TOP, ORDER BY, GROUP BY and COUNT/MAX/MIN/SUM; INSERT ... VALUES; UPDATE ... SET ... WHERE;
+    ''' Not a platform class: reads the statement forms that src/ sends (SELECT with its joins, WHERE,
+    ''' select items, DISTINCT, TOP, ORDER BY, GROUP BY and COUNT/MAX/MIN/SUM; WITH; DECLARE;
+    ''' INSERT ... VALUES; UPDATE ... SET ... WHERE;
     ''' DELETE; procedures and functions) and runs them on the in-memory tables. Nothing means the
     ''' statement could not be read this way.
     ''' </summary>
