@@ -887,6 +887,7 @@ Namespace TORTERIO.XMLStructure
                     If holds.Value Then
                         j = thenAt + 1
                         result = Value(j, i, row, group)
+                        i = endAt ' a WHEN that holds: its ELSE is not read
                         Exit While
                     End If
                 End While
