@@ -266,10 +266,10 @@ Public Class Issue8Tests
         ' Pass 1: open sub-order 71 becomes incomplete, 81 (in progress) stays; each closes its own instance.
         Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=True", "@id=701"))
         Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST SET INS_STATE", "@incomplete=False", "@id=801"))
-        ' Pass 2: the open rounds 70 and 80 (the stand-in answers the roll-up's self-join with the round's own row).
-        Assert.Equal({"71:200", "70:200", "80:200"}, Statements("UPDATE ATV_Auftrag SET").Select(Function(s) Param(s, "ID") & ":" & Param(s, "StatusNum")))
-        ' Pass 3: only the weekly sub-orders move, each numbered by the children the Friday round has then.
-        Assert.Equal({"2024000080.2.1, @newparentid=90, @atvid=82", "2024000070.2.2, @newparentid=90, @atvid=72"},
+        ' Pass 2: each open round takes its state from its sub-orders: 70 from 71 (incomplete), 80 from 81 (in progress: partly incomplete).
+        Assert.Equal({"71:200", "70:200", "80:210"}, Statements("UPDATE ATV_Auftrag SET").Select(Function(s) Param(s, "ID") & ":" & Param(s, "StatusNum")))
+        ' Pass 3: the weekly sub-orders 82 and 72 move under the Friday round 90, numbered after its children (91 is already there).
+        Assert.Equal({"2024000090.2, @newparentid=90, @atvid=82", "2024000090.3, @newparentid=90, @atvid=72"},
                      Statements("update atv_auftrag set Auftragsnummer=@newaufnr").Select(Function(s) s.Substring(s.IndexOf("@newaufnr=", s.IndexOf("|")) + 10)))
     End Sub
 End Class
