@@ -84,6 +84,7 @@ Public Class Issue8Tests
     Public Sub ATVStatusChangedNotifiesTheClientAndClosesTheTicket()
         Dim tags = Run(New ATVStatusChanged(), "E8", tags:="WriteBackKategorie=true").TagData
         Assert.Equal("Rathaus - Hauptgebäude - 1.12", tags("StandortText"))
+        Assert.Equal("1.OG 1.12", tags("raum"))
         Assert.Equal("Ing. Berger Paul", tags("auftraggeber"))
         Assert.Equal("Ihr Auftrag ist erledigt.", tags("meldung"))
         Assert.Equal("paul.berger@example.org", tags("email"))
