@@ -116,6 +116,12 @@ Public Class Issue9Tests
         Assert.Contains("<tel>0711 123 - 45</tel>", ticket)
         Assert.Contains("<pnr>4711</pnr>", ticket)
         Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@bereich=Ticketing"))
+        ' User 8 (PNR 4712) has no row in dbo.TicketLiegFromUser: no phone, mail or name of another user.
+        TestHost.Run(New CreateTicketForHausgeraet(), "issue9/tickets", Sub(root)
+                                                                          root.EventSenderId = "HG-001111-00042"
+                                                                          root.CreateUserId = 8
+                                                                      End Sub)
+        Assert.Contains("<pnr>4712</pnr> <oekurz></oekurz> <person></person> <email></email> <tel></tel>", Assert.Single(Statements("INSERT INTO TORTERIO_DOX.OT_TICKETS")))
     End Sub
 
     <Fact>
