@@ -1027,11 +1027,11 @@ Namespace TORTERIO.XMLStructure
             Return cols.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.ColumnName.EndsWith("." & t.Text, StringComparison.OrdinalIgnoreCase))
         End Function
 
-        ''' <summary>CONVERT or CAST to a date, a number or text; a date as text by its style (102 yyyy.mm.dd, 103 dd/mm/yyyy, 104 dd.mm.yyyy).</summary>
+        ''' <summary>CONVERT or CAST to a date, a number or text; a date as text by its style (102 yyyy.mm.dd, 103 dd/mm/yyyy, 104 dd.mm.yyyy, 114 hh:mi:ss:mmm).</summary>
         Private Shared Function Converted(v As Object, type As String, style As Object) As Object
             If v Is Unreadable OrElse style Is Unreadable OrElse IsNull(v) Then Return v
             Dim format As String = Nothing
-            If Not IsNull(style) Then format = If(ToNumber(style) = 102, "yyyy.MM.dd", If(ToNumber(style) = 103, "dd/MM/yyyy", If(ToNumber(style) = 104, "dd.MM.yyyy", Nothing)))
+            If Not IsNull(style) Then format = If(ToNumber(style) = 102, "yyyy.MM.dd", If(ToNumber(style) = 103, "dd/MM/yyyy", If(ToNumber(style) = 104, "dd.MM.yyyy", If(ToNumber(style) = 114, "HH:mm:ss:fff", Nothing))))
             Dim d As DateTime, n As Decimal? = ToNumber(v)
             Select Case type.ToUpperInvariant()
                 Case "DATE", "DATETIME", "DATETIME2", "SMALLDATETIME"
