@@ -152,7 +152,9 @@ Public Class Issue9Tests
         Dim tags = Run(New AppointmentEmailData() With {.AppointmentID = "31"}).TagData
         Assert.Equal("Raum 0.12", tags("itemname"))
         Assert.Equal("Stadtwerke", tags("teilnehmer_firma_name"))
-        Assert.Equal("Kaffee", tags("leistungen_gesamt")) ' the booking row carries its joined columns, one service
+        Assert.Equal("U-Form", tags("variante_name"))
+        Assert.Equal("15.03.2024 09:00", tags("start"))
+        Assert.Equal("Kaffee" & vbCrLf & "Gebäck", tags("leistungen_gesamt")) ' one row per service of the booking
     End Sub
 
     <Fact>
@@ -193,6 +195,7 @@ Public Class Issue9Tests
         Assert.Equal("Wasserkocher", tags("geraet"))
         Assert.Equal("00001", tags("nummer"))
         Assert.Equal("Muster Maria", tags("besitzer"))
+        Assert.Equal("dst-HBA@dienststelle.example", tags("dstemail"))
         Assert.Equal("001111 Rathaus, Hauptgebäude, Raum 0.12", tags("standort"))
         Assert.Equal("Genehmigung privates Elektrogerät", tags("betreff"))
         Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status_Ext=Gerät freigegeben", "@ID=107"))
