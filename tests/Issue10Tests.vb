@@ -1,5 +1,5 @@
 ' Issue 10: maintenance, document, report and event jobs, run through the runtime stand-in on
-' tests/data/issue10 (main: the shared rows; rounds/roundnew: one inspection round each).
+' tests/data/issue10 (main: the shared rows; rounds: rounds RG1 and RG9; roundnew: round RG2).
 Imports System.IO
 
 Public Class Issue10Tests
@@ -74,6 +74,7 @@ Public Class Issue10Tests
         Dim root = Run(info)
         Assert.Equal({"4711", "technik@example.org"}, {info.PNR, info.Mail})
         Assert.Equal({"20240101000000", "12", "Monate", "SN-4711", ""}, {root.TagData("startdt"), root.TagData("intervall"), root.TagData("intervalltype"), root.TagData("snr"), root.TagData("desc")})
+        ' 92's assignment is its element type's; the definition's assignment to another element is not joined.
         info = New GetDOXInfo() With {.ID = "92"}
         root = Run(info)
         Assert.Equal({"4712", "aufzug@example.org"}, {info.PNR, info.Mail})
@@ -89,6 +90,8 @@ Public Class Issue10Tests
         ' IGP-1-C: its only (1-year) inspection, from its own check date.
         Assert.Single(Statements(Closing, "@done=05/03/2024", "@id=21"))
         Assert.Single(Statements(NewInstance, "@ins_hid=IGP-1-C, @ins_datemt=20250503000000"))
+        ' IGP-9-A was checked in round RG9, not in this one: its instance stays open.
+        Assert.Empty(Statements(Closing, "@id=31"))
     End Sub
 
     <Fact>
