@@ -99,6 +99,7 @@ Public Class Issue13Tests
         Assert.Equal("SQL: delete from t_schlm_schluessel where anlagen_id=3", sql(1))
         Assert.Contains("SQL: insert into t_schlm_schluessel(schluessel_nr,schl_name,schl_anzahl,anlagen_id,hersteller_id,art) values('S-2','Berger Karl',1,3,2,'')", sql)
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_SCHLM_ZUWEISUNG_PERSONAL ") AndAlso s.Contains("@SCHLUESSEL_NR=S-1, @PERSONAL_ID=0004711,"))
+        ' S-2's P0004712 is nobody's pnrextern: the person whose pnr ends in 004712 holds it (not the first person, 0000700).
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_SCHLM_ZUWEISUNG_PERSONAL ") AndAlso s.Contains("@SCHLUESSEL_NR=S-2, @PERSONAL_ID=0004712,"))
         Assert.Equal(3, sql.Where(Function(s) s.StartsWith("SQL: insert into t_schlm_zylinder(")).Count())
         ' Doors: cylinder 1.02 from its own sheet (two), I999301 to every door (three), 1.01 to itself.
@@ -115,7 +116,8 @@ Public Class Issue13Tests
         For Each f In Directory.GetFiles(Path.Combine(TestHost.DataPath("issue13/dataimport"), "import"))
             File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
         Next
-        Dim import As New DataImport() With {.ImportPfad = dir, .Import_CreateBackup = True, .Import_DeleteCSVFileAfterImport = True, .ImportUseNewKostenstellenImport = True}
+        Dim import As New DataImport() With {.ImportPfad = dir, .Import_CreateBackup = True, .Import_DeleteCSVFileAfterImport = True, .ImportUseNewKostenstellenImport = True,
+            .ImportDetailbelegungDontDelete = "'1002000102'"}
         RunAll("dataimport", import)
         Dim sql = TestHost.Statements()
         ' CSV stage: ISO-8859-1 text into DI.CSV_<file>, a dated backup copy, the file deleted.
@@ -140,8 +142,15 @@ Public Class Issue13Tests
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO ATV_POS_Template ") AndAlso s.Contains("@POS_NR_GES=01.02"))
         Assert.Contains("SQL: UPDATE t_objekt SET BEZ=@BEZ WHERE LIEGID=@w_LIEGID AND OBJID=@w_OBJID | @BEZ=Amtshaus Nord, @w_LIEGID=100200, @w_OBJID=01", sql)
         Assert.Contains("SQL: INSERT INTO t_objekt (LIEGID, OBJID, BEZ) VALUES (@LIEGID, @OBJID, @BEZ) | @LIEGID=100200, @OBJID=02, @BEZ=Werkstatt", sql)
+        ' Detailbelegung: 0004711 goes to department Hausdienst of its room's object (22, not 21 of another
+        ' property); its one DSTNRK/DSTNRZK pair, shared with the two persons of object 1002000102, adds HV
+        ' to the filter once. That object is kept with its room, so only 0004702 (no room) is reported.
+        Assert.Single(Statements("INSERT INTO T_FM_BELEGPERS (", "@ABT_ID=22, @PNR=0004711,"))
+        Assert.Single(Statements("UPDATE T_FM_ABTEILUNG"))
+        Assert.Single(Statements("UPDATE T_FM_ABTEILUNG SET FILTER_DSTNRK=", "@FILTER_DSTNRK='HV',", "@w_ID=22"))
+        Assert.Equal(1, import.MailText.Split({"ERROR"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("ERROR: Person ohne Raumzuweisung. - ROW_ID: 2, VERSION_ID: 9, ABT_ID: 22, PNR: 0004702,", import.MailText)
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
-        Assert.DoesNotContain("ERROR", import.MailText)
         ' A delivery without ATITK: IDENT "FNAM VNAM". A parcel: its EZ under the register number (the KG number).
         RunAll("dataimport-gst", New DataImport() With {.ImportPfad = NewFolder()})
         Assert.Single(TestHost.Statements("INSERT INTO T_FMS_PERSON (", "@IDENT=Lang Eva, @FNAM=Lang"))
