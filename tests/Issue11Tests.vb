@@ -24,9 +24,14 @@ Public Class Issue11Tests
     Public Sub GetAusgetreteneZugewiesenePersonenListsWhatIsStillAssigned()
         Dim report As New GetAusgetreteneZugewiesenePersonen() With {.ModuleList = "Auftragsmanagement;SchluessselManagement", .AuftragStatusNumsToExclude = "90"}
         Dim unset As New GetAusgetreteneZugewiesenePersonen() With {.ModuleList = "Auftragsmanagement"}
-        RunAll(report, unset)
+        Dim leftBy As New GetAusgetreteneZugewiesenePersonen() With {.ModuleList = "Auftragsmanagement", .CheckAusdat = True, .AusdatWeeksInAdvance = 2}
+        RunAll(report, unset, leftBy)
         Dim csv = Text.Encoding.Default.GetString(report.OutCSVFile)
         Assert.Contains("P1;Auftragsmanagement;Auftrag A-100", csv)
+        Assert.Contains("P4;Auftragsmanagement;Auftrag A-102", csv)
+        ' With CheckAusdat only who leaves within two weeks from now: P1 (01/01/2024), not P4 (31/12/2099).
+        Assert.Contains("P1;Auftragsmanagement;Auftrag A-100", Text.Encoding.Default.GetString(leftBy.OutCSVFile))
+        Assert.DoesNotContain("P4", Text.Encoding.Default.GetString(leftBy.OutCSVFile))
         Assert.DoesNotContain("A-101", csv)
         Assert.Contains("A-101", Text.Encoding.Default.GetString(unset.OutCSVFile))  ' no status excluded
         Assert.Contains("P1;SchluessselManagement;Schluessel S-17", csv)
