@@ -81,13 +81,20 @@ Public Class Issue14Tests
 
     <Fact>
     Public Sub BSRundgangFromADEOpensATaskAtTheAlarmCountAndStoresTheLastSequences()
-        ' Node 11 (count 2) opens its task at its first alarm, node 12 (count 1) at its second; each
-        ' with its own HID, each counting on from the count written before.
-        TestHost.Run(New BSRundgangFromADE(), Jobs)
+        ' Only the alarms after a point's stored sequence count: node 11 (none stored, count 2) opens its
+        ' task at its first alarm, node 12 (40 stored, so not its alarm 40; count 1) at its second; each
+        ' with its own HID, each counting on from the count written before. Node 13's alarm 90 lies
+        ' below its stored 95, which stays. The second run finds nothing after the stored sequences.
+        Dim twice As New BaseSequentialWorkflowActivity()
+        twice.Activities.Add(New BSRundgangFromADE())
+        twice.Activities.Add(New BSRundgangFromADE())
+        TestHost.Run(twice, Jobs)
+        Assert.Equal(2, TestHost.Statements("from Q_ADE_LogValues").Count)
         Assert.Equal({"BMZ-01", "BMZ-02"}, Params("INSERT INTO TORTERIO_DOX.MT_INSLIST").Select(Function(p) p.Split({"@ins_hid="}, StringSplitOptions.None)(1).Split(","c)(0)))
         Assert.Equal({"@sid=3, @nid=11", "@sid=3, @nid=12"}, Params("SET Count = 0"))
         Assert.Equal({"@sid=3, @nid=11", "@sid=3, @nid=12"}, Params("SET Count = Count + 1"))
-        Assert.Equal({"@sid=3, @nid=11, @seq=43", "@sid=3, @nid=12, @seq=44"}, Params("INSERT INTO T_ADE_LogValues_LastSequence"))
+        Assert.Equal({"@sid=3, @nid=11, @seq=43", "@sid=3, @nid=12, @seq=45"}, Params("INSERT INTO T_ADE_LogValues_LastSequence"))
+        Assert.Empty(Params("@nid=13"))
         ' Below MTAlarmCount - 1 the counter only goes up.
         TestHost.Run(New BSRundgangFromADE() With {.MTAlarmCount = 5}, Jobs)
         Assert.Empty(Params("MT_INSLIST ("))
