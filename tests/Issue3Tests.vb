@@ -53,6 +53,8 @@ Public Class Issue3Tests
         Assert.Contains(vbCrLf & "archiv" & vbCrLf, text)
         Assert.Contains(vbCrLf & "neu" & vbCrLf, text)
         Assert.DoesNotContain(vbCrLf & "fm" & vbCrLf, text)
+        ' Two database files on D:\ list the drive once (DISTINCT).
+        Assert.Equal(text.IndexOf("Laufwerk D:\950"), text.LastIndexOf("Laufwerk D:\"))
         Assert.Contains("Laufwerk D:\950", text)
         Assert.DoesNotContain("E:\", text)
         ' Without an event row for the workflow nothing is queued.
@@ -123,8 +125,8 @@ Public Class Issue3Tests
     <Fact>
     Public Sub PMSummaryBuildsProcessAndMailTables()
         Dim root = TestHost.Run(New PMSummary(), "issue3/typed")
-        ' Without joins the stand-in counts a Bereich's map rows as its active processes; mails are its own.
-        Assert.Contains("<td>Wartung</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>2</td>", root.TagData("table"))
+        ' Active processes (StatusNum < 40) of the map's Bereich and SubBereich patterns, and the Bereich's mails of the last 7 days.
+        Assert.Contains("<td>Wartung</td>" & vbNewLine & "<td>2</td>" & vbNewLine & "<td>2</td>", root.TagData("table"))
         Assert.Contains("<td>Ticket</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>1</td>", root.TagData("table"))
         Assert.Contains("<td>ATV_MailToCompany</td>" & vbNewLine & "<td>1</td>" & vbNewLine & "<td>1</td>", root.TagData("table"))
         Assert.Contains("<td>Mail versand</td>" & vbNewLine & "<td>2 aktive</td>", root.TagData("table2"))
@@ -181,5 +183,7 @@ Public Class Issue3Tests
         Assert.Equal({"R-0.01.html", "R-0.02.html"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Equal("<html><body><h1>0.01</h1><h2>Büro</h2><h3>Technik</h3><p>Anna Berg</p><p>Carl Dorn</p></body></html>",
                      IO.File.ReadAllText(Path.Combine(dir, "R-0.01.html")).Trim())
+        ' A room without occupants (left join): no department, one empty name.
+        Assert.Equal("<html><body><h1>0.02</h1><h2>Lager</h2><h3></h3><p></p></body></html>", IO.File.ReadAllText(Path.Combine(dir, "R-0.02.html")).Trim())
     End Sub
 End Class
