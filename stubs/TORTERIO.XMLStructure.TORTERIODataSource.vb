@@ -915,6 +915,11 @@ Namespace TORTERIO.XMLStructure
                     If v Is Unreadable OrElse n Is Unreadable OrElse IsNull(v) OrElse IsNull(n) Then Return If(v Is Unreadable OrElse n Is Unreadable, Unreadable, DBNull.Value)
                     Dim text As String = ToText(v), k As Integer = Math.Min(text.Length, CInt(ToNumber(n)))
                     Return If(t.Text.ToUpperInvariant() = "LEN", CObj(text.TrimEnd().Length), If(t.Text.ToUpperInvariant() = "LEFT", text.Substring(0, k), text.Substring(text.Length - k)))
+                Case "SUBSTRING"
+                    Dim v As Object = arg(0), p As Decimal? = ToNumber(arg(1)), n As Decimal? = ToNumber(arg(2))
+                    If v Is Unreadable OrElse IsNull(v) OrElse Not p.HasValue OrElse Not n.HasValue Then Return If(IsNull(v), v, Unreadable)
+                    Dim text As String = ToText(v), a As Integer = CInt(Math.Min(Math.Max(p.Value - 1, 0), text.Length))
+                    Return text.Substring(a, CInt(Math.Min(Math.Max(p.Value - 1 + n.Value, 0), text.Length)) - a)
                 Case "RTRIM", "LTRIM"
                     Dim v As Object = arg(0)
                     Return If(v Is Unreadable OrElse IsNull(v), v, If(t.Text.ToUpperInvariant() = "RTRIM", ToText(v).TrimEnd(), ToText(v).TrimStart()))
@@ -996,7 +1001,7 @@ Namespace TORTERIO.XMLStructure
         Private Function FunctionCall(s As Integer, e As Integer) As Integer
             For i As Integer = s To e - 2
                 If m_T(i).Kind = "n"c AndAlso IsOp(i + 1, "(") AndAlso
-                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE", "NULLIF", "LEFT", "RIGHT", "LEN", "RTRIM", "LTRIM", "DATEADD", "DATEPART", "ROW_NUMBER"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
+                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE", "NULLIF", "LEFT", "RIGHT", "LEN", "RTRIM", "LTRIM", "SUBSTRING", "DATEADD", "DATEPART", "ROW_NUMBER"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
             Next
             Return -1
         End Function
