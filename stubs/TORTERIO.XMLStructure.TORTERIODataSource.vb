@@ -883,11 +883,11 @@ Namespace TORTERIO.XMLStructure
                     Dim thenAt As Integer = CaseWord(i + 1, endAt, "THEN"), j As Integer = i + 1
                     Dim holds As Boolean? = If(subject Is Nothing, Condition(j, thenAt, row), CompareValues(subject, Value(j, thenAt, row, group)) = 0)
                     i = CaseWord(thenAt + 1, endAt, "WHEN", "ELSE", "END")
-                    If subject Is Unreadable OrElse Not holds.HasValue Then result = Unreadable : Exit While
+                    If subject Is Unreadable OrElse Not holds.HasValue Then result = Unreadable : i = endAt : Exit While
                     If holds.Value Then
                         j = thenAt + 1
                         result = Value(j, i, row, group)
-                        Exit While
+                        i = endAt
                     End If
                 End While
                 If IsWord(i, "ELSE") Then
