@@ -173,7 +173,7 @@ Public Class Issue4Tests
         TestHost.Run(New ExportInventur With {.LangEndpoint = Base & "/sap/chg01", .KurzEndpoint = Base & "/sap/chg02", .Username = "rfc_inv", .Password = "pw"}, "issue4/inventur")
         Dim sent = m_Server.TakeRequests()
         Assert.Equal({"/sap/chg01", "/sap/chg02"}, sent.Select(Function(r) r.Path))
-        For Each part In {"Z_ELIN_ANLAGE_CHG01", "<ZZIDE>4711</ZZIDE>", "<ASSET>100000001234</ASSET>", "<ZBARCODEX>X</ZBARCODEX>", "<KOSTL>0000004711</KOSTL>", "<LOCATION>AMTN 1.001</LOCATION>", "<USER_CHG>JHUBER</USER_CHG>"}
+        For Each part In {"Z_ELIN_ANLAGE_CHG01", "<ZZIDE>4711</ZZIDE>", "<ASSET>100000001234</ASSET>", "<SUBNUMBER>0001</SUBNUMBER>", "<ZBARCODE>BC-1001</ZBARCODE>", "<ZBARCODEX>X</ZBARCODEX>", "<KOSTL>0000004711</KOSTL>", "<LOCATION>AMTN 1.001</LOCATION>", "<USER_CHG>JHUBER</USER_CHG>"}
             Assert.Contains(part, sent(0).Text)
         Next
         ' Each element sends its own data; the inventory in state 10 is not sent.
