@@ -1078,6 +1078,8 @@ Namespace TORTERIO.XMLStructure
                 row(c) = DBNull.Value
             ElseIf c.DataType Is GetType(String) Then
                 row(c) = ToText(v)
+            ElseIf c.DataType Is GetType(Guid) AndAlso TypeOf v Is String Then
+                row(c) = New Guid(CStr(v)) ' a uniqueidentifier given as text
             Else
                 row(c) = Convert.ChangeType(If(TypeOf v Is Decimal AndAlso c.DataType Is GetType(Boolean), CObj(CDec(v) <> 0), v), c.DataType, Invariant)
             End If
