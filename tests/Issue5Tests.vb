@@ -80,6 +80,7 @@ Public Class Issue5Tests
     <Fact>
     Public Sub GetPinStatusMovesOrdersToTheMappedStatusOfEachPinsLatestRow()
         Dim s = Run(New GALROFEN_GetPinStatus With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim", .IgnoredPinStatus = "10050, x, 444"}, "status", "sap-pins.xml")
+        ' The round's three pins with open orders join to three rows; DISTINCT asks SAP once for it.
         Assert.Equal(RG1, Sap.TakeCalls().Single(Function(c) c.Operation = "ZpmRkvWsPinsStatus").Request.Element("IvRgid").Value)
         Assert.Equal(1, Count(s, "where atv.auftrag_StatusNum Not in ( 10050, 444 )"))
         Assert.Equal(1, Count(s, "UPDATE ATV_Auftrag SET StatusNum", "@statusnum=444,", "@id=200"))
@@ -125,10 +126,16 @@ Public Class Issue5Tests
     End Sub
 
     <Fact>
-    Public Sub ItImportUpdatesOneDeviceAndRetiresAnotherFromGoodsIssues()
+    Public Sub ItImportCreatesUpdatesAndRetiresDevicesFromGoodsIssues()
         Dim s = Run(New IT_API_Import(), "itimport")
-        ' MAT-4711 has components already, so no template is made for it.
-        Assert.Equal(0, Count(s, "INSERT INTO TORTERIO_DOX.PIDX"))
+        ' MAT-4711 has components already, so no template is made for it; 10009000 (MODUS N) gets one, and the new
+        ' device joins that template's device group (Komponenten-NB, not Komponenten-MON) with the next component number.
+        Assert.Equal(0, Count(s, "INSERT INTO TORTERIO_DOX.PIDX", "@HID=@IT-NB-MAT-4711"))
+        Assert.Equal(1, Count(s, "INSERT INTO TORTERIO_DOX.PIDX", "@HID=@IT-NB-10009000", "@TYPE_UID=7e000000-0000-4000-8000-000000000007"))
+        Assert.Equal(1, Count(s, "INSERT INTO TORTERIO_DOX.OT_IT_KOMPONENTE", "@Abteilung=SYRERIA", "@SERIENNUMMER=SN-9001", "@HID=Komponenten-NB-9a000000_0000_4000_8000_000000000004", "@kom_komponente=NB-0042"))
+        Dim template As String = Text.RegularExpressions.Regex.Match(s.Single(Function(x) x.Contains("INTO TORTERIO_DOX.PIDX (") AndAlso x.Contains("@HID=@IT-NB-10009000,")), "@UID=([0-9a-f-]+)").Groups(1).Value
+        Assert.Equal(1, Count(s, "INSERT INTO TORTERIO_DOX.PIDX", "@HID=Komponenten-NB-9a000000_0000_4000_8000_000000000004", "@INTEND=2", "@REF_TEMPLATE_UID=" & template))
+        Assert.Equal(1, Count(s, "SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000004"))
         Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.OT_IT_KOMPONENTE", "@Abteilung=JALVOTIA", "@ANWENDER_PNR=P77", "@ANWENDER_NAME=Anna Berg",
                               "@TICKETNUMMER=123456789", "@inventarnummer=87654321", "@SERIENNUMMER=SN-778899", "@w_UID=9b000000-0000-4000-8000-000000000011"))
         Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.PIDX SET", "@serialnr=SN-778899", "@w_UID=9b000000-0000-4000-8000-000000000011"))
