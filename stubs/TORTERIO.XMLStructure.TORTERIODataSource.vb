@@ -883,10 +883,11 @@ Namespace TORTERIO.XMLStructure
                     Dim thenAt As Integer = CaseWord(i + 1, endAt, "THEN"), j As Integer = i + 1
                     Dim holds As Boolean? = If(subject Is Nothing, Condition(j, thenAt, row), CompareValues(subject, Value(j, thenAt, row, group)) = 0)
                     i = CaseWord(thenAt + 1, endAt, "WHEN", "ELSE", "END")
-                    If subject Is Unreadable OrElse Not holds.HasValue Then result = Unreadable : Exit While
+                    If subject Is Unreadable OrElse Not holds.HasValue Then result = Unreadable : i = endAt : Exit While
                     If holds.Value Then
                         j = thenAt + 1
                         result = Value(j, i, row, group)
+                        i = endAt ' the ELSE is not for a WHEN that holds
                         Exit While
                     End If
                 End While
@@ -915,6 +916,11 @@ Namespace TORTERIO.XMLStructure
                     If v Is Unreadable OrElse n Is Unreadable OrElse IsNull(v) OrElse IsNull(n) Then Return If(v Is Unreadable OrElse n Is Unreadable, Unreadable, DBNull.Value)
                     Dim text As String = ToText(v), k As Integer = Math.Min(text.Length, CInt(ToNumber(n)))
                     Return If(t.Text.ToUpperInvariant() = "LEN", CObj(text.TrimEnd().Length), If(t.Text.ToUpperInvariant() = "LEFT", text.Substring(0, k), text.Substring(text.Length - k)))
+                Case "REVERSE"
+                    Return If(arg(0) Is Unreadable OrElse IsNull(arg(0)), arg(0), StrReverse(ToText(arg(0))))
+                Case "CHARINDEX" ' CHARINDEX(find, text): the place of find in text from 1, 0 if none
+                    If arg(0) Is Unreadable OrElse arg(1) Is Unreadable Then Return Unreadable
+                    Return If(IsNull(arg(0)) OrElse IsNull(arg(1)), DBNull.Value, CObj(ToText(arg(1)).IndexOf(ToText(arg(0)), StringComparison.OrdinalIgnoreCase) + 1))
                 Case "CONVERT", "CAST"
                     ' CONVERT(type, value[, style]) or CAST(value AS type)
                     If args.Count = 0 Then Return Unreadable
@@ -1218,7 +1224,7 @@ Namespace TORTERIO.XMLStructure
                 ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "["c Then
                     Dim m As Match = Regex.Match(sql.Substring(i), "^(?:\[(?:[^\]]|\]\])*\]|[\w#$]+)(?:\s*\.+\s*(?:\[(?:[^\]]|\]\])*\]|[\w#$]+|\*))*")
                     Dim q As Match = Regex.Match(m.Value, "(\[(?:[^\]]|\]\])*\]|[\w#$]+)\s*\.+\s*[^.\s]+$")
-                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value)) With {.Qualifier = If(q.Success, TORTERIODataSource.LastPart(q.Groups(1).Value), Nothing)})
+                    list.Add(New Token("n"c, If(m.Value.EndsWith("*"), "*", TORTERIODataSource.LastPart(m.Value))) With {.Qualifier = If(q.Success, TORTERIODataSource.LastPart(q.Groups(1).Value), Nothing)})
                     i += m.Length
                 Else
                     Dim two As String = If(i + 1 < sql.Length, sql.Substring(i, 2), "")
