@@ -116,7 +116,9 @@ Public Class Issue7Tests
         TestHost.Run(New WatchIncomingMangelEmailComments(), "issue7/nocomment")
         Assert.DoesNotContain("T_DOC_COMMENT", Joined())
         Assert.Contains("SQL: ROLLBACK TRANSACTION", Joined())
-        Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage.Contains("hat aber keinen validen Identcode"))
+        ' mail 8's ident decrypts to another kind of key; mail 9 has no marker, and Base64ToBinary has no row for its empty ident (NULL)
+        Assert.Equal(2, TestHost.Logged().Where(Function(e) e.RenderedMessage.Contains("hat aber keinen validen Identcode")).Count())
+        Assert.DoesNotContain(TestHost.Logged(), Function(e) e.RenderedMessage.Contains("Fehler beim Bearbeiten"))
     End Sub
 
     <Fact>
