@@ -925,6 +925,11 @@ Namespace TORTERIO.XMLStructure
                 Case "RTRIM", "LTRIM"
                     Dim v As Object = arg(0)
                     Return If(v Is Unreadable OrElse IsNull(v), v, If(t.Text.ToUpperInvariant() = "RTRIM", ToText(v).TrimEnd(), ToText(v).TrimStart()))
+                Case "REVERSE"
+                    Return If(arg(0) Is Unreadable OrElse IsNull(arg(0)), arg(0), StrReverse(ToText(arg(0))))
+                Case "CHARINDEX" ' CHARINDEX(find, text): the place of find in text from 1, 0 if none
+                    If arg(0) Is Unreadable OrElse arg(1) Is Unreadable Then Return Unreadable
+                    Return If(IsNull(arg(0)) OrElse IsNull(arg(1)), DBNull.Value, CObj(ToText(arg(1)).IndexOf(ToText(arg(0)), StringComparison.OrdinalIgnoreCase) + 1))
                 Case "CONVERT", "CAST"
                     ' CONVERT(type, value[, style]) or CAST(value AS type)
                     If args.Count = 0 Then Return Unreadable
@@ -1230,7 +1235,7 @@ Namespace TORTERIO.XMLStructure
                 ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "["c Then
                     Dim m As Match = Regex.Match(sql.Substring(i), "^(?:\[(?:[^\]]|\]\])*\]|[\w#$]+)(?:\s*\.+\s*(?:\[(?:[^\]]|\]\])*\]|[\w#$]+|\*))*")
                     Dim q As Match = Regex.Match(m.Value, "(\[(?:[^\]]|\]\])*\]|[\w#$]+)\s*\.+\s*[^.\s]+$")
-                    list.Add(New Token("n"c, TORTERIODataSource.LastPart(m.Value)) With {.Qualifier = If(q.Success, TORTERIODataSource.LastPart(q.Groups(1).Value), Nothing)})
+                    list.Add(New Token("n"c, If(m.Value.EndsWith("*"), "*", TORTERIODataSource.LastPart(m.Value))) With {.Qualifier = If(q.Success, TORTERIODataSource.LastPart(q.Groups(1).Value), Nothing)})
                     i += m.Length
                 Else
                     Dim two As String = If(i + 1 < sql.Length, sql.Substring(i, 2), "")
