@@ -234,7 +234,7 @@ Namespace TORTERIO.BLL
             For Each o As DataRow In rows.Rows
                 If ToInt(o("Bereich")) <> bereich OrElse IsDBNull(o("Firma")) OrElse IsClosedState(ds, o("StatusNum")) Then Continue For
                 If sent.Columns.Contains("AtvId") AndAlso sent.Rows.Cast(Of DataRow)().Any(Function(s) Same(s("AtvId"), o("ID"))) Then Continue For
-                If ignoreSammelSubAuftraege AndAlso Not IsDBNull(o("ParentID")) AndAlso rows.Rows.Cast(Of DataRow)().Any(Function(p) Same(p("ID"), o("ParentID")) AndAlso CBool(p("IsSammelAuftrag"))) Then Continue For
+                If ignoreSammelSubAuftraege AndAlso Not IsDBNull(o("ParentID")) AndAlso Orders(ds, "SELECT a.* FROM ATV_Auftrag a WHERE a.ID=@id", ds.GetNewParameter("@id", o("ParentID"))).Rows.Cast(Of DataRow)().Any(Function(p) CBool(p("IsSammelAuftrag"))) Then Continue For
                 Dim firm As DataRow = If(firms.Columns.Contains("AUTOID"), firms.Rows.Cast(Of DataRow)().FirstOrDefault(Function(f) Same(f("AUTOID"), o("Firma"))), Nothing)
                 Dim mails As New List(Of String)
                 If firm IsNot Nothing AndAlso firm.Table.Columns.Contains("EMAIL") Then mails.Add(Convert.ToString(firm("EMAIL")))

@@ -1,5 +1,5 @@
 ' Issue 8: work order jobs, each run through the runtime stand-in on tests/data/issue8/orders (orders
-' 30-50, maintenance instance 502, tickets 110-112), rundgaenge (TaeglicheRundgaenge) and cadcafm.
+' 30-50, 140 and 142, maintenance instance 502, tickets 110-112), rundgaenge (TaeglicheRundgaenge) and cadcafm.
 Imports System.IO
 
 Public Class Issue8Tests
@@ -26,7 +26,8 @@ Public Class Issue8Tests
 
     <Fact>
     Public Sub ATVAuftagToMailQueuesTheOrderMailToTheContractor()
-        Run(New ATVAuftagToMail() With {.BereichId = 2, .Url = "/Antwort?id=@answerid&nr=@Auftragsnummer&anlage=@Anlage&firma=@Firma"}, "5")
+        ' Sub-order 142 of collective order 140 (which has no contractor) is left out.
+        Run(New ATVAuftagToMail() With {.BereichId = 2, .IgnoreSammelSubAuftraege = True, .Url = "/Antwort?id=@answerid&nr=@Auftragsnummer&anlage=@Anlage&firma=@Firma"}, "5")
         Dim mail = Assert.Single(Statements("INSERT INTO T_PM_EMAIL ("))
         Assert.Contains("@to=auftrag@lufttechnik.example", mail)
         Assert.Contains("@subject=Auftrag 2024000030", mail)
@@ -54,6 +55,7 @@ Public Class Issue8Tests
         Dim file As String = Assert.Single(Directory.GetFiles(folder, "Auftrag_2024000030_*.url"))
         Assert.Equal("[InternetShortcut]" & vbCrLf & "URL=http://x/?nr=2024000030&t=L%c3%bcftung+warten&k=Haustechnik" & vbCrLf, IO.File.ReadAllText(file))
         Assert.Single(Statements("INSERT INTO ATV_MailSend", "@atvid=30", "@mailid=-1"))
+        Assert.Single(Directory.GetFiles(folder, "Auftrag_2024000140.1_*.url"))
     End Sub
 
     <Fact>
