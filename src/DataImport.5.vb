@@ -186,6 +186,7 @@ Partial Public Class DataImport
                             FILTER_DSTNRK = FILTER_DSTNRK & ",'" & row("IPA_DSTNRK") & "'"
                             FILTER_DSTNRK = FILTER_DSTNRK.TrimStart(",")
                             UpdateAbteilungFilter(ds, rowsABT(0).Item("ID"), "FILTER_DSTNRK", FILTER_DSTNRK)
+                            rowsABT(0).Item("FILTER_DSTNRK") = FILTER_DSTNRK
                         End If
                         ' Noch ein ZK
                         If rowsABT(0).Item("FILTER_DSTNRZK").ToString().Contains("'" & row("IPA_DSTNRZK") & "'") = False Then
@@ -194,6 +195,7 @@ Partial Public Class DataImport
                             FILTER_DSTNRZK = FILTER_DSTNRZK & ",'" & row("IPA_DSTNRZK") & "'"
                             FILTER_DSTNRZK = FILTER_DSTNRZK.TrimStart(",")
                             UpdateAbteilungFilter(ds, rowsABT(0).Item("ID"), "FILTER_DSTNRZK", FILTER_DSTNRZK)
+                            rowsABT(0).Item("FILTER_DSTNRZK") = FILTER_DSTNRZK
                         End If
 
                     End If

@@ -147,6 +147,10 @@ Public Class Issue13Tests
         Assert.Single(TestHost.Statements("INSERT INTO T_FMS_PERSON (", "@IDENT=Lang Eva, @FNAM=Lang"))
         Assert.Single(TestHost.Statements("from ldb_tblez where", "@gbnr=01004, @eznr=77"))
         Assert.Single(TestHost.Statements("INSERT INTO LDB_TBLEZ", "@GBNR=01004, @EZNR=77"))
+        ' Detailbelegung: department Reinigung's filters gain the codes of both its new persons, one after the other.
+        RunAll("dataimport-belegung", New DataImport() With {.ImportPfad = NewFolder()})
+        Assert.Contains("| @FILTER_DSTNRK='HAUS','REI',", TestHost.Statements("SET FILTER_DSTNRK=").Last())
+        Assert.Contains("| @FILTER_DSTNRZK='HAUS-1','REI-2',", TestHost.Statements("SET FILTER_DSTNRZK=").Last())
     End Sub
     <Fact>
     Public Sub DataImportRollsBackEverythingWhenAProcedureLacksARequiredColumn()
