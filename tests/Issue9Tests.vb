@@ -1,5 +1,5 @@
 ' Issue 9: ticket, room booking and private appliance jobs, each run through the runtime stand-in
-' on tests/data/issue9/tickets (kategorie: a ticket of the CAD category).
+' on tests/data/issue9/tickets (kategorie: a ticket of the CAD category; aenderung: a typed element row).
 Imports System.Workflow.Activities
 
 Public Class Issue9Tests
@@ -170,11 +170,11 @@ Public Class Issue9Tests
 
     <Fact>
     Public Sub PrivatgeraetAenderungRetiresTheDeviceAndMovesIt()
-        Run(New PrivatgeraetAenderungFromTicket() With {.TicketID = "105", .AssignTypeUID = "b7e6f5a4-0000-4000-8000-0000000000a5"})
+        Run(New PrivatgeraetAenderungFromTicket() With {.TicketID = "105", .AssignTypeUID = "b7e6f5a4-0000-4000-8000-0000000000a5"}, folder:="aenderung")
         Assert.Single(Statements("UPDATE TORTERIO_DOX.MT_INSLIST", "@id=501"))
         Dim update = Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_INTERNE_ELPRUEF"))
         Assert.Contains("@PERS_NAME=Karl Kahl (HBA), @PERS_PNR=4712, @AORT_RAUM=Raum 0.13", update)
-        Assert.Contains("@GE_AUSDAT=" & DateTime.Now.ToString("yyyyMMdd") & "000000", update)
+        Assert.Contains("@STATE=99, @GE_AUSDAT=" & DateTime.Now.ToString("yyyyMMdd") & "000000", update)
         Assert.Single(Statements("DELETE FROM TORTERIO_DOX.PIDX_ASSIGNS", "@id=" & Geraet))
         Assert.Single(Statements("INSERT INTO TORTERIO_DOX.PIDX_ASSIGNS", "@id2=001111-01-0.13"))
         Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@Status=Gerät geändert", "@ID=105"))
