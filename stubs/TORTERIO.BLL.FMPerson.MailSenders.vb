@@ -1,6 +1,6 @@
 ' Stand-in for the mail-address look-ups of the host platform's TORTERIO.BLL.FMPerson: persons are
 ' rows of T_FMS_PERSON (PNR, EMAIL), users rows of ixuser (ID, email), read from the data source
-' handed in; addresses are compared trimmed and ignoring case.
+' handed in; addresses are compared by their SQL (EMAIL=@mail), as the database does.
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL

@@ -80,6 +80,7 @@ Public Class Issue5Tests
     <Fact>
     Public Sub GetPinStatusMovesOrdersToTheMappedStatusOfEachPinsLatestRow()
         Dim s = Run(New GALROFEN_GetPinStatus With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim", .IgnoredPinStatus = "10050, x, 444"}, "status", "sap-pins.xml")
+        ' Round ...02 (its order in 10050) is left out by IgnoredPinStatus.
         Assert.Equal(RG1, Sap.TakeCalls().Single(Function(c) c.Operation = "ZpmRkvWsPinsStatus").Request.Element("IvRgid").Value)
         Assert.Equal(1, Count(s, "where atv.auftrag_StatusNum Not in ( 10050, 444 )"))
         Assert.Equal(1, Count(s, "UPDATE ATV_Auftrag SET StatusNum", "@statusnum=444,", "@id=200"))
@@ -94,7 +95,7 @@ Public Class Issue5Tests
     Public Sub GetPinStatusTestSystemAsksForAllRoundsInOneMultiCall()
         Dim s = Run(New GALROFEN_GetPinStatus_TestSystem With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim", .UseMultiRGEndpoint = True}, "status", "sap-pins.xml")
         Dim request = Sap.TakeCalls().Single(Function(c) c.Operation = "ZpmRkvWsPinsStatusMulti").Request
-        Assert.Equal({RG1}, request.Descendants("Rgid").Select(Function(e) e.Value))
+        Assert.Equal({RG1, "a1000000-0000-4000-8000-000000000002"}, request.Descendants("Rgid").Select(Function(e) e.Value))
         Assert.Equal(1, Count(s, "UPDATE ATV_Auftrag SET StatusNum", "@statusnum=444,", "@id=200"))
         Assert.Equal(1, Count(s, "UPDATE ATV_Auftrag SET StatusNum", "@statusnum=10350,", "@id=201"))
         Assert.EndsWith("COMMIT TRANSACTION", s.Last())
