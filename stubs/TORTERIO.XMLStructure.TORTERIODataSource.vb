@@ -114,13 +114,18 @@ Namespace TORTERIO.XMLStructure
                 m_Snapshot = Database.Copy()
             End SyncLock
             m_HasTransaction = True
+            InTransaction = Me
             Return Nothing
         End Function
+
+        ''' <summary>The data source whose transaction is open (the last begun): the bulk copy stand-in writes on it.</summary>
+        Friend Shared Property InTransaction As TORTERIODataSource
 
         Public Sub CommitTransaction()
             LogStatement("COMMIT TRANSACTION", Nothing)
             m_Snapshot = Nothing
             m_HasTransaction = False
+            If InTransaction Is Me Then InTransaction = Nothing
         End Sub
 
         Public Sub RollbackTransaction()
@@ -130,6 +135,7 @@ Namespace TORTERIO.XMLStructure
             End SyncLock
             m_Snapshot = Nothing
             m_HasTransaction = False
+            If InTransaction Is Me Then InTransaction = Nothing
         End Sub
 
         Public Function OpenConnection() As Boolean

@@ -68,6 +68,7 @@ Public Class Issue4Tests
         Dim sent = m_Server.TakeRequests()
         Assert.Equal({"POST", "PUT"}, sent.Select(Function(r) r.Method))
         Assert.Contains("""A-100""", sent(0).Text)
+        Assert.Contains("""A-102""", sent(0).Text) ' logged by the bulk write, committed, then sent
         Assert.Contains("""A-101""", sent(1).Text)
         Assert.Contains(Statements("UPDATE DI.API_out_views_log SET API_batch_request_UID"), Function(s) s.EndsWith("@k0=5d0c7a52-1b7e-4a39-9d4e-1f0a2b3c4d02"))
     End Sub
