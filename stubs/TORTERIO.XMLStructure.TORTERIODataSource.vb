@@ -1201,7 +1201,7 @@ Namespace TORTERIO.XMLStructure
         ''' <summary>The name a select item is given ("expr AS name" or "expr name"), or Nothing.</summary>
         Private Function ItemAlias(item As Tuple(Of Integer, Integer)) As String
             Dim last As Integer = item.Item2 - 1
-            If last > item.Item1 AndAlso m_T(last).Kind = "n"c AndAlso (IsWord(last - 1, "AS") OrElse IsOp(last - 1, ")") OrElse m_T(last - 1).Kind <> "o"c) Then Return m_T(last).Text
+            If last > item.Item1 AndAlso m_T(last).Kind = "n"c AndAlso Not IsWord(last, "END") AndAlso (IsWord(last - 1, "AS") OrElse IsOp(last - 1, ")") OrElse m_T(last - 1).Kind <> "o"c) Then Return m_T(last).Text
             Return Nothing
         End Function
 
