@@ -82,17 +82,9 @@ Namespace TORTERIO.BLL
         Public Shared Function GetAuftraege(ds As TORTERIODataSource, id As Object, isPos As Boolean, s1 As String, s2 As String, b1 As Boolean, bereich As Object,
                                             Optional b2 As Boolean = False, Optional filter As String = "", Optional b3 As Boolean = False, Optional top As Integer = -1,
                                             Optional b4 As Boolean = False, Optional b5 As Boolean = False, Optional i1 As Integer = 0) As DataTable
-            Dim t As DataTable = Orders(ds, "SELECT auftrag.* FROM ATV_Auftrag auftrag WHERE (@id='' OR auftrag.ParentID=@id AND ISNULL(auftrag.IsPos, 0)=@ispos) AND (ISNULL(@bereich, 0)=0 OR auftrag.Bereich=@bereich)" &
-                                        If(String.IsNullOrEmpty(filter), "", " AND " & filter),
-                                        ds.GetNewParameter("@id", If(id, "")), ds.GetNewParameter("@ispos", isPos), ds.GetNewParameter("@bereich", bereich))
-            Dim keep As IEnumerable(Of DataRow) = If(String.IsNullOrEmpty(filter), t.Select(), t.Select(Text.RegularExpressions.Regex.Replace(filter, "\bauftrag\.", "", Text.RegularExpressions.RegexOptions.IgnoreCase)))
-            If Convert.ToString(id) <> "" Then keep = keep.Where(Function(r) Same(r("ParentID"), id) AndAlso CBool(r("IsPos")) = isPos)
-            If ToInt(bereich) <> 0 Then keep = keep.Where(Function(r) ToInt(r("Bereich")) = ToInt(bereich))
-            Dim result As DataTable = t.Clone()
-            For Each r In keep.ToList()
-                result.ImportRow(r)
-            Next
-            Return result
+            Return Orders(ds, "SELECT auftrag.* FROM ATV_Auftrag auftrag WHERE (@id='' OR auftrag.ParentID=@id AND ISNULL(auftrag.IsPos, 0)=@ispos) AND (ISNULL(@bereich, 0)=0 OR auftrag.Bereich=@bereich)" &
+                          If(String.IsNullOrEmpty(filter), "", " AND " & filter),
+                          ds.GetNewParameter("@id", If(id, "")), ds.GetNewParameter("@ispos", isPos), ds.GetNewParameter("@bereich", bereich))
         End Function
 
         ' ---- creating and saving ----
