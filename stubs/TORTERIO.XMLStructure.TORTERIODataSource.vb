@@ -917,7 +917,8 @@ Namespace TORTERIO.XMLStructure
                 Case "GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP"
                     Return DateTime.Now
                 Case "NULLIF"
-                    Return If(arg(0) Is Unreadable OrElse arg(1) Is Unreadable, Unreadable, If(CompareValues(arg(0), arg(1)) = 0, DBNull.Value, arg(0)))
+                    Dim v As Object = arg(0), w As Object = arg(1)
+                    Return If(v Is Unreadable OrElse w Is Unreadable, Unreadable, If(CompareValues(v, w) = 0, DBNull.Value, v))
                 Case "LEFT", "RIGHT", "LEN"
                     Dim v As Object = arg(0), n As Object = If(args.Count > 1, arg(1), 0)
                     If v Is Unreadable OrElse n Is Unreadable OrElse IsNull(v) OrElse IsNull(n) Then Return If(v Is Unreadable OrElse n Is Unreadable, Unreadable, DBNull.Value)
@@ -932,10 +933,12 @@ Namespace TORTERIO.XMLStructure
                     Dim v As Object = arg(0)
                     Return If(v Is Unreadable OrElse IsNull(v), v, If(t.Text.ToUpperInvariant() = "RTRIM", ToText(v).TrimEnd(), ToText(v).TrimStart()))
                 Case "REVERSE"
-                    Return If(arg(0) Is Unreadable OrElse IsNull(arg(0)), arg(0), StrReverse(ToText(arg(0))))
+                    Dim v As Object = arg(0)
+                    Return If(v Is Unreadable OrElse IsNull(v), v, StrReverse(ToText(v)))
                 Case "CHARINDEX" ' CHARINDEX(find, text): the place of find in text from 1, 0 if none
-                    If arg(0) Is Unreadable OrElse arg(1) Is Unreadable Then Return Unreadable
-                    Return If(IsNull(arg(0)) OrElse IsNull(arg(1)), DBNull.Value, CObj(ToText(arg(1)).IndexOf(ToText(arg(0)), StringComparison.OrdinalIgnoreCase) + 1))
+                    Dim find As Object = arg(0), v As Object = arg(1)
+                    If find Is Unreadable OrElse v Is Unreadable Then Return Unreadable
+                    Return If(IsNull(find) OrElse IsNull(v), DBNull.Value, CObj(ToText(v).IndexOf(ToText(find), StringComparison.OrdinalIgnoreCase) + 1))
                 Case "CONVERT", "CAST"
                     ' CONVERT(type, value[, style]) or CAST(value AS type)
                     If args.Count = 0 Then Return Unreadable
@@ -947,8 +950,9 @@ Namespace TORTERIO.XMLStructure
                     End If
                     Return Converted(arg(1), m_T(args(0).Item1).Text, If(args.Count > 2, arg(2), Nothing))
                 Case "DATEADD", "DATEPART"
-                    Dim d As DateTime? = ToDate(arg(args.Count - 1)), n As Decimal? = If(args.Count > 2, ToNumber(arg(1)), 0D)
-                    If Not d.HasValue OrElse Not n.HasValue OrElse args.Count < 2 Then Return If(IsNull(arg(args.Count - 1)), DBNull.Value, Unreadable)
+                    Dim moment As Object = arg(args.Count - 1)
+                    Dim d As DateTime? = ToDate(moment), n As Decimal? = If(args.Count > 2, ToNumber(arg(1)), 0D)
+                    If Not d.HasValue OrElse Not n.HasValue OrElse args.Count < 2 Then Return If(IsNull(moment), DBNull.Value, Unreadable)
                     Dim k As Integer = CInt(n.Value)
                     Select Case m_T(args(0).Item1).Text.ToUpperInvariant()
                         Case "YEAR", "YY", "YYYY" : Return If(args.Count > 2, CObj(d.Value.AddYears(k)), d.Value.Year)
