@@ -748,7 +748,9 @@ Namespace TORTERIO.XMLStructure
                 SkipCondition(i, e)
                 Return Nothing
             End If
+            Dim leftAt As Integer = i
             Dim left As Object = Value(i, e, row, Nothing)
+            Dim leftQuoted As Boolean = Quoted(leftAt, i)
             Dim negate As Boolean = False
             If IsWord(i, "IS") Then
                 negate = IsWord(i + 1, "NOT")
@@ -789,9 +791,10 @@ Namespace TORTERIO.XMLStructure
             ElseIf i < e AndAlso m_T(i).Kind = "o"c AndAlso {"=", "<>", "!=", "<", "<=", ">", ">="}.Contains(m_T(i).Text) Then
                 Dim op As String = m_T(i).Text
                 i += 1
+                Dim rightAt As Integer = i
                 Dim right As Object = Value(i, e, row, Nothing)
                 If left Is Unreadable OrElse right Is Unreadable Then Return Nothing
-                Dim c As Integer? = CompareValues(left, right)
+                Dim c As Integer? = CompareValues(left, right, leftQuoted OrElse Quoted(rightAt, i))
                 If c Is Nothing Then Return False
                 Select Case op
                     Case "=" : result = c = 0
@@ -805,6 +808,11 @@ Namespace TORTERIO.XMLStructure
                 Return Nothing
             End If
             Return If(negate, Not result, result)
+        End Function
+
+        ''' <summary>Whether the value at s..e is a quoted string alone.</summary>
+        Private Function Quoted(s As Integer, e As Integer) As Boolean
+            Return e = s + 1 AndAlso m_T(s).Kind = "s"c
         End Function
 
         ''' <summary>The first column of a sub-query's rows (read once per statement), or Nothing when it can't be read.</summary>
@@ -932,6 +940,16 @@ Namespace TORTERIO.XMLStructure
                 Case "RTRIM", "LTRIM"
                     Dim v As Object = arg(0)
                     Return If(v Is Unreadable OrElse IsNull(v), v, If(t.Text.ToUpperInvariant() = "RTRIM", ToText(v).TrimEnd(), ToText(v).TrimStart()))
+                Case "LOWER"
+                    Dim v As Object = arg(0)
+                    Return If(v Is Unreadable OrElse IsNull(v), v, ToText(v).ToLowerInvariant())
+                Case "REPLACE" ' REPLACE(text, find, with), ignoring case as the comparisons do
+                    Dim v As Object = arg(0), find As Object = arg(1), [with] As Object = arg(2)
+                    If v Is Unreadable OrElse find Is Unreadable OrElse [with] Is Unreadable Then Return Unreadable
+                    Return If(IsNull(v) OrElse IsNull(find) OrElse IsNull([with]), DBNull.Value, CObj(If(Replace(ToText(v), ToText(find), ToText([with]), Compare:=CompareMethod.Text), "")))
+                Case "YEAR"
+                    Dim v As Object = arg(0)
+                    Return If(v Is Unreadable OrElse IsNull(v), v, If(ToDate(v).HasValue, CObj(ToDate(v).Value.Year), Unreadable))
                 Case "REVERSE"
                     Dim v As Object = arg(0)
                     Return If(v Is Unreadable OrElse IsNull(v), v, StrReverse(ToText(v)))
@@ -1018,7 +1036,7 @@ Namespace TORTERIO.XMLStructure
         Private Function FunctionCall(s As Integer, e As Integer) As Integer
             For i As Integer = s To e - 2
                 If m_T(i).Kind = "n"c AndAlso IsOp(i + 1, "(") AndAlso
-                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE", "NULLIF", "LEFT", "RIGHT", "LEN", "RTRIM", "LTRIM", "SUBSTRING", "DATEADD", "DATEPART", "ROW_NUMBER"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
+                   Not {"ISNULL", "COALESCE", "GETDATE", "COUNT", "MAX", "MIN", "SUM", "CONVERT", "CAST", "NVARCHAR", "DECRYPTBYPASSPHRASE", "NULLIF", "LEFT", "RIGHT", "LEN", "RTRIM", "LTRIM", "SUBSTRING", "DATEADD", "DATEPART", "ROW_NUMBER", "LOWER", "REPLACE", "YEAR", "REVERSE", "CHARINDEX"}.Contains(m_T(i).Text.ToUpperInvariant()) Then Return i
             Next
             Return -1
         End Function
@@ -1102,11 +1120,13 @@ Namespace TORTERIO.XMLStructure
             End If
         End Sub
 
-        ' ---- comparison: as numbers, as dates, else as text ignoring case ----
-        Private Shared Function CompareValues(a As Object, b As Object) As Integer?
+        ' ---- comparison: as numbers, as dates, else as text ignoring case; a quoted string and a text (varchar
+        ' with varchar) as text, unless both are dates ----
+        Private Shared Function CompareValues(a As Object, b As Object, Optional quoted As Boolean = False) As Integer?
             If IsNull(a) OrElse IsNull(b) Then Return Nothing
             Dim x As Decimal? = ToNumber(a), y As Decimal? = ToNumber(b)
-            If x.HasValue AndAlso y.HasValue Then Return x.Value.CompareTo(y.Value)
+            Dim asText As Boolean = quoted AndAlso TypeOf a Is String AndAlso TypeOf b Is String AndAlso Not (ToDate(a).HasValue AndAlso ToDate(b).HasValue)
+            If x.HasValue AndAlso y.HasValue AndAlso Not asText Then Return x.Value.CompareTo(y.Value)
             Dim d1 As DateTime? = ToDate(a), d2 As DateTime? = ToDate(b)
             If d1.HasValue AndAlso d2.HasValue Then Return d1.Value.CompareTo(d2.Value)
             Return Math.Sign(String.Compare(ToText(a).TrimEnd(), ToText(b).TrimEnd(), StringComparison.OrdinalIgnoreCase))
@@ -1137,7 +1157,8 @@ Namespace TORTERIO.XMLStructure
             If TypeOf v Is DateTime Then Return CDate(v)
             Dim d As DateTime
             If TypeOf v Is String AndAlso (DateTime.TryParse(CStr(v), Invariant, DateTimeStyles.None, d) OrElse
-                                           DateTime.TryParse(CStr(v), New CultureInfo("de-DE"), DateTimeStyles.None, d)) Then Return d
+                                           DateTime.TryParse(CStr(v), New CultureInfo("de-DE"), DateTimeStyles.None, d) OrElse
+                                           DateTime.TryParseExact(CStr(v).Trim(), "yyyyMMdd", Invariant, DateTimeStyles.None, d)) Then Return d
             Return Nothing
         End Function
 

@@ -37,6 +37,9 @@ Public Class Issue5Tests
         Assert.Equal("rkv", calls(0).User)
         Assert.Equal(RG1, calls(0).Request.Element("IsRundgang").Element("Rgid").Value)
         Assert.Equal({"Riss im Putz, Treppenhaus Os", "Tuer klemmt"}, calls(0).Request.Descendants("Pintext").Select(Function(e) e.Value))
+        ' the pin rows hold the ids in capitals: the link lowercases them and makes each "//" "/"
+        Assert.Equal("https:/rkvview.example/PlanView?project=b1000000-0000-4000-8000-000000000001&selectId=c1000000-0000-4000-8000-000000000002", calls(0).Request.Descendants("Deeplink").Last().Value)
+        Assert.Equal("mmuster", calls(0).Request.Element("IsRundgang").Element("Aduser").Value)
         Assert.Equal(1, Count(s, "EXEC [di].[spAPI_Export_PinRundgang]", "@maengel=" & M1, "@cruid=7"))
         Assert.Equal(2, Count(s, "INSERT INTO di.API_Response_EtZpmRkvIf01", "@Pinstat=10"))
         Assert.Equal(1, Count(s, "UPDATE atv_auftrag", "@nummerintern=000300000001", "@w_id=200"))

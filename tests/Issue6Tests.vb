@@ -133,14 +133,25 @@ Public Class Issue6Tests
         Using New AppSettingsScope("MailCC", "kopie@example.org", "MailBCC", "archiv@example.org")
             Run(New SendPMDocCheckList With {.EmailTo = "vertrag@example.org", .Subject = "Jahrescheckliste", .TemplatePath = "PMDoc_Checklist.dotx"}, "62", "vertragspruefung")
         End Using
-        ' orders 18 and 19: one mail each, with its own checklist and contract documents
+        ' orders 18 and 19: one mail each, with its own checklist and contract documents (19's position 22: its own only)
         Assert.Equal({"vertrag@example.org", "vertrag@example.org"}, QueuedTo())
         Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@cc=kopie@example.org, @bcc=archiv@example.org,", "@subject=Jahrescheckliste - Vertrag Auftrag ID - 18"))
         Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@subject=Jahrescheckliste - Vertrag Auftrag ID - 19"))
-        Assert.Equal({"Vertrag Auftrag ID - 18.docx", "Vertrag Auftrag ID - 18__Angebot.pdf", "Vertrag Auftrag ID - 19.docx", "Vertrag Auftrag ID - 19__Wartungsvertrag.pdf"},
+        Assert.Equal({"Vertrag Auftrag ID - 18.docx", "Vertrag Auftrag ID - 18__Angebot.pdf", "Vertrag Auftrag ID - 19.docx", "Vertrag Auftrag ID - 19__Wartungsvertrag.pdf", "Vertrag Auftrag ID - 19__Positionsplan.pdf"},
                      Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Select(Function(s) s.Split({"@filename="}, StringSplitOptions.None)(1).Split({", @filedata"}, StringSplitOptions.None)(0)))
         Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=230", "@ID=18"))
         Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=230", "@ID=19"))
+    End Sub
+
+    <Fact>
+    Public Sub SendPMDocCheckListRemindsEachHandlerOfTheOpenContractsWithTheirLinks()
+        Run(New SendPMDocCheckList(), "63", "bearbeitererinnerung")
+        Assert.Equal({"anna@example.org", "bernd@example.org"}, QueuedTo())
+        Assert.All(Param("text"), Sub(t)
+                                      Assert.Contains(">WK Nord</td>", t)
+                                      Assert.DoesNotContain("WK Sued", t)
+                                      Assert.Contains("<a href=""https://portal.example/rkv_view_web#/auftrag/details/?auftragid=24"">Vertrag anzeigen</a>", t)
+                                  End Sub)
     End Sub
 
     <Fact>
@@ -159,7 +170,8 @@ Public Class Issue6Tests
     Public Sub SendUmweltRRMailsSendsEachItemsReachedStageOnceWideningTheRecipients()
         Dim root = Run(New SendUmweltRRMails())
         ' item 11: overdue (stage 4) to Bearbeiter, Verantwortlicher, office and administrator;
-        ' item 12: stage 4 was mailed before; item 13: reminder (stage 1) to the virtual Bearbeiter's person.
+        ' item 12: stage 4 was mailed before; item 13: reminder (stage 1) to the virtual Bearbeiter's person;
+        ' item 14 (due 20191231, text before '2024') is left out.
         Assert.Equal({"anna@example.org,bernd@example.org,technik@example.org,bernd@example.org", "anna@example.org"}, QueuedTo())
         Assert.Equal({"11_UwmRR_4", "13_UwmRR_1"}, Statements("INSERT INTO T_PM_EMAIL (").Select(Function(s) s.Split({"@eventid="}, StringSplitOptions.None)(1).Split(","c)(0)))
         Assert.Equal({"Sammelstelle", ""}, Param("umsetzung"))
