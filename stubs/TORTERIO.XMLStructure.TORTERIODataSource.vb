@@ -323,6 +323,7 @@ Namespace TORTERIO.XMLStructure
         Private Shared ReadOnly Unreadable As New Object()
         Private Shared ReadOnly Aggregates As String() = {"COUNT", "MAX", "MIN", "SUM"}
         Private Shared ReadOnly Invariant As CultureInfo = CultureInfo.InvariantCulture
+        Private Shared ReadOnly German As New CultureInfo("de-DE")
 
         Private ReadOnly m_Db As DataSet
         Private m_Params As DbParameter()
@@ -949,7 +950,9 @@ Namespace TORTERIO.XMLStructure
                     Return If(IsNull(v) OrElse IsNull(find) OrElse IsNull([with]), DBNull.Value, CObj(If(Replace(ToText(v), ToText(find), ToText([with]), Compare:=CompareMethod.Text), "")))
                 Case "YEAR"
                     Dim v As Object = arg(0)
-                    Return If(v Is Unreadable OrElse IsNull(v), v, If(ToDate(v).HasValue, CObj(ToDate(v).Value.Year), Unreadable))
+                    If v Is Unreadable OrElse IsNull(v) Then Return v
+                    Dim d As DateTime? = ToDate(v)
+                    Return If(d.HasValue, CObj(d.Value.Year), Unreadable)
                 Case "REVERSE"
                     Dim v As Object = arg(0)
                     Return If(v Is Unreadable OrElse IsNull(v), v, StrReverse(ToText(v)))
@@ -1125,10 +1128,11 @@ Namespace TORTERIO.XMLStructure
         Private Shared Function CompareValues(a As Object, b As Object, Optional quoted As Boolean = False) As Integer?
             If IsNull(a) OrElse IsNull(b) Then Return Nothing
             Dim x As Decimal? = ToNumber(a), y As Decimal? = ToNumber(b)
-            Dim asText As Boolean = quoted AndAlso TypeOf a Is String AndAlso TypeOf b Is String AndAlso Not (ToDate(a).HasValue AndAlso ToDate(b).HasValue)
-            If x.HasValue AndAlso y.HasValue AndAlso Not asText Then Return x.Value.CompareTo(y.Value)
+            Dim varchars As Boolean = quoted AndAlso TypeOf a Is String AndAlso TypeOf b Is String
+            If x.HasValue AndAlso y.HasValue AndAlso Not varchars Then Return x.Value.CompareTo(y.Value)
             Dim d1 As DateTime? = ToDate(a), d2 As DateTime? = ToDate(b)
-            If d1.HasValue AndAlso d2.HasValue Then Return d1.Value.CompareTo(d2.Value)
+            ' two dates (varchars too; yyyymmdd ones, numbers as well, as numbers)
+            If d1.HasValue AndAlso d2.HasValue Then Return If(x.HasValue AndAlso y.HasValue, x.Value.CompareTo(y.Value), d1.Value.CompareTo(d2.Value))
             Return Math.Sign(String.Compare(ToText(a).TrimEnd(), ToText(b).TrimEnd(), StringComparison.OrdinalIgnoreCase))
         End Function
 
@@ -1157,7 +1161,7 @@ Namespace TORTERIO.XMLStructure
             If TypeOf v Is DateTime Then Return CDate(v)
             Dim d As DateTime
             If TypeOf v Is String AndAlso (DateTime.TryParse(CStr(v), Invariant, DateTimeStyles.None, d) OrElse
-                                           DateTime.TryParse(CStr(v), New CultureInfo("de-DE"), DateTimeStyles.None, d) OrElse
+                                           DateTime.TryParse(CStr(v), German, DateTimeStyles.None, d) OrElse
                                            DateTime.TryParseExact(CStr(v).Trim(), "yyyyMMdd", Invariant, DateTimeStyles.None, d)) Then Return d
             Return Nothing
         End Function
