@@ -155,6 +155,15 @@ Public Class Issue6Tests
     End Sub
 
     <Fact>
+    Public Sub SendPMDocCheckListListsTheOpenContractsByTheirHandlersNames()
+        ' contracts 24-27: dbo.PnrsToNames answered per row (not its row of Verbinder '/'), the rows in name order
+        Run(New SendPMDocCheckList With {.EmailTo = "gbm@example.org"}, "64", "VertragPostGBM")
+        Assert.Equal({"gbm@example.org"}, QueuedTo())
+        Dim handlers = Text.RegularExpressions.Regex.Matches(Param("text").Single(), "<tr[^>]*><td[^>]*>([^<]*)</td>").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value)
+        Assert.Equal({"Anna Muster,Bernd Berger", "Clara Hofer", "Dieter Lang", "Dieter Lang,Clara Hofer"}, handlers)
+    End Sub
+
+    <Fact>
     Public Sub WIEmailGueltigkeitsaenderungMailsEachFdsmItsAffectedElements()
         Dim root = Run(New WI_EmailGueltigkeitsaenderungFDSM())
         Assert.Equal({"bernd@example.org", "anna@example.org"}, QueuedTo())
