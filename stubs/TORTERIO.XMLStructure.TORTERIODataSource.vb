@@ -1025,7 +1025,7 @@ Namespace TORTERIO.XMLStructure
                 Case Else ' a function of the database, per row: its first row's first column that is not an argument's
                     Dim answer As DataTable = FunctionRows(nameAt, row)
                     If answer Is Nothing OrElse answer.Rows.Count = 0 Then Return Unreadable
-                    Dim own As List(Of String) = ArgumentColumns(nameAt, answer)
+                    Dim own As List(Of String) = ArgumentColumns(args, answer)
                     Dim c As DataColumn = answer.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(x) Not own.Contains(x.ColumnName, StringComparer.OrdinalIgnoreCase))
                     Return If(c Is Nothing, Unreadable, answer.Rows(0)(c))
             End Select
@@ -1058,7 +1058,7 @@ Namespace TORTERIO.XMLStructure
             Dim t As DataTable = TableOf(m_T(i).Text)
             If t Is Nothing Then Return Nothing
             Dim args = SplitCommas(i + 2, MatchClose(i + 1))
-            Dim columns = ArgumentColumns(i, t)
+            Dim columns = ArgumentColumns(args, t)
             Dim values = args.Select(Function(a) Value(a.Item1, a.Item2, row, Nothing)).ToList()
             Dim result As DataTable = t.Clone()
             For Each r As DataRow In t.Rows
@@ -1068,9 +1068,9 @@ Namespace TORTERIO.XMLStructure
             Return result
         End Function
 
-        ''' <summary>The columns of the function called at i that its arguments match: a lone parameter's by its name (without @), any other's by its place.</summary>
-        Private Function ArgumentColumns(i As Integer, t As DataTable) As List(Of String)
-            Return SplitCommas(i + 2, MatchClose(i + 1)).Select(Function(a, k) If(m_T(a.Item1).Kind = "p"c AndAlso a.Item2 = a.Item1 + 1, m_T(a.Item1).Text.TrimStart("@"c), If(k < t.Columns.Count, t.Columns(k).ColumnName, ""))).ToList()
+        ''' <summary>The columns of a function's table t that its arguments match: a lone parameter's by its name (without @), any other's by its place.</summary>
+        Private Function ArgumentColumns(args As List(Of Tuple(Of Integer, Integer)), t As DataTable) As List(Of String)
+            Return args.Select(Function(a, k) If(m_T(a.Item1).Kind = "p"c AndAlso a.Item2 = a.Item1 + 1, m_T(a.Item1).Text.TrimStart("@"c), If(k < t.Columns.Count, t.Columns(k).ColumnName, ""))).ToList()
         End Function
 
         ''' <summary>The column a name means: "alias.column" of a query's row, or the table's own; Nothing if none.</summary>
