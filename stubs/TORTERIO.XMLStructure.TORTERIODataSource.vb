@@ -178,7 +178,7 @@ Namespace TORTERIO.XMLStructure
             Return p
         End Function
 
-        Private Function Answer(tableName As String) As DataTable
+        Friend Function Answer(tableName As String) As DataTable
             If tableName Is Nothing Then Return New DataTable()
             For Each t As DataTable In Database.Tables
                 If String.Equals(LastPart(t.TableName), tableName, StringComparison.OrdinalIgnoreCase) Then Return t.Copy()
@@ -230,10 +230,7 @@ Namespace TORTERIO.XMLStructure
 
         Private ReadOnly m_Server As String
         Private ReadOnly m_Database As String
-        Private ReadOnly m_User As String
-        Private ReadOnly m_Password As String
         Private m_Connection As SqlConnection
-        Private m_ConnectionString As String
 
         ''' <summary>A full connection string; when set it replaces server, database and login.</summary>
         Public Property LocalDBConnStr As String
@@ -247,10 +244,9 @@ Namespace TORTERIO.XMLStructure
             m_Database = database
         End Sub
 
+        ''' <summary>The login is not checked.</summary>
         Public Sub New(server As String, database As String, user As String, password As String)
             Me.New(server, database)
-            m_User = user
-            m_Password = password
         End Sub
 
         Protected Overrides ReadOnly Property DataFile As String
@@ -271,26 +267,12 @@ Namespace TORTERIO.XMLStructure
             End Get
         End Property
 
-        ''' <summary>A SqlConnection built from the settings; the stand-in never opens it.</summary>
+        ''' <summary>A SqlConnection opened on the bulk-load stand-in (BulkLoadServer), whatever the settings say.</summary>
         Public Overrides ReadOnly Property Connection As DbConnection
             Get
-                Dim cs As String = LocalDBConnStr
-                If String.IsNullOrEmpty(cs) Then
-                    Dim b As New SqlConnectionStringBuilder()
-                    If m_Server IsNot Nothing Then b.DataSource = m_Server
-                    If m_Database IsNot Nothing Then b.InitialCatalog = m_Database
-                    If m_User Is Nothing Then
-                        b.IntegratedSecurity = True
-                    Else
-                        b.UserID = m_User
-                        b.Password = If(m_Password, "")
-                    End If
-                    If MaxPoolSize > 0 Then b.MaxPoolSize = MaxPoolSize
-                    cs = b.ConnectionString
-                End If
-                If m_Connection Is Nothing OrElse m_ConnectionString <> cs Then
-                    m_Connection = New SqlConnection(cs)
-                    m_ConnectionString = cs
+                If m_Connection Is Nothing Then
+                    m_Connection = New SqlConnection(BulkLoadServer.ConnectionString(Me))
+                    m_Connection.Open()
                 End If
                 Return m_Connection
             End Get

@@ -92,7 +92,7 @@ Public Class Issue13Tests
         Assert.DoesNotContain("ERROR", og.MailText & nd.MailTextEvtetor)
     End Sub
     <Fact>
-    Public Sub SchluesselImportReplacesTheLockingSystemFromTheSheetUpToTheBulkCopy()
+    Public Sub SchluesselImportReplacesTheLockingSystemFromTheSheet()
         Dim import As New Schluessel_Import() With {.ExcelPath = "schliessplan.xlsx", .SAId = "3", .HerstellerId = "2", .Mappe = "Schliessplan"}
         RunAll("schluessel", import)
         Dim sql = TestHost.Statements("SQL: ")
@@ -106,8 +106,10 @@ Public Class Issue13Tests
         Assert.Equal(6, sql.Where(Function(s) s.StartsWith("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST")).Count())
         Assert.Contains("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST(ZYLINDER_NR,TUER_ID,ANLAGEN_ID) values('1.02','502','3')", sql)
         Assert.Contains("SQL: insert into dbo.T_SCHLM_ZUWEISUNG_TUER_SONST(ZYLINDER_NR,TUER_ID,ANLAGEN_ID) values('1.01','503','3')", sql)
-        ' The key/cylinder rows go by SqlBulkCopy, which needs a real SQL Server connection.
-        Assert.Equal(3, TestHost.Logged().Where(Function(e) e.RenderedMessage.Contains("Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder)")).Count())
+        ' Keys per cylinder by SqlBulkCopy, in the import's transaction.
+        Assert.Equal({"S-1, @ZYLINDER_NR=1.01", "S-2, @ZYLINDER_NR=1.01", "S-2, @ZYLINDER_NR=1.02", "S-1, @ZYLINDER_NR=I999301", "S-2, @ZYLINDER_NR=I999301"},
+                     sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO t_schlm_zuweisung_zylinder ")).Select(Function(s) s.Substring(s.IndexOf("@SCHLUESSEL_NR=") + 15).Replace(", @ANLAGEN_ID=3", "")))
+        Assert.DoesNotContain(TestHost.Logged(), Function(e) e.RenderedMessage.Contains("Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder)"))
         Assert.Equal("SQL: COMMIT TRANSACTION", sql.Last())
     End Sub
     <Fact>

@@ -135,16 +135,17 @@ Public Class Issue3Tests
     End Sub
 
     <Fact>
-    Public Sub GetDeferredChangetrackingReachesBulkCopyAndKeepsDeferredRows()
+    Public Sub GetDeferredChangetrackingCopiesTheAuditRowsThenDeletesTheDeferredRows()
         TestHost.Run(New GetDeferredChangetracking(), "issue3/typed", Sub(r) WithEvent(r))
         Dim statements = TestHost.Statements()
-        ' The stand-in gives no SQL Server connection: every pass builds the audit rows of
-        ' AuditID 10..12, fails at SqlBulkCopy and deletes nothing; passes stop at 100.
-        Assert.Equal(101, statements.Where(Function(s) s = "SQL: select count(*) from T_FM_CHANGETRACKING_DEFERRED").Count)
-        Assert.Equal(100, statements.Where(Function(s) s.Contains("TABLE_SCHEMA + '.' + TABLE_NAME='dbo.T_FM_RAUM'")).Count)
-        Assert.DoesNotContain(statements, Function(s) s.Contains("DELETE From T_FM_CHANGETRACKING_DEFERRED"))
-        Assert.Contains(TestHost.Logged(), Function(e) e.RenderedMessage.EndsWith("AuditID: 12") AndAlso TypeOf e.ExceptionObject Is InvalidOperationException)
-        Assert.Contains(statements, Function(s) s.StartsWith("SQL: INSERT INTO T_PM_EVENT") AndAlso s.Contains("WriteToServer"))
+        ' AuditID 10..12: one update, three inserted and two deleted values, by SqlBulkCopy
+        ' into T_FM_CHANGETRACKING; the deferred rows are then deleted, so one pass does.
+        Dim audit = TestHost.Statements("SQL: INSERT INTO T_FM_CHANGETRACKING ")
+        Assert.Equal(8, audit.Count)
+        Assert.Contains(audit, Function(s) s.Contains("@Type=U, @TableName=T_FM_RAUM, @PrimaryKeyField=ID, @PrimaryKeyValue=5, @FieldName=[Name], @OldValue=Büro, @NewValue=Büro neu, @UpdateDate=01/10/2025 09:00:00"))
+        Assert.Contains("SQL: DELETE From T_FM_CHANGETRACKING_DEFERRED WHERE AuditID >= 10 AND AuditID <= 12", statements)
+        Assert.Equal(2, statements.Where(Function(s) s = "SQL: select count(*) from T_FM_CHANGETRACKING_DEFERRED").Count)
+        Assert.DoesNotContain(statements, Function(s) s.StartsWith("SQL: INSERT INTO T_PM_EVENT"))
     End Sub
 
     <Fact>

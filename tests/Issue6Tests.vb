@@ -295,10 +295,11 @@ Public Class Issue6Tests
     End Sub
 
     <Fact>
-    Public Sub LogMailToTableUnzipsTheExportMailsUpToTheBulkCopyIntoTheLoggingDatabase()
+    Public Sub LogMailToTableCopiesTheExportedRowsIntoTheLoggingDatabaseThenMarksTheMailHandled()
         Run(New LogMailToTable With {.MailWatchConnectionString = "Server=db;Database=mailwatch", .LoggingConnectionString = "Server=db;Database=logging;User ID=log;Password=pw"})
-        Dim err = TestHost.Logged("TORTERIO.PM.Runtime.ClientInterface.PMClient").Single()
-        Assert.Contains("SqlBulkCopy.WriteToServer", err.ExceptionObject.StackTrace)
-        Assert.Empty(Statements("T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID"))
+        Assert.Equal({"@ID=100, @APP_NAME=PM, @SUBAPP_NAME=LogToMail, @MSG=Export von 1 bis 100, @Customer=KUNDE1", "@ID=101, @APP_NAME=PM, @SUBAPP_NAME=Wartung, @MSG=Wartung angelegt, @Customer=KUNDE1"},
+                     Statements("SQL: INSERT INTO T_FM_LOG ").Select(Function(s) s.Substring(s.IndexOf(" | ") + 3)))
+        Assert.Equal({"SQL: INSERT INTO T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID,HANDLED_DATE) VALUES (1, GETDATE())"}, Statements("T_PM_EMAIL_INBOX_HANDLED (EMAIL_ID"))
+        Assert.Empty(TestHost.Logged("TORTERIO.PM.Runtime.ClientInterface.PMClient"))
     End Sub
 End Class
