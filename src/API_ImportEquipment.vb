@@ -51,7 +51,7 @@ Partial Public Class API_ImportEquipment
         If Not runtime Is Nothing Then
             Dim ds As TORTERIODataSource = runtime.GetOrCreateDatasource("FM")
 
-            Dim _log As ILog = log4net.LogManager.GetLogger(GetType(ExportInventur))
+            Dim _log As ILog = log4net.LogManager.GetLogger(GetType(API_ImportEquipment))
 
             If Not ds Is Nothing Then
                 ' The helper methods read this field, not the local variable, so it must be set
@@ -235,7 +235,8 @@ Partial Public Class API_ImportEquipment
         Dim exists As Boolean = tb.Rows.Count > 0
 
         ' Each equipment has one assignment. An empty room removes an existing one, a different
-        ' room updates it, an equal room leaves it, and no existing row leads to an insert.
+        ' room updates it, an equal room leaves it, and no existing row leads to an insert when a
+        ' room is given.
         If exists AndAlso String.IsNullOrEmpty(raumid) Then
             ds.RunQuery("DELETE FROM torterio_dox.PIDX_ASSIGNS WHERE ID1 = @hid AND XID = @xid",
                         ds.GetNewParameter("@hid", equipment.HID.ToString()),
@@ -243,6 +244,9 @@ Partial Public Class API_ImportEquipment
             Exit Sub
         ElseIf exists AndAlso Not tb.Rows(0).Item("id2") = raumid Then
             mode = InsertUpateManager.Mode.Update
+        ElseIf Not exists AndAlso String.IsNullOrEmpty(raumid) Then
+            ' no room, no assignment
+            Exit Sub
         ElseIf Not exists Then
             mode = InsertUpateManager.Mode.Insert
         ElseIf exists AndAlso tb.Rows(0).Item("id2") = raumid Then
