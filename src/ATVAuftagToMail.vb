@@ -225,13 +225,13 @@ Public Class ATVAuftagToMail
                 Dim RVUrl As String = FMWebLayer.GetWebConfigProperty(ds, "RKVView_URL", Nothing)
 
 
-                If Not Url.StartsWith("http") Then
+                If Url <> String.Empty AndAlso Not Url.StartsWith("http") Then
                     url = RVUrl & url
                 End If
-                If Not AcceptUrl.StartsWith("http") Then
+                If AcceptUrl <> String.Empty AndAlso Not AcceptUrl.StartsWith("http") Then
                     AcceptUrl = RVUrl & AcceptUrl
                 End If
-                If Not DocumentUrl.StartsWith("http") Then
+                If DocumentUrl <> String.Empty AndAlso Not DocumentUrl.StartsWith("http") Then
                     DocumentUrl = RVUrl & DocumentUrl
                 End If
 
@@ -508,7 +508,7 @@ Public Class ATVAuftagToMail
         If Not Docs Is Nothing AndAlso Docs.Rows.Count > 0 Then
             Dim attCount As Integer = 1
             For Each dr As DataRow In Docs.Rows
-                If dr.Item("Schlagwoerter").ToString().Contains("Emailanhang;") Then
+                If (dr.Item("Schlagwoerter").ToString().Trim().ToLower() & ";").Contains("emailanhang;") Then
                     FMCommon.InsertMailParam(ds, MailID, "ATT_DocIDs" & (attCount), CStr(dr("ID")))
                     attCount += 1
                 End If

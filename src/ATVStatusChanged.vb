@@ -249,7 +249,7 @@ Public Class ATVStatusChanged : Inherits System.Workflow.ComponentModel.Activity
                 ' documents tagged "Emailanhang;". An existing key is overwritten.
                 Dim emlCounter As Integer = 1
                 For Each Row As DataRow In tabDoku1.Rows
-                    If Row("Schlagwoerter").ToString.Contains("Emailanhang;") Then
+                    If (Row("Schlagwoerter").ToString.Trim().ToLower() & ";").Contains("emailanhang;") Then
                         Dim AttLabel As String = "ATT_DocIDs" & emlCounter
                         If Not m_TagData.AllKeys.Contains(AttLabel) Then
                             m_TagData.Add(AttLabel, Row("ID"))
