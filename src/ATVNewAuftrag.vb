@@ -69,9 +69,8 @@ Imports System.Collections.Specialized
       Dim plm As String = ""
       Dim PNR As String
       For Each PNR In m_Param.Bearbeiter.Split(";".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
-        ' This is a substring test, so a PNR also matches when it appears inside a longer entry of
-        ' the list.
-        If AllPNRs.Contains(PNR) Then
+        ' The PNR must equal a whole entry of the list.
+        If Array.IndexOf(AllPNRs.Split(";, ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries), PNR) >= 0 Then
           plm &= PNR & ";"
         End If
       Next
