@@ -67,7 +67,7 @@ Public Class AppointmentEmailData
             strSql &= "where point.AutoID = @appointmentid"
 
             Dim dt As DataTable = ds.RunQuery(strSql, New Data.Common.DbParameter() {ds.GetNewParameter("@appointmentid", AppointmentID)})
-            If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
+            If m_TagData IsNot Nothing AndAlso dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 For Each dc As DataColumn In dt.Columns
                     If Not m_TagData.AllKeys.Contains(dc.ColumnName.ToLower) Then
                         m_TagData.Add(dc.ColumnName.ToLower, dt.Rows(0)(dc).ToString)
