@@ -59,6 +59,7 @@ Public Class AuftragFromCADCAFM
                 Catch ex As Exception
                     ds.RollbackTransaction()
                     Log.Error(ex.ToString, ex)
+                    ticket.RejectChanges()
                     ' This save runs after the rollback, so the error status is kept; if this
                     ' save throws, the exception leaves Execute.
                     ticket("Status") = "!!!Fehler!!!"
