@@ -437,10 +437,11 @@ Public Class AuftragFromTicketing_Single
 
             Dim ticket = dtTickets2.Rows(0)
 
-            ' The type check is String.Contains on the DirectTypeIDs text, so it is a
-            ' substring test: "12" also matches inside "5,112". TYPE_UID is used when that
+            ' The type check splits the DirectTypeIDs text into single entries and needs an
+            ' exact match: "12" does not match inside "5,112". TYPE_UID is used when that
             ' column exists, otherwise TYPE_ID.
-            If DirectTypeIDs.Contains(If(ticket.Table.Columns.Contains("TYPE_UID"), ticket("TYPE_UID").ToString, ticket("TYPE_ID"))) Then
+            Dim typeKey As String = If(ticket.Table.Columns.Contains("TYPE_UID"), ticket("TYPE_UID").ToString, ticket("TYPE_ID").ToString)
+            If DirectTypeIDs.Split(New Char() {","c, ";"c, "|"c, " "c, "{"c, "}"c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).Contains(typeKey) Then
 
                 Dim listToAdd As New List(Of String)
 
