@@ -78,9 +78,11 @@ Public Class BSRundgangFromADE
                             If selRows.Length > 0 AndAlso Not IsDBNull(selRows(0)("ValueString")) Then
                                 Dim parse = selRows(0)("ValueString").ToString().Replace("     ", vbTab).Split(vbTab)
 
-                                Dim alarmCode = parse(0)
-                                Dim alarmText = parse(1)
-                                Dim alarmDate = parse(2)
+                                If parse.Length >= 3 Then
+                                    Dim alarmCode = parse(0)
+                                    Dim alarmText = parse(1)
+                                    Dim alarmDate = parse(2)
+                                End If
                             End If
                         End If
                         If dr("ValueInt") = 200000 Then
