@@ -36,7 +36,9 @@ Public Class BrandschutzRundgangmangelExport
                     ' The timestamp is taken per row, so files in one run can carry different
                     ' prefixes. The deficiency ID after the underscore keeps the names apart.
                     Dim timestamp As String = TORTERIO.BLL.FMCommon.ToX14Date(Now)
-                    Dim writer As Xml.XmlWriter = Xml.XmlWriter.Create(IO.Path.Combine(ExportPath, timestamp & "_" & iL("RundgangMangelID").ToString() & ".xml"))
+                    Dim fileName As String = IO.Path.Combine(ExportPath, timestamp & "_" & iL("RundgangMangelID").ToString() & ".xml")
+                    Using writer As Xml.XmlWriter = Xml.XmlWriter.Create(fileName)
+                    Try
                     writer.WriteStartDocument()
                     writer.WriteStartElement("Massnahme")
 
@@ -59,9 +61,15 @@ Public Class BrandschutzRundgangmangelExport
                     writer.Flush()
                     writer.Close()
                     writer.Dispose()
+                    Catch
+                        writer.Close()
+                        IO.File.Delete(fileName)
+                        Throw
+                    End Try
+                    End Using
                     ' The export row is written only after the file is closed, so a failed write
-                    ' leaves that deficiency unlogged. There is no catch here: an exception ends
-                    ' the loop, and the files and log rows from earlier rows stay.
+                    ' leaves that deficiency unlogged. The failed row's file is removed and the
+                    ' exception ends the loop; the files and log rows from earlier rows stay.
                     Dim sql As String = "insert into T_Brandschutzbuch_RundgangExport (RundgangmangelID) values (@id)"
                     ds.RunQuery(sql, New Data.Common.DbParameter() {ds.GetNewParameter("@id", iL("RundgangMangelID"))})
 
