@@ -36,6 +36,7 @@ Public Class CADCAFM
                 m_TagData = WorkflowHelper.GetTagDataFromWorkflow(CType(wf, Activity))
             End If
             ' m_Param is loaded only when the workflow is found above.
+            If m_Param Is Nothing Then Return ActivityExecutionStatus.Closed
             Dim AT As DataRowView = FMAuftragsverwaltung.GetAuftragFromID(ds, m_Param.ID)
             If Not AT Is Nothing Then
                 ' ParentID must convert to Integer. A parent ID that finds no order takes the

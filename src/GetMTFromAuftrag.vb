@@ -39,6 +39,7 @@ Public Class GetMTFromAuftrag
                 m_Param = WorkflowHelper.GetParamFromWorkflow(_BasisWF)
                 m_TagData = WorkflowHelper.GetTagDataFromWorkflow(_BasisWF)
             End If
+            If m_Param Is Nothing Then Return ActivityExecutionStatus.Closed
             Dim _tabAssign As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetAssigns(_FMds, m_Param.ID)
             For Each _assrow As DataRow In _tabAssign.Rows
                 If _assrow("KEY").ToString() = "MTID" Then
