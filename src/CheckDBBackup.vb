@@ -51,7 +51,7 @@ Partial Public Class CheckDBBackup
 
             Try
                 Dim sql As String = ""
-                ' The left join keeps every database in sys.databases. Databases with no
+                ' The left join keeps every database in sys.databases except tempdb. Databases with no
                 ' qualifying backup get a NULL maxbacktime.
                 sql = "SELECT dbs.name, maxbacktime.maxbacktime from sys.databases as dbs" + vbCrLf
                 sql += "left join" + vbCrLf
@@ -68,6 +68,7 @@ Partial Public Class CheckDBBackup
                 sql += "msdb.dbo.backupset.database_name" + vbCrLf
                 sql += ")" + vbCrLf
                 sql += "as maxbacktime on maxbacktime.database_name = dbs.name" + vbCrLf
+                sql += "WHERE dbs.name <> 'tempdb'" + vbCrLf
 
                 Dim dt As DataTable = ds.RunQuery(sql)
 
@@ -101,7 +102,7 @@ Partial Public Class CheckDBBackup
                 For Each dr1 In dt.Rows
                     ' Threshold is 1000 MB; a drive with 950 MB free is listed.
                     If CDbl(dr1("FreeSpaceinMB")) < 1000 Then
-                        tmp2 = tmp2 & "Laufwerk " & dr1("Drive") & dr1("FreeSpaceinMB")
+                        tmp2 = tmp2 & "Laufwerk " & dr1("Drive").ToString & " " & dr1("FreeSpaceinMB").ToString & " MB" & ControlChars.CrLf
                     End If
                 Next dr1
 

@@ -54,8 +54,8 @@ Public Class Issue3Tests
         Assert.Contains(vbCrLf & "neu" & vbCrLf, text)
         Assert.DoesNotContain(vbCrLf & "fm" & vbCrLf, text)
         ' Two database files on D:\ list the drive once (DISTINCT).
-        Assert.Equal(text.IndexOf("Laufwerk D:\950"), text.LastIndexOf("Laufwerk D:\"))
-        Assert.Contains("Laufwerk D:\950", text)
+        Assert.Equal(text.IndexOf("Laufwerk D:\ 950 MB" & vbCrLf), text.LastIndexOf("Laufwerk D:\"))
+        Assert.Contains("Laufwerk D:\ 950 MB" & vbCrLf, text)
         Assert.DoesNotContain("E:\", text)
         ' Without an event row for the workflow nothing is queued.
         TestHost.Run(New CheckDBBackup() With {.EMailTo = "dba@example.org"}, "issue3/jobs", Sub(r) r.EventId = "E9")
