@@ -56,7 +56,7 @@ Public Class CloseSubAuftraege
                         ' Upward direction, only for a closed order that has a parent.
                         If FMAuftragsverwaltung.IsClosedState(ds, statusID) AndAlso (Not IsDBNull(auftrag("ParentID"))) Then
                             Dim parent As DataRowView = FMAuftragsverwaltung.GetAuftragFromID(ds, auftrag("ParentID"))
-                            If CBool(parent("IsSammelAuftrag")) Then
+                            If parent IsNot Nothing AndAlso CBool(parent("IsSammelAuftrag")) Then
                                 Dim subs As DataTable = FMAuftragsverwaltung.GetAuftraege(ds, parent("ID"), False, String.Empty, String.Empty, False, parent("Bereich"))
                                 ' Starts True, so if the query returns no sub-orders the
                                 ' parent is treated as fully closed.
