@@ -27,6 +27,12 @@ Public Class ConfigurableDelayActivity
     ''' interval.
     ''' </summary>
     Private _initialized As Boolean = False
+    ''' <summary>
+    ''' Handler of an enclosing listen activity. It is only told about the timer that ends the
+    ''' whole delay; earlier intervals are handled here. It is kept as a dependency property,
+    ''' so that the fields of a persisted delay stay the same.
+    ''' </summary>
+    Private Shared ReadOnly ParentEventHandlerProperty As DependencyProperty = DependencyProperty.Register("ParentEventHandler", GetType(IActivityEventListener(Of QueueEventArgs)), GetType(ConfigurableDelayActivity))
 
     Public Sub New()
         MyBase.New()
@@ -196,11 +202,17 @@ Public Class ConfigurableDelayActivity
         End If
 
         Dim queue As System.Workflow.Runtime.WorkflowQueue = service.CreateWorkflowQueue(Me.QueueName, False)
-        queue.RegisterForQueueItemAvailable(parentEventHandler, Me.QualifiedName)
+        Dim _expires As DateTime = GetNextIntervalExpired()
+        Dim _listener As IActivityEventListener(Of QueueEventArgs) = parentEventHandler
+        If _expires < _expiredUtc AndAlso parentEventHandler IsNot Me Then
+            Me.SetValue(ParentEventHandlerProperty, parentEventHandler)
+            _listener = Me
+        End If
+        queue.RegisterForQueueItemAvailable(_listener, Me.QualifiedName)
 
         ' The timer fires at the end of the next interval, which is not necessarily the end of the
         ' whole delay.
-        AddTimerSubscription(Me.SubscriptionID, Me.WorkflowInstanceId, GetNextIntervalExpired)
+        AddTimerSubscription(Me.SubscriptionID, Me.WorkflowInstanceId, _expires)
     End Sub
 
     Public Sub Unsubscribe(ByVal parentContext As System.Workflow.ComponentModel.ActivityExecutionContext, ByVal parentEventHandler As System.Workflow.ComponentModel.IActivityEventListener(Of System.Workflow.ComponentModel.QueueEventArgs)) Implements System.Workflow.Activities.IEventActivity.Unsubscribe
@@ -234,7 +246,8 @@ Public Class ConfigurableDelayActivity
 
     Public Sub OnEvent(ByVal sender As Object, ByVal e As System.Workflow.ComponentModel.QueueEventArgs) Implements System.Workflow.ComponentModel.IActivityEventListener(Of System.Workflow.ComponentModel.QueueEventArgs).OnEvent
         ' Events that arrive when the activity is not Executing, for example after Cancel, are
-        ' ignored.
+        ' ignored, except the interval timers of an enclosing listen: they start the next
+        ' interval, and only the timer of the last one reaches the listen's handler.
         If Me.ExecutionStatus = ActivityExecutionStatus.Executing Then
             Dim _context As ActivityExecutionContext = TryCast(sender, ActivityExecutionContext)
             Me.Unsubscribe(_context, Me)
@@ -246,6 +259,10 @@ Public Class ConfigurableDelayActivity
             Else
                 Me.Subscribe(_context, Me)
             End If
+        ElseIf Me.GetValue(ParentEventHandlerProperty) IsNot Nothing Then
+            Dim _context As ActivityExecutionContext = TryCast(sender, ActivityExecutionContext)
+            Me.Unsubscribe(_context, Me)
+            Me.Subscribe(_context, CType(Me.GetValue(ParentEventHandlerProperty), IActivityEventListener(Of QueueEventArgs)))
         End If
     End Sub
 
