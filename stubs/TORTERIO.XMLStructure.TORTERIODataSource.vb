@@ -906,7 +906,9 @@ Namespace TORTERIO.XMLStructure
             Dim arg = Function(k As Integer) If(k < args.Count, Value(args(k).Item1, args(k).Item2, row, group), Unreadable)
             Select Case t.Text.ToUpperInvariant()
                 Case "GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP"
-                    Return DateTime.Now
+                    ' whole seconds: the text a data file's column holds keeps no more, so a time read back equals the one written
+                    Dim now As DateTime = DateTime.Now
+                    Return now.AddTicks(-(now.Ticks Mod TimeSpan.TicksPerSecond))
                 Case "NULLIF"
                     Dim v As Object = arg(0), w As Object = arg(1)
                     Return If(v Is Unreadable OrElse w Is Unreadable, Unreadable, If(CompareValues(v, w) = 0, DBNull.Value, v))
