@@ -105,7 +105,7 @@ Public Class CreateMNTickets
                 ' columns. Any other type leaves both empty.
                 ticket = ticket.Replace("@raum", If(elementDataRow("EL_TYP") = 49, elementDataRow("EL_ID"), ""))
                 ticket = ticket.Replace("@anlage", If(elementDataRow("EL_TYP_ID") = 30, elementDataRow("EL_ID"), ""))
-                ticket = ticket.Replace("@beschr", dr("mn1").ToString)
+                ticket = ticket.Replace("@beschr", System.Security.SecurityElement.Escape(dr("mn1").ToString))
                 ticket = ticket.Replace("@kat", "Haustechnik")
                 ticket = ticket.Replace("@rgid", rg_guid.ToString)
                 ticket = ticket.Replace("@mnid", dr("ID").ToString)
@@ -114,7 +114,7 @@ Public Class CreateMNTickets
                 ' Every column of the measure row is appended as an element named after that
                 ' column, so each column name must be a valid XML element name.
                 For Each column As DataColumn In dt.Columns
-                    ticketContent += "<" & column.ColumnName & ">" & dr(column).ToString() & "</" & column.ColumnName & ">"
+                    ticketContent += "<" & column.ColumnName & ">" & System.Security.SecurityElement.Escape(dr(column).ToString()) & "</" & column.ColumnName & ">"
                 Next
 
                 ticket = ticket.Replace("@mnticket", ticketContent)
