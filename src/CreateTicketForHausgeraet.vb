@@ -15,7 +15,7 @@ Public Class CreateTicketForHausgeraet
     <NonSerialized()> _
     Dim m_TagData As Collections.Specialized.NameValueCollection = Nothing
     <NonSerialized()> _
-    Dim m_TypeID As String = "B96084AB-29DC-49D3-9F3D-C4DC6E89E26B"
+    Const m_TypeID As String = "B96084AB-29DC-49D3-9F3D-C4DC6E89E26B"
 
     ''' <summary>
     ''' Opens a new ticket ('Neu', not editable) for the element that raised the workflow. It is
