@@ -395,7 +395,7 @@ Imports System.Data.Common
                                     ' the rows that match the current filter. Group_Field
                                     ' "Mandant" with Group_Field_Value "12" gives the filter
                                     ' Mandant='12'.
-                                    dv.RowFilter = ROW.Item("Group_Field") & "='" & ROW.Item("Group_Field_Value") & "'"
+                                    dv.RowFilter = ROW.Item("Group_Field") & "='" & ROW.Item("Group_Field_Value").ToString.Replace("'", "''") & "'"
                                     LogInfo("Rowfilter=" & dv.RowFilter)
 
                                     ' In this branch Send_EMail is not consulted; only the
@@ -822,7 +822,7 @@ Imports System.Data.Common
             xmlexp.SaveToFile()
             Return True
         Catch ex As Exception
-            LogInfo("Fehler beim XML-Export ")
+            LogInfo("Fehler beim XML-Export " & ex.Message)
             Return False
         End Try
     End Function
