@@ -21,6 +21,8 @@ Partial Public Class DataImport
 
                         Dim tTabellenname As String = "CSV_" & System.IO.Path.GetFileNameWithoutExtension(Tabellenname.ToString.Replace("-", "_"))
                         Dim tTabellennameMitSchema As String = "DI.CSV_" & System.IO.Path.GetFileNameWithoutExtension(Tabellenname.ToString.Replace("-", "_"))
+                        ' A name with a space or a dot is bracketed, so that the statements on the table stay valid.
+                        If tTabellenname.IndexOfAny(" .".ToCharArray()) >= 0 Then tTabellennameMitSchema = "DI.[" & tTabellenname.Replace("]", "]]") & "]"
 
                         If Import_CreateBackup Then
                             Dim tPfadBackup As String = System.IO.Path.Combine(ImportPfad, "Backup")
@@ -50,7 +52,7 @@ Partial Public Class DataImport
                         End If
 
                         'Import
-                        Dim sr As New StreamReader(tFilenameImport, tEncoding)
+                        Using sr As New StreamReader(tFilenameImport, tEncoding)
                         Dim _csv As New CsvReader(sr)
                         _csv.Configuration.HasHeaderRecord = True
                         _csv.Configuration.TrimOptions = CsvHelper.Configuration.TrimOptions.Trim
@@ -84,7 +86,7 @@ Partial Public Class DataImport
                             Dim dr As New TORTERIO.BLL.InsertUpateManager(ds, tTabellennameMitSchema)
 
                             For x As Integer = 0 To _csv.Context.HeaderRecord.Length - 1
-                                If _csv.Context.HeaderRecord(x).ToString <> String.Empty Then
+                                If x < _csv.Context.Record.Length AndAlso _csv.Context.HeaderRecord(x).ToString <> String.Empty Then
                                     dr.AddDataParameter(_csv.Context.HeaderRecord(x).ToString.Replace(" ", "_").Replace("-", "_").Replace(".", "_").Replace("/", "_").Replace("\", "_"), _csv.Context.Record(x))
                                 End If
                             Next
@@ -93,7 +95,7 @@ Partial Public Class DataImport
 
                         Loop
 
-                        sr.Close()
+                        End Using
 
                         LogInfo("In die Importtabelle wurden die Daten erfolgreich geschrieben")
 
@@ -141,6 +143,7 @@ Partial Public Class DataImport
             LogInfo("Importtabelle neu erstellt(" & tTabellenname & ")")
         Catch ex As Exception
             LogInfo("Fehler beim Erstellen der Tabelle" & vbNewLine & ex.Message)
+            Throw
         End Try
 
     End Sub
