@@ -307,6 +307,12 @@ Partial Public Class DataImport
                             Else
                                 pnr = r("pnr").ToString
                             End If
+                            If PNRUnique = "pnrextern" AndAlso IsDBNull(r("pnr")) Then
+                                Dim checkpnr = ds.GetValue("select pnr from t_fms_person where pnrextern = @pnrextern", ds.GetNewParameter("@pnrextern", r("pnrextern")))
+                                If checkpnr IsNot Nothing AndAlso Not IsDBNull(checkpnr) Then
+                                    r("pnr") = Right("0000000" + checkpnr.ToString, 7)
+                                End If
+                            End If
                             If IsDBNull(r("pnr")) Then
 
                                 Dim sqlqry = "select max(pnr) + 1 as nextpnr from T_FMS_Person where PersType = 10"
@@ -315,13 +321,16 @@ Partial Public Class DataImport
 
 
                                 If maxDt.Rows.Count > 0 Then
-                                    pnr = Right("0000000" & maxDt.Rows(0)("nextpnr"), 7)
-                                    r("pnr") = pnr
+                                    Dim nextPnr As String = Right("0000000" & maxDt.Rows(0)("nextpnr"), 7)
+                                    r("pnr") = nextPnr
+                                    If PNRUnique = "PNR" Then
+                                        pnr = nextPnr
+                                    End If
                                 End If
 
                             End If
 
-                            pnrs = pnrs & "'" & r("pnr") & "',"
+                            pnrs = pnrs & "'" & Right("0000000" & r("pnr"), 7) & "',"
 
                             Dim SqlCheckPerson As String = "select * FROM T_FMS_PERSON WHERE " & PNRUnique & "=@pnr AND DVERNR=@dvernr and FromSystem is null"
 
@@ -508,17 +517,20 @@ Partial Public Class DataImport
 
                         Next
 
-                        CType(ds.GetNewParameter("@pnrs", dt), SqlParameter).SqlDbType = SqlDbType.Structured
+                        Dim pnrsParam = ds.GetNewParameter("@pnrs", dt)
+                        CType(pnrsParam, SqlParameter).SqlDbType = SqlDbType.Structured
+                        CType(pnrsParam, SqlParameter).TypeName = "dbo.StringList"
 
                         pnrs = pnrs.TrimEnd(",")
 
                         Dim sql As String = "update t_fms_person set ausdat='" & m_ImportDate.ToString("dd.MM.yyyy") & "' WHERE PERSTYPE in (" & strPersType & ") AND (ISNULL(AUSDAT,'')='' AND ISNULL(PENSDT,'')='')" & vbNewLine
                         sql &= "and len(replace(Fromsystem,' ','')) > 0 " & vbNewLine
-                        sql &= "and pnr not in (select string from @pnrs as dbo.StringList READONLY)"
+                        sql &= "and pnr not in (select string from @pnrs)"
 
                         LogInfo("Update von den Personen die es nicht mehr im Importfile gibt und noch kein Ausdat oder Pensdat haben")
                         LogInfo("vorh. PNR:" & pnrs)
                         LogInfo(sql)
+                        ds.ExcecuteNonQuery(sql, pnrsParam)
                     End If
                 Else
                     LogInfo("Von der SP kommen keine Daten zurück")
