@@ -414,7 +414,7 @@ Partial Public Class DataImport
                     Dim rasO As DataTable = ds.RunQuery("SELECT * FROM T_FM_ABTEILUNG")
 
                     For Each row As DataRow In table.Rows
-                        If rasO.Select("NAME='" & row.Item("NAME").ToString() & "' AND RKV_ID='" & row.Item("RKV_ID").ToString & "'").Length = 0 Then
+                        If rasO.Select("NAME='" & row.Item("NAME").ToString().Replace("'", "''") & "' AND RKV_ID='" & row.Item("RKV_ID").ToString().Replace("'", "''") & "'").Length = 0 Then
                             InsertAbteilung(ds, row)
                             LogInfo("New Abteilung - " & DataImportExtended.Logging.RowToText(row))
                         End If
