@@ -72,9 +72,9 @@ Partial Public Class DataImport
 
 
                         Else
-                            ' This only logs. The duplicate flag stays False, so the row still
-                            ' goes through the insert or update below.
+                            ' The duplicate flag is set, so the row is skipped below.
                             LogError("Zeile '" & objDaten.ToString & "' benötigt entweder eine UID oder einen Firmennamen.", Nothing)
+                            blnDoppelteFirmenautouid = True
                         End If
 
 
@@ -154,6 +154,7 @@ Partial Public Class DataImport
                                 imAnsprechpartner.PerformInsert()
                             Else
                                 imAnsprechpartner.AddWhereParameter("FirmenId", firmaAutoid)
+                                imAnsprechpartner.AddWhereParameter("Email", objDaten("email").ToString())
                                 imAnsprechpartner.PerformUpdate()
                             End If
                             ' With both name parts empty this gives a single space.
@@ -515,7 +516,7 @@ Partial Public Class DataImport
     Public Shared Function InsertGrundbuch(ds As TORTERIODataSource, KGNr As String, GBNr As String, GBBez As String, GBAnmerkung As String) As Boolean
         Try
             Dim strSQL As String = "select count(*) as cnt from ldb_tblgb where gbnr=@gbnr"
-            Dim DatabaseCount = ds.RunQuery(strSQL, ds.GetNewParameter("@gbnr", If(GBNr, String.Empty))).Rows(0)("cnt")
+            Dim DatabaseCount = ds.RunQuery(strSQL, ds.GetNewParameter("@gbnr", If(String.IsNullOrEmpty(GBNr), If(KGNr, String.Empty), GBNr))).Rows(0)("cnt")
 
             If DatabaseCount = 0 Then
 
@@ -534,6 +535,7 @@ Partial Public Class DataImport
 
 
             End If
+            Return True
         Catch ex As Exception
             Return False
         End Try
