@@ -144,9 +144,9 @@ Partial Public Class DataImport
             copyviews = ds.ExcecuteProcedureQuery(Import_CopyViewToTable)
             For Each copyview In copyviews.Rows
                 ' SELECT INTO creates the target table and fails if it already exists, so the
-                ' table is dropped first. Plain DROP TABLE fails when the table is missing.
+                ' table is dropped first, but only when it exists.
                 ' The rebuilt table takes the view's columns.
-                ds.ExcecuteNonQuery("DROP TABLE " & copyview("TABLENAME").ToString())
+                ds.ExcecuteNonQuery("IF OBJECT_ID('" & copyview("TABLENAME").ToString().Replace("'", "''") & "', 'U') IS NOT NULL DROP TABLE " & copyview("TABLENAME").ToString())
                 ds.ExcecuteNonQuery("SELECT * INTO " & copyview("TABLENAME").ToString() & " FROM " & copyview("VIEWNAME"))
             Next
         End If
