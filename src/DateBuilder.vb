@@ -21,26 +21,34 @@ Public Class DateBuilder
 
 
 
+    Private Shared ReadOnly s_YearDefault As String = New String(Now.Year.ToString().ToCharArray())
+    Private Shared ReadOnly s_MonthDefault As String = New String(Now.Month.ToString().ToCharArray())
+    Private Shared ReadOnly s_DayDefault As String = New String(Now.Day.ToString().ToCharArray())
+
     ''' <summary>
-    ''' The default is taken once, when the shared field is initialised, not per instance or per
-    ''' run.
+    ''' While the property is not set, the getter returns the current year each time it is
+    ''' read.
     ''' </summary>
-    Public Shared YearProperty As DependencyProperty = DependencyProperty.Register("Year", GetType(String), GetType(DateBuilder), New PropertyMetadata(Now.Year.ToString()))
+    Public Shared YearProperty As DependencyProperty = DependencyProperty.Register("Year", GetType(String), GetType(DateBuilder), New PropertyMetadata(s_YearDefault))
     <CategoryAttribute("Datum Eingabe"), DisplayName("Jahr"), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Visible)>
     Public Property Year() As String
         Get
-            Return CType(MyBase.GetValue(YearProperty), String)
+            Dim stored As Object = MyBase.GetValue(YearProperty)
+            If Object.ReferenceEquals(stored, s_YearDefault) Then Return Now.Year.ToString()
+            Return CType(stored, String)
         End Get
         Set(ByVal value As String)
             MyBase.SetValue(YearProperty, value)
         End Set
     End Property
 
-    Public Shared MonthProperty As DependencyProperty = DependencyProperty.Register("Month", GetType(String), GetType(DateBuilder), New PropertyMetadata(Now.Month.ToString()))
+    Public Shared MonthProperty As DependencyProperty = DependencyProperty.Register("Month", GetType(String), GetType(DateBuilder), New PropertyMetadata(s_MonthDefault))
     <CategoryAttribute("Datum Eingabe"), DisplayName("Monat"), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Visible)>
     Public Property Month() As String
         Get
-            Return CType(MyBase.GetValue(MonthProperty), String)
+            Dim stored As Object = MyBase.GetValue(MonthProperty)
+            If Object.ReferenceEquals(stored, s_MonthDefault) Then Return Now.Month.ToString()
+            Return CType(stored, String)
         End Get
         Set(ByVal value As String)
             MyBase.SetValue(MonthProperty, value)
@@ -62,14 +70,16 @@ Public Class DateBuilder
     End Property
 
     ''' <summary>
-    ''' Day defaults to today's day, taken once when the type is initialised. It also overrides
+    ''' Day defaults to today's day, read afresh while it is not set. It also overrides
     ''' the day of FullX14DateIn and of "Now", so clear it to keep their own day.
     ''' </summary>
-    Public Shared DayProperty As DependencyProperty = DependencyProperty.Register("Day", GetType(String), GetType(DateBuilder), New PropertyMetadata(Now.Day.ToString()))
+    Public Shared DayProperty As DependencyProperty = DependencyProperty.Register("Day", GetType(String), GetType(DateBuilder), New PropertyMetadata(s_DayDefault))
     <CategoryAttribute("Datum Eingabe"), DisplayName("Tag"), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Visible)>
     Public Property Day() As String
         Get
-            Return CType(MyBase.GetValue(DayProperty), String)
+            Dim stored As Object = MyBase.GetValue(DayProperty)
+            If Object.ReferenceEquals(stored, s_DayDefault) Then Return Now.Day.ToString()
+            Return CType(stored, String)
         End Get
         Set(ByVal value As String)
             MyBase.SetValue(DayProperty, value)
@@ -361,13 +371,16 @@ Public Class DateBuilder
     ''' </summary>
     Protected Overrides Function Execute(executionContext As ActivityExecutionContext) As ActivityExecutionStatus
 
-        ' Month is compared numerically. Because Month defaults to the current month, the
-        ' quarter takes effect only when Month is set outside 1..12, e.g. "0".
-        If Month < 1 OrElse Month > 12 Then
+        ' Month is compared numerically, and text that is no number counts as outside 1..12.
+        ' Because Month defaults to the current month, the quarter takes effect only when Month
+        ' is set outside 1..12, e.g. "0" or "".
+        Dim dblMonth As Double
+        Dim dblQuartal As Double
+        If Not Double.TryParse(Month, dblMonth) OrElse dblMonth < 1 OrElse dblMonth > 12 Then
             ' The range test is numeric but the cases compare text, so "02" passes the test
             ' and matches no case. Each quarter sets its last calendar day, e.g. Q2 gives 30
             ' June.
-            If Quartal > 0 AndAlso Quartal < 5 Then
+            If Double.TryParse(Quartal, dblQuartal) AndAlso dblQuartal > 0 AndAlso dblQuartal < 5 Then
                 Select Case Quartal
                     Case "1"
                         Month = "3"
