@@ -225,6 +225,10 @@ Public Class AbfallEingabePruefen
         ' the child activity was not scheduled
         If context Is Nothing Then Return ActivityExecutionStatus.Closed
 
+        If context.Activity.ExecutionStatus = ActivityExecutionStatus.Executing Then
+            context.CancelActivity(context.Activity)
+        End If
+
         ' Canceling keeps the step open until OnEvent sees the child's execution context close.
         Return ActivityExecutionStatus.Canceling
     End Function 'Cancel
@@ -308,6 +312,16 @@ End Class
 <System.Workflow.ComponentModel.Design.ActivityDesignerTheme(GetType(DoWhileActivityDesignerTheme))> _
 Public Class DefaultActivityDesigner
     Inherits SequentialActivityDesigner
+
+    Private cachedLoopImage As Image
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso Me.cachedLoopImage IsNot Nothing Then
+            Me.cachedLoopImage.Dispose()
+            Me.cachedLoopImage = Nothing
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
 
     Public Overrides Function CanInsertActivities(ByVal insertLocation As System.Workflow.ComponentModel.Design.HitTestInfo, ByVal activitiesToInsert As System.Collections.ObjectModel.ReadOnlyCollection(Of System.Workflow.ComponentModel.Activity)) As Boolean
         ' When this designer is the active view, it accepts a dropped activity only while it is
@@ -408,17 +422,24 @@ Public Class DefaultActivityDesigner
 
     Private Function GetLoopImage() As Image
 
+        If Me.cachedLoopImage IsNot Nothing Then Return Me.cachedLoopImage
+
         Try
             ' The resource name must match exactly. If it is missing, the stream is Nothing,
             ' FromStream throws, and the catch falls through to a blank bitmap.
-            Dim loopImageStream As Stream = Me.GetType().Assembly.GetManifestResourceStream("Resources.DoWhile.png")
-            Return Image.FromStream(loopImageStream)
+            Using loopImageStream As Stream = Me.GetType().Assembly.GetManifestResourceStream("Resources.DoWhile.png")
+                Using streamImage As Image = Image.FromStream(loopImageStream)
+                    Me.cachedLoopImage = New Bitmap(streamImage)
+                End Using
+            End Using
+            Return Me.cachedLoopImage
         Catch ex As Exception
         End Try
 
         ' The blank 16 x 16 bitmap keeps the layout and paint code working even without the
         ' resource.
-        Return New Bitmap(16, 16)
+        Me.cachedLoopImage = New Bitmap(16, 16)
+        Return Me.cachedLoopImage
     End Function
 
 End Class

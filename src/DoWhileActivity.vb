@@ -21,9 +21,19 @@ Imports System.Reflection
 Public Class DoWhileActivityDesigner
     Inherits SequentialActivityDesigner
 
+    Private cachedLoopImage As Image
+
 #Region " Constructors "
 
     Public Sub New()
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso cachedLoopImage IsNot Nothing Then
+            cachedLoopImage.Dispose()
+            cachedLoopImage = Nothing
+        End If
+        MyBase.Dispose(disposing)
     End Sub
 
 #End Region
@@ -145,17 +155,24 @@ Public Class DoWhileActivityDesigner
     End Sub
 
     ''' <summary>
-    ''' A new image is read on every call. If the resource "Resources.DoWhile.png" is absent or
+    ''' The image is read once and kept. If the resource "Resources.DoWhile.png" is absent or
     ''' unreadable, a blank 16x16 bitmap keeps the layout sizes valid.
     ''' </summary>
     Private Function GetLoopImage() As Image
+        If cachedLoopImage IsNot Nothing Then Return cachedLoopImage
         Try
-            Return Image.FromStream(Me.GetType().Assembly.GetManifestResourceStream("Resources.DoWhile.png"))
+            Using loopImageStream As IO.Stream = Me.GetType().Assembly.GetManifestResourceStream("Resources.DoWhile.png")
+                Using streamImage As Image = Image.FromStream(loopImageStream)
+                    cachedLoopImage = New Bitmap(streamImage)
+                End Using
+            End Using
+            Return cachedLoopImage
         Catch
 
         End Try
 
-        Return New Bitmap(16, 16)
+        cachedLoopImage = New Bitmap(16, 16)
+        Return cachedLoopImage
     End Function
 
 #End Region

@@ -156,6 +156,7 @@ Namespace System.Workflow.ComponentModel.Design
 
     ''' <summary>Designer of one activity: its bounds and theme, laid out from the theme's sizes.</summary>
     Public Class ActivityDesigner
+        Implements IDisposable
         Private m_Activity As Activity
         Private m_Theme As ActivityDesignerTheme
         Public Property Bounds As Rectangle = New Rectangle(0, 0, 90, 40)
@@ -215,6 +216,13 @@ Namespace System.Workflow.ComponentModel.Design
 
         Public Sub Paint(e As ActivityDesignerPaintEventArgs)
             OnPaint(e)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Dispose(True)
+        End Sub
+
+        Protected Overridable Sub Dispose(disposing As Boolean)
         End Sub
 
         Protected Sub DrawConnectors(graphics As Graphics, pen As Pen, points As Point(), startCap As LineAnchor, endCap As LineAnchor)
