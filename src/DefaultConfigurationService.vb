@@ -87,10 +87,10 @@ Public Class DefaultConfigurationService
                                         Case "password"
                                             DSConfig.PassWd = strVaString
                                         Case "trusted_connection", "integrated security"
-                                            ' The raw text is kept. Only "true", in any case,
-                                            ' selects Windows login; values such as "SSPI" fall
-                                            ' through to user name and password.
-                                            DSConfig.IntegratedSecurity = strVaString
+                                            ' "SSPI", in any case, is stored as True; other text is
+                                            ' converted with CBool, so only a true value selects
+                                            ' Windows login.
+                                            DSConfig.IntegratedSecurity = If(strVaString.ToLower = "sspi", "True", strVaString)
                                         Case "max pool size"
                                             DSConfig.MaxPoolSize = CInt(strVaString)
                                     End Select
