@@ -98,7 +98,8 @@ Public Class EmailBuilder
                     If pnr.StartsWith("7") Then
                         Dim dt As DataTable = FMPersonVirtuelle.GetZuweisungVirtuellePersonAktivInaktiv(ds, pnr, False)
                         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
-                            Me.PNRs = Me.PNRs.Replace(pnr, Join(dt.Rows.Cast(Of Object).Select(Function(dr) DirectCast(dr, DataRow)).Select(Function(dr) dr("PNR").ToString).Distinct.ToArray, ";"))
+                            Dim repl As String = Join(dt.Rows.Cast(Of Object).Select(Function(dr) DirectCast(dr, DataRow)).Select(Function(dr) dr("PNR").ToString).Distinct.ToArray, ";")
+                            Me.PNRs = Join(Me.PNRs.Split(";"c).Select(Function(p) If(p = pnr, repl, p)).ToArray, ";")
                         End If
                     End If
                 Next
