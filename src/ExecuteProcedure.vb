@@ -309,7 +309,7 @@ Public Class ExecuteProcedure
                     End If
 
                     'binary result wird in eine datei geschrieben
-                    If WriteBinaryResultToDisk AndAlso Not WriteBinaryResultToDiskFullPath = String.Empty AndAlso Not ret Is Nothing AndAlso ret.Rows.Count > 0 AndAlso ret.Columns(0).DataType = GetType(Byte()) Then
+                    If WriteBinaryResultToDisk AndAlso Not WriteBinaryResultToDiskFullPath = String.Empty AndAlso Not ret Is Nothing AndAlso ret.Rows.Count > 0 AndAlso ret.Columns(0).DataType = GetType(Byte()) AndAlso Not ret.Rows(0).IsNull(0) Then
 
                         ' The file is written only when a path is set, at least one row came back,
                         ' and the first column holds a byte array. Any existing file at the path
