@@ -233,9 +233,8 @@ Public Class ExportInventar
         Else
             Log.Info("Versuche " & vbNewLine & data & " zu senden")
             Dim nAuth = System.Text.Encoding.UTF8.GetBytes(Username & ":" & Password)
-            ' The Basic credential is set on the shared client's default headers on every
-            ' send. It is the Base64 of the UTF-8 bytes of "Username:Password".
-            client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(nAuth))
+            ' The Basic credential is set on each request's own headers, not on the shared
+            ' client. It is the Base64 of the UTF-8 bytes of "Username:Password".
             Dim content = New StringContent(data, System.Text.Encoding.UTF8, "application/xml")
             ' EndPoint is HTML-decoded, so the configured value may contain entities such as
             ' &amp; in the query string.
@@ -243,7 +242,10 @@ Public Class ExportInventar
             Try
                 ' A non-success HTTP status does not throw. Its body is returned like any
                 ' other response.
-                Dim response = client.PostAsync(HttpUtility.HtmlDecode(EndPoint), content).Result
+                Dim request = New HttpRequestMessage(HttpMethod.Post, HttpUtility.HtmlDecode(EndPoint))
+                request.Headers.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(nAuth))
+                request.Content = content
+                Dim response = client.SendAsync(request).Result
                 Log.Info("Gesendet. Lese Response")
                 Dim result = response.Content.ReadAsStringAsync().Result
                 Log.Info("Response: " & vbNewLine & result)

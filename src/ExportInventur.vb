@@ -311,13 +311,13 @@ Public Class ExportInventur
                     result.Add("LOCATIONX", "X")
 
                 Case "ot_inventar:standort"
-                    result.Add("ROOM", datarow("value").ToString)
-                    result.Add("ROOMX", "X")
+                    result("ROOM") = datarow("value").ToString
+                    result("ROOMX") = "X"
 
                 Case "ot_inventar:abteilung"
                     ' The department value is cut to its first 8 characters.
-                    result.Add("ROOM", Left(datarow("value"), 8))
-                    result.Add("ROOMX", "X")
+                    result("ROOM") = Left(datarow("value"), 8)
+                    result("ROOMX") = "X"
 
                 Case "ot_inventar:kostenstelle"
                     ' An empty cost centre is sent as empty. Any other value is left-padded
@@ -372,14 +372,16 @@ Public Class ExportInventur
 
     Private Function Send(data As String, currentEndpoint As String) As String
         Dim toBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(Me.Username & ":" & Me.Password)
-        ' The credentials are written into the shared client's default headers on every call,
+        ' The credentials are written into each request's own headers on every call,
         ' so each request carries the current instance's Username and Password.
-        client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Basic", System.Convert.ToBase64String(toBytes))
         Dim content = New StringContent(data, System.Text.Encoding.UTF8, "application/xml")
         Log.Info("Sende Request an " + System.Web.HttpUtility.HtmlDecode(currentEndpoint))
         ' The endpoint is HTML-decoded before use, so a stored "&amp;" becomes "&". The call
         ' blocks on Result until the reply arrives.
-        Dim task = client.PostAsync(System.Web.HttpUtility.HtmlDecode(currentEndpoint), content)
+        Dim request = New HttpRequestMessage(HttpMethod.Post, System.Web.HttpUtility.HtmlDecode(currentEndpoint))
+        request.Headers.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Basic", System.Convert.ToBase64String(toBytes))
+        request.Content = content
+        Dim task = client.SendAsync(request)
         Try
             ' Whatever is returned here, including Nothing, ends up in API_Response.
             Return task.Result.Content.ReadAsStringAsync.Result
@@ -388,8 +390,10 @@ Public Class ExportInventur
             If Not task.Exception Is Nothing Then
                 Log.Error("Exception: " & vbCrLf & task.Exception.ToString)
                 Dim stringwriter As StringWriter = New StringWriter()
-                Dim serializer As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(Exception))
-                serializer.Serialize(New Xml.XmlTextWriter(stringwriter), ex)
+                Dim serializer As Xml.Serialization.XmlSerializer = New Xml.Serialization.XmlSerializer(GetType(String))
+                Dim xmlWriter As New Xml.XmlTextWriter(stringwriter)
+                serializer.Serialize(xmlWriter, ex.ToString)
+                xmlWriter.Flush()
                 Return stringwriter.ToString
             Else
                 Return Nothing
