@@ -85,13 +85,14 @@ Public Class ExportTS
                     query += vbTab & "where isnull(db.apfrei,0)=0 and (isnull(db.desk,0) <> 0 OR db.desk is null)" & vbNewLine
                     query += ") as detail on qrr.RKV_ID = detail.RKV_ID" & vbNewLine
                     query += "" & vbNewLine
-                    query += "left join" & vbNewLine
+                    query += "outer apply" & vbNewLine
                     query += "(" & vbNewLine
                     query += vbTab & "select top 1 gabt.NAME_LANG as Abteilung" & vbNewLine
                     query += vbTab & "from T_FM_BELEGFLAECHE gbel" & vbNewLine
                     query += vbTab & "inner join T_FM_VERSION gver on left(gbel.RKV_ID,6) = gver.RKV_ID and gver.Bestand <> 0 and gver.BER_ID=1 and gver.ID = gbel.VERS_ID" & vbNewLine
                     query += vbTab & "inner join T_FM_ABTEILUNG gabt on gbel.BELEG_ID = gabt.ID" & vbNewLine
-                    query += ") as grob on qrr.RKV_ID = grob.Abteilung" & vbNewLine
+                    query += vbTab & "where gbel.RKV_ID = qrr.RKV_ID" & vbNewLine
+                    query += ") as grob" & vbNewLine
                     ' This sort carries through grouping, so the names on each sign stay in
                     ' alphabetical order.
                     query += "order by RKV_ID,detail.PersonNAME"
