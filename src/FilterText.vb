@@ -102,14 +102,14 @@ Public Class FilterText
         ' stays Nothing.
         If Me.Text Is Nothing Then Return
 
-        ' Lines are split at CR only. With CRLF breaks, each LF stays at the start of the
-        ' following piece, for example "a\r\nb" gives "a" and "\nb".
-        Dim lines = Me.Text.Split(vbCr)
+        ' Lines are split at CRLF, CR or LF, so "a\r\nb" gives "a" and "b".
+        Dim lines = Me.Text.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
+        Dim lineBreak = If(Me.Text.Contains(vbCrLf), vbCrLf, If(Me.Text.Contains(vbLf), vbLf, vbCr))
         Dim filtered = lines.Where(Function(l) filters.Any(Function(rx) System.Text.RegularExpressions.Regex.IsMatch(l, rx)))
 
-        ' Kept lines are appended without any separator, so the CR breaks are lost. For example,
-        ' "a\rb\rc" with only a and c matching becomes "ac".
-        Me.Text = filtered.Aggregate(New System.Text.StringBuilder(), Function(sb, line) sb.Append(line)).ToString()
+        ' Kept lines are joined with the line break used in the input. For example,
+        ' "a\rb\rc" with only a and c matching becomes "a\rc".
+        Me.Text = String.Join(lineBreak, filtered)
     End Sub
 
     Private Sub InitializeComponent()

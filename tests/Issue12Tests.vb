@@ -80,7 +80,7 @@ Public Class Issue12Tests
     Public Sub FilterTextKeepsMatchingLines()
         Dim filter As New FilterText() With {.Text = "Fehler A" & vbCr & "OK" & vbCr & "Warnung B", .RegexFilter1 = "^Fehler", .RegexFilter2 = "Warn"}
         TestHost.Run(filter, Data)
-        Assert.Equal("Fehler AWarnung B", filter.Text)
+        Assert.Equal("Fehler A" & vbCr & "Warnung B", filter.Text)
     End Sub
 
     <Fact>
