@@ -132,8 +132,8 @@ Public Class GALROFEN_ExportPins
         sqlPins &= "replace((Select [value] from dbo.WebConfig where [name]='RKVView_URL') + '/PlanView?project='  + lower(pin.PROJECT_ID) + '&selectId=' + lower(pin.POS_UID),'//','/') DeepLink" & vbNewLine
         sqlPins &= "from di.API_Export_Pins pin " & vbNewLine
         sqlPins &= "inner join T_FM_BAUDOKU_MANGEL m on pin.MANGEL_UID = m.MANGEL_UID" & vbNewLine
-        ' Left join, so atvnr is NULL when no order exists; CStr then throws and the whole run
-        ' rolls back.
+        ' Left join, so atvnr is NULL when no order exists; it is then sent as an empty
+        ' string.
         sqlPins &= " left join qrr_ATV_Baumangel qrr on qrr.mangel_mangel_uid = pin.mangel_uid " & vbNewLine
         sqlPins &= "where pin.RG_ID = @rgid" & vbNewLine
 
@@ -169,7 +169,7 @@ Public Class GALROFEN_ExportPins
             For Each rPin As Data.DataRow In dtPins.Rows
                 Dim pin As New GALROFEN.SAP.ZpmRkvWsPin()
                 pin.Pinid = rPin("MANGEL_UID").ToString
-                pin.Pin = CStr(rPin("atvnr"))
+                pin.Pin = rPin("atvnr").ToString
                 ' Caps the text at 28 characters, e.g. a 33-character text is sent as its first
                 ' 28.
                 pin.Pintext = rPin("MANGEL_TEXT").ToString.Substring(0, Math.Min(28, rPin("MANGEL_TEXT").ToString.Length))
@@ -243,14 +243,16 @@ Public Class GALROFEN_ExportPins
                     ' Parse MangelId from Deeplink
                     Dim uri As Uri = New Uri(EtPin.Deeplink.Replace("https:/", "https://"))
                     ' The value read here is the position UID, which is the key of the dictionary;
-                    ' an unknown position throws KeyNotFoundException.
+                    ' a pin without an order has no entry there and no order to update.
                     Dim mangelId As Guid = Guid.Parse(System.Web.HttpUtility.ParseQueryString(uri.Query).Get("selectId"))
-                    Dim auftrag As Tuple(Of Integer, Guid) = mangelDictionary(mangelId)
+                    Dim auftrag As Tuple(Of Integer, Guid) = Nothing
+                    If mangelDictionary.TryGetValue(mangelId, auftrag) Then
 
                     ' The comment goes to the defect UID, while the order update below uses the
                     ' order ID.
                     CreateErrorComment(ds, EtPin.Rgtext, EtPin.Errtext, auftrag.Item2.ToString())
                     UpdateAuftragWithSAPNummer(ds, auftrag.Item1, EtPin.Qmnum)
+                    End If
 
                 Next
 
