@@ -157,9 +157,9 @@ Public Class GALROFEN_ExportPins_SAP_Anpassungen
             For Each mangelRow As DataRow In mangelTbl.Rows
                 Dim Pin As New ZpmRkvWsPin
                 Pin.Pinid = mangelRow("MANGEL_UID").ToString
-                ' A pin without a qrr_ATV_Baumangel row gives DBNull here, and CStr then throws,
-                ' rolling back the run.
-                Pin.Pin = CStr(mangelRow("atvnr"))
+                ' A pin without a qrr_ATV_Baumangel row gives DBNull here, which is sent as an
+                ' empty string.
+                Pin.Pin = mangelRow("atvnr").ToString
                 ' The SQL already cut the text to 33 characters (SUBSTRING from position 0 yields
                 ' one fewer). This cuts it to at most 28, and Math.Min keeps shorter texts from
                 ' making Substring throw.
@@ -226,14 +226,15 @@ Public Class GALROFEN_ExportPins_SAP_Anpassungen
                     ' selectId carries the pin's lowercased POS_UID from the DeepLink column,
                     ' which is the key of the position dictionary.
                     Dim projectId As Guid = Guid.Parse(System.Web.HttpUtility.ParseQueryString(uri.Query).Get("selectId"))
-                    ' Throws if the position has no qrr_ATV_Baumangel row, aborting and rolling
-                    ' back the run.
-                    Dim tp As Tuple(Of Integer, Guid) = dict(projectId)
+                    ' A position without a qrr_ATV_Baumangel row has no order to update.
+                    Dim tp As Tuple(Of Integer, Guid) = Nothing
+                    If dict.TryGetValue(projectId, tp) Then
                     'update comments
                     CreateErrorComment(ds, pin.Rgtext, pin.Errtext, tp.Item2.ToString)
                     ' Writes the SAP notification number into the order that belongs to the pin's
                     ' position.
                     UpdateAuftragWithSAPNummer(ds, tp.Item1, pin.Qmnum)
+                    End If
                 Next
             Else
                 ' A missing response aborts the whole run, including rounds that were already
