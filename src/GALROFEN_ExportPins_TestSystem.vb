@@ -121,9 +121,9 @@ Public Class GALROFEN_ExportPins_TestSystem
         Dim Sql As String = "select position_POS_UID, mangel_MANGEL_UID, auftrag_ID from qrr_ATV_Baumangel"
         Dim dt As DataTable = ds.RunQuery(Sql)
         For Each r In dt.Rows
-            Dim mangelid As Guid = If(r("mangel_MANGEL_UID"), Nothing)
+            Dim mangelid As Guid = If(IsDBNull(r("mangel_MANGEL_UID")), Guid.Empty, CType(r("mangel_MANGEL_UID"), Guid))
             Dim auftragid As Integer = r("auftrag_ID")
-            Dim posid As Guid = If(r("position_POS_UID"), Nothing)
+            Dim posid As Guid = If(IsDBNull(r("position_POS_UID")), Guid.Empty, CType(r("position_POS_UID"), Guid))
             Dim st As New Tuple(Of Integer, Guid)(auftragid, mangelid)
             ' A position UID appearing twice in qrr_ATV_Baumangel makes Add throw, which aborts
             ' the run.
@@ -180,7 +180,7 @@ Public Class GALROFEN_ExportPins_TestSystem
             For Each rpins As DataRow In dtPins.Rows
                 Dim ipsi As New GALROFEN.SAP.TEST.ZpmRkvWsPin()
                 ipsi.Pinid = rpins("MANGEL_UID").ToString
-                ipsi.Pin = CStr(rpins("atvnr"))
+                ipsi.Pin = rpins("atvnr").ToString
                 ' SQL already cut the text to 33 characters, because SUBSTRING starting at 0
                 ' yields one fewer than 34. This cuts it again to 28, and Math.Min keeps shorter
                 ' texts from overrunning. For example, 40 characters become 33, then 28.
@@ -248,8 +248,9 @@ Public Class GALROFEN_ExportPins_TestSystem
                     Dim selectid As Guid = Guid.Parse(HttpUtility.ParseQueryString(uri.Query).Get("selectId"))
 
                     ' The selectId in the deep link is the pin's POS_UID, so it keys this map. An
-                    ' unknown position throws and rolls back the whole run.
-                    Dim item As Tuple(Of Integer, Guid) = posauftragmangelDictionary(selectid)
+                    ' unknown position has no order to update.
+                    Dim item As Tuple(Of Integer, Guid) = Nothing
+                    If posauftragmangelDictionary.TryGetValue(selectid, item) Then
 
                     ' The comment goes to the defect mapped from the position. An empty Errtext is
                     ' shown as "Erfolgreich".
@@ -257,6 +258,7 @@ Public Class GALROFEN_ExportPins_TestSystem
                     ' The returned notification number replaces nummerintern on the order linked
                     ' to that position.
                     UpdateAuftragWithSAPNummer(ds, item.Item1, itpin.Qmnum)
+                    End If
 
 
 
