@@ -143,6 +143,7 @@ End Property
 
             Return ActivityExecutionStatus.Closed
         End If
+        Return ActivityExecutionStatus.Closed
     End Function
     Public Sub GetAusgetretenePersonenReport()
         Dim sourceSQLDt As DataTable = Nothing

@@ -101,6 +101,7 @@ Public Class TicketErstellt
 
                Return LoadEmailProperties(ds, tmpstr)
            End If
+           Return ActivityExecutionStatus.Closed
        End Function
        Public Function LoadEmailProperties(ds As XMLStructure.TORTERIODataSource, ticketid As Integer) As ActivityExecutionStatus
 
