@@ -50,8 +50,9 @@ Public Class GetBrandschutzBeauftragter
                 Dim _retval As String = ""
                 For Each row As DataRow In _tab.Rows
                     If Not IsDBNull(row("brand_beauf")) Then
-                        ' Row values are appended with no separator between them, and NULL values
-                        ' are skipped.
+                        ' Row values are joined with ";" between them, as PNR lists are, and
+                        ' NULL values are skipped.
+                        If _retval <> "" Then _retval &= ";"
                         _retval &= row("brand_beauf").ToString()
                     End If
                 Next
