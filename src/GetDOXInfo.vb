@@ -99,11 +99,11 @@ Public Class GetDOXInfo
                     _bwfa.TagData("snr") = _row("ELSerial").ToString()
                     _bwfa.TagData("count") = _row("ELAmount").ToString()
                 End If
-                ' These are set even when the workflow is not an IBaseWorkflowActivity. Unlike the
-                ' TagData values they bypass ToString, so a NULL RemindPNR or RemindMail raises a
-                ' conversion error.
-                [PNR] = _row("RemindPNR")
-                [Mail] = _row("RemindMail")
+                ' These are set even when the workflow is not an IBaseWorkflowActivity. Like the
+                ' TagData values they are stored via ToString, so a NULL RemindPNR or RemindMail
+                ' becomes an empty string.
+                [PNR] = _row("RemindPNR").ToString()
+                [Mail] = _row("RemindMail").ToString()
             End If
         End If
         Return ActivityExecutionStatus.Closed
