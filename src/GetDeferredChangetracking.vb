@@ -295,7 +295,7 @@ Public Class GetDeferredChangetracking
 
                         ' The copy and the delete below are separate commands. If the delete fails
                         ' after the copy, the same records are copied again on a later pass.
-                        Dim objbulk As New SqlClient.SqlBulkCopy(ds.Connection, SqlBulkCopyOptions.TableLock, Nothing)
+                        Using objbulk As New SqlClient.SqlBulkCopy(ds.Connection, SqlBulkCopyOptions.TableLock, Nothing)
                         objbulk.DestinationTableName = dt.TableName
                         objbulk.BulkCopyTimeout = 120
                         objbulk.BatchSize = 1000
@@ -303,6 +303,7 @@ Public Class GetDeferredChangetracking
                             objbulk.ColumnMappings.Add(drschema.ColumnName, drschema.ColumnName)
                         Next
                         objbulk.WriteToServer(dt)
+                        End Using
 
                         ' Runs only after WriteToServer succeeds. If the copy throws, the deferred
                         ' rows remain and are retried.

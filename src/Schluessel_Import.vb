@@ -247,11 +247,10 @@ Public Class Schluessel_Import
         ' key must return here before the table is built.
         If (zuweisungen.Count < 1) Then Exit Sub
         Try
-            Dim sqlsc As SqlBulkCopy
             ' The bulk copy gets the data source's own connection and its open transaction. On
             ' a connection with a pending transaction, SqlBulkCopy requires that transaction
             ' to be passed, and the rows then commit or roll back with the rest of the import.
-            sqlsc = New SqlBulkCopy(CType(ds.Connection, SqlConnection), SqlBulkCopyOptions.Default, CType(tran, SqlTransaction))
+            Using sqlsc As New SqlBulkCopy(CType(ds.Connection, SqlConnection), SqlBulkCopyOptions.Default, CType(tran, SqlTransaction))
             Dim dt As New DataTable
             For Each col In {"SCHLUESSEL_NR", "ZYLINDER_NR"}
                 dt.Columns.Add(col, GetType(String))
@@ -270,6 +269,7 @@ Public Class Schluessel_Import
 
             sqlsc.DestinationTableName = "t_schlm_zuweisung_zylinder"
             sqlsc.WriteToServer(dt)
+            End Using
 
         Catch ex As Exception
             LogHandler.LogError(GetType(Schluessel_Import), "Schluessel_Import: Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder) ", ex)
