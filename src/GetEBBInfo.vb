@@ -37,6 +37,9 @@ Public Class GetEBBInfo
                 Me.m_TagData = WorkflowHelper.GetTagDataFromWorkflow(wf)
 
             End If
+            If Me.m_Param Is Nothing Then
+                Return ActivityExecutionStatus.Closed
+            End If
             Dim row As DataRow = BLL.FMEnergieExterne.SelectEBB(ds, Me.m_Param.EBBID)
             If Not row Is Nothing Then
 
