@@ -165,6 +165,7 @@ Public Class IT_API_Import
             druckersLst &= paramName & ","
         Next
         druckersLst = druckersLst.TrimEnd(",")
+        If druckersLst = String.Empty Then druckersLst = "NULL"
         Dim dt As DataTable = ds.RunQuery("select email from T_telvz_vwMitarbeiterErw where id in (" & druckersLst & ")", idParams.ToArray())
         Dim sMailTo As String = String.Empty
         For Each dr As DataRow In dt.Rows
@@ -408,11 +409,11 @@ Public Class IT_API_Import
                                 ' Only these three department codes are mapped. For any other
                                 ' code no Abteilung value is added, so an update leaves the
                                 ' stored department unchanged.
-                                If row(de.Key) = "900000" Then
+                                If row(de.Key).ToString = "900000" Then
                                     DevicetableMgr.AddDataParameter(x(1), "JALVOTIA")
-                                ElseIf row(de.Key) = "900001" Then
+                                ElseIf row(de.Key).ToString = "900001" Then
                                     DevicetableMgr.AddDataParameter(x(1), "SYRERIA")
-                                ElseIf row(de.Key) = "900002" Then
+                                ElseIf row(de.Key).ToString = "900002" Then
                                     DevicetableMgr.AddDataParameter(x(1), "DORMEDOR")
                                 End If
                             Case Else
