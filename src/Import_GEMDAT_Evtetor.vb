@@ -101,7 +101,7 @@ Public Class Import_GEMDAT_Evtetor
             ' Row 0 matches neither branch and row 1 is skipped. Row 2 is split on '|', and its
             ' segment lengths become the fixed column widths. Data rows start at row 3, and the
             ' first empty line ends the list.
-            For i = 0 To lines2.Length
+            For i = 0 To lines2.Length - 1
                 If i = 1 Then
                     Continue For
                 End If
