@@ -76,7 +76,9 @@ Partial Public Class InvalidWF
             Next
 
             ' The list goes to the workflow tag data under "text" rather than being returned.
-            m_TagData.Item("text") = text
+            If m_TagData IsNot Nothing Then
+                m_TagData.Item("text") = text
+            End If
 
         End If
 
