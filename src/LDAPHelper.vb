@@ -74,7 +74,8 @@ Public Class LDAPHelper
         Dim dt As New DataTable
         dt.Columns.Add("TORTERIO_LDAP_DN", GetType(String))
         For Each re As SearchResultEntry In Response.Entries
-            Dim Partread() As String = re.DistinguishedName.Split(",")
+            ' Split only on commas not escaped by a backslash, so "CN=Doe\, John" stays one part.
+            Dim Partread() As String = System.Text.RegularExpressions.Regex.Split(re.DistinguishedName, "(?<=(?:^|[^\\])(?:\\\\)*),")
             For i As Integer = 0 To Partread.Length - 1
                 ' Columns grow to the longest DN; entries with fewer parts leave the higher DNPART
                 ' columns empty.
@@ -95,7 +96,8 @@ Public Class LDAPHelper
             For Each attr As String In re.Attributes.AttributeNames
                 Dim values As String = ""
                 For i As Integer = 0 To CType(re.Attributes(attr), ICollection).Count - 1
-                    values &= re.Attributes(attr)(i).ToString & ";"
+                    Dim v As Object = re.Attributes(attr)(i)
+                    values &= If(TypeOf v Is Byte(), Convert.ToBase64String(CType(v, Byte())), v.ToString) & ";"
                 Next
 
                 ' Multi-valued attributes are joined with ";", e.g. two values give "a;b".
