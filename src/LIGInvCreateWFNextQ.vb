@@ -38,10 +38,10 @@ Public Class LIGInvCreateWFNextQ
      DesignerSerializationVisibility(DesignerSerializationVisibility.Visible)> _
     Public Property Year() As String
         Get
-            Return MyBase.GetValue(LIGInvSubmissionClosed.YearProperty)
+            Return MyBase.GetValue(LIGInvCreateWFNextQ.YearProperty)
         End Get
         Set(ByVal value As String)
-            MyBase.SetValue(LIGInvSubmissionClosed.YearProperty, value)
+            MyBase.SetValue(LIGInvCreateWFNextQ.YearProperty, value)
         End Set
     End Property
 
@@ -58,10 +58,10 @@ Public Class LIGInvCreateWFNextQ
      DesignerSerializationVisibility(DesignerSerializationVisibility.Visible)> _
     Public Property Quartal() As String
         Get
-            Return MyBase.GetValue(LIGInvSubmissionClosed.QuartalProperty)
+            Return MyBase.GetValue(LIGInvCreateWFNextQ.QuartalProperty)
         End Get
         Set(ByVal value As String)
-            MyBase.SetValue(LIGInvSubmissionClosed.QuartalProperty, value)
+            MyBase.SetValue(LIGInvCreateWFNextQ.QuartalProperty, value)
         End Set
     End Property
 
@@ -78,10 +78,10 @@ Public Class LIGInvCreateWFNextQ
      DesignerSerializationVisibility(DesignerSerializationVisibility.Visible)> _
     Public Property RkvId() As String
         Get
-            Return MyBase.GetValue(LIGInvSubmissionClosed.RkvIdProperty)
+            Return MyBase.GetValue(LIGInvCreateWFNextQ.RkvIdProperty)
         End Get
         Set(ByVal value As String)
-            MyBase.SetValue(LIGInvSubmissionClosed.RkvIdProperty, value)
+            MyBase.SetValue(LIGInvCreateWFNextQ.RkvIdProperty, value)
         End Set
     End Property
 
