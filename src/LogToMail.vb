@@ -104,9 +104,9 @@ Partial Public Class LogToMail
                 ' are returned.
                 sql += "SELECT *,ROW_NUMBER() OVER (ORDER BY id) AS RowNum" & vbCrLf
                 sql += "FROM t_fm_log" & vbCrLf
-                ' Uses >= , so the row holding the previous batch's last ID is included again
-                ' in the first batch.
-                sql += "WHERE id >= @lastExport" & vbCrLf
+                ' Uses > , so the row holding the previous batch's last ID is not included
+                ' again in the first batch.
+                sql += "WHERE id > @lastExport" & vbCrLf
                 sql += ")" & vbCrLf
                 sql += "SELECT *" & vbCrLf
                 sql += "FROM Results_CTE" & vbCrLf
@@ -246,7 +246,8 @@ Partial Public Class LogToMail
             ' Any failure here, including no row or a non-numeric value, yields -1.
             ret = CInt(ds.GetValue(sql, 0))
         Catch ex As Exception
-            ''No Error because of first use and no last exportet ID exist. Return -1 for stop work 
+            ''Also reached on first use when no last exportet ID exist. Return -1 for stop work 
+            Log.Error(ex.ToString, ex)
             ret = -1
         End Try
         Return ret

@@ -280,14 +280,14 @@ Public Class Issue6Tests
         Using New AppSettingsScope("SMTPServer", "127.0.0.1", "SMTPPort", "2525")
             Run(New LogToMail With {.EMailFrom = "pm@example.org", .EMailTo = "dataservices@mail.example", .Customer = "KUNDE1"})
         End Using
-        ' rows 100 and 101, and the two trace rows the run writes first (102, 103); row 90 is older than the last export (100)
-        Dim zip As String = "LogExport_KUNDE1_100_103_" & Date.Now.ToString("yyyyMMdd")
+        ' row 101, and the two trace rows the run writes first (102, 103); rows 90 and 100 were in the last export (100)
+        Dim zip As String = "LogExport_KUNDE1_101_103_" & Date.Now.ToString("yyyyMMdd")
         Assert.Contains("@subject=" & zip & ", @template=LogToMail.htm", Statements("INSERT INTO T_PM_EMAIL (").Single())
         Assert.Contains("@filename=" & zip & ".zip", Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Single())
-        Assert.Contains("@msg=Export von 100 bis 103, @context=103", Statements("INSERT INTO T_FM_LOG").Last())
-        ' three rows per mail: 100 to 102, then 103 and the first mail's "Export von" row (104)
+        Assert.Contains("@msg=Export von 101 bis 103, @context=103", Statements("INSERT INTO T_FM_LOG").Last())
+        ' three rows per mail: 101 to 103, then the first mail's "Export von" row (104)
         Run(New LogToMail With {.EMailTo = "dataservices@mail.example", .Customer = "KUNDE1", .RowsPerMail = 3})
-        Assert.Equal({"@msg=Export von 100 bis 102, @context=102", "@msg=Export von 103 bis 104, @context=104"},
+        Assert.Equal({"@msg=Export von 101 bis 103, @context=103", "@msg=Export von 104 bis 104, @context=104"},
                      Statements("INSERT INTO T_FM_LOG", "Export von").Select(Function(s) s.Substring(s.IndexOf("@msg="), s.IndexOf(", @text=") - s.IndexOf("@msg="))))
         ' the first run: no earlier "Export von" row, nothing is exported
         RunDated(New LogToMail With {.EMailTo = "dataservices@mail.example", .Customer = "KUNDE1"}, "DELETE FROM T_FM_LOG WHERE ID=@value", 100)
