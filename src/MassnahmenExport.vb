@@ -49,7 +49,7 @@ Public Class MassnahmenExport
                 ' repeated MN_ID in the result overwrites the earlier file.
                 Dim timestamp As String = TORTERIO.BLL.FMCommon.ToX14Date(Now)
                 For Each iL As DataRow In dt.Rows
-                    Dim writer As Xml.XmlWriter = Xml.XmlWriter.Create(IO.Path.Combine(ExportPath, timestamp & "_" & iL("MN_ID").ToString() & ".xml"))
+                    Using writer As Xml.XmlWriter = Xml.XmlWriter.Create(IO.Path.Combine(ExportPath, timestamp & "_" & iL("MN_ID").ToString() & ".xml"))
                     writer.WriteStartDocument()
                     writer.WriteStartElement("Massnahme")
                     writer.WriteElementString("Verantwortlicher", iL("Pers_durch_pnr").ToString())
@@ -69,6 +69,7 @@ Public Class MassnahmenExport
                     writer.Flush()
                     writer.Close()
                     writer.Dispose()
+                    End Using
 
                 Next
             Catch ex As Exception
