@@ -117,7 +117,7 @@ Public Class PIDXTemplateDevice
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return Me.Materialnummer.GetHashCode()
+        Return If(Me.Materialnummer, String.Empty).GetHashCode()
     End Function
 #End Region
 
