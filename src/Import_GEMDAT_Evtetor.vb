@@ -191,7 +191,7 @@ Public Class Import_GEMDAT_Evtetor
 
                         ' object_id yields NULL when the table does not exist. An existing table
                         ' is dropped, so each run rebuilds and fully reloads it.
-                        Dim vorhanden = "select object_id('DI_GEMDAT." + Tab.Tabellenname.Replace("'", "''") + "','table') as vorh"
+                        Dim vorhanden = "select object_id('DI_GEMDAT." + Tab.Tabellenname.Replace("'", "''") + "','U') as vorh"
                         If Not IsDBNull(ds.RunQuery(vorhanden).Rows(0).Item("vorh")) Then
                             Dim Droptable = "drop table DI_GEMDAT." + QuoteName(Tab.Tabellenname)
                             ds.ExcecuteNonQuery(Droptable)

@@ -180,7 +180,7 @@ Public Class Import_GEMDAT
                     If head.FilePruefungBestanden = True Then
                         ' object_id returns NULL when no such table exists. The bracketed name
                         ' has its quotes doubled so it can sit inside the string literal.
-                        Dim SqlCheckTableZorhanden = "select object_id('DI_GEMDAT." & QuoteName(head.Tabellenname).Replace("'", "''") & "','table') as vorh"
+                        Dim SqlCheckTableZorhanden = "select object_id('DI_GEMDAT." & QuoteName(head.Tabellenname).Replace("'", "''") & "','U') as vorh"
                         Dim IsVorhandenTbl = ds.RunQuery(SqlCheckTableZorhanden).Rows(0)("vorh")
                         If Not IsDBNull(IsVorhandenTbl) Then
                             ' An existing table is dropped, so every run replaces its data
@@ -647,7 +647,7 @@ Public Class AnalyseHeader
             Dim sqltabelle = "select * from DI_GEMDAT.TableColNames where tablename='" & m_Tabellenname.Replace("'", "''") & "'"
 
             Dim dt As DataTable = ds.RunQuery(sqltabelle)
-            m_Logging = "SQL:" & sqltabelle & vbNewLine
+            m_Logging = m_Logging & "SQL:" & sqltabelle & vbNewLine
             If dt.Rows.Count > 0 Then
 
 
@@ -798,6 +798,7 @@ Public Class AnalyseHeader
                 Logging = Logging & "Tabellenname (" & m_Tabellenname & ") ist in der Definitionstabelle nicht vorhanden" & vbNewLine
             End If
         Catch ex As Exception
+            m_FilePruefungBestanden = False
             ' Errors go to LogHandler only and do not appear in Logging or the mail text.
             LogHandler.ShowError(GetType(Import_GEMDAT), "Fehler " & vbNewLine & ex.Message, ex)
         End Try
