@@ -100,7 +100,6 @@ Public Class PMSummary
                 strTable &= "<td></td>" & vbNewLine
             End If
             strTable &= "</tr>" & vbNewLine
-            strTable &= "</tr>"
             ' m_TagData is only set when a workflow was found above. Otherwise it is still Nothing
             ' here and this write throws.
             m_TagData("table") = strTable
