@@ -33,7 +33,7 @@ Module PersImportHelper
 
         If Not dtImp.Columns.Contains("AbteilungsID") Then
 
-            dtImp.Columns.Add("AbteilungsID", GetType(System.String), "000000")
+            dtImp.Columns.Add("AbteilungsID", GetType(System.String), "'000000'")
 
         End If
 
