@@ -32,7 +32,7 @@ Module PositionenImport
             For Each dc As DataColumn In dtimp.Columns
                 ' Key columns go in as condition parameters. KATALOG_UID and POS_NR_GES are plain
                 ' data when the UID is the key.
-                If dc.ColumnName = "TEMPLATE_POS_UID" Then
+                If dc.ColumnName.ToUpper() = "TEMPLATE_POS_UID" Then
                     mgr.AddConditionalParameter(dc.ColumnName, dr(dc.ColumnName), mode)
                 ElseIf {"KATALOG_UID", "POS_NR_GES"}.Contains(dc.ColumnName.ToUpper()) Then
                     If usePosID Then
