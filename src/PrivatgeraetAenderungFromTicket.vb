@@ -94,7 +94,7 @@ Public Class PrivatgeraetAenderungFromTicket
                 ' On retirement, open maintenance instances of the device are aborted. The record
                 ' is then marked deleted with today as retirement date, and both operation flags
                 ' are cleared.
-                If tRow("ausgeschieden") = True Then
+                If tRow.Table.Columns.Contains("ausgeschieden") AndAlso tRow("ausgeschieden").ToString() <> String.Empty AndAlso tRow("ausgeschieden") = True Then
                     Dim dt As DataTable = DBLayerWI.SelectMaintainInstances(ds, tRow("geraet").ToString, Guid.Empty, MTStates.User, False, True, False)
                     If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                         For Each dr As DataRow In dt.Rows
