@@ -243,7 +243,7 @@ Public Class PrivatgeraetFromTicket
 
                                 ' A room assignment is created only for a non-empty anraum.
                                 ' AssignTypeUID must then be a valid GUID.
-                                If drTicket("anraum").ToString() <> String.Empty Then
+                                If drTicket.Table.Columns.Contains("anraum") AndAlso drTicket("anraum").ToString() <> String.Empty Then
                                     'assign ist neu -> neu anlegen
                                     DataElements.InsertAssign(crId, ds, New Guid(AssignTypeUID), newHidPv, drTicket("anraum").ToString(), Nothing, Nothing)
                                 End If
