@@ -48,7 +48,9 @@ Public Class QueryPOP3
             End If
             Return ActivityExecutionStatus.Closed
         Catch ex As Exception
+            If Me.Log Is Nothing Then Me.Log = LogManager.GetLogger(GetType(SendMail))
             Me.Log.Error(ex.ToString, ex)
+            Throw
         End Try
     End Function
 
