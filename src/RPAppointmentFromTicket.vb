@@ -57,7 +57,7 @@ Public Class RPAppointmentFromTicket
         If Not configService Is Nothing Then
             ds = configService.GetOrCreateDatasource("FM")
 
-            Me.Log = log4net.LogManager.GetLogger(GetType(PrivatgeraetFromTicket))
+            Me.Log = log4net.LogManager.GetLogger(GetType(RPAppointmentFromTicket))
 
             'Ticket laden
             Dim TicketRow As DataRow = LoadTicket(ds)
@@ -216,9 +216,11 @@ Public Class RPAppointmentFromTicket
                 End If
             Else
                 Log.Warn("Keine Geräteart angegeben!")
-                TicketRow.Item("Status") = "!!!Keine Geräteart angegeben!!!"
-                TicketRow.Item("Editable") = False
-                TORTERIO.BLL.FMTicketLayer.SaveTicket(ds, TicketRow, 0)
+                If Not TicketRow Is Nothing Then
+                    TicketRow.Item("Status") = "!!!Keine Geräteart angegeben!!!"
+                    TicketRow.Item("Editable") = False
+                    TORTERIO.BLL.FMTicketLayer.SaveTicket(ds, TicketRow, 0)
+                End If
             End If
         End If
 
