@@ -4,6 +4,7 @@ Imports System.Workflow.Runtime
 Imports System.Workflow.Activities
 Imports System.Workflow.ComponentModel.Design
 Imports System.Collections.Specialized
+Imports System.Globalization
 
 Imports RKVView.BLL
 Imports TORTERIO.NET
@@ -42,6 +43,9 @@ Public Class Raumanforderung
                 WorkflowHelper.ReloadEventParam(executionContext)
                 m_Param = CType(WorkflowHelper.GetParamFromWorkflow(runInt), TORTERIO.BLL.Auftrag)
                 m_TagData = WorkflowHelper.GetTagDataFromWorkflow(runInt)
+            End If
+            If m_TagData Is Nothing Then
+                m_TagData = New NameValueCollection()
             End If
 
             m_TagData.Item("send") = "False"
@@ -110,13 +114,15 @@ Public Class Raumanforderung
 
 
             Dim vondt As New DateTime()
-            If (von Like "##:##") Then
-                vondt = New DateTime(datum.Year, datum.Month, datum.Day, CInt(Left(von, 2)), CInt(Right(von, 2)), 0)
+            Dim vonzeit As DateTime
+            If DateTime.TryParseExact(von, "H:mm", CultureInfo.InvariantCulture, DateTimeStyles.None, vonzeit) Then
+                vondt = datum.Date.Add(vonzeit.TimeOfDay)
             End If
 
             Dim bisdt As New DateTime()
-            If (bis Like "##:##") Then
-                bisdt = New DateTime(datum.Year, datum.Month, datum.Day, CInt(Left(bis, 2)), CInt(Right(bis, 2)), 0)
+            Dim biszeit As DateTime
+            If DateTime.TryParseExact(bis, "H:mm", CultureInfo.InvariantCulture, DateTimeStyles.None, biszeit) Then
+                bisdt = datum.Date.Add(biszeit.TimeOfDay)
             End If
 
             Dim name As String = x.Element("LiegID_Text").Value + " - " + x.Element("ObjID_Text").Value
@@ -155,7 +161,9 @@ Public Class Raumanforderung
 
         End If
 
-        m_TagData.Item("send") = "True"
+        If m_TagData IsNot Nothing Then
+            m_TagData.Item("send") = "True"
+        End If
 
         Return ActivityExecutionStatus.Closed
     End Function
