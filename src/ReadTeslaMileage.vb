@@ -28,7 +28,7 @@ Public Class ReadTeslaMileage
                     LogHandler.LogError(GetType(ReadTeslaMileage), "ReadTeslaMileage: " & Row("CarID") & " has no HID")
                 Else
                     Dim hid As String = CStr(Row("HID"))
-                    Dim _RefreshToken As String = CStr(Row("RefreshToken"))
+                    Dim _RefreshToken As String = If(Row("RefreshToken") Is DBNull.Value, Nothing, CStr(Row("RefreshToken")))
 
                     ' The car is woken first, then this thread blocks 3 seconds per car so the car
                     ' has time to come online before vehicle data is requested.
