@@ -146,6 +146,9 @@ Imports PMRuntime.ClientInterface
            End If
 
            Select Case childExecutionContext.Activity.ExecutionStatus
+               Case ActivityExecutionStatus.Executing
+                   childExecutionContext.CancelActivity(childExecutionContext.Activity)
+                   Return ActivityExecutionStatus.Canceling
                Case ActivityExecutionStatus.Canceling
                    Return ActivityExecutionStatus.Canceling
            End Select
@@ -546,6 +549,9 @@ Public Class RechteChangeDst
 		End If
 
 		Select Case childExecutionContext.Activity.ExecutionStatus
+			Case ActivityExecutionStatus.Executing
+				childExecutionContext.CancelActivity(childExecutionContext.Activity)
+				Return ActivityExecutionStatus.Canceling
 			Case ActivityExecutionStatus.Canceling
 				Return ActivityExecutionStatus.Canceling
 		End Select
