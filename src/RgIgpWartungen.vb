@@ -145,20 +145,19 @@ Public Class RgIgpWartungen
     ''' 3-year gives three, all others five.
     ''' </summary>
     Private Sub StartWartung(ByVal ds As TORTERIODataSource, ByVal row As DataRow, ByVal userId As Integer, ByVal pruefDat As DateTime)
+        Dim intervall As Integer = 5
+        Select Case row("DEF_UID").ToString.ToLower
+            Case FixedGUIDs.IGP_Hausgeraet_Pruefung_3Jaehrig_DEFUID.ToString.ToLower
+                intervall = 3
+            Case FixedGUIDs.IGP_Hausgeraet_Pruefung_1Jaehrig_DEFUID.ToString.ToLower
+                intervall = 1
+        End Select
         If Not IsDBNull(row("INS_ID")) Then
-            Dim intervall As Integer = 5
-            Select Case row("DEF_UID").ToString.ToLower
-                Case FixedGUIDs.IGP_Hausgeraet_Pruefung_3Jaehrig_DEFUID.ToString.ToLower
-                    intervall = 3
-                Case FixedGUIDs.IGP_Hausgeraet_Pruefung_1Jaehrig_DEFUID.ToString.ToLower
-                    intervall = 1
-            End Select
 
             DBLayerWI.CloseMaintainInstance(ds, CInt(row("INS_ID")), True, False, pruefDat, pruefDat.AddYears(intervall), userId)
         Else
-            ' A new instance uses pruefDat plus five years for both later dates, whatever the
-            ' definition.
-            DBLayerWI.InsertMaintainInstance(ds, CType(row("ASSIGN_UID"), Guid), row("PIDX_HID").ToString, pruefDat, pruefDat.AddYears(5), pruefDat.AddYears(5), row("INS_REMINDPNR").ToString, row("INS_REMINDMAIL").ToString, row("COMMENT").ToString, 0, "MAN", CStr(0), userId)
+            ' A new instance uses pruefDat plus the definition's interval for both later dates.
+            DBLayerWI.InsertMaintainInstance(ds, CType(row("ASSIGN_UID"), Guid), row("PIDX_HID").ToString, pruefDat, pruefDat.AddYears(intervall), pruefDat.AddYears(intervall), row("INS_REMINDPNR").ToString, row("INS_REMINDMAIL").ToString, row("COMMENT").ToString, 0, "MAN", CStr(0), userId)
         End If
     End Sub
 
