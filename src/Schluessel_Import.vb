@@ -273,6 +273,7 @@ Public Class Schluessel_Import
 
         Catch ex As Exception
             LogHandler.LogError(GetType(Schluessel_Import), "Schluessel_Import: Fehler beim Speichern der Zuweisung(Schlüssel/Zylinder) ", ex)
+            Throw
         End Try
 
     End Sub
@@ -381,8 +382,8 @@ Public Class Schluessel_Import
     End Function
 
     ''' <summary>
-    ''' Runs in one Try: if one delete fails, the remaining ones are skipped and only a log
-    ''' entry shows it. The history tables are cleared too, so afterwards they hold only this
+    ''' Runs in one Try: if one delete fails, the remaining ones are skipped and the error is
+    ''' logged and passed on. The history tables are cleared too, so afterwards they hold only this
     ''' run's entries.
     ''' </summary>
     Private Sub delete_SA()
@@ -403,6 +404,7 @@ Public Class Schluessel_Import
             ds.ExcecuteNonQuery(cmd)
         Catch ex As Exception
             LogHandler.LogError(GetType(Schluessel_Import), "Schluessel_Import: Fehler beim Löschen der Schließanlage: ", ex)
+            Throw
         End Try
     End Sub
 
