@@ -66,6 +66,10 @@ Public Class SendAenderungsaufforderung
 
             Try
                 ds.BeginTransaction()
+                ' The open changes are marked first, all with the same time, and this run mails
+                ' exactly those; a change recorded meanwhile stays open for the next run.
+                Dim stamp As DateTime = CType(ds.RunQuery("SELECT GETDATE()").Rows(0)(0), DateTime)
+                ds.ExcecuteNonQuery("UPDATE t_fms_person_changetracking set BEARBDAT = @stamp WHERE BEARBDAT is NULL", ds.GetNewParameter("@stamp", stamp))
 
                 ' The first elart flag that is not zero sets the label, in this order. The
                 ' user text is used only when no fixed type is set. The label then gets the
@@ -105,12 +109,12 @@ Public Class SendAenderungsaufforderung
                 sqlquery &= "inner join t_fms_person_changetracking as pch on el.pers_pnr like '%' + pch.IPA_PNR + '%'" & vbCrLf
                 ' The 'PRIVAT-' filter also ensures every HID contains '-'. Without it, the
                 ' charindex above could give 0 and right() would get a length of -1.
-                sqlquery &= "where el.hid like '%PRIVAT-%' and pch.BEARBDAT is null and pidx.[STATE] = 10" & vbCrLf
+                sqlquery &= "where el.hid like '%PRIVAT-%' and pch.BEARBDAT = @stamp and pidx.[STATE] = 10" & vbCrLf
                 ' Sorting by change type keeps each type's rows together. This way the single
                 ' section heading written per recipient sits directly above its rows.
                 sqlquery &= "order by pch.CHTYPE,pch.IPA_DSTNRK,pch.IPA_IDENT" & vbCrLf
 
-                Dim dt As DataTable = ds.RunQuery(sqlquery)
+                Dim dt As DataTable = ds.RunQuery(sqlquery, ds.GetNewParameter("@stamp", stamp))
 
                 ' All four dictionaries are keyed by recipient PNR and are always filled
                 ' together. The flags record whether a section heading has already been
@@ -174,10 +178,7 @@ Public Class SendAenderungsaufforderung
                     Next
                 Next
 
-                ' ToArray copies the keys first, because assigning Table(key) inside the loop
-                ' would otherwise invalidate the enumeration of Keys.
                 For Each key As String In Table.Keys.ToArray
-                    Table(key) &= "</tr>"
 
                     Dim emailSend As String = New String(key.ToCharArray)
                     ' m_TagData is shared by all recipients. "table" is set again before each
@@ -186,11 +187,8 @@ Public Class SendAenderungsaufforderung
                     PMEMail.CreateEmail(ds, TORTERIO.BLL.FMCommon.GetEmailFromPNR(ds, emailSend, False, Nothing), "", "", MailFrom, SMTPServer, SMTPPort, SMTPUser, SMTPPass, Nothing, m_Param, m_TagData, wf.EventId, wf.EventId, PMClient.AutoSend(ds, wf.Bereich, wf.SubBereich), "Änderungen bezüglich private Elektrogeräte", "Template\IGP_Aenderungsmeldungen.htm", "")
                 Next
 
-                ' Runs after all mails in the same transaction. If any step before it fails,
-                ' the entries stay unprocessed.
-                sqlquery = "UPDATE t_fms_person_changetracking set BEARBDAT = GETDATE() WHERE BEARBDAT is NULL"
-                ds.ExcecuteNonQuery(sqlquery)
-
+                ' If any step fails, the rollback undoes the mark, and the entries stay
+                ' unprocessed.
                 ds.CommitTransaction()
             Catch ex As Exception
                 ds.RollbackTransaction()

@@ -217,7 +217,8 @@ Public Class Issue6Tests
         Assert.Contains("Abteilungswechsel</th></tr><tr>" & vbCrLf & "<td>Kaffeemaschine, Anna Muster,Nummer: 0042</td>" & vbCrLf & "<td>20 - Einkauf</td>", tables(0))
         Assert.DoesNotContain("0043", tables(0))
         Assert.Contains("Raumwechsel</th></tr><tr>" & vbCrLf & "<td>Wasserkocher, Bernd Berger,Nummer: 0043</td>" & vbCrLf & "<td>2.14 - Teekueche</td>", tables(1))
-        Assert.Equal({"SQL: UPDATE t_fms_person_changetracking set BEARBDAT = GETDATE() WHERE BEARBDAT is NULL", "SQL: COMMIT TRANSACTION"}, TestHost.Statements().Skip(TestHost.Statements().Count - 2))
+        Assert.Single(Statements("UPDATE t_fms_person_changetracking set BEARBDAT = @stamp WHERE BEARBDAT is NULL"))
+        Assert.Equal("SQL: COMMIT TRANSACTION", TestHost.Statements().Last())
     End Sub
 
     <Fact>
