@@ -551,7 +551,7 @@ Imports System.Reflection
             Me.Log.Info(String.Format("Mail Adresses Result: {0}, MailCC: {1}, MailBCC: {2}", tEMailTo, EMailCC, EMailBCC))
 
             'Create new MailMessage.
-            Dim myMailMessage As MailMessage = New MailMessage()
+            Using myMailMessage As MailMessage = New MailMessage()
 
             'Specify To.
             myMailMessage.To.Add(WorkflowHelper.GetAppSetting("MailTo", tEMailTo).Replace(";", ","))
@@ -632,7 +632,7 @@ Imports System.Reflection
                 Dim imgNumber As Integer = 1
                 Dim strGraphicPath As String = IO.Path.GetDirectoryName(myTemplate)
                 ' Each <img tag's src is read as the text between src=" and the next space, minus
-                ' both quotes, so src must be double-quoted and followed by a space. For <img
+                ' both quotes, so src must be double-quoted and followed by a space or the closing bracket. For <img
                 ' src="logo.gif" alt=""> the span src="logo.gif" is 14 characters long, 14 - 6 =
                 ' 8, which yields logo.gif.
                 While (myTemplateData.IndexOf("<img ", imgTagPos) > 0) And imgTagPos < myTemplateData.Length
@@ -641,17 +641,18 @@ Imports System.Reflection
                     Dim imgTagAll As String = myTemplateData.Substring(imgTagPos, imgSrcTagEnd - imgTagPos)
                     imgSrcStart = myTemplateData.IndexOf("src=", imgTagPos)
                     imgSrcEnd = myTemplateData.IndexOf(" ", imgSrcStart)
+                    If imgSrcEnd = -1 OrElse imgSrcEnd > imgSrcTagEnd Then imgSrcEnd = imgSrcTagEnd
                     imgSrc = myTemplateData.Substring(imgSrcStart + 5, (imgSrcEnd - imgSrcStart) - 6)
                     ' The position is moved back by the source length before the replacement and
                     ' then forward by the length of "cid:n". This way the next search starts after
                     ' the rewritten tag and does not find the same tag again.
                     imgTagPos = imgSrcTagEnd - Len(imgSrc)
-                    ' Sources written as #token# are left for ReplaceInfoTokens. Every other
+                    ' Sources written as #token# are left for ReplaceInfoTokens, and sources already rewritten to cid:n are kept. Every other
                     ' source is attached inline from the template's folder, with "/" turned into
                     ' "\" and the type always image/gif. Every occurrence of that source text in
                     ' the template becomes cid:n. The number n counts every img tag, including
                     ' skipped ones, so content ids can have gaps.
-                    If Not Regex.IsMatch(imgSrc, "#.*#") Then
+                    If Not Regex.IsMatch(imgSrc, "#.*#") AndAlso Not imgSrc.StartsWith("cid:") Then
                         Dim attach As System.Net.Mail.Attachment = New System.Net.Mail.Attachment(System.IO.Path.Combine(strGraphicPath, Replace(imgSrc, "/", "\")), "image/gif")
                         attach.ContentId = CType(imgNumber, String)
                         attach.ContentDisposition.Inline = True
@@ -673,7 +674,7 @@ Imports System.Reflection
             myMailMessage.Priority = Me.Priority
 
             'SMTP-Server für Mailversand setzen.
-            Dim mySmtpClient As SmtpClient = New SmtpClient()
+            Using mySmtpClient As SmtpClient = New SmtpClient()
             ' When neither the designer nor the SMTPPort setting provides a port, Port is 0. The
             ' SmtpClient.Port setter rejects values of 0 or less. The exception is caught below
             ' and the method returns False, in table mode as well.
@@ -765,6 +766,8 @@ Imports System.Reflection
             Else
                 mySmtpClient.Send(myMailMessage)
             End If
+            End Using
+            End Using
             Return True
         Catch ex As Exception
             Dim workflow = DirectCast(WorkflowHelper.GetWorkflowFromContext(executionContext), IBaseWorkflowActivity)
@@ -805,6 +808,7 @@ Imports System.Reflection
                 Next
             End If
         Catch ex As Exception
+            Me.Log.Error(ex.Message, ex)
         End Try
         Return res
     End Function
@@ -813,7 +817,7 @@ Imports System.Reflection
     ''' Tokens have the form #name# and are matched case-sensitively against lowercase names, so a
     ''' template must write #liegbez# and not #LiegBez#. Tag data is replaced first, then liegbez
     ''' and objbez, then every public property of Param. An earlier source therefore wins over a
-    ''' later one with the same name. Any exception is swallowed and leaves the text partly
+    ''' later one with the same name. Any exception is logged and leaves the text partly
     ''' replaced, but the umlaut conversion always runs.
     ''' </summary>
     Public Function ReplaceInfoTokens(ByVal Param As Object, ByVal Text As String, ByVal ds As TORTERIODataSource, ByVal Optional TagData As NameValueCollection = Nothing) As String
@@ -874,6 +878,7 @@ Imports System.Reflection
                 Next
             End If
         Catch ex As Exception
+            log4net.LogManager.GetLogger(GetType(SendMail)).Error(ex.Message, ex)
         End Try
         'Umlaute in HTML-Tags wandeln
         TORTERIO.BLL.FMCommon.ReplaceUmlWithHTMLTags(Text)
@@ -899,7 +904,7 @@ Imports System.Reflection
                 If myAttributes.Length > 0 Then
                     For Each attr In myAttributes
                         If TypeOf attr Is TORTERIO.BLL.Attributes.LiegIdAttribute Then
-                            If Not CStr(p.GetValue(Param, Nothing)).Contains("-") AndAlso LiegId = String.Empty Then
+                            If Not String.IsNullOrEmpty(CStr(p.GetValue(Param, Nothing))) AndAlso Not CStr(p.GetValue(Param, Nothing)).Contains("-") AndAlso LiegId = String.Empty Then
                                 LiegId = p.GetValue(Param, Nothing)
                             End If
                         ElseIf TypeOf attr Is TORTERIO.BLL.Attributes.ObjektIdAttribute Then
