@@ -114,8 +114,8 @@ Public Class SendMailFromTable
     ''' subject and template come from the first row only, so Mails must not be empty.
     ''' </summary>
     Private Sub SendCombinedMails(ByVal Mails As List(Of DataRow), ByVal MailTo As String)
+        Dim MailSender As New Mail.MailMessage
         Try
-            Dim MailSender As New Mail.MailMessage
             Dim sSubsituteEmail = BLL.FMCommon.GetEmailSubstituteFromEmail(m_ds, MailTo)
             If sSubsituteEmail <> String.Empty Then
                 MailSender.To.Add(sSubsituteEmail.Replace(";", ","))
@@ -132,8 +132,8 @@ Public Class SendMailFromTable
                 SMTPServer = WorkflowHelper.GetAppSetting("SMTPServer")
             End If
             Dim SMTPPort As String = RowFirst.Item("SMTPPort").ToString
-            ' A port of zero or less falls back to the SMTPPort app setting.
-            If SMTPPort <= 0 Then
+            ' An empty port or a port of zero or less falls back to the SMTPPort app setting.
+            If SMTPPort = String.Empty OrElse SMTPPort <= 0 Then
                 SMTPPort = WorkflowHelper.GetAppSetting("SMTPPort")
             End If
             Dim MailFrom = RowFirst.Item("EMailFrom")
@@ -188,12 +188,12 @@ Public Class SendMailFromTable
             If (IO.File.Exists(TemplatePath)) Then
                 Dim TemplateContent As String = IO.File.ReadAllText(TemplatePath, Encoding.Default)
                 If TemplateContent.ToLower.Contains(CombineTablesTag) Then
-                    ' This branch calls MailClient.Send directly, so the out-filters and the
-                    ' UseMailkit setting do not apply to it.
+                    ' This branch sends through the out-filters and the UseMailkit setting as
+                    ' well.
                     FillTemplateHTMLTable(TemplateContent, Mails)
                     For Each Mail As DataRow In Mails
                         ' Send dates are set before the message goes out. An exception later
-                        ' on is only logged by the catch of this method.
+                        ' on is logged and recorded as a fault date by the catch of this method.
                         BLL.FMCommon.SetMailSendDate(m_ds, CInt(Mail.Item("ID")))
                         AddAttachmentsToMail(MailSender, CInt(Mail.Item("ID")))
                     Next
@@ -204,7 +204,7 @@ Public Class SendMailFromTable
                     ' The recipient list shown in the body is taken from the first row only.
                     TemplateContent &= "<br/>Diese Nachricht wurde an folgende Empfänger gesendet:<br/>" & RowFirst.Item("EmailTo").ToString.Replace(", ", "<br/>") & "<br/><br/><br/><br/><br/>"
                     MailSender.Body = TemplateContent
-                    MailClient.Send(MailSender)
+                    SendAndFilterCombinedEmail(MailSender, MailClient, Mails)
                 Else
                     ' Without the table tag, the heads of all templates are collected and each
                     ' mail's body follows with its own recipient list.
@@ -212,6 +212,7 @@ Public Class SendMailFromTable
                     Dim strBody As String = ""
                     For Each Mail As DataRow In Mails
                         TemplatePath = GetAbsolutTemplatePath(Mail.Item("Template").ToString())
+                        strBody = ""
 
                         If (IO.File.Exists(TemplatePath)) Then
                             Dim TempTemplateContent As String = IO.File.ReadAllText(TemplatePath, Encoding.Default)
@@ -257,16 +258,22 @@ Public Class SendMailFromTable
                         AddAttachmentsToMail(MailSender, CInt(Mail.Item("ID")))
                     Next
                     MailSender.Body = strHead
-                    ' Passes no mail id, so it defaults to 0, and a filter match records its
-                    ' reason against id 0.
-                    SendAndFilterEmail(MailSender, MailClient)
+                    ' The filter is applied with each mail id, so a filter match records its
+                    ' reason on every combined mail row.
+                    SendAndFilterCombinedEmail(MailSender, MailClient, Mails)
 
                 End If
 
             End If
+            MailClient.Dispose()
         Catch ex As Exception
             Log.Error(ex.Message.ToString, ex)
+            For Each Mail As DataRow In Mails
+                BLL.FMCommon.SetMailFaultDate(m_ds, CInt(Mail.Item("ID")), ex.ToString)
+            Next
 
+        Finally
+            MailSender.Dispose()
         End Try
     End Sub
 
@@ -275,6 +282,14 @@ Public Class SendMailFromTable
     ''' </summary>
     Private Sub SendAndFilterEmail(tMail As Mail.MailMessage, tClient As Mail.SmtpClient, Optional tMailID As Integer = 0)
         Dim hasFilteredEmail = ApplyEmailFilter(tMail, tMailID)
+        If Not hasFilteredEmail Then SendMailToServer(tMail, tClient)
+    End Sub
+
+    Private Sub SendAndFilterCombinedEmail(tMail As Mail.MailMessage, tClient As Mail.SmtpClient, tMails As List(Of DataRow))
+        Dim hasFilteredEmail As Boolean = False
+        For Each tRow As DataRow In tMails
+            hasFilteredEmail = ApplyEmailFilter(tMail, CInt(tRow.Item("ID"))) OrElse hasFilteredEmail
+        Next
         If Not hasFilteredEmail Then SendMailToServer(tMail, tClient)
     End Sub
 
@@ -454,14 +469,14 @@ Public Class SendMailFromTable
     End Function
     ''' <summary>
     ''' Embeds each &lt;img&gt; file found relative to the template folder as an inline
-    ''' attachment with ids from 1 on each call. Forward slashes are turned into backslashes,
+    ''' attachment with ids following the message's attachment count. Forward slashes are turned into backslashes,
     ''' and the type is always image/gif.
     ''' </summary>
     Private Function ReplaceImages(RootPath As String, HTML As String, Mail As Mail.MailMessage) As String
         'Suche nach Images und füge sie als Attachment hinzu
         Dim strImage As String = ""
         Dim count As Integer = 0
-        Dim i As Integer = 0
+        Dim i As Integer = Mail.Attachments.Count
         Dim indexSRC As Integer
         Dim indexLast As Integer
         Dim ImageName As String = ""
@@ -472,10 +487,10 @@ Public Class SendMailFromTable
             Dim indexEndImgTag As Integer = HTML.IndexOf(">", count)
             strImage = HTML.Substring(count, indexEndImgTag - count)
             indexSRC = HTML.IndexOf("src=", count)
-            indexLast = HTML.IndexOf(" ", indexSRC)
-            ' Expects src="name" with the closing quote followed directly by a space. The +5
-            ' skips src=" and the -6 drops both quotes and the space. Example: <img
-            ' src="logo.png" alt=""> gives logo.png.
+            indexLast = HTML.IndexOf(HTML.Chars(indexSRC + 4), indexSRC + 5) + 1
+            ' Expects src="name" in quotes, and indexLast points just past the closing quote.
+            ' The +5 skips src=" and the -6 drops both quotes and that one position. Example:
+            ' <img src="logo.png"> gives logo.png.
             ImageName = HTML.Substring(indexSRC + 5, indexLast - indexSRC - 6)
             Dim Attachment As Attachment = New System.Net.Mail.Attachment(Path.Combine(ImageRoot, Replace(ImageName, "/", "\")), "image/gif")
             Attachment.ContentId = CStr(i + 1)
@@ -483,9 +498,8 @@ Public Class SendMailFromTable
             Attachment.TransferEncoding = Mime.TransferEncoding.Base64
             Mail.Attachments.Add(Attachment)
 
-            ' Replace hits every occurrence of the name in the HTML, so repeated images share
-            ' one content id.
-            HTML = HTML.Replace(ImageName, "cid:" & (i + 1).ToString)
+            ' Only the src of this tag is replaced, so a repeated image gets its own content id.
+            HTML = HTML.Remove(indexSRC + 5, ImageName.Length).Insert(indexSRC + 5, "cid:" & (i + 1).ToString)
             ' Moves the search position by the length change of the replacement. Example:
             ' "logo.png" (8 chars) replaced by "cid:1" (5 chars) shifts the tag end left by 3.
             count = indexEndImgTag - (Len(ImageName) - Len("cid:" & (i + 1).ToString))
@@ -496,12 +510,12 @@ Public Class SendMailFromTable
 
     Public Sub SendMail(ByVal Mail As DataRow)
         Dim iMailID As Integer = CInt(Mail("ID"))
+        Dim MailSender As New Mail.MailMessage
         Try
             ' The send date is set before anything else, so it stays set if a later step
             ' fails. The catch then records a fault date and an error event.
             BLL.FMCommon.SetMailSendDate(m_ds, iMailID)
 
-            Dim MailSender As New Mail.MailMessage
             Dim sSubsituteEmail = BLL.FMCommon.GetEmailSubstituteFromEmail(m_ds, CStr(Mail("EMailTo")))
             If sSubsituteEmail <> String.Empty Then
                 MailSender.To.Add(sSubsituteEmail.Replace(";", ","))
@@ -589,7 +603,7 @@ Public Class SendMailFromTable
                     Dim indexEndImgTag As Integer = prevMailBodyParam.IndexOf(">", indexSRC)
                     strImage = prevMailBodyParam.Substring(indexSRC, indexEndImgTag - indexSRC)
                     indexImage = prevMailBodyParam.IndexOf("src=", indexSRC)
-                    indexLast = prevMailBodyParam.IndexOf(" ", indexImage)
+                    indexLast = prevMailBodyParam.IndexOf(prevMailBodyParam.Chars(indexImage + 4), indexImage + 5) + 1
                     ImageName = prevMailBodyParam.Substring(indexImage + 5, indexLast - indexImage - 6)
                     Try
                         Dim Attachment As Attachment = New System.Net.Mail.Attachment(Path.Combine(ImageRoot, Replace(ImageName, "/", "\")), "image/gif")
@@ -625,7 +639,7 @@ Public Class SendMailFromTable
                 SMTPServer = WorkflowHelper.GetAppSetting("SMTPServer")
             End If
             Dim SMTPPort As String = Mail("SMTPPort").ToString
-            If SMTPPort <= 0 Then
+            If SMTPPort = String.Empty OrElse SMTPPort <= 0 Then
                 SMTPPort = WorkflowHelper.GetAppSetting("SMTPPort")
             End If
 
@@ -647,6 +661,7 @@ Public Class SendMailFromTable
             SendAndFilterEmail(MailSender, MailClient, iMailID)
             ' The complete body is logged at info level after every send.
             LogHandler.LogInfo(GetType(SendMailFromTable), MailSender.Body)
+            MailClient.Dispose()
         Catch ex As Exception
             ' The error event uses Bereich and SubBereich of the mail's event row, and the
             ' full exception text is stored as the fault reason.
@@ -654,6 +669,8 @@ Public Class SendMailFromTable
 
             PM.Runtime.ClientInterface.PMClient.CreateErrorEvent(m_ds, ex, CStr(iMailID), SendMailEvent("Bereich"), SendMailEvent("SubBereich"))
             BLL.FMCommon.SetMailFaultDate(m_ds, iMailID, ex.ToString)
+        Finally
+            MailSender.Dispose()
         End Try
     End Sub
 

@@ -269,7 +269,7 @@ Public Class Issue6Tests
             Assert.Contains("Aufzug Haus 1", m.HtmlBody)
             Assert.Contains("Elektro Haus 2", m.HtmlBody)
             ' Bernd's group (mail 3) and his single mail 5 are filtered; nothing is left pending
-            Assert.Equal({"@w_id=0", "@w_id=5"}, Statements("UPDATE t_pm_email SET errormessage").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
+            Assert.Equal({"@w_id=3", "@w_id=5"}, Statements("UPDATE t_pm_email SET errormessage").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
             Assert.Contains("@value=0, @info=, @id=2", Statements("UPDATE T_PM_COUNTER").Single())
         End Using
     End Sub
