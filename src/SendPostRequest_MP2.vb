@@ -89,9 +89,9 @@ Public Class SendPostRequest_MP2
                 ' into the issue's uploads list.
                 If Not FillAuftragForSendRequest(ds, newRedmineObject.ticket.issue, documents) Then
                     LogWeiterleitung(ds, True, "Ticket-Standort stimmt nicht mit einem der Projekte überein")
-                    ' This is the only path returning Canceling; every other outcome,
-                    ' including exceptions, ends with Closed.
-                    Return System.Workflow.ComponentModel.ActivityExecutionStatus.Canceling
+                    ' This path ends the activity without sending; like every other outcome,
+                    ' including exceptions, it ends with Closed.
+                    Return System.Workflow.ComponentModel.ActivityExecutionStatus.Closed
                 End If
                 ' With a reporter, the helpdesk endpoint receives the issue plus contact;
                 ' without one, only the issue goes to the plain issues endpoint wrapped in
@@ -151,8 +151,8 @@ Public Class SendPostRequest_MP2
         If auftrag("liegid") Is Nothing OrElse IsDBNull(auftrag("liegid")) Then
             Return False
         End If
-        ' Only the prefixes 000003 and 000004 map to a project; any other value returns False
-        ' and cancels the activity.
+        ' Only the prefixes 000003 and 000004 map to a project; any other value returns False,
+        ' and the activity closes without sending.
         If auftrag("liegid") = "000003" Then
             newAuftrag.project_id = LMZ_PROJECT_ID
         ElseIf auftrag("liegid") = "000004" Then
@@ -260,7 +260,7 @@ Public Class SendPostRequest_MP2
                 End If
                 ' The file name is Label.ext, with KeinName and KeinTyp standing in for null
                 ' parts, e.g. "Plan.pdf".
-                url = MP2LINK_FILEUPLOAD & If(IsDBNull(dr("Label")), "KeinName", dr("Label")) & "." & If(IsDBNull(dr("ext")), "KeinTyp", dr("ext"))
+                url = MP2LINK_FILEUPLOAD & Uri.EscapeDataString(If(IsDBNull(dr("Label")), "KeinName", dr("Label")) & "." & If(IsDBNull(dr("ext")), "KeinTyp", dr("ext")))
                 Dim t As Object = Task.Run(Function() SendPostRequestForDocumentWithAuthHeaderAsync(url, docBytes, APIKey, "application/octet-stream"))
                 If t.Wait(20000) Then
                     If t.Result IsNot Nothing Then
