@@ -29,6 +29,7 @@ Public Class CreateBaudokuBericht
     ''' Kept in a field because sendMail takes no context argument and reads it through the
     ''' ExecutionContext property.
     ''' </summary>
+    <NonSerialized()> _
     Private _ExecutionContext As ActivityExecutionContext
 
     #Region "Parameter Link"

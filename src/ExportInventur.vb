@@ -12,6 +12,7 @@ Public Class ExportInventur
     Inherits Activity
     <NonSerialized()>
     Friend Log As log4net.ILog
+    <NonSerialized()> _
     Private m_ExecutionContext As ActivityExecutionContext
     ''' <summary>
     ''' The non-serialized fields are not persisted with the workflow. Execute refills them on

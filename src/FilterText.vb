@@ -66,6 +66,7 @@ Public Class FilterText
         End Set
     End Property
 
+    <NonSerialized()> _
     Private executionContext As ActivityExecutionContext
 
     ''' <summary>

@@ -16,6 +16,7 @@ Imports TORTERIO.PM.Runtime.ClientInterface
 Public Class SendResizeableTableEmail
     Inherits Activity
 
+    <NonSerialized()> _
     Private _ExecutionContext As ActivityExecutionContext
 
     Public Shared EmailToProperty As DependencyProperty = DependencyProperty.Register("EmailTo", GetType(String), GetType(SendResizeableTableEmail), _

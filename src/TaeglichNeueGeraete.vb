@@ -18,6 +18,7 @@ Public Class TaeglichNeueGeraete
 
     <NonSerialized()> _
     Friend Log As ILog
+    <NonSerialized()> _
     Private m_ExecutionContext As ActivityExecutionContext
     <NonSerialized()> _
     Private m_Param As String
