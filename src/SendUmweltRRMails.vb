@@ -97,7 +97,7 @@ Public Class SendUmweltRRMails
                 Next
 
 
-                FMCommon.ResolvePnrs(ds, bearQuit_a)
+                bearQuit_a = FMCommon.ResolvePnrs(ds, bearQuit_a)
                 Logger.Info("BearbeiterQuit_Aufgelöst: " & bearQuit_a)
 
                 ' RemoveEmptyEntries drops the empty piece left after the trailing ";".
