@@ -101,7 +101,7 @@ Public Class ShellExec
 
     Private m_StandardOutputData As String = ""
     Protected Overrides Function Execute(ByVal executionContext As ActivityExecutionContext) As ActivityExecutionStatus
-        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger((GetType(SendMail)))
+        Dim Logger As log4net.ILog = log4net.LogManager.GetLogger((GetType(ShellExec)))
         Try
             ' Removed before the process starts; a missing file is skipped.
             If FileToDelete <> String.Empty AndAlso File.Exists(FileToDelete) Then
@@ -109,7 +109,7 @@ Public Class ShellExec
             End If
 
 
-            Dim process = New Process()
+            Using process As New Process()
             With process.StartInfo
                 .FileName = FileName
                 .Arguments = Arguments
@@ -138,8 +138,11 @@ Public Class ShellExec
                         process.StandardInput.WriteLine(ln)
                     Next
                     ' WriteLine(vbNewLine) sends an empty line followed by a line break after the
-                    ' last input line. Standard input is not closed.
+                    ' last input line. Standard input is then closed.
                     process.StandardInput.WriteLine(vbNewLine)
+                End If
+                If process.StartInfo.RedirectStandardInput Then
+                    process.StandardInput.Close()
                 End If
 
                 If Timeout > 0 Then
@@ -152,6 +155,7 @@ Public Class ShellExec
                     process.Close()
                 End If
             End If
+            End Using
             Logger.Info("ShellEx output from " & FileName & " " & Arguments & "." & vbNewLine & m_StandardOutputData)
         Catch ex As Exception
             Logger.Error("Error executing ShellCommand: " & FileName & " " & Arguments, ex)
