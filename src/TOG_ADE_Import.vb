@@ -62,7 +62,7 @@ Public Class TOG_ADE_Import
                         ' An empty result means success. The "_Imported" suffix makes the
                         ' check above skip the file on later runs.
                         If strResult Is String.Empty Then
-                            Dim ImportetFileName = file.FullName.Replace(IO.Path.GetFileNameWithoutExtension(file.Name), IO.Path.GetFileNameWithoutExtension(file.Name) & "_Imported")
+                            Dim ImportetFileName = IO.Path.Combine(file.DirectoryName, IO.Path.GetFileNameWithoutExtension(file.Name) & "_Imported" & file.Extension)
                             file.MoveTo(ImportetFileName)
                         Else
                             Me.Log.Error("Beim Import der Datei """ & IO.Path.GetFileName(file.Name) & """ sind Fehler aufgetreten!" & vbNewLine & vbNewLine & strResult)
