@@ -10,7 +10,7 @@ Imports System.Workflow.ComponentModel
 ''' <summary>
 ''' Reads today's new devices for the event's element. Only if there are any, it sets "sendmail"
 ''' and writes the responsible PNRs into "verantwortlicher" as a ";"-separated list. Any
-''' exception is ignored and the activity closes.
+''' exception is logged and the activity closes.
 ''' </summary>
 <Serializable()> _
 Public Class TaeglichNeueGeraete
@@ -78,6 +78,7 @@ Public Class TaeglichNeueGeraete
                 End If
 
             Catch ex As Exception
+                Log.Error("TaeglichNeueGeraete: " & ex.Message, ex)
             End Try
 
         End If
