@@ -74,7 +74,7 @@ Public Class TaeglicheRundgaenge
                 Next
 
                 alleids = alleids.TrimEnd(",")
-                Dim auftdt As DataTable = FMAuftragsverwaltung.GetAuftraege(ds, String.Empty, False, String.Empty, String.Empty, False, ATV_BerId, True, "auftrag.id in (" & alleids & ")", False, -1, False, False, 0)
+                Dim auftdt As DataTable = If(alleids = String.Empty, Nothing, FMAuftragsverwaltung.GetAuftraege(ds, String.Empty, False, String.Empty, String.Empty, False, ATV_BerId, True, "auftrag.id in (" & alleids & ")", False, -1, False, False, 0))
 
                 If auftdt IsNot Nothing AndAlso auftdt.Rows.Count > 0 Then
                     For Each auftr As DataRow In auftdt.Rows
