@@ -297,9 +297,9 @@ End Class
 
                 If Not x.Element("location") Is Nothing Then
                     loc = x.Element("location").Value
-                    ' The raw location text is appended to the map query. Without a location
+                    ' The encoded location text is appended to the map query. Without a location
                     ' the query ends empty.
-                    locgoogle &= loc
+                    locgoogle &= Uri.EscapeDataString(loc)
                 End If
                 If Not x.Element("beschr") Is Nothing Then
                     TBtxt = x.Element("beschr").Value

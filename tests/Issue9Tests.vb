@@ -49,7 +49,7 @@ Public Class Issue9Tests
         Assert.Contains("@to=berta.buerger@example.org", mails(1))
         Assert.Contains("NewTicketBest.htm", mails(1))
         Assert.Single(Statements("T_PM_EMAIL_ATTACHMENT", "@filename=foto.jpg"))
-        Assert.Equal(2, Statements("@name=locationurl, @value=http://maps.google.com/maps?z=12&q=Marktplatz 1").Count)
+        Assert.Equal(2, Statements("@name=locationurl, @value=http://maps.google.com/maps?z=12&q=Marktplatz%201").Count)
     End Sub
 
     <Fact>
