@@ -115,6 +115,12 @@ Public Class UwmClosed
 
             End If
 
+            If t Is Nothing Then
+                log.Warn("Kein Termin-Parameter vorhanden")
+                Return ActivityExecutionStatus.Closed
+            End If
+            If CollToReturn Is Nothing Then CollToReturn = New NameValueCollection()
+
             Dim mgr As TORTERIODataSource = configservice.GetOrCreateDatasource("FM")
 
             Dim closed As Boolean = FMCommon.UwmItemClosed(mgr, t.ZuID, Art = "Katalog")
