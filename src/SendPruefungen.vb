@@ -136,10 +136,7 @@ Public Class SendPruefungen
                     Next
                 Next
 
-                ' ToArray is needed for the same reason as in the change mail: Table(key) is
-                ' assigned while looping.
                 For Each key As String In Table.Keys.ToArray
-                    Table(key) &= "</tr>"
 
                     Dim emailSend As String = New String(key.ToCharArray)
                     m_TagData.Item("table") = Table(key)

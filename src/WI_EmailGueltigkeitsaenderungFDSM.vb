@@ -129,7 +129,6 @@ Public Class WI_EmailGueltigkeitsaenderungFDSM
 
                         'Mail Verschicken
                         For Each current As String In mailCollect.Keys.ToArray
-                            mailCollect(current) += "</tr>"
                             Dim id As String = New String(current.ToCharArray)
                             ' The tag is overwritten before each CreateEmail, so each
                             ' recipient receives only their own rows.
