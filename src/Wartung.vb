@@ -573,7 +573,7 @@ Public Class Wartung
             Log.Info("RootHIDAppSpaceUID: " & RootHIDAppSpaceUID)
 
         End If
-        Log.Info("Standort: " & Standort)
+        If Log IsNot Nothing Then Log.Info("Standort: " & Standort)
         Return ActivityExecutionStatus.Closed
     End Function
 
