@@ -25,7 +25,9 @@ Inherits Activity
 				m_Param = DirectCast(WorkflowHelper.GetParamFromWorkflow(CType(wiHelper, Activity)), TORTERIO.BLL.WIMaintain)
 			End If
 
-			DOX.Framework.Core.ModuleLayers.WI.DBLayerWI.CloseMaintainInstance(oDataSource, m_Param.ID, True, False, Nothing, Nothing, -1)
+			If Not m_Param Is Nothing Then
+				DOX.Framework.Core.ModuleLayers.WI.DBLayerWI.CloseMaintainInstance(oDataSource, m_Param.ID, True, False, Nothing, Nothing, -1)
+			End If
 		End If
 
 		Return ActivityExecutionStatus.Closed
