@@ -131,13 +131,12 @@ Inherits Activity
 		Dim params As DbParameter() = New DbParameter() {ds.GetNewParameter("mailid", mailid)}
 		Dim dt As DataTable = ds.RunQuery(query, params)
 
-		If dt.Rows.Count > 0 Then
-			Dim row = dt.Rows(0)
+		For Each row As DataRow In dt.Rows
 
 			Dim name As String = CStr(row("name"))
 
 			If name = "image001.jpg" Then
-				Return New Documents.Document
+				Continue For
 			End If
 
 			Dim doc As New Documents.Document With {
@@ -145,7 +144,7 @@ Inherits Activity
 				.SourceFile = name
 			}
 			Return doc
-		End If
+		Next
 
 		Return New Documents.Document
 	End Function
