@@ -27,10 +27,10 @@ Public Class UwmClosedLORVEMEX
     Public Shared ZuIdProperty As DependencyProperty = DependencyProperty.Register("ZuId", GetType(System.String), GetType(UwmClosedLORVEMEX), New PropertyMetadata(""))
     Public Property ZuId() As String
         Get
-            Return CType(GetValue(UwmClosed.ZuIdProperty), String)
+            Return CType(GetValue(ZuIdProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.ZuIdProperty, value)
+            SetValue(ZuIdProperty, value)
         End Set
     End Property
 
@@ -42,10 +42,10 @@ Public Class UwmClosedLORVEMEX
     ''' </summary>
     Public Property Art() As String
         Get
-            Return CType(GetValue(UwmClosed.ArtProperty), String)
+            Return CType(GetValue(ArtProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.ArtProperty, value)
+            SetValue(ArtProperty, value)
         End Set
     End Property
 
@@ -58,10 +58,10 @@ Public Class UwmClosedLORVEMEX
     <[ReadOnly](True)> _
     Public Property ItemClosed() As String
         Get
-            Return CType(GetValue(UwmClosed.ItemClosedProperty), String)
+            Return CType(GetValue(ItemClosedProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.ItemClosedProperty, value)
+            SetValue(ItemClosedProperty, value)
         End Set
     End Property
 
@@ -70,10 +70,10 @@ Public Class UwmClosedLORVEMEX
     <[ReadOnly](True)> _
     Public Property BearbeiterEmails() As String
         Get
-            Return CType(GetValue(UwmClosed.BearbeiterEmailsProperty), String)
+            Return CType(GetValue(BearbeiterEmailsProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.BearbeiterEmailsProperty, value)
+            SetValue(BearbeiterEmailsProperty, value)
         End Set
     End Property
 
@@ -81,10 +81,10 @@ Public Class UwmClosedLORVEMEX
     <[ReadOnly](True)> _
     Public Property VerantwortEmails() As String
         Get
-            Return CType(GetValue(UwmClosed.VerantwortEmailsProperty), String)
+            Return CType(GetValue(VerantwortEmailsProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.VerantwortEmailsProperty, value)
+            SetValue(VerantwortEmailsProperty, value)
         End Set
     End Property
 
@@ -93,10 +93,10 @@ Public Class UwmClosedLORVEMEX
     <[ReadOnly](True)> _
     Public Property PostEmails() As String
         Get
-            Return CType(GetValue(UwmClosed.PostEmailsProperty), String)
+            Return CType(GetValue(PostEmailsProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.PostEmailsProperty, value)
+            SetValue(PostEmailsProperty, value)
         End Set
     End Property
 
@@ -105,10 +105,10 @@ Public Class UwmClosedLORVEMEX
     <[ReadOnly](True)> _
     Public Property VerwalterEmails() As String
         Get
-            Return CType(GetValue(UwmClosed.PostEmailsProperty), String)
+            Return CType(GetValue(PostEmailsProperty), String)
         End Get
         Set(ByVal value As String)
-            SetValue(UwmClosed.PostEmailsProperty, value)
+            SetValue(PostEmailsProperty, value)
         End Set
     End Property
 
@@ -136,9 +136,15 @@ Public Class UwmClosedLORVEMEX
                 ht = WorkflowHelper.GetTagDataFromWorkflow(wf)
             End If
 
+            If t Is Nothing Then
+                Logging.Warn("Kein Termin-Parameter vorhanden")
+                Return ActivityExecutionStatus.Closed
+            End If
+            If ht Is Nothing Then ht = New NameValueCollection()
+
             Dim sourceFM As TORTERIODataSource = Config.GetOrCreateDatasource("FM")
             Dim newStatus As Boolean = UwmItemClosed(sourceFM, t.ZuID, Art = "Katalog")
-            SetValue(UwmClosed.ItemClosedProperty, If(newStatus = True, "Closed", "Open"))
+            SetValue(ItemClosedProperty, If(newStatus = True, "Closed", "Open"))
 
             Logging.Info("Itemstate:" & ItemClosed.ToString)
             ' The state is copied into the tag data for later workflow steps; for inactive objects
