@@ -41,9 +41,12 @@ Public Class Issue11Tests
     Public Sub FireSafetyLookupsGivePersonsOfTheBuilding()
         Dim bs As New GetBSPersonen() With {.RkvId = "100200-01"}
         Dim beauftragter As New GetBrandschutzBeauftragter() With {.RkvIds = "100200-01"}
-        RunAll(bs, beauftragter)
+        Dim ganzeLiegenschaft As New GetBrandschutzBeauftragter() With {.RkvIds = "100400"}
+        RunAll(bs, beauftragter, ganzeLiegenschaft)
         Assert.Equal({"P8", "P9", "P5", "P6", "P7"}, {bs.BSB, bs.BSBStv, bs.BSBGA, bs.BSW, bs.Pers})
         Assert.Equal("P8", beauftragter.PNRs)
+        ' A property alone (six characters) gives the officers of all its buildings (01: P8, 02: P9).
+        Assert.Equal("P8;P9", ganzeLiegenschaft.PNRs)
     End Sub
 
     <Fact>

@@ -131,6 +131,7 @@ Public Class Issue13Tests
         Assert.Contains("SQL: UPDATE T_KOSTEN SET Name=@Name WHERE id=@w_id | @Name=Verwaltung Nord, @w_id=K100", sql)
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_KOSTEN (") AndAlso s.Contains("@ID=K200"))
         Assert.Contains("SQL: UPDATE T_KOSTEN SET Aktiv=0 WHERE ID=@id | @id=K300", sql)
+        ' Departments: Technik is new; Verwaltung and O'Neill Service are on record.
         Assert.Equal(1, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO T_FM_ABTEILUNG ")).Count())
         ' Rooms: 100200-01-001 is on record (re-stamped), 100200-01-002 is new.
         Assert.Contains(sql, Function(s) s.StartsWith("SQL: UPDATE T_FM_BELEGFLAECHE SET CHUID=@CHUID, CHDAT=@CHDAT WHERE ROW_ID=@w_ROW_ID") AndAlso s.EndsWith("@w_ROW_ID=1"))

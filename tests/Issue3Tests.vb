@@ -53,6 +53,8 @@ Public Class Issue3Tests
         Assert.Contains(vbCrLf & "archiv" & vbCrLf, text)
         Assert.Contains(vbCrLf & "neu" & vbCrLf, text)
         Assert.DoesNotContain(vbCrLf & "fm" & vbCrLf, text)
+        ' tempdb is never backed up and is rebuilt at every start: not reported.
+        Assert.DoesNotContain("tempdb", text)
         ' Two database files on D:\ list the drive once (DISTINCT).
         Assert.Equal(text.IndexOf("Laufwerk D:\ 950 MB" & vbCrLf), text.LastIndexOf("Laufwerk D:\"))
         Assert.Contains("Laufwerk D:\ 950 MB" & vbCrLf, text)

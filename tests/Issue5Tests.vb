@@ -50,6 +50,18 @@ Public Class Issue5Tests
     End Sub
 
     <Fact>
+    Public Sub ExportPinsSendsADefectWithoutOrderAndStillWritesTheOtherOrders()
+        Dim s = Run(New GALROFEN_ExportPins With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim"}, "exportnoorder")
+        ' Defect ...03 has no order: it goes with an empty Pin, SAP answers it with an error row (99), and no order is updated for it.
+        Assert.Equal({"A-200", "A-201", ""}, Sap.TakeCalls().Single().Request.Descendants("Pin").Select(Function(e) e.Value))
+        Assert.Equal(1, Count(s, "INSERT INTO di.API_Response_EtZpmRkvIf01", "@Pinstat=99"))
+        Assert.Equal(1, Count(s, "UPDATE atv_auftrag", "@nummerintern=000300000001", "@w_id=200"))
+        Assert.Equal(1, Count(s, "UPDATE atv_auftrag", "@nummerintern=000300000002", "@w_id=201"))
+        Assert.Equal(2, Count(s, "UPDATE atv_auftrag"))
+        Assert.EndsWith("COMMIT TRANSACTION", s.Last())
+    End Sub
+
+    <Fact>
     Public Sub ExportPinsSapAnpassungenSendsTransferTypeAndPriority()
         Dim s = Run(New GALROFEN_ExportPins_SAP_Anpassungen With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim", .TransferType = "BAU"}, "export")
         Dim request = Sap.TakeCalls().Single().Request
@@ -146,6 +158,10 @@ Public Class Issue5Tests
         Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.PIDX SET STATE=@STATE WHERE", "@w_UID=9b000000-0000-4000-8000-000000000012"))
         Assert.Equal(1, Count(s, "SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000001"))
         Assert.Equal(1, Count(s, "SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000003"))
+        ' SN-5551 has no department (WEMPF NULL): updated and processed, its Abteilung left as it is.
+        Assert.Equal(1, Count(s, "UPDATE TORTERIO_DOX.OT_IT_KOMPONENTE", "@w_UID=9b000000-0000-4000-8000-000000000013"))
+        Assert.Equal(0, Count(s, "UPDATE TORTERIO_DOX.OT_IT_KOMPONENTE", "@Abteilung=", "@w_UID=9b000000-0000-4000-8000-000000000013"))
+        Assert.Equal(1, Count(s, "SET API_log_date_processed", "@w_API_row_ID=9a000000-0000-4000-8000-000000000005"))
         Assert.EndsWith("COMMIT TRANSACTION", s.Last())
     End Sub
 

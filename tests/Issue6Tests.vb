@@ -116,6 +116,10 @@ Public Class Issue6Tests
         Assert.Equal("anna@example.org;bernd@example.org", job.Emails)
         Assert.Equal("D1;D2", job.Dienststellen)
         Assert.Equal("technik@example.org;bau@example.org", job.DienstEmails)
+        ' Only the entry 7000001 is resolved; 17000001 holds it but is another number.
+        job = New EmailBuilder With {.PNRs = "7000001;17000001"}
+        Run(job)
+        Assert.Equal("0001001;17000001", job.PNRs)
     End Sub
 
     <Fact>

@@ -71,6 +71,9 @@ Public Class Issue8Tests
         Assert.Equal("Hauptgebäude", tags("obj"))
         Assert.Equal("1.OG 1.12", tags("raum"))
         Assert.Equal("eva.lang@example.org", tags("Emails"))
+        ' 8102 is not listed, only 18102.
+        tags = Run(New ATVNewAuftrag(), "E8", tags:="NewAuftragPNRs=18102").TagData
+        Assert.Equal("", tags("Emails"))
     End Sub
 
     <Fact>
@@ -186,6 +189,15 @@ Public Class Issue8Tests
         Assert.Single(Statements("UPDATE TORTERIO_DOX.OT_TICKETS", "@AT_ID=" & id & ","))
         Dim docs = Statements("INSERT INTO ixDoc", "@RKVID=" & Param(order, "Auftragsnummer") & ",")
         Assert.Equal({"805:foto", "806:plan"}, docs.Select(Function(d) Param(d, "ID") & ":" & Param(d, "Name")))
+    End Sub
+
+    <Fact>
+    Public Sub AuftragFromTicketingSingleNeedsTheTicketTypeAsAWholeEntryOfDirectTypeIDs()
+        ' Ticket 113 is of type 12; type 112 is another type.
+        Run(New AuftragFromTicketing_Single() With {.TicketID = "113", .DirectTypeIDs = "5,112"}, folder:="tickettype")
+        Assert.Empty(Statements("INSERT INTO ATV_Auftrag"))
+        Run(New AuftragFromTicketing_Single() With {.TicketID = "113", .DirectTypeIDs = "5,12"}, folder:="tickettype")
+        Assert.Contains("@Kurztitel=Defekt 113", Assert.Single(Statements("INSERT INTO ATV_Auftrag")))
     End Sub
 
     <Fact>
