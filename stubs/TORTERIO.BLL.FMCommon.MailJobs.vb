@@ -7,7 +7,7 @@
 '   attachments T_PM_EMAIL_ATTACHMENT (MailID, Filename, FileData base64).
 ' Updates are parameterised statements through the data source; the date helpers work for real.
 ' (E-mail addresses, departments, offices, IsSomething, ExistsDbObject, ToX14DateNulled, UpdateMailSend and
-' the environmental register: FMCommon.Persons*.vb, Checks.vb, Maintenance.vb, Cycles.Issue12.vb.)
+' the environmental register: FMCommon.Persons.vb, FMCommon.Responsibles.vb, Checks.vb, Maintenance.vb, Cycles.vb.)
 Imports System.Collections.Specialized
 Imports System.Globalization
 Imports TORTERIO.XMLStructure
@@ -110,7 +110,7 @@ Namespace TORTERIO.BLL
         ' ---- environmental legal register ----
 
         ''' <summary>The item's Bearbeiter (handlers), as GetCatVerantwortung(ds, id, False) of
-        ''' FMCommon.Cycles.Issue12.vb gives them.</summary>
+        ''' FMCommon.Cycles.vb gives them.</summary>
         Public Shared Function GetCatVerantwortung(ds As TORTERIODataSource, itemId As Integer) As String
             Return GetCatVerantwortung(ds, itemId, False)
         End Function
