@@ -1,4 +1,4 @@
-' Issue 2: the engine, the runtime services and the basic jobs, each run through the runtime stand-in.
+' The engine, the runtime services and the basic jobs, each run through the runtime stand-in.
 Imports System.IO
 Imports System.Collections.Specialized
 Imports System.Workflow.Activities

@@ -1,12 +1,12 @@
-' Issue 10: maintenance, document, report and event jobs, run through the runtime stand-in on
-' tests/data/issue10 (main: the shared rows; rounds: rounds RG1 and RG9; roundnew: round RG2).
+' Maintenance, document, report and event jobs, run through the runtime stand-in on
+' tests/data/maintenance (main: the shared rows; rounds: rounds RG1 and RG9; roundnew: round RG2).
 Imports System.IO
 
-Public Class Issue10Tests
+Public Class MaintenanceJobsTests
 
     Private Shared Function Run(activity As Activity, Optional eventId As String = Nothing, Optional paramType As String = Nothing,
                                 Optional folder As String = "main", Optional prepare As Action(Of BaseSequentialWorkflowActivity) = Nothing) As BaseSequentialWorkflowActivity
-        Return TestHost.Run(activity, "issue10/" & folder, Sub(root)
+        Return TestHost.Run(activity, "maintenance/" & folder, Sub(root)
                                                                root.EventId = eventId
                                                                root.CreateUserId = 7
                                                                If paramType IsNot Nothing Then root.EventParamType = If(paramType.StartsWith("TORTERIO"), paramType & ", Stubs", paramType)
@@ -108,7 +108,7 @@ Public Class Issue10Tests
 
     <Fact>
     Public Sub TaeglichNeueGeraeteFlagsTodaysDevicesForAMail()
-        Dim folder As String = TestHost.DataPath("issue10/today")
+        Dim folder As String = TestHost.DataPath("maintenance/today")
         Directory.CreateDirectory(Path.Combine(folder, "db"))
         File.WriteAllText(Path.Combine(folder, "db", "fm.xml"), "<fm><T_PM_EVENT><ID>E1</ID><EventParam>&lt;string&gt;IGP-9&lt;/string&gt;</EventParam></T_PM_EVENT>" &
                           "<IGP_GERAETE><HID>IGP-9-1</HID><elart>Toaster</elart><pers_name>Huber</pers_name><Nummer>1</Nummer><CRDATE>" & Date.Today.ToString("yyyyMMdd") & "080000</CRDATE></IGP_GERAETE>" &
@@ -120,7 +120,7 @@ Public Class Issue10Tests
 
     <Fact>
     Public Sub UpdateDocumentInformationMovesTheFileIntoItsAppSpace()
-        Dim folder As String = TestHost.DataPath("issue10/main")
+        Dim folder As String = TestHost.DataPath("maintenance/main")
         If Directory.Exists(Path.Combine(folder, "docs")) Then Directory.Delete(Path.Combine(folder, "docs"), True)
         Directory.CreateDirectory(Path.Combine(folder, "docs", "alt"))
         Directory.CreateDirectory(Path.Combine(folder, "docs", "31", "2", "7"))

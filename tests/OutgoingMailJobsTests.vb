@@ -1,9 +1,9 @@
-' Issue 6: the outgoing mail jobs, each run through the runtime stand-in on tests/data/issue6/mail;
+' The outgoing mail jobs, each run through the runtime stand-in on tests/data/outgoing-mail/mail;
 ' mails sent over SMTP reach an SmtpSink, queued mails show as the statements the data source logged.
 Imports System.Collections.Specialized
 
-Public Class Issue6Tests
-    Private Const Folder As String = "issue6/mail"
+Public Class OutgoingMailJobsTests
+    Private Const Folder As String = "outgoing-mail/mail"
 
     Private Shared Function Run(activity As Activity, Optional eventId As String = "61", Optional subBereich As String = "Info", Optional tags As NameValueCollection = Nothing) As BaseSequentialWorkflowActivity
         Return TestHost.Run(activity, Folder, Sub(root)
@@ -41,9 +41,9 @@ Public Class Issue6Tests
         Return Statements("INSERT INTO T_PM_EMAIL_PARAM").Where(Function(s) s.Contains("@name=" & name & ",")).Select(Function(s) s.Substring(s.IndexOf("@value=") + 7)).ToList()
     End Function
 
-    ''' <summary>Sending on, templates from tests/data/issue6/Template, SMTP to the sink, plus more settings.</summary>
+    ''' <summary>Sending on, templates from tests/data/outgoing-mail/Template, SMTP to the sink, plus more settings.</summary>
     Private Shared Function Mail(sink As SmtpSink, ParamArray more As String()) As AppSettingsScope
-        Return New AppSettingsScope({"SendMailEnabled", "true", "TemplateFolder", "data/issue6/Template", "SMTPServer", "127.0.0.1", "SMTPPort", sink.Port.ToString(), "MailFrom", "pm@example.org"}.Concat(more).ToArray())
+        Return New AppSettingsScope({"SendMailEnabled", "true", "TemplateFolder", "data/outgoing-mail/Template", "SMTPServer", "127.0.0.1", "SMTPPort", sink.Port.ToString(), "MailFrom", "pm@example.org"}.Concat(more).ToArray())
     End Function
 
     Private Shared Function Addresses(list As MimeKit.InternetAddressList) As String

@@ -1,11 +1,11 @@
-' Issue 7: the incoming mail jobs. QueryPOP3 reads the dovecot mailbox of .ci/setup.d/issue7.sh
+' The incoming mail jobs. QueryPOP3 reads the dovecot mailbox of .ci/setup.d/incoming-mail.sh
 ' (started here when nothing listens on its port); the others read the inbox tables of their data.
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Reflection
 
-Public Class Issue7Tests
-    Private Const Maildir As String = "/var/tmp/issue7-pop3/Maildir"
+Public Class IncomingMailJobsTests
+    Private Const Maildir As String = "/var/tmp/incoming-mail-pop3/Maildir"
 
     Private Shared Function Joined() As String
         Return String.Join(vbLf, TestHost.Statements())
@@ -16,7 +16,7 @@ Public Class Issue7Tests
             Using c As New TcpClient("127.0.0.1", 1110)
             End Using
         Catch ex As SocketException
-            Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".ci", "setup.d", "issue7.sh"))
+            Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".ci", "setup.d", "incoming-mail.sh"))
             Using p = Process.Start(New ProcessStartInfo("bash", """" & script & """") With {.UseShellExecute = False})
                 p.WaitForExit(300000)
             End Using
@@ -45,7 +45,7 @@ Public Class Issue7Tests
     End Sub
 
     Private Shared Function RunAnswer(eventId As String, sender As String) As BaseSequentialWorkflowActivity
-        Return TestHost.Run(New CheckEmailAnswer(), "issue7/answers",
+        Return TestHost.Run(New CheckEmailAnswer(), "incoming-mail/answers",
                             Sub(root)
                                 root.EventId = eventId
                                 root.EventParamType = "TORTERIO.BLL.EmailAnswer, Stubs"
@@ -81,7 +81,7 @@ Public Class Issue7Tests
 
     <Fact>
     Public Sub WatchIncomingAufragMailsCreatesOrderFromMailWithCcToMail()
-        TestHost.Run(New WatchIncomingAufragMails(), "issue7/orders")
+        TestHost.Run(New WatchIncomingAufragMails(), "incoming-mail/orders")
         Dim sql = TestHost.Statements()
         ' Mails 5 and 7 become orders, each with its own number and people; 4 is already handled, 6 has another CC.
         Dim inserts = TestHost.Statements("SQL: INSERT INTO atv_auftrag")
@@ -98,7 +98,7 @@ Public Class Issue7Tests
 
     <Fact>
     Public Sub WatchIncomingMangelEmailCommentsSavesReplyAsFlowComment()
-        TestHost.Run(New WatchIncomingMangelEmailComments(), "issue7/comments")
+        TestHost.Run(New WatchIncomingMangelEmailComments(), "incoming-mail/comments")
         Dim comments = TestHost.Statements().Where(Function(s) s.StartsWith("SQL: INSERT INTO T_DOC_COMMENT (")).ToList()
         Assert.Equal(2, comments.Count)
         Assert.Contains("@key=M-4711, @type=ToFlow, @posted=03/01/2024 10:00:00, @message=Erledigt, die Tür & das Schloss., @user=12", comments(0))
@@ -113,7 +113,7 @@ Public Class Issue7Tests
 
     <Fact>
     Public Sub WatchIncomingMangelEmailCommentsSkipsMailWithoutCommentIdent()
-        TestHost.Run(New WatchIncomingMangelEmailComments(), "issue7/nocomment")
+        TestHost.Run(New WatchIncomingMangelEmailComments(), "incoming-mail/nocomment")
         Assert.DoesNotContain("T_DOC_COMMENT", Joined())
         Assert.Contains("SQL: ROLLBACK TRANSACTION", Joined())
         ' mail 8's ident decrypts to another kind of key; mail 9 has no marker, and Base64ToBinary has no row for its empty ident (NULL)
@@ -124,7 +124,7 @@ Public Class Issue7Tests
     <Fact>
     Public Sub ATVMailToAuftragReadsIdentOfUnhandledMailsOnly()
         Dim job As New ATVMailToAuftrag()
-        TestHost.Run(job, "issue7/atv")
+        TestHost.Run(job, "incoming-mail/atv")
         Assert.Equal(ActivityExecutionStatus.Closed, job.ExecutionStatus)
         Assert.Contains("SQL: SELECT * FROM T_PM_EMAIL_INBOX WHERE ID NOT IN", Joined())
         Assert.DoesNotContain("T_PM_EVENT", Joined())
@@ -133,7 +133,7 @@ Public Class Issue7Tests
     <Fact>
     Public Sub ATVMailToAuftragRaisesErrorEventAndFaultsOnBadIdent()
         ' Execute returns Faulting, so the workflow does not run to its end.
-        Assert.ThrowsAny(Of InvalidOperationException)(Sub() TestHost.Run(New ATVMailToAuftrag(), "issue7/atvbad",
+        Assert.ThrowsAny(Of InvalidOperationException)(Sub() TestHost.Run(New ATVMailToAuftrag(), "incoming-mail/atvbad",
                                                                           Sub(root)
                                                                               root.EventSenderId = "S1" : root.Bereich = "Mail" : root.SubBereich = "ATV"
                                                                           End Sub))

@@ -1,13 +1,13 @@
-' Issue 9: ticket, room booking and private appliance jobs, each run through the runtime stand-in
-' on tests/data/issue9/tickets (kategorie: a ticket of the CAD category; aenderung: a typed element row).
+' Ticket, room booking and private appliance jobs, each run through the runtime stand-in
+' on tests/data/tickets/tickets (kategorie: a ticket of the CAD category; aenderung: a typed element row).
 Imports System.Workflow.Activities
 
-Public Class Issue9Tests
+Public Class TicketJobsTests
     Private Const Round As String = "6f1c2d3e-0000-4000-8000-00000000a001"
     Private Const Geraet As String = "IGP-001111-PRIVAT-00001"
 
     Private Shared Function Run(activity As Activity, Optional senderId As String = Nothing, Optional eventId As String = Nothing, Optional folder As String = "tickets") As BaseSequentialWorkflowActivity
-        Return TestHost.Run(activity, "issue9/" & folder, Sub(root)
+        Return TestHost.Run(activity, "tickets/" & folder, Sub(root)
                                                              root.EventSenderId = senderId
                                                              root.EventId = eventId
                                                              root.CreateUserId = 7
@@ -117,7 +117,7 @@ Public Class Issue9Tests
         Assert.Contains("<pnr>4711</pnr>", ticket)
         Assert.Single(Statements("INSERT INTO T_PM_EVENT", "@bereich=Ticketing"))
         ' User 8 (PNR 4712) has no row in dbo.TicketLiegFromUser: no phone, mail or name of another user.
-        TestHost.Run(New CreateTicketForHausgeraet(), "issue9/tickets", Sub(root)
+        TestHost.Run(New CreateTicketForHausgeraet(), "tickets/tickets", Sub(root)
                                                                           root.EventSenderId = "HG-001111-00042"
                                                                           root.CreateUserId = 8
                                                                       End Sub)

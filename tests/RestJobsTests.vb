@@ -1,11 +1,11 @@
-' Issue 4: the REST and HTTP jobs, each run through the runtime stand-in against the stand-in
+' The REST and HTTP jobs, each run through the runtime stand-in against the stand-in
 ' server (stubs/RestServer) on a free port of 127.0.0.1; the helpdesk job reaches it as its https proxy.
 Imports System.IO
 Imports System.Net.Http
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 
-Public Class Issue4Tests
+Public Class RestJobsTests
     Private Shared ReadOnly m_Server As RestServer = RestServer.Start(0)
     Private Shared ReadOnly Base As String = "http://127.0.0.1:" & m_Server.Port
 
@@ -37,7 +37,7 @@ Public Class Issue4Tests
         Dim job As New TableToREST With {.EndpointURL = Base & "/t2r", .EndpointTable = "T_Export_Raeume", .UserName = "svc", .Password = "geheim", .LogResult = True}
         TORTERIO.BLL.API.APIRequestHelper.BatchSize = 2
         Try
-            TestHost.Run(job, "issue4/rest")
+            TestHost.Run(job, "rest/rest")
         Finally
             TORTERIO.BLL.API.APIRequestHelper.BatchSize = 100
         End Try
@@ -53,7 +53,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub TableToRestRollsBackAndRethrowsWhenTheEndpointRefuses()
-        Assert.ThrowsAny(Of Exception)(Sub() TestHost.Run(New TableToREST With {.EndpointURL = Base & "/issues.json", .EndpointTable = "T_Export_Raeume"}, "issue4/rest"))
+        Assert.ThrowsAny(Of Exception)(Sub() TestHost.Run(New TableToREST With {.EndpointURL = Base & "/issues.json", .EndpointTable = "T_Export_Raeume"}, "rest/rest"))
         Assert.Equal(401, m_Server.TakeRequests().Single().Status)
         Assert.Contains("SQL: ROLLBACK TRANSACTION", TestHost.Statements())
         Assert.DoesNotContain("SQL: COMMIT TRANSACTION", TestHost.Statements())
@@ -61,7 +61,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub ViewToRestLogsNewKeysAndSendsTheLoggedRowsByMethod()
-        TestHost.Run(New ViewToREST With {.EndpointURL = Base & "/v2r", .EndpointView = "V_Export_Auftraege"}, "issue4/rest")
+        TestHost.Run(New ViewToREST With {.EndpointURL = Base & "/v2r", .EndpointView = "V_Export_Auftraege"}, "rest/rest")
         Dim bulk = TestHost.Logged("TORTERIO.BLL.FMCommon").Select(Function(e) e.RenderedMessage).ToList()
         Assert.Equal("BULK INSERT DI.API_out_views_log: 1 row(s)", bulk(0))
         Assert.Contains("API_origin_view_key=A-102, API_method=POST", bulk(1))
@@ -79,7 +79,7 @@ Public Class Issue4Tests
             client.PostAsync(Base & "/j2t", New StringContent("[{""Nr"":""R9"",""Flaeche"":7.5},{""Nr"":""R10"",""Flaeche"":null}]")).Result.EnsureSuccessStatusCode()
         End Using
         m_Server.TakeRequests()
-        TestHost.Run(New JsonToTable With {.EndpointURL = Base & "/j2t", .EndpointTable = "T_Import"}, "issue4/rest")
+        TestHost.Run(New JsonToTable With {.EndpointURL = Base & "/j2t", .EndpointTable = "T_Import"}, "rest/rest")
         Assert.Equal({"SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R9, @Flaeche=7.5",
                       "SQL: INSERT INTO T_Import (Nr, Flaeche) VALUES (@Nr, @Flaeche) | @Nr=R10, @Flaeche=NULL"}, Statements("INSERT INTO T_Import"))
         Assert.Equal("GET", m_Server.TakeRequests().Single().Method)
@@ -87,7 +87,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub SendPostRequestUploadsTheDocumentsAndCreatesTheHelpdeskTicket()
-        Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "31", .APIKey = "k-123"}, "issue4/mp2"))
+        Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "31", .APIKey = "k-123"}, "rest/mp2"))
         Assert.Equal({"/uploads.xml", "/uploads.xml", "/helpdesk/create_ticket.json"}, sent.Select(Function(r) r.Path))
         Assert.All(sent, Sub(r) Assert.Equal("tickets.example|k-123|201", r.Host & "|" & r.Headers("X-Redmine-API-Key") & "|" & r.Status))
         Assert.Equal("Heizkoerper.jpg|Foto Heizkörper", sent(0).Query("filename") & "|" & sent(0).Text)
@@ -99,7 +99,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub SendPostRequestWithoutReporterPostsAnIssueAndRecordsTheRefusals()
-        Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "32", .APIKey = ""}, "issue4/mp2issue"))
+        Dim sent = ThroughProxy(Sub() TestHost.Run(New SendPostRequest_MP2 With {.AuftragsId = "32", .APIKey = ""}, "rest/mp2issue"))
         Assert.Equal({"/uploads.xml|401", "/issues.json|401"}, sent.Select(Function(r) r.Path & "|" & r.Status))
         Assert.Contains("{""issue"":{""project_id"":325", sent(1).Text)
         Dim errors = Statements("UPDATE WEITERLEITEN_MP2 SET hasError")
@@ -109,9 +109,9 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub ReadTeslaMileageStoresTheOdometerInKilometresAndSkipsCarsWithoutHid()
-        Dim data As String = Path.Combine(TestHost.DataPath("issue4/tesla"), "db", "fm.xml")
+        Dim data As String = Path.Combine(TestHost.DataPath("rest/tesla"), "db", "fm.xml")
         File.WriteAllText(data, Text.RegularExpressions.Regex.Replace(File.ReadAllText(data), "http://127\.0\.0\.1:\d+", Base))
-        TestHost.Run(New ReadTeslaMileage(), "issue4/tesla")
+        TestHost.Run(New ReadTeslaMileage(), "rest/tesla")
         Assert.Equal({"/oauth2/v3/token", "/api/1/vehicles/9112500/wake_up", "/oauth2/v3/token", "/api/1/vehicles/9112500/vehicle_data"}, m_Server.TakeRequests().Select(Function(r) r.Path))
         Assert.Contains(Statements("INSERT INTO ADE_NODES"), Function(s) s.Contains("@name=DOX_COLUMVALUE_Kilometer_FZG-7"))
         Assert.Contains(Statements("INSERT INTO ADE_VALUES"), Function(s) s.Contains("@value=18105.12"))
@@ -121,7 +121,7 @@ Public Class Issue4Tests
     <Fact>
     Public Sub GetRueckmeldungenAcceptsThenAppliesTheAnswerOfOpenMails()
         TestHost.Run(New ATV_GetRueckmeldungen With {.Url = Base & "/Ticketing/GetAuftragsRueckmeldung?atvuid=@answerid", .AcceptUrl = Base & "/Ticketing/AcceptAuftrag?atvuid=@answerid",
-                                                     .AuftragStatus = 50, .AuftragAcceptedStatus = 40}, "issue4/atv")
+                                                     .AuftragStatus = 50, .AuftragAcceptedStatus = 40}, "rest/atv")
         Assert.Equal({"AcceptAuftrag", "GetAuftragsRueckmeldung"}, m_Server.TakeRequests().Select(Function(r) r.Path.Split("/"c).Last() & r.Query("atvuid").Replace("0b7e4f1c-2d3a-4c5b-8e9f-a1b2c3d4e5f6", "")))
         Dim orders = Statements("UPDATE ATV_Auftrag")
         Assert.Contains("@StatusNum=40, @StatusBem=Angenommen", orders(0))
@@ -138,7 +138,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub RueckmeldungAppliesTheTicketsFeedbackAndCopiesTheInvoiceDocument()
-        TestHost.Run(New ATV_Rueckmeldung With {.TicketID = "55", .AuftragStatus = 50}, "issue4/atv")
+        TestHost.Run(New ATV_Rueckmeldung With {.TicketID = "55", .AuftragStatus = 50}, "rest/atv")
         Assert.Contains("@TechBemerkung=Pumpe getauscht, @Erledigungsdatum=03/12/2024 14:30:00", Statements("UPDATE ATV_Auftrag")(0))
         Assert.Contains("@nr=RE-4711, @netto=250, @brutto=300", Statements("INSERT INTO T_RV_Rechnungen").Single())
         Assert.Contains("@Label=Rechnung RE-4711, @Ext=pdf, @RKVID=13, @KeyType=None, @Category=2060, @Word=10", Statements("INSERT INTO ixDoc").Single())
@@ -146,7 +146,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub ExportInventarPostsTheHeaderWithItsItemsAndMarksThemProcessed()
-        TestHost.Run(New ExportInventar With {.EndPoint = Base & "/sap/zalbevex", .Username = "rfc_inv", .Password = "pw"}, "issue4/inventar")
+        TestHost.Run(New ExportInventar With {.EndPoint = Base & "/sap/zalbevex", .Username = "rfc_inv", .Password = "pw"}, "rest/inventar")
         ' Each header goes with its own items.
         Dim sent = m_Server.TakeRequests()
         Assert.Equal(2, sent.Count)
@@ -163,7 +163,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub ExportInventarWithoutEndpointMarksTheItemsWithTheReason()
-        TestHost.Run(New ExportInventar(), "issue4/inventar")
+        TestHost.Run(New ExportInventar(), "rest/inventar")
         Assert.Empty(m_Server.TakeRequests())
         Assert.All(Statements("INSERT INTO di.API_out_batch_request_log"), Sub(l) Assert.Contains("@API_response=Kein Endpunkt eingetragen. Wurde nicht gesendet.", l))
         Assert.Equal(2, Statements("update di.API_out_zerf_alsavex_items").Count)
@@ -171,7 +171,7 @@ Public Class Issue4Tests
 
     <Fact>
     Public Sub ExportInventurSendsPlannedElementsLongAndOthersShort()
-        TestHost.Run(New ExportInventur With {.LangEndpoint = Base & "/sap/chg01", .KurzEndpoint = Base & "/sap/chg02", .Username = "rfc_inv", .Password = "pw"}, "issue4/inventur")
+        TestHost.Run(New ExportInventur With {.LangEndpoint = Base & "/sap/chg01", .KurzEndpoint = Base & "/sap/chg02", .Username = "rfc_inv", .Password = "pw"}, "rest/inventur")
         Dim sent = m_Server.TakeRequests()
         Assert.Equal({"/sap/chg01", "/sap/chg02"}, sent.Select(Function(r) r.Path))
         For Each part In {"Z_ELIN_ANLAGE_CHG01", "<ZZIDE>4711</ZZIDE>", "<ASSET>100000001234</ASSET>", "<SUBNUMBER>0001</SUBNUMBER>", "<ZBARCODE>BC-1001</ZBARCODE>", "<ZBARCODEX>X</ZBARCODEX>", "<KOSTL>0000004711</KOSTL>", "<LOCATION>AMTN 1.001</LOCATION>", "<USER_CHG>JHUBER</USER_CHG>"}

@@ -1,24 +1,24 @@
-# Issue 13 (master data imports): the servers FTPDownloadFiles and LDAPImport reach, all on
+# Master data imports: the servers FTPDownloadFiles and LDAPImport reach, all on
 # 127.0.0.1 and each started only when its port is not yet open:
-#   LDAP  slapd, port 3389, directory dc=example,dc=org (tests/data/issue13/servers/directory.ldif),
+#   LDAP  slapd, port 3389, directory dc=example,dc=org (tests/data/master-data/servers/directory.ldif),
 #         bind cn=admin,dc=example,dc=org / secret
-#   FTP   vsftpd, port 2121 (passive 30130-30139), user ftp13 / ftp13pw, home /srv/issue13/ftp
+#   FTP   vsftpd, port 2121 (passive 30130-30139), user ftp13 / ftp13pw, home /srv/master-data/ftp
 #   SFTP  openssh-server, port 2222, the same user (sftp only, its home as /)
-#   HTTP  python3 -m http.server, port 8413, serving /srv/issue13/ftp
-# The files served are tests/data/issue13/servers/files. Sourced by .ci/run (which defines
-# `need`); `bash .ci/setup.d/issue13.sh` from the repository root works as well.
+#   HTTP  python3 -m http.server, port 8413, serving /srv/master-data/ftp
+# The files served are tests/data/master-data/servers/files. Sourced by .ci/run (which defines
+# `need`); `bash .ci/setup.d/master-data.sh` from the repository root works as well.
 (
   set -e
   root=$(cd "$(dirname "${BASH_SOURCE[0]}")/../.." && pwd)
-  st=/tmp/issue13
+  st=/tmp/master-data
   open() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
   if type need >/dev/null 2>&1; then
     need slapd ldap-utils vsftpd openssh-server python3
   fi
-  home=/srv/issue13/ftp
+  home=/srv/master-data/ftp
   mkdir -p "$home" "$st/ldap" /run/sshd /var/run/vsftpd/empty
-  cp -r "$root/tests/data/issue13/servers/files/." "$home/"
-  chmod -R go-w /srv/issue13
+  cp -r "$root/tests/data/master-data/servers/files/." "$home/"
+  chmod -R go-w /srv/master-data
   id ftp13 >/dev/null 2>&1 || useradd -M -s /bin/sh ftp13
   usermod -d "$home" ftp13
   echo 'ftp13:ftp13pw' | chpasswd
@@ -38,7 +38,7 @@ rootpw secret
 directory $st/ldap
 EOF
     rm -f "$st"/ldap/*.mdb
-    slapadd -q -f "$st/slapd.conf" -l "$root/tests/data/issue13/servers/directory.ldif"
+    slapadd -q -f "$st/slapd.conf" -l "$root/tests/data/master-data/servers/directory.ldif"
     /usr/sbin/slapd -f "$st/slapd.conf" -h ldap://127.0.0.1:3389/
   fi
 
@@ -89,6 +89,6 @@ EOF
 
   for port in 3389 2121 2222 8413; do
     for i in $(seq 50); do open $port && break; sleep 0.1; done
-    open $port || { echo "issue13: server on port $port did not start" >&2; exit 1; }
+    open $port || { echo "master-data: server on port $port did not start" >&2; exit 1; }
   done
 )

@@ -1,4 +1,4 @@
-' Helpers of the issue-6 tests: a minimal SMTP receiver on 127.0.0.1 (a free port) that keeps each
+' Helpers of the outgoing mail job tests: a minimal SMTP receiver on 127.0.0.1 (a free port) that keeps each
 ' message it gets (read with MimeKit), and app settings for one test.
 Imports System.Configuration
 Imports System.IO

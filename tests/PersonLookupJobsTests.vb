@@ -1,6 +1,6 @@
-' Issue 11: person and responsibility look-ups, run through the runtime stand-in on tests/data/issue11.
-Public Class Issue11Tests
-    Private Const Data As String = "issue11"
+' Person and responsibility look-ups, run through the runtime stand-in on tests/data/person-lookups.
+Public Class PersonLookupJobsTests
+    Private Const Data As String = "person-lookups"
 
     Private Function RunAll(ParamArray activities As Activity()) As BaseSequentialWorkflowActivity
         Dim root As New BaseSequentialWorkflowActivity()

@@ -1,10 +1,10 @@
-' Issue 13: master data imports, run through the runtime stand-in on tests/data/issue13. The FTP,
-' SFTP, HTTP and LDAP jobs reach the servers of .ci/setup.d/issue13.sh on 127.0.0.1 (started here
+' Master data imports, run through the runtime stand-in on tests/data/master-data. The FTP,
+' SFTP, HTTP and LDAP jobs reach the servers of .ci/setup.d/master-data.sh on 127.0.0.1 (started here
 ' when their ports are closed).
 Imports System.IO
 Imports System.Net.Sockets
 
-Public Class Issue13Tests
+Public Class MasterDataImportTests
 
     Private Shared Sub EnsureServers()
         Dim closed = {3389, 2121, 2222, 8413}.Any(Function(port)
@@ -18,7 +18,7 @@ Public Class Issue13Tests
                                                   End Function)
         If Not closed Then Return
         Dim root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-        Using p = Process.Start(New ProcessStartInfo("bash", ".ci/setup.d/issue13.sh") With {.WorkingDirectory = root, .UseShellExecute = False})
+        Using p = Process.Start(New ProcessStartInfo("bash", ".ci/setup.d/master-data.sh") With {.WorkingDirectory = root, .UseShellExecute = False})
             p.WaitForExit()
             Assert.Equal(0, p.ExitCode)
         End Using
@@ -29,11 +29,11 @@ Public Class Issue13Tests
         For Each a In activities
             root.Activities.Add(a)
         Next
-        Return TestHost.Run(root, "issue13/" & folder)
+        Return TestHost.Run(root, "master-data/" & folder)
     End Function
 
     Private Shared Function NewFolder() As String
-        Dim dir = Path.Combine(Path.GetTempPath(), "issue13-" & Guid.NewGuid().ToString("N"))
+        Dim dir = Path.Combine(Path.GetTempPath(), "master-data-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Return dir
     End Function
@@ -115,7 +115,7 @@ Public Class Issue13Tests
     <Fact>
     Public Sub DataImportLoadsTheCsvFilesThenUpsertsWhatTheProceduresReturn()
         Dim dir = NewFolder()
-        For Each f In Directory.GetFiles(Path.Combine(TestHost.DataPath("issue13/dataimport"), "import"))
+        For Each f In Directory.GetFiles(Path.Combine(TestHost.DataPath("master-data/dataimport"), "import"))
             File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
         Next
         Dim import As New DataImport() With {.ImportPfad = dir, .Import_CreateBackup = True, .Import_DeleteCSVFileAfterImport = True, .ImportUseNewKostenstellenImport = True,

@@ -1,10 +1,10 @@
-' Issue 14: energy, building automation and device jobs, on tests/data/issue14 (jobs: plain rows,
+' Energy, building automation and device jobs, on tests/data/energy (jobs: plain rows,
 ' db/ade.xml the ADE store; bulk: typed mail attachments). The plotter job asks the stand-in SNMP
 ' agent (stubs/SnmpAgent), started here on a free loopback address.
 Imports System.IO
 
-Public Class Issue14Tests
-    Private Const Jobs As String = "issue14/jobs"
+Public Class EnergyJobsTests
+    Private Const Jobs As String = "energy/jobs"
 
     ''' <summary>The parameters of each logged statement that contains part.</summary>
     Private Shared Function Params(part As String) As List(Of String)
@@ -17,7 +17,7 @@ Public Class Issue14Tests
 
     ''' <summary>A copy of a data folder (the import renames its files).</summary>
     Private Shared Function CopyOf(folder As String) As String
-        Dim target As String = Path.Combine(Path.GetTempPath(), "issue14-" & Guid.NewGuid().ToString("N"))
+        Dim target As String = Path.Combine(Path.GetTempPath(), "energy-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(target)
         For Each f As String In Directory.GetFiles(Path.Combine(TestHost.DataPath(Jobs), folder))
             File.Copy(f, Path.Combine(target, Path.GetFileName(f)))
@@ -46,7 +46,7 @@ Public Class Issue14Tests
 
     <Fact>
     Public Sub EnergiedatenimportBulkImportsAndFlagsEachMailAttachment()
-        TestHost.Run(New EnergiedatenimportBulk(), "issue14/bulk")
+        TestHost.Run(New EnergiedatenimportBulk(), "energy/bulk")
         Assert.Equal({"AT0010000000000000001000000000003_D", "EOC_Z-77"},
                      Params("INSERT INTO ADE_NODES").Select(Function(p) p.Split({", "}, StringSplitOptions.None)(2).Substring(6)))
         Assert.Equal({"@value=1250, @ts=01/15/2024 00:00:00", "@value=1310, @ts=01/16/2024 00:00:00", "@value=42, @ts=01/15/2024 00:15:00"},

@@ -1,10 +1,10 @@
-# issue 7: the POP3 server QueryPOP3 reads (app settings POP3Server/POP3Port/POP3User/POP3Pass):
+# Incoming mail jobs: the POP3 server QueryPOP3 reads (app settings POP3Server/POP3Port/POP3User/POP3Pass):
 # Debian's dovecot, POP3 only, on 127.0.0.1:1110, user pm7 with password pw7, its mailbox the Maildir
-# /var/tmp/issue7-pop3/Maildir (drop a mail file into Maildir/new to deliver it). Sourced by .ci/run;
-# also runs alone (bash .ci/setup.d/issue7.sh). Starts the server unless it runs already.
+# /var/tmp/incoming-mail-pop3/Maildir (drop a mail file into Maildir/new to deliver it). Sourced by .ci/run;
+# also runs alone (bash .ci/setup.d/incoming-mail.sh). Starts the server unless it runs already.
 command -v need >/dev/null 2>&1 || need() { dpkg -s "$@" >/dev/null 2>&1 || { apt-get update -qq; DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "$@" >/dev/null; }; }
 need dovecot-pop3d
-pop3_home=/var/tmp/issue7-pop3
+pop3_home=/var/tmp/incoming-mail-pop3
 mkdir -p "$pop3_home/Maildir/new" "$pop3_home/Maildir/cur" "$pop3_home/Maildir/tmp"
 chown -R mail:mail "$pop3_home/Maildir"
 echo "pm7:{PLAIN}pw7" > "$pop3_home/users"

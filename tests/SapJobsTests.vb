@@ -1,6 +1,6 @@
-' Issue 5: the SAP SOAP jobs, against the SapSoapServer stand-in on 127.0.0.1 (started here), and
-' the SAP staging imports, each run through the runtime stand-in on a data folder of tests/data/issue5.
-Public Class Issue5Tests
+' The SAP SOAP jobs, against the SapSoapServer stand-in on 127.0.0.1 (started here), and
+' the SAP staging imports, each run through the runtime stand-in on a data folder of tests/data/sap.
+Public Class SapJobsTests
     Private Shared ReadOnly Port As Integer = FreePort()
     Private Shared ReadOnly Url As String = "http://127.0.0.1:" & Port & "/sap/bc/srt/rfc/sap/zpm_rkv_ws"
     Private Const RG1 As String = "a1000000-0000-4000-8000-000000000001"
@@ -16,9 +16,9 @@ Public Class Issue5Tests
     End Function
 
     Private Function Run(activity As Activity, folder As String, Optional statusFile As String = Nothing, Optional login As String = "rkv:geheim") As List(Of String)
-        Sap.Reset(If(statusFile Is Nothing, Nothing, IO.Path.Combine(TestHost.DataPath("issue5/" & folder), statusFile)))
+        Sap.Reset(If(statusFile Is Nothing, Nothing, IO.Path.Combine(TestHost.DataPath("sap/" & folder), statusFile)))
         Sap.Credentials = login
-        TestHost.Run(activity, "issue5/" & folder, Sub(root)
+        TestHost.Run(activity, "sap/" & folder, Sub(root)
                                                       root.EventSenderId = "7" : root.EventId = "EV_42" : root.Bereich = "IT" : root.SubBereich = "Import"
                                                       root.EventParamType = "System.String" : root.EventParamNative = "<string>" & M1 & "</string>"
                                                   End Sub)

@@ -1,6 +1,6 @@
-' Issue 12: rights, environment, waste and property-report cycles, on tests/data/issue12.
-Public Class Issue12Tests
-    Private Const Data As String = "issue12"
+' Rights, environment, waste and property-report cycles, on tests/data/cycles.
+Public Class CycleJobsTests
+    Private Const Data As String = "cycles"
 
     ''' <summary>The composite with a child that marks TagData("Kind") when it runs.</summary>
     Private Function WithChild(Of T As CompositeActivity)(composite As T) As T

@@ -1,15 +1,15 @@
-' Issue 8: work order jobs, each run through the runtime stand-in on tests/data/issue8/orders (orders
+' Work order jobs, each run through the runtime stand-in on tests/data/work-orders/orders (orders
 ' 30-50, 140 and 142, maintenance instance 502, tickets 110-112), rundgaenge (TaeglicheRundgaenge) and cadcafm.
 Imports System.IO
 
-Public Class Issue8Tests
+Public Class WorkOrderJobsTests
     Private Const AuftragType As String = "TORTERIO.BLL.Auftrag, Stubs"
 
     ''' <summary>Runs the activity on the orders data; eventId names the T_PM_EVENT row holding the
     ''' event parameter of type paramType.</summary>
     Private Shared Function Run(activity As Activity, Optional eventId As String = Nothing, Optional paramType As String = AuftragType,
                                 Optional tags As String = "", Optional folder As String = "orders") As BaseSequentialWorkflowActivity
-        Return TestHost.Run(activity, "issue8/" & folder, Sub(root)
+        Return TestHost.Run(activity, "work-orders/" & folder, Sub(root)
                                                               root.EventId = eventId
                                                               root.EventParamType = paramType
                                                               root.CreateUserId = 7
@@ -48,7 +48,7 @@ Public Class Issue8Tests
 
     <Fact>
     Public Sub ATVAuftragCreateWebLinkWritesAShortcutPerDueOrder()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "issue8-links")
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "work-orders-links")
         If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Directory.CreateDirectory(folder)
         Run(New ATVAuftragCreateWebLink() With {.BereichId = 2, .LinkFilePath = folder, .Url = "http://x/?nr=@Auftragsnummer&t=@Kurztitel&k=@Kategorie"})
@@ -227,7 +227,7 @@ Public Class Issue8Tests
 
     <Fact>
     Public Sub SetAuftragStatusSetsTheOpenOrderOfTheMaintenanceWithTheAutoRemark()
-        TestHost.Run(New SetAuftragStatus() With {.Status = "60"}, "issue8/orders", Sub(root)
+        TestHost.Run(New SetAuftragStatus() With {.Status = "60"}, "work-orders/orders", Sub(root)
                                                                                          root.EventId = "E8W"
                                                                                          root.EventParamType = "TORTERIO.BLL.WIMaintain, Stubs"
                                                                                          root.EventSenderId2 = "Ungültig"
@@ -261,7 +261,7 @@ Public Class Issue8Tests
 
     <Fact>
     Public Sub SZLExportAuftragWritesValidPositionsAndMarksTheFaultyOrder()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "issue8-szl")
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "work-orders-szl")
         If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Directory.CreateDirectory(folder)
         Run(New SZLExportAuftrag() With {.FileName = Path.Combine(folder, "auftrag.csv")})
