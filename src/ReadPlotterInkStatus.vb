@@ -72,15 +72,15 @@ Public Class RolandineExtensions
     ''' status string.
     ''' </summary>
     Public Shared Function GetRolandineStatusInternal(ds As XMLStructure.TORTERIODataSource, ipaddress As String, snmpEndpoint As String) As RoliStatus
-        Dim comm As New Arad.SnmpSharp.Types.Octetstring("public")
-        Dim param As New Arad.SnmpSharp.AgentParameters(comm)
+        Dim comm As New SnmpSharpNet.OctetString("public")
+        Dim param As New SnmpSharpNet.AgentParameters(comm)
         param.Version = 0
-        Dim ip As New Arad.SnmpSharp.Types.IpAddress(ipaddress)
-        Dim target As New Arad.SnmpSharp.UdpTarget(ip, 161, 2000, 40)
-        Dim pdu As New Arad.SnmpSharp.Pdu(Arad.SnmpSharp.PduType.Get)
+        Dim ip As New SnmpSharpNet.IpAddress(ipaddress)
+        Dim target As New SnmpSharpNet.UdpTarget(ip, 161, 2000, 40)
+        Dim pdu As New SnmpSharpNet.Pdu(SnmpSharpNet.PduType.Get)
 
         pdu.VbList.Add(snmpEndpoint)
-        Dim response As Arad.SnmpSharp.SnmpV1Packet = target.Request(pdu, param)
+        Dim response As SnmpSharpNet.SnmpV1Packet = target.Request(pdu, param)
 
         Dim _status As New RoliStatus(response.Pdu.VbList(0).Value.ToString)
 

@@ -1,4 +1,4 @@
-' Stand-in for Arad.SnmpSharp (an SNMP client library no registry serves): the members the plotter
+' Stand-in for SnmpSharpNet (an SNMP client library no registry serves): the members the plotter
 ' job calls, as a small working SNMP v1/v2c GET client. Messages are BER-encoded (version,
 ' community, PDU with request id and variable bindings), sent over UDP to the target's address and
 ' port, retried on time-out, and the response with the same request id is decoded into a packet.
@@ -6,11 +6,11 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 
-Namespace Arad.SnmpSharp.Types
+Namespace SnmpSharpNet
     Partial Public MustInherit Class AsnType
     End Class
 
-    Partial Public Class Octetstring
+    Partial Public Class OctetString
         Inherits AsnType
         Public ReadOnly Property Bytes As Byte()
         Public Sub New(value As String)
@@ -86,7 +86,7 @@ Namespace Arad.SnmpSharp.Types
     End Class
 End Namespace
 
-Namespace Arad.SnmpSharp
+Namespace SnmpSharpNet
     Public Enum SnmpVersion
         Ver1 = 0
         Ver2 = 1
@@ -106,23 +106,23 @@ Namespace Arad.SnmpSharp
     End Class
 
     Partial Public Class AgentParameters
-        Public Property Community As Types.Octetstring
+        Public Property Community As OctetString
         Public Property Version As SnmpVersion = SnmpVersion.Ver1
-        Public Sub New(community As Types.Octetstring)
+        Public Sub New(community As OctetString)
             Me.Community = community
         End Sub
     End Class
 
     Partial Public Class Vb
-        Public Property Oid As Types.Oid
-        Public Property Value As Types.AsnType
+        Public Property Oid As Oid
+        Public Property Value As AsnType
     End Class
 
     Partial Public Class VbCollection
         Inherits ObjectModel.Collection(Of Vb)
         ''' <summary>A binding of that OID with a Null value, as a GET sends it.</summary>
         Public Overloads Sub Add(oid As String)
-            Add(New Vb With {.Oid = New Types.Oid(oid), .Value = New Types.Null()})
+            Add(New Vb With {.Oid = New Oid(oid), .Value = New Null()})
         End Sub
     End Class
 
@@ -140,7 +140,7 @@ Namespace Arad.SnmpSharp
 
     Partial Public Class SnmpPacket
         Public Property Version As SnmpVersion
-        Public Property Community As Types.Octetstring
+        Public Property Community As OctetString
         Public Property Pdu As Pdu
     End Class
 
@@ -158,7 +158,7 @@ Namespace Arad.SnmpSharp
         Private ReadOnly m_Retry As Integer
 
         ''' <summary>Target at peer:port; timeout in milliseconds for each try, retry further tries.</summary>
-        Public Sub New(peer As Types.IpAddress, port As Integer, timeout As Integer, retry As Integer)
+        Public Sub New(peer As IpAddress, port As Integer, timeout As Integer, retry As Integer)
             m_Peer = New IPEndPoint(peer.Address, port) : m_Timeout = timeout : m_Retry = retry
         End Sub
 
@@ -204,10 +204,10 @@ Namespace Arad.SnmpSharp
                 While list.More
                     Dim vb As New Ber.Reader(list.Next().Content)
                     Dim oid As Ber.Element = vb.Next()
-                    pdu.VbList.Add(New Vb With {.Oid = New Types.Oid(String.Join(".", Ber.OidArcs(oid.Content))), .Value = Ber.Value(vb.Next())})
+                    pdu.VbList.Add(New Vb With {.Oid = New Oid(String.Join(".", Ber.OidArcs(oid.Content))), .Value = Ber.Value(vb.Next())})
                 End While
                 Dim packet As SnmpPacket = If(version = SnmpVersion.Ver1, CType(New SnmpV1Packet(), SnmpPacket), New SnmpV2Packet())
-                packet.Version = version : packet.Community = New Types.Octetstring(community) : packet.Pdu = pdu
+                packet.Version = version : packet.Community = New OctetString(community) : packet.Pdu = pdu
                 Return packet
             Catch ex As IndexOutOfRangeException
                 Return Nothing
@@ -309,15 +309,15 @@ Namespace Arad.SnmpSharp
             Return arcs
         End Function
 
-        Friend Function Value(t As Element) As Types.AsnType
+        Friend Function Value(t As Element) As AsnType
             Select Case t.Tag
-                Case 2 : Return New Types.Integer32(ToLong(t.Content))
-                Case 4 : Return New Types.Octetstring(t.Content)
-                Case 5 : Return New Types.Null()
-                Case 6 : Return New Types.Oid(String.Join(".", OidArcs(t.Content)))
-                Case &H40 : Return New Types.IpAddress(New Net.IPAddress(t.Content).ToString())
+                Case 2 : Return New Integer32(ToLong(t.Content))
+                Case 4 : Return New OctetString(t.Content)
+                Case 5 : Return New Null()
+                Case 6 : Return New Oid(String.Join(".", OidArcs(t.Content)))
+                Case &H40 : Return New IpAddress(New Net.IPAddress(t.Content).ToString())
             End Select
-            Return New Types.AsnRaw(t.Tag, t.Content)
+            Return New AsnRaw(t.Tag, t.Content)
         End Function
     End Module
 End Namespace
