@@ -73,18 +73,18 @@ Partial Public Class CheckDBBackup
                 Dim dt As DataTable = ds.RunQuery(sql)
 
                 Dim text As String = ""
-                Dim tmp As String = ""
-                Dim tmp2 As String = ""
+                Dim backupText As String = ""
+                Dim driveText As String = ""
 
                 For Each dr As DataRow In dt.Rows
                     ' NULL, or more than 24 hours old, is reported. A backup 30 hours old is
                     ' listed; one 20 hours old is not.
                     If dr("maxbacktime") Is DBNull.Value OrElse (Date.Now - CType(dr("maxbacktime"), DateTime)).TotalHours > 24 Then
-                        tmp = tmp & (dr("name").ToString & ControlChars.CrLf & vbTab & "letztes Backup: " & dr("maxbacktime".ToString) & ControlChars.CrLf)
+                        backupText = backupText & (dr("name").ToString & ControlChars.CrLf & vbTab & "letztes Backup: " & dr("maxbacktime".ToString) & ControlChars.CrLf)
                     End If
                 Next
-                If tmp.Length > 0 Then
-                    text = "Folgende Datenbanken wurden seit mehr als 24 Stunden nicht gesichert:" + ControlChars.CrLf + tmp
+                If backupText.Length > 0 Then
+                    text = "Folgende Datenbanken wurden seit mehr als 24 Stunden nicht gesichert:" + ControlChars.CrLf + backupText
                 End If
 
                 sql = "SELECT DISTINCT dovs.logical_volume_name AS LogicalName," + vbCrLf
@@ -102,12 +102,12 @@ Partial Public Class CheckDBBackup
                 For Each dr1 In dt.Rows
                     ' Threshold is 1000 MB; a drive with 950 MB free is listed.
                     If CDbl(dr1("FreeSpaceinMB")) < 1000 Then
-                        tmp2 = tmp2 & "Laufwerk " & dr1("Drive").ToString & " " & dr1("FreeSpaceinMB").ToString & " MB" & ControlChars.CrLf
+                        driveText = driveText & "Laufwerk " & dr1("Drive").ToString & " " & dr1("FreeSpaceinMB").ToString & " MB" & ControlChars.CrLf
                     End If
                 Next dr1
 
-                If tmp2.Length > 0 Then
-                    text = text + ControlChars.CrLf + "Folgende Laufwerke haben wenig speicher:" + vbCrLf + tmp2
+                If driveText.Length > 0 Then
+                    text = text + ControlChars.CrLf + "Folgende Laufwerke haben wenig speicher:" + vbCrLf + driveText
                 End If
 
                 ' Nothing is queued when both checks came back empty.

@@ -46,9 +46,9 @@ Partial Public Class DataImport
                             tQuote = Import_TextQuote
                         End If
 
-                        Dim tSeporator As String = ";"
+                        Dim tSeparator As String = ";"
                         If Import_Delimiter.ToString <> String.Empty Then
-                            tSeporator = Import_Delimiter
+                            tSeparator = Import_Delimiter
                         End If
 
                         'Import
@@ -56,7 +56,7 @@ Partial Public Class DataImport
                         Dim _csv As New CsvReader(sr)
                         _csv.Configuration.HasHeaderRecord = True
                         _csv.Configuration.TrimOptions = CsvHelper.Configuration.TrimOptions.Trim
-                        _csv.Configuration.Delimiter = tSeporator
+                        _csv.Configuration.Delimiter = tSeparator
 
                         If tQuote <> String.Empty Then
                             _csv.Configuration.Quote = CChar(tQuote)

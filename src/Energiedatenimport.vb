@@ -79,19 +79,19 @@ Imports ADECommon
         Next
     End Sub
 
-    Private Sub ImportZalsaVex(ByVal excelPath As String)
+    Private Sub ImportZalsaVex(ByVal csvPath As String)
         ' A missing file is skipped without any log entry.
-        If IO.File.Exists(excelPath) Then
+        If IO.File.Exists(csvPath) Then
             Dim additionalInfo As String = String.Empty
             Try
-                Dim fileNameWithoutExtension As String = IO.Path.GetFileNameWithoutExtension(excelPath)
+                Dim fileNameWithoutExtension As String = IO.Path.GetFileNameWithoutExtension(csvPath)
 
                 Dim csvConfig = New CsvHelper.Configuration.Configuration()
                 csvConfig.CultureInfo = CultureInfo.InvariantCulture
                 csvConfig.TrimOptions = TrimOptions.Trim
                 csvConfig.Delimiter = ";"
 
-                Using reader = New StreamReader(excelPath)
+                Using reader = New StreamReader(csvPath)
                     Using csv = New CsvReader(reader, csvConfig)
 
                         ' The first record is read and discarded as the header. If the file has no
@@ -125,7 +125,7 @@ Imports ADECommon
                 ' This is a reference comparison: additionalInfo stays the String.Empty instance
                 ' until the Catch assigns it.
                 If additionalInfo IsNot String.Empty Then
-                    LogHandler.LogWarn(Me.GetType(), "Beim Import der Datei """ & Path.GetFileName(excelPath) & """ sind Fehler aufgetreten!" & ControlChars.CrLf & ControlChars.CrLf & additionalInfo)
+                    LogHandler.LogWarn(Me.GetType(), "Beim Import der Datei """ & Path.GetFileName(csvPath) & """ sind Fehler aufgetreten!" & ControlChars.CrLf & ControlChars.CrLf & additionalInfo)
                 End If
             End Try
         End If

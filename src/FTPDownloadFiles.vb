@@ -345,13 +345,13 @@ Public Class FTPDownloadFiles
 
         Try
 
-            Dim ftpwewebRequestLines As FtpWebRequest = CType(WebRequest.Create(m_FTPServerMitDownloadPfad), FtpWebRequest)
-            ftpwewebRequestLines.Credentials = New NetworkCredential(FTPUser, FTPPasswort)
-            ftpwewebRequestLines.KeepAlive = True
-            ftpwewebRequestLines.Method = WebRequestMethods.Ftp.ListDirectory
-            ftpwewebRequestLines.Proxy = Nothing
+            Dim ftpWebRequestLines As FtpWebRequest = CType(WebRequest.Create(m_FTPServerMitDownloadPfad), FtpWebRequest)
+            ftpWebRequestLines.Credentials = New NetworkCredential(FTPUser, FTPPasswort)
+            ftpWebRequestLines.KeepAlive = True
+            ftpWebRequestLines.Method = WebRequestMethods.Ftp.ListDirectory
+            ftpWebRequestLines.Proxy = Nothing
 
-            Dim sr As StreamReader = New StreamReader(ftpwewebRequestLines.GetResponse().GetResponseStream())
+            Dim sr As StreamReader = New StreamReader(ftpWebRequestLines.GetResponse().GetResponseStream())
             Dim lines() As String = sr.ReadToEnd().Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             For Each line As String In lines
 

@@ -75,8 +75,8 @@ Public Class LDAPHelper
         dt.Columns.Add("TORTERIO_LDAP_DN", GetType(String))
         For Each re As SearchResultEntry In Response.Entries
             ' Split only on commas not escaped by a backslash, so "CN=Doe\, John" stays one part.
-            Dim Partread() As String = System.Text.RegularExpressions.Regex.Split(re.DistinguishedName, "(?<=(?:^|[^\\])(?:\\\\)*),")
-            For i As Integer = 0 To Partread.Length - 1
+            Dim DnParts() As String = System.Text.RegularExpressions.Regex.Split(re.DistinguishedName, "(?<=(?:^|[^\\])(?:\\\\)*),")
+            For i As Integer = 0 To DnParts.Length - 1
                 ' Columns grow to the longest DN; entries with fewer parts leave the higher DNPART
                 ' columns empty.
                 If Not dt.Columns.Contains("TORTERIO_DNPART" & i) Then dt.Columns.Add("TORTERIO_DNPART" & i, GetType(String))
@@ -89,9 +89,9 @@ Public Class LDAPHelper
             Dim dr As DataRow = dt.NewRow
             dr.Item("TORTERIO_LDAP_DN") = re.DistinguishedName
 
-            For i As Integer = 0 To Partread.Length - 1
+            For i As Integer = 0 To DnParts.Length - 1
                 ' Keeps only the text after the first "=", e.g. "OU=Sales" gives "Sales".
-                dr.Item("TORTERIO_DNPART" & i) = Partread(i).Substring(Partread(i).IndexOf("=") + 1)
+                dr.Item("TORTERIO_DNPART" & i) = DnParts(i).Substring(DnParts(i).IndexOf("=") + 1)
             Next
             For Each attr As String In re.Attributes.AttributeNames
                 Dim values As String = ""

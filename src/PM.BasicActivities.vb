@@ -180,8 +180,8 @@ Public Class Import_GEMDAT
                     If head.FilePruefungBestanden = True Then
                         ' object_id returns NULL when no such table exists. The bracketed name
                         ' has its quotes doubled so it can sit inside the string literal.
-                        Dim SqlCheckTableZorhanden = "select object_id('DI_GEMDAT." & QuoteName(head.Tabellenname).Replace("'", "''") & "','U') as vorh"
-                        Dim IsVorhandenTbl = ds.RunQuery(SqlCheckTableZorhanden).Rows(0)("vorh")
+                        Dim SqlCheckTableVorhanden = "select object_id('DI_GEMDAT." & QuoteName(head.Tabellenname).Replace("'", "''") & "','U') as vorh"
+                        Dim IsVorhandenTbl = ds.RunQuery(SqlCheckTableVorhanden).Rows(0)("vorh")
                         If Not IsDBNull(IsVorhandenTbl) Then
                             ' An existing table is dropped, so every run replaces its data
                             ' completely. A file that fails the check keeps last run's table
@@ -193,7 +193,7 @@ Public Class Import_GEMDAT
 
                         ' The check is repeated so that the create runs only when the table is
                         ' absent.
-                        IsVorhandenTbl = ds.RunQuery(SqlCheckTableZorhanden).Rows(0)("vorh")
+                        IsVorhandenTbl = ds.RunQuery(SqlCheckTableVorhanden).Rows(0)("vorh")
                         If IsDBNull(IsVorhandenTbl) Then
                             Dim counter = 1
                             Dim colliste As New List(Of String)
@@ -634,8 +634,8 @@ Public Class AnalyseHeader
             m_Logging = "Analyse für das File:" & tFileImport & vbNewLine
             Dim weiterAnalysieren = True
             Dim counterZeilenEinlesen = 1
-            Dim counterSpalteng = 1 ' COunter der fortlaufend erhöht wird, kann auch hhher als 10 sein 
-            Dim counterIndexLalengtesCol = 0
+            Dim counterSpalten = 1 ' COunter der fortlaufend erhöht wird, kann auch hhher als 10 sein 
+            Dim counterIndexLaengeCol = 0
             m_SpaltenLaenge.Clear()
 
             m_FilePruefungBestanden = True
@@ -714,19 +714,19 @@ Public Class AnalyseHeader
                         If Not Index = 0 AndAlso Not Index = arr.Length - 1 Then
                             If str.Length > 0 Then
                                 ' hier ist ein Eintrag für die Spalte
-                                Dim colName = CStr(dt.Rows(counterIndexLalengtesCol)("columnname"))
+                                Dim colName = CStr(dt.Rows(counterIndexLaengeCol)("columnname"))
                                 If Not m_SpaltenLaenge.ContainsKey(colName) Then
                                     m_SpaltenLaenge.Add(colName, str.Length)
                                 Else
                                     ' A repeated name gets the running column counter as a
                                     ' suffix. For example, a second NAME at overall position 7
                                     ' becomes NAME_7, so every dictionary key stays unique.
-                                    m_SpaltenLaenge.Add(colName & "_" & counterSpalteng, str.Length)
+                                    m_SpaltenLaenge.Add(colName & "_" & counterSpalten, str.Length)
                                 End If
                                 AnzahlSpalten += 1
-                                counterSpalteng += 1
+                                counterSpalten += 1
                                 SpaltenBreite = SpaltenBreite + str.Length + 1
-                                counterIndexLalengtesCol = counterIndexLalengtesCol + 1
+                                counterIndexLaengeCol = counterIndexLaengeCol + 1
                             End If
                         End If
                         Index += 1
@@ -747,16 +747,16 @@ Public Class AnalyseHeader
                         For Each str As String In arr
                             If str.Length > 0 Then
                                 ' hier ist ein Eintrag für die Spalte
-                                Dim colName = CStr(dt.Rows(counterIndexLalengtesCol)("columnname"))
+                                Dim colName = CStr(dt.Rows(counterIndexLaengeCol)("columnname"))
                                 If Not m_SpaltenLaenge.ContainsKey(colName) Then
                                     m_SpaltenLaenge.Add(colName, str.Length)
                                 Else
-                                    m_SpaltenLaenge.Add(colName & "_" & counterSpalteng, str.Length)
+                                    m_SpaltenLaenge.Add(colName & "_" & counterSpalten, str.Length)
                                 End If
                                 Index += 1
-                                counterSpalteng += 1
+                                counterSpalten += 1
                                 SpaltenBreite = SpaltenBreite + str.Length + 1
-                                counterIndexLalengtesCol = counterIndexLalengtesCol + 1
+                                counterIndexLaengeCol = counterIndexLaengeCol + 1
 
                             End If
                         Next
@@ -777,16 +777,16 @@ Public Class AnalyseHeader
                         For Each str As String In arr
                             If str.Length > 0 Then
                                 ' hier ist ein Eintrag für die Spalte
-                                Dim colName = CStr(dt.Rows(counterIndexLalengtesCol)("columnname"))
+                                Dim colName = CStr(dt.Rows(counterIndexLaengeCol)("columnname"))
                                 If Not m_SpaltenLaenge.ContainsKey(colName) Then
                                     m_SpaltenLaenge.Add(colName, str.Length)
                                 Else
-                                    m_SpaltenLaenge.Add(colName & "_" & counterSpalteng, str.Length)
+                                    m_SpaltenLaenge.Add(colName & "_" & counterSpalten, str.Length)
                                 End If
                                 Index += 1
-                                counterSpalteng += 1
+                                counterSpalten += 1
                                 SpaltenBreite = SpaltenBreite + str.Length + 1
-                                counterIndexLalengtesCol = counterIndexLalengtesCol + 1
+                                counterIndexLaengeCol = counterIndexLaengeCol + 1
                             End If
                         Next
                         Logging = Logging & "Breite der Spalten festgelegt(Teil 3)" & vbNewLine

@@ -36,13 +36,13 @@ Public Class Raumanforderung
         If DCS IsNot Nothing Then
             Dim DS As TORTERIO.XMLStructure.TORTERIODataSource = DCS.GetOrCreateDatasource("FM")
 
-            Dim runInt = CType(WorkflowHelper.GetWorkflowFromContext(executionContext), IBaseWorkflowActivity)
+            Dim workflow = CType(WorkflowHelper.GetWorkflowFromContext(executionContext), IBaseWorkflowActivity)
 
-            If runInt IsNot Nothing Then
+            If workflow IsNot Nothing Then
                 'Workflow wurde noch nicht ausgeführt also initialisieren
                 WorkflowHelper.ReloadEventParam(executionContext)
-                m_Param = CType(WorkflowHelper.GetParamFromWorkflow(runInt), TORTERIO.BLL.Auftrag)
-                m_TagData = WorkflowHelper.GetTagDataFromWorkflow(runInt)
+                m_Param = CType(WorkflowHelper.GetParamFromWorkflow(workflow), TORTERIO.BLL.Auftrag)
+                m_TagData = WorkflowHelper.GetTagDataFromWorkflow(workflow)
             End If
             If m_TagData Is Nothing Then
                 m_TagData = New NameValueCollection()

@@ -432,9 +432,9 @@ Imports System.Reflection
             ' Splits on ";", drops empty entries and removes exact, case-sensitive duplicates. For
             ' example, "a@x;b@x;;a@x" becomes "a@x,b@x". Entries are not trimmed, so " a@x" and
             ' "a@x" are both kept.
-            Dim mailToTtemp = EMailTo.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-            If mailToTtemp.Length > 0 Then
-                mailToTemp = Join(mailToTtemp.Select(Function(Email) Email).Distinct.ToArray, MailSeperator).TrimEnd(",")
+            Dim mailToEntries = EMailTo.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+            If mailToEntries.Length > 0 Then
+                mailToTemp = Join(mailToEntries.Select(Function(Email) Email).Distinct.ToArray, MailSeperator).TrimEnd(",")
             End If
             ' Without the configuration service m_DataSource stays Nothing. The rights lookup then
             ' adds no addresses, and the property names fall back to the empty texts.

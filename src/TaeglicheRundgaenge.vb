@@ -245,10 +245,10 @@ Public Class TaeglicheRundgaenge
                     If aufnr = String.Empty OrElse Not old_aufnr Like aufnr & "*" OrElse aufnr.IndexOf(".") = 0 Then
                         new_aufnr = old_aufnr & "." & (cu_child_cnt + 1).ToString
                     Else
-                        Dim nrprt As String
+                        Dim nrPart As String
                         Dim newNr As Integer
-                        nrprt = aufnr.Replace(old_aufnr & ".", "")
-                        If Integer.TryParse(nrprt, newNr) Then
+                        nrPart = aufnr.Replace(old_aufnr & ".", "")
+                        If Integer.TryParse(nrPart, newNr) Then
                             new_aufnr = old_aufnr & "." & (newNr + 1)
                         Else
                             new_aufnr = old_aufnr & "." & (cu_child_cnt + 1).ToString

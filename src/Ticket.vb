@@ -427,21 +427,21 @@ End Class
             Try
                 ' "top 0" returns only the schema. This gives an empty table whose column
                 ' defaults fill each NewRow.
-                Dim auftraeage As DataTable = ds.RunQuery("select top 0 * from ATV_Auftrag")
+                Dim auftraege As DataTable = ds.RunQuery("select top 0 * from ATV_Auftrag")
                 ' Status 10 / "Offen" must match the values written back to the measure in the
                 ' UPDATE below.
-                auftraeage.Columns("StatusNum").DefaultValue = 10
-                auftraeage.Columns("StatusBem").DefaultValue = "Offen"
-                auftraeage.Columns("ParentID").DefaultValue = DBNull.Value
-                auftraeage.Columns("IsPos").DefaultValue = False
-                auftraeage.Columns("Kategorie").DefaultValue = 0
-                auftraeage.Columns("Bereich").DefaultValue = AtvBereichId
+                auftraege.Columns("StatusNum").DefaultValue = 10
+                auftraege.Columns("StatusBem").DefaultValue = "Offen"
+                auftraege.Columns("ParentID").DefaultValue = DBNull.Value
+                auftraege.Columns("IsPos").DefaultValue = False
+                auftraege.Columns("Kategorie").DefaultValue = 0
+                auftraege.Columns("Bereich").DefaultValue = AtvBereichId
 
                 ' These columns exist only on the in-memory table, not in the ATV_Auftrag
                 ' schema.
-                auftraeage.Columns.Add("Jahr")
-                auftraeage.Columns.Add("Nummer")
-                auftraeage.Columns.Add("ClosedState")
+                auftraege.Columns.Add("Jahr")
+                auftraege.Columns.Add("Nummer")
+                auftraege.Columns.Add("ClosedState")
 
                 ' EventSenderId must be a GUID string. Otherwise the constructor throws and
                 ' the Catch below logs it.
@@ -459,7 +459,7 @@ End Class
                     Dim histmn As DataRow = ds.RunQuery("SELECT * FROM BGH.RG_ELEMENTE_HISTORIE WHERE RG_EL_HIST_ID = '" & mnrow("RG_EL_HIST_ID").ToString & "'").Rows(0)
 
                     Dim auftrnr As String = TORTERIO.BLL.FMAuftragsverwaltung.NextAuftragsNr(ds)
-                    Dim newAtvAuftr As DataRow = auftraeage.NewRow
+                    Dim newAtvAuftr As DataRow = auftraege.NewRow
 
                     newAtvAuftr("Auftragsnummer") = auftrnr
                     ' The split assumes a ten-character number. For example, "1234567890"
