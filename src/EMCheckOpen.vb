@@ -30,7 +30,7 @@ Public Class EMCheckOpen
             Return CType(Me.GetValue(LevelProperty), Integer)
         End Get
         Set(ByVal value As Integer)
-            Me.SetValue(LevelProperty, CInt(value))
+            Me.SetValue(LevelProperty, value)
         End Set
     End Property
 

@@ -94,7 +94,7 @@ Public Class GALROFEN_ExportPins_TestSystem
                 ds.RollbackTransaction()
 
                 If evtWorkflowContext IsNot Nothing Then
-                    TORTERIO.PM.Runtime.ClientInterface.PMClient.CreateErrorEvent(CType(ds, XMLStructure.TORTERIODataSource), ex, evtWorkflowContext.EventId, evtWorkflowContext.Bereich, evtWorkflowContext.SubBereich)
+                    TORTERIO.PM.Runtime.ClientInterface.PMClient.CreateErrorEvent(ds, ex, evtWorkflowContext.EventId, evtWorkflowContext.Bereich, evtWorkflowContext.SubBereich)
                 End If
             End Try
         End If

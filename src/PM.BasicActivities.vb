@@ -114,10 +114,10 @@ Public Class Import_GEMDAT
                     ' the table name is Substring(2, 10) and the column name is Substring(13,
                     ' 20). The data type runs from 34 to the end of the line. There is one
                     ' separator character between fields, and trailing spaces are trimmed.
-                    bdm.AddDataParameter("Tablename", CStr(Datalines.ToString.Substring(StartPos + 1, 1 + arr(1).Length - 1)).TrimEnd(" "))
-                    bdm.AddDataParameter("Columnname", CStr(Datalines.ToString.Substring(StartPos + 2 + arr(1).Length, 1 + arr(2).Length - 1)).TrimEnd(" "))
+                    bdm.AddDataParameter("Tablename", Datalines.Substring(StartPos + 1, 1 + arr(1).Length - 1).TrimEnd(" "))
+                    bdm.AddDataParameter("Columnname", Datalines.Substring(StartPos + 2 + arr(1).Length, 1 + arr(2).Length - 1).TrimEnd(" "))
                     Dim posDatenTyp = StartPos + LePos + 1 + arr(1).Length + 1 + arr(2).Length + 1
-                    bdm.AddDataParameter("DataType", CStr(Datalines.ToString.Substring(posDatenTyp, Datalines.Length - posDatenTyp)).TrimEnd(" "))
+                    bdm.AddDataParameter("DataType", Datalines.Substring(posDatenTyp, Datalines.Length - posDatenTyp).TrimEnd(" "))
                     bdm.PerformInsert()
                 End If
             Next

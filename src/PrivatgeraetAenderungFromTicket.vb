@@ -64,7 +64,7 @@ Public Class PrivatgeraetAenderungFromTicket
             Dim tRow As System.Data.DataRow = LoadTicket(ds)
             If tRow IsNot Nothing AndAlso tRow("geraet").ToString <> String.Empty Then
 
-                Dim EntryData As PIDXEntry = DataElements.SelectElement(ds, New HID(CType(tRow.Item("geraet").ToString, String)), "")
+                Dim EntryData As PIDXEntry = DataElements.SelectElement(ds, New HID(tRow.Item("geraet").ToString), "")
                 Dim eldata As DataRow = DataElements.SelectFullElement(ds, EntryData)
 
 #Region "Mitarbeiter"

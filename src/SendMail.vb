@@ -434,7 +434,7 @@ Imports System.Reflection
             ' "a@x" are both kept.
             Dim mailToEntries = EMailTo.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
             If mailToEntries.Length > 0 Then
-                mailToTemp = Join(mailToEntries.Select(Function(Email) Email).Distinct.ToArray, MailSeperator).TrimEnd(",")
+                mailToTemp = Join(mailToEntries.Distinct.ToArray, MailSeperator).TrimEnd(",")
             End If
             ' Without the configuration service m_DataSource stays Nothing. The rights lookup then
             ' adds no addresses, and the property names fall back to the empty texts.
@@ -985,8 +985,7 @@ Imports System.Reflection
     Private Function FromX14Date(ByVal DateString As String) As Nullable(Of DateTime)
         If DateString <> String.Empty Then
             Try
-                Dim RetVal As New DateTime(DateString.Substring(0, 4), DateString.Substring(4, 2), DateString.Substring(6, 2), DateString.Substring(8, 2), DateString.Substring(10, 2), DateString.Substring(12, 2))
-                Return RetVal
+                Return New DateTime(DateString.Substring(0, 4), DateString.Substring(4, 2), DateString.Substring(6, 2), DateString.Substring(8, 2), DateString.Substring(10, 2), DateString.Substring(12, 2))
             Catch ex As Exception
                 'error - return nothing
             End Try

@@ -400,7 +400,7 @@ Public Class SendPMDocCheckList
 				sql2 = sql2 + "insert into T_PM_VERTRAG_PREISHISTORIE(VertragRefID, Preis, PreisVon, CRUID, CRDAT, Anmerkung, PreisTypID) values(@VertragID, @preisVersicherungInvestitionsdeckungNumber, @VersicherungInvestitionsdeckungDatum,@CHUID,@CHDAT,@VersicherungInvestitionsdeckungBemerkung,@PreisTypVersicherungInvestitionsdeckung)" + vbCrLf
 
 				ds.ExcecuteNonQuery(sql2)
-				CopyDocumentsFromAuftragToVertrag(ds, AuftragID, VertragID, "202", "1352", "ProzessDokumente", "1")
+				CopyDocumentsFromAuftragToVertrag(ds, AuftragID, VertragID, AtvKatVersicherung.ToString, "1352", "ProzessDokumente", "1")
 				If (dr("StatusNum") = 220) Then
 					dr("StatusNum") = 240
 					FMAuftragsverwaltung.SaveAuftrag(ds, dr, CInt(dr("CHUID")))
@@ -468,7 +468,7 @@ Public Class SendPMDocCheckList
 				sql2 = sql2 + "insert into T_PM_VERTRAG_PREISHISTORIE(VertragRefID, Preis, PreisVon, CRUID, CRDAT, Anmerkung, PreisTypID) values(@VertragID, @preisBetriebNumber, @preisBetriebDatum,@CHUID,@CHDAT,@preisBetriebBemerkung,@PreisTypBetriebskosten)" + vbCrLf
 
 				ds.ExcecuteNonQuery(sql2)
-				CopyDocumentsFromAuftragToVertrag(ds, AuftragID, VertragID, "201", "1351", "ProzessDokumente", "1")
+				CopyDocumentsFromAuftragToVertrag(ds, AuftragID, VertragID, AtvKatBetriebskosten.ToString, "1351", "ProzessDokumente", "1")
 				If (dr("StatusNum") = 220) Then
 					dr("StatusNum") = 240
 					FMAuftragsverwaltung.SaveAuftrag(ds, dr, CInt(dr("CHUID")))

@@ -51,7 +51,7 @@ Public Class WorkflowHelper
                 Dim typ As Type = Type.GetType(wf.EventParamType, False, True)
                 ' GetType was told not to throw and to ignore case, so an unknown type name leaves
                 ' Param as Nothing.
-                If Not TryCast(typ, Type) Is Nothing Then
+                If Not typ Is Nothing Then
                     Dim serializer As New XmlSerializer(typ)
 
                     Using sr As StringReader = New StringReader(wf.EventParamNative)
@@ -123,9 +123,9 @@ Public Class WorkflowHelper
         Dim Node As String = String.Empty
         Dim wf As BaseSequentialWorkflowActivity = Nothing
 
-        If TryCast(Workflow, BaseSequentialWorkflowActivity) Is Nothing Then Exit Sub
+        If Workflow Is Nothing Then Exit Sub
 
-        wf = DirectCast(Workflow, BaseSequentialWorkflowActivity)
+        wf = Workflow
 
         ' EventParamNative is replaced even when the lookup yields an empty string. In that case
         ' EventParam keeps its previous value.
