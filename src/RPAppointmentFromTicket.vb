@@ -216,11 +216,6 @@ Public Class RPAppointmentFromTicket
                 End If
             Else
                 Log.Warn("Keine Geräteart angegeben!")
-                If Not TicketRow Is Nothing Then
-                    TicketRow.Item("Status") = "!!!Keine Geräteart angegeben!!!"
-                    TicketRow.Item("Editable") = False
-                    TORTERIO.BLL.FMTicketLayer.SaveTicket(ds, TicketRow, 0)
-                End If
             End If
         End If
 
