@@ -205,10 +205,10 @@ Public Class ATV_GetRueckmeldungen
                                             prms.Add(ds.GetNewParameter("@liegid", Left(auftrag("Standort").ToString, 10)))
                                             ds.ExcecuteNonQuery(sqlInsert, prms.ToArray)
 
-                                            ' The new invoice id is taken as the highest autoid
-                                            ' in the table right after the insert, not returned
-                                            ' by the insert itself.
-                                            Dim newid As Integer = FMCommon.GetMaxAutoIDFromTable(ds, "T_RV_RECHNUNGEN", "autoid")
+                                            ' The new invoice id is the highest autoid of this
+                                            ' invoice number right after the insert, so an invoice
+                                            ' another run inserts meanwhile is not taken.
+                                            Dim newid As Integer = CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(AutoID) AS AutoID FROM T_RV_Rechnungen WHERE Rechnungsnr = @nr", ds.GetNewParameter("@nr", rechnungsnr)))))
                                             'Rechnung mit ATV Position verknuepfen
                                             If posid > 0 AndAlso newid > 0 Then
                                                 ds.ExcecuteNonQuery("insert into ATV_Pos_Rechnung(posid,Rechnungsid) values (" & posid & "," & newid & ")")
@@ -354,7 +354,7 @@ Public Class ATV_Rueckmeldung
                                 ' date or type, and no label is copied into Rechnungstext.
                                 Dim sqlInsert = "INSERT INTO T_RV_Rechnungen (Rechnungsnr,Nettobetrag,Mwst,Bruttobetrag,CRDAT,CRUID,CHDAT,CHUID,VorbuchNrJahr) VALUES (@nr,@netto,20,@brutto,GETDATE(),0,GETDATE(),0,DATEPART(YEAR,GETDATE()))"
                                 ds.ExcecuteNonQuery(sqlInsert, ds.GetNewParameter("@nr", rechnungsnr), ds.GetNewParameter("@netto", kostenit), ds.GetNewParameter("@brutto", kostenit * 1.2))
-                                Dim newid As Integer = FMCommon.GetMaxAutoIDFromTable(ds, "T_RV_RECHNUNGEN", "autoid")
+                                Dim newid As Integer = CInt(Val(Convert.ToString(ds.GetValue("SELECT MAX(AutoID) AS AutoID FROM T_RV_Rechnungen WHERE Rechnungsnr = @nr", ds.GetNewParameter("@nr", rechnungsnr)))))
 
                                 'Rechnung mit ATV Position verknuepfen
                                 If posid > 0 AndAlso newid > 0 Then
