@@ -501,13 +501,15 @@ Imports System.Data.Common
             End If
 
             ' The attachment name ignores Save_FilenameMitDatum and always appends the X14
-            ' timestamp. An extension is added only for csv and xml.
+            ' timestamp and the format's extension.
             Dim TempFilename As String = "Export_" & FMCommon.ToX14Date(Now)
             If Not String.IsNullOrEmpty(Save_FileName) Then
                 TempFilename = Save_FileName & "_" & FMCommon.ToX14Date(Now)
             End If
             If Save_FileFormat = EnumSaveFormat.csv Then
                 TempFilename &= ".csv"
+            ElseIf Save_FileFormat = EnumSaveFormat.txt Then
+                TempFilename &= ".txt"
             ElseIf Save_FileFormat = EnumSaveFormat.xml Then
                 TempFilename &= ".xml"
             End If
@@ -519,6 +521,10 @@ Imports System.Data.Common
                 ' If the export fails it returns Nothing, so setting Position throws and the
                 ' catch below skips queuing the mail.
                 TempFileStream = CType(ExportCSVStream(ds, dt, TempFilename), MemoryStream)
+                TempFileStream.Position = 0
+            ElseIf Save_FileFormat = EnumSaveFormat.txt Then
+                ' Tab-separated, as the saved txt file.
+                TempFileStream = CType(ExportCSVStream(ds, dt, TempFilename, Spire.DataExport.TXT.TextExportType.Txt), MemoryStream)
                 TempFileStream.Position = 0
             ElseIf Save_FileFormat = EnumSaveFormat.xml Then
                 TempFileStream = CType(ExportXMLStream(ds, dt, TempFilename), MemoryStream)
@@ -645,7 +651,7 @@ Imports System.Data.Common
     ''' CsvExport_Delimiter, CsvExport_Quote and CsvExport_QuoteAll do not apply, so the
     ''' attachment can differ from the saved file. Returns Nothing on failure.
     ''' </summary>
-    Private Function ExportCSVStream(ByVal ds As TORTERIODataSource, ByVal dt As DataTable, ByVal FileName As String) As Stream
+    Private Function ExportCSVStream(ByVal ds As TORTERIODataSource, ByVal dt As DataTable, ByVal FileName As String, Optional ByVal exportType As Spire.DataExport.TXT.TextExportType = Spire.DataExport.TXT.TextExportType.Csv) As Stream
         Try
             Dim csvexp As New Spire.DataExport.TXT.TXTExport()
             csvexp.ActionAfterExport = Spire.DataExport.Common.ActionType.None
@@ -660,7 +666,7 @@ Imports System.Data.Common
             csvexp.DataFormats.Integer = "#,###,##0"
             'Specify Time format
             csvexp.DataFormats.Time = "H:mm"
-            csvexp.ExportType = Spire.DataExport.TXT.TextExportType.Csv
+            csvexp.ExportType = exportType
             csvexp.DataSource = Spire.DataExport.Common.ExportSource.DataTable
             csvexp.DataTable = dt
 

@@ -107,6 +107,14 @@ Public Class ExportJobsTests
     End Sub
 
     <Fact>
+    Public Sub DataExportTxtMailsTheTabSeparatedExportAsTxt()
+        Dim dir = Fresh("txt")
+        TestHost.Run(New DataExport() With {.SQL_Statement = "SELECT * FROM V_EXPORT_FLAECHEN", .Save_Filepfad = dir, .Save_FileName = "t", .Save_FileFormat = EnumSaveFormat.txt,
+                                            .Send_EMail = True, .Email_SendTo = "fm@example.org", .Email_SendCC = "", .Email_SendBCC = ""}, "export/jobs", Sub(r) WithEvent(r))
+        Assert.Contains(TestHost.Statements(), Function(s) s.StartsWith("SQL: INSERT INTO T_PM_EMAIL_ATTACHMENT") AndAlso s.Contains("@filename=t_") AndAlso s.Contains(".txt,"))
+    End Sub
+
+    <Fact>
     Public Sub DataExportFilterProcedureSplitsResultIntoMailAndXmlFile()
         Dim dir = Fresh("out")
         Dim job As New DataExport() With {.SQL_Statement = "", .Name_StoredProcedures = "spExportFlaechen", .Name_StoredProcedureFilter = "spExportMandanten",
