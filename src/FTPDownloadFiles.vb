@@ -226,7 +226,8 @@ Public Class FTPDownloadFiles
 
                 End If
                 LogInfo("FTP Server mit Downloadpafad:" & m_FTPServerMitDownloadPfad)
-                Dim sftp As New Renci.SshNet.SftpClient(m_FTPServerMitDownloadPfad, FTPPort, FTPUser, FTPPasswort)
+                ' SFTP connects to the bare host; the download directory belongs to the file's path.
+                Dim sftp As New Renci.SshNet.SftpClient(Name_FTPServer, FTPPort, FTPUser, FTPPasswort)
 
                 sftp.Connect()
                 LogInfo("Speicherort " & DestinationPath)
@@ -236,7 +237,7 @@ Public Class FTPDownloadFiles
                     If OrdnerDownload <> String.Empty Then
                         sftp.DownloadFile("/" & OrdnerDownload & "/" & DownloadFilename, fs)
                     Else
-                        sftp.DownloadFile(DownloadFilename, fs)
+                        sftp.DownloadFile(If(DownloadDirectory <> String.Empty, DownloadDirectory & "/", "") & DownloadFilename, fs)
                     End If
 
                 End Using

@@ -60,22 +60,26 @@ Public Class MasterDataImportTests
     <Fact>
     Public Sub FTPDownloadFilesFetchesByFtpSftpAndUrlAndUnzips()
         EnsureServers()
-        Dim a = NewFolder(), b = NewFolder(), c = NewFolder(), d = NewFolder()
+        Dim a = NewFolder(), b = NewFolder(), c = NewFolder(), d = NewFolder(), e = NewFolder()
         Dim ftpFile As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.ftp, .Name_FTPServer = "127.0.0.1:2121", .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
             .DownloadFilename = "stammdaten.zip", .DestinationPath = a, .ExtractZipFile = True, .ZipFilePasswort = ""}
         Dim ftpDir As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.ftp, .Name_FTPServer = "127.0.0.1:2121", .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
             .DownloadFilename = "", .DownloadDirectory = "export/", .DestinationPath = b}
         Dim sftp As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.sftp, .Name_FTPServer = "127.0.0.1", .FTPPort = "2222", .WritePreFTP = False, .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
             .OrdnerDownload = "export", .DownloadFilename = "personal.csv", .DestinationPath = c}
+        ' The default prefix setting and a download directory: the host stays bare, the directory goes to the path.
+        Dim sftpDir As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.sftp, .Name_FTPServer = "127.0.0.1", .FTPPort = "2222", .FTPUser = "ftp13", .FTPPasswort = "ftp13pw",
+            .DownloadDirectory = "export", .DownloadFilename = "personal.csv", .DestinationPath = e}
         Dim url As New FTPDownloadFiles() With {.UsedProtokoll = EnumFTPProtokoll.DirektDownload, .DownloadFilename = "http://127.0.0.1:8413/stand.txt", .DestinationPath = d}
         File.WriteAllText(Path.Combine(b, "kosten.csv"), New String("x"c, 100))  ' an older, longer copy
-        RunAll("servers", ftpFile, ftpDir, sftp, url)
+        RunAll("servers", ftpFile, ftpDir, sftp, sftpDir, url)
         Assert.Equal("ID;NAME" & vbLf & "K100;Verwaltung" & vbLf, File.ReadAllText(Path.Combine(b, "kosten.csv")))
         Assert.Equal("ID;NAME" & vbLf & "A1;Technik" & vbLf, File.ReadAllText(Path.Combine(a, "stammdaten", "abteilung.csv")))
         Assert.Equal({"kosten.csv", "personal.csv"}, Directory.GetFiles(b).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
         Assert.StartsWith("PNR;FNAM;VNAM", File.ReadAllText(Path.Combine(c, "personal.csv")))
+        Assert.Equal(File.ReadAllText(Path.Combine(c, "personal.csv")), File.ReadAllText(Path.Combine(e, "personal.csv")))
         Assert.Equal("Stammdaten Stand 2024" & vbLf, File.ReadAllText(Path.Combine(d, "stand.txt")))
-        Assert.DoesNotContain("ERROR", ftpFile.MailText & ftpDir.MailText & sftp.MailText & url.MailText)
+        Assert.DoesNotContain("ERROR", ftpFile.MailText & ftpDir.MailText & sftp.MailText & sftpDir.MailText & url.MailText)
     End Sub
     <Fact>
     Public Sub GemdatImportsLoadTheFixedWidthExportsThenBlankSensitiveColumns()
@@ -172,5 +176,15 @@ Public Class MasterDataImportTests
         Assert.Equal("SQL: ROLLBACK TRANSACTION", sql.Last())
         Assert.DoesNotContain(sql, Function(s) s.StartsWith("SQL: INSERT INTO T_FM_ABTEILUNG"))
         Assert.Contains("Personaldtenimport - Zu wenig Daten angegeben, Feld: DSTNRK fehlt.", import.MailText)
+    End Sub
+    <Fact>
+    Public Sub DataImportReportsFilesThatFailToLoadAsErrors()
+        ' A sheet with a repeated column, and a date pattern that can't be formatted.
+        Dim folder = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "Import_Abteilungen.csv"), "NAME;NAME" & vbLf & "A;B" & vbLf)
+        Dim import As New DataImport() With {.ImportPfad = folder, .Import_FilenamePersonendatenDatumformat = "Q"}
+        RunAll("dataimport-fehler", import)
+        Assert.Contains("ERROR: Fehler beim Einlesen des Files " & Path.Combine(folder, "Import_Abteilungen.csv"), import.MailText)
+        Assert.Contains("ERROR: Fehler beim Laden der Importfiles", import.MailText)
     End Sub
 End Class
