@@ -116,8 +116,8 @@ Public Class GALROFEN_GetPinStatus
             Dim currentWorkflow As IBaseWorkflowActivity = WorkflowHelper.GetWorkflowFromContext(executionContext)
             Try
                 ' All status updates and response logs share one transaction. Any exception,
-                ' including a failed web service call or a pin without an assigned work order,
-                ' rolls back the whole run and raises an error event.
+                ' such as a failed web service call, rolls back the whole run and raises an
+                ' error event.
                 ds.BeginTransaction()
                 ImportPinsFromSAP()
                 ds.CommitTransaction()
@@ -221,8 +221,8 @@ Public Class GALROFEN_GetPinStatus
     End Sub
 
     Private Sub SetPinStatus(pin As ZpmRkvIf01)
-        ' This throws when no work order is assigned to the pin, which aborts and rolls back the
-        ' entire run. A missing work order record only logs a warning and skips the pin.
+        ' A pin without an assigned work order, like a missing work order record, only logs a
+        ' warning and skips the pin.
         Dim atvid As Integer = GetAuftragZuPin(pin)
         Dim atv = BLL.FMAuftragsverwaltung.GetAuftragFromID(ds, atvid)
         If atv Is Nothing Then
@@ -244,16 +244,16 @@ Public Class GALROFEN_GetPinStatus
             Exit Sub
         End If
 
+        ' Closing an order that is in rework keeps that context: 10300 plus closed becomes 10350,
+        ' and an order already closed after rework (10350) reported closed again stays 10350.
+        If (atvstatus = RKVStatus.Nachbearbeitung OrElse atvstatus = RKVStatus.AbgeschlossenZurNachbearbeitung) And newstatus = RKVStatus.Abgeschlossen Then
+            newstatus = RKVStatus.AbgeschlossenZurNachbearbeitung
+        End If
+
         If atvstatus = newstatus Then
             LogHandler.LogDebug(Me.GetType(), String.Format(
                 "Auftrag {0} für Pin {1} nicht gesetzt, da keine Statusänderung (Status {2}).", atvid, pin.Pinid, newstatus))
             Exit Sub
-        End If
-
-        ' Closing an order that is in rework keeps that context: 10300 plus closed becomes 10350.
-        ' The equality check above runs before this remap.
-        If atvstatus = RKVStatus.Nachbearbeitung And newstatus = RKVStatus.Abgeschlossen Then
-            newstatus = RKVStatus.AbgeschlossenZurNachbearbeitung
         End If
 
         SetAuftragStatus(atvid, newstatus)
@@ -274,7 +274,7 @@ Public Class GALROFEN_GetPinStatus
     Private Function GetAuftragZuPin(pin As ZpmRkvIf01) As Integer
         Dim AssignedAtvId As Integer? = BLL.FMAuftragsverwaltung.GetAssignedAuftragID(ds, "MANGEL_UID", pin.Pinid)
         If Not AssignedAtvId.HasValue Then
-            Throw New Exception(String.Format("Zu Pin {0} wurde kein Auftrag gefunden.", pin.Pinid))
+            Return 0 ' no order has id 0, so SetPinStatus skips the pin with its warning
         End If
         Return CInt(AssignedAtvId)
     End Function

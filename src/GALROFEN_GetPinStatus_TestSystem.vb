@@ -183,9 +183,8 @@ Public Class GALROFEN_GetPinStatus_TestSystem
     End Sub
 
     Private Sub SetPinStatus(pin As ZpmRkvIf01)
-        ' When no order is assigned to the pin, GetAuftragZuPin throws. That exception is not
-        ' caught in this loop, so it ends the run and Execute rolls back every status already
-        ' set.
+        ' A pin without an assigned order, like a missing order record, only logs a warning and
+        ' is skipped.
         Dim atvid As Integer = GetAuftragZuPin(pin)
         Dim rKVAuftrag = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragFromID(ds, atvid)
         If rKVAuftrag Is Nothing Then
@@ -208,16 +207,16 @@ Public Class GALROFEN_GetPinStatus_TestSystem
             Exit Sub
         End If
 
+        ' An order in Nachbearbeitung that SAP reports as closed gets its own closing status
+        ' instead of plain Abgeschlossen, and one already closed that way keeps it. This runs
+        ' before the equality check, so a repeated close changes nothing.
+        If (oldRKVStatus = RKVStatus.Nachbearbeitung OrElse oldRKVStatus = RKVStatus.AbgeschlossenZurNachbearbeitung) And newStatus = RKVStatus.Abgeschlossen Then
+            newStatus = RKVStatus.AbgeschlossenZurNachbearbeitung
+        End If
+
         If (oldRKVStatus = newStatus) Then
             LogHandler.LogDebug(Me.GetType, $"Auftrag {atvid} für Pin {pin.Pinid} nicht gesetzt, da keine Statusänderung (Status {newStatus}).")
             Exit Sub
-        End If
-
-        ' An order in Nachbearbeitung that SAP reports as closed gets its own closing status
-        ' instead of plain Abgeschlossen. This runs after the equality check, which cannot
-        ' match here because the two statuses differ.
-        If oldRKVStatus = RKVStatus.Nachbearbeitung And newStatus = RKVStatus.Abgeschlossen Then
-            newStatus = RKVStatus.AbgeschlossenZurNachbearbeitung
         End If
 
         SetAuftragStatus(atvid, newStatus)
@@ -237,7 +236,7 @@ Public Class GALROFEN_GetPinStatus_TestSystem
     Private Function GetAuftragZuPin(pin As ZpmRkvIf01) As Integer
         Dim atvid = FMAuftragsverwaltung.GetAssignedAuftragID(Me.ds, "MANGEL_UID", pin.Pinid)
         If Not atvid.HasValue Then
-            Throw New Exception($"Zu Pin {pin.Pinid} wurde kein Auftrag gefunden.")
+            Return 0 ' no order has id 0, so SetPinStatus skips the pin with its warning
         End If
         Return atvid.Value
     End Function

@@ -95,7 +95,7 @@ Public Class SapJobsTests
     <Fact>
     Public Sub GetPinStatusMovesOrdersToTheMappedStatusOfEachPinsLatestRow()
         Dim s = Run(New GALROFEN_GetPinStatus With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim", .IgnoredPinStatus = "10050, x, 444"}, "status", "sap-pins.xml")
-        ' The round's three pins with open orders join to three rows; DISTINCT asks SAP once for it.
+        ' The round's four pins with open orders join to four rows; DISTINCT asks SAP once for it.
         ' Round ...02 (its order in 10050) is left out by IgnoredPinStatus.
         Assert.Equal(RG1, Sap.TakeCalls().Single(Function(c) c.Operation = "ZpmRkvWsPinsStatus").Request.Element("IvRgid").Value)
         Assert.Equal(1, Count(s, "where atv.auftrag_StatusNum Not in ( 10050, 444 )"))
@@ -105,6 +105,18 @@ Public Class SapJobsTests
         Assert.Equal(3, Count(s, "INSERT INTO di.API_PinStatusResponse"))
         Assert.Equal(3, Count(s, "INSERT INTO di.PinStatusResponse"))
         Assert.EndsWith("COMMIT TRANSACTION", s.Last())
+    End Sub
+
+    <Fact>
+    Public Sub GetPinStatusSkipsAPinWithoutOrderAndKeepsTheReworkClosedStatus()
+        For Each job As Activity In {New GALROFEN_GetPinStatus With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim"},
+                                     New GALROFEN_GetPinStatus_TestSystem With {.WebServiceUrl = Url, .WebServiceUser = "rkv", .WebServicePwd = "geheim"}}
+            ' Order 203 is closed after rework (10350) and reported closed again; pin ...06 has no order.
+            Dim s = Run(job, "status", "sap-pins-rework.xml")
+            Assert.Equal(1, Count(s, "UPDATE ATV_Auftrag SET StatusNum", "@statusnum=444,", "@id=200"))
+            Assert.Equal(1, Count(s, "UPDATE ATV_Auftrag SET StatusNum"))
+            Assert.EndsWith("COMMIT TRANSACTION", s.Last())
+        Next
     End Sub
 
     <Fact>
