@@ -114,7 +114,7 @@ Partial Public Class DataImport
                 LogInfo("Es wurde kein Pfad für den Import angegeben")
             End If
         Catch ex As Exception
-            LogInfo("Fehler beim Einlesen des Files " & tFilenameImport & vbNewLine & ex.Message)
+            LogError("Fehler beim Einlesen des Files " & tFilenameImport & vbNewLine & ex.Message)
         End Try
 
     End Sub

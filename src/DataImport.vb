@@ -240,7 +240,7 @@ Partial Public Class DataImport
             Return MyBase.GetValue(Import_PersonaldatenZusatzProperty)
         End Get
         Set(ByVal value As String)
-            MyBase.SetValue(Import_PersonaldatenZusatzProperty, If(value, 1))
+            MyBase.SetValue(Import_PersonaldatenZusatzProperty, value)
         End Set
     End Property
 
@@ -706,8 +706,8 @@ Partial Public Class DataImport
             ' be set here before any code that logs through it.
             Log = LogManager.GetLogger(GetType(DataExport))
 
-            ' The files are loaded before BeginDataImport runs. BeginnFileImport catches every
-            ' exception itself, so a failed or partial file load does not stop the next call.
+            ' The files are loaded before BeginDataImport runs. BeginnFileImport catches and logs
+            ' every exception itself, so a failed or partial file load does not stop the next call.
             BeginnFileImport(ds)
 
             ' This runs even when BeginnFileImport stopped early. It can therefore see a mix of
@@ -722,7 +722,7 @@ Partial Public Class DataImport
     ''' <summary>
     ''' ds is typed as Object here but passed to a parameter of type TORTERIODataSource. The
     ''' conversion happens at each call, and a value of another type throws InvalidCastException.
-    ''' The Catch at the end of this method swallows that exception.
+    ''' The Catch at the end of this method logs that exception as an error.
     ''' </summary>
     Private Sub BeginnFileImport(ds As Object)
         ' One Try spans all files, in this fixed order. The first file whose load throws ends the
@@ -790,7 +790,7 @@ Partial Public Class DataImport
             BeginnFileToTable(ds, tFilenameImport)
 
         Catch ex As Exception
-
+            LogError("Fehler beim Laden der Importfiles", ex)
         End Try
 
     End Sub
