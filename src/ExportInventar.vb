@@ -252,9 +252,9 @@ Public Class ExportInventar
                 res = result
             Catch ex As Exception
                 Log.Error("Fehler beim Senden: " & vbNewLine & ex.ToString)
-                ' The exception text is returned in place of a response. A failed send is
-                ' therefore stored in the request log rather than thrown.
-                res = ex.ToString
+                ' A failed send is thrown on, so its items and header stay unprocessed and are
+                ' sent again on the next run.
+                Throw
             End Try
 
         End If

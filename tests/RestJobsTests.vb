@@ -170,6 +170,14 @@ Public Class RestJobsTests
     End Sub
 
     <Fact>
+    Public Sub ExportInventarLeavesTheItemsUnprocessedWhenTheEndpointCannotBeReached()
+        TestHost.Run(New ExportInventar With {.EndPoint = "http://127.0.0.1:1/sap/zalbevex", .Username = "rfc_inv", .Password = "pw"}, "rest/inventar")
+        Assert.Empty(Statements("INSERT INTO di.API_out_batch_request_log"))
+        Assert.Empty(Statements("update di.API_out_zerf_alsavex_items"))
+        Assert.Empty(Statements("UPDATE di.API_out_zerf_alsavex_header"))
+    End Sub
+
+    <Fact>
     Public Sub ExportInventurSendsPlannedElementsLongAndOthersShort()
         TestHost.Run(New ExportInventur With {.LangEndpoint = Base & "/sap/chg01", .KurzEndpoint = Base & "/sap/chg02", .Username = "rfc_inv", .Password = "pw"}, "rest/inventur")
         Dim sent = m_Server.TakeRequests()
