@@ -62,24 +62,29 @@ Public Class SendResizeableTableEmail
             ' property to resolve the workflow and reload its event parameters.
             Me.ExecutionContext = executionContext
 
-            ' The transaction spans the procedure call and every queued mail. There is no
-            ' Catch, so an exception skips the commit below and propagates.
+            ' The transaction spans the procedure call and every queued mail. An exception
+            ' rolls it back and propagates.
             ds.BeginTransaction()
-            ds.TimeOut = 1800
-            Dim wf = CType(WorkflowHelper.GetWorkflowFromContext(executionContext), IBaseWorkflowActivity)
-            If Not wf Is Nothing Then
-                ' Each row must supply ident, pnr and HID. A DBNull in any of them fails the
-                ' implicit String conversion and aborts the loop.
-                Dim dt_email = ds.ExcecuteProcedureQuery("spHandlePersChanges")
-                For Each dr As System.Data.DataRow In dt_email.Rows
-                    Dim ident As String = dr("ident")
-                    Dim pnr As String = dr("pnr")
-                    Dim hid As String = dr("HID")
+            Try
+                ds.TimeOut = 1800
+                Dim wf = CType(WorkflowHelper.GetWorkflowFromContext(executionContext), IBaseWorkflowActivity)
+                If Not wf Is Nothing Then
+                    ' Each row must supply ident, pnr and HID. A DBNull in any of them fails the
+                    ' implicit String conversion and aborts the loop.
+                    Dim dt_email = ds.ExcecuteProcedureQuery("spHandlePersChanges")
+                    For Each dr As System.Data.DataRow In dt_email.Rows
+                        Dim ident As String = dr("ident")
+                        Dim pnr As String = dr("pnr")
+                        Dim hid As String = dr("HID")
 
-                    sendMail(ds, EmailTo, ident, pnr, hid)
-                Next
-            End If
-            ds.CommitTransaction()
+                        sendMail(ds, EmailTo, ident, pnr, hid)
+                    Next
+                End If
+                ds.CommitTransaction()
+            Catch
+                ds.RollbackTransaction()
+                Throw
+            End Try
         End If
 
         Return System.Workflow.ComponentModel.ActivityExecutionStatus.Closed

@@ -130,6 +130,9 @@ Public Class OutgoingMailJobsTests
         Assert.Equal({"0001001", "0001002"}, Param("PNR"))
         Assert.Equal({"TISCH-0042", "TISCH-0043"}, Param("HID"))
         Assert.Equal("SQL: COMMIT TRANSACTION", TestHost.Statements().Last())
+        ' A row without HID fails after the first mail was queued: the transaction is rolled back.
+        Assert.ThrowsAny(Of Exception)(Sub() RunDated(New SendResizeableTableEmail With {.EmailTo = "facility@example.org"}, "UPDATE spHandlePersChanges SET HID = @value WHERE pnr = '0001002'", DBNull.Value))
+        Assert.Equal("SQL: ROLLBACK TRANSACTION", TestHost.Statements().Last())
     End Sub
 
     <Fact>
