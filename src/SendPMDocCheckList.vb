@@ -378,6 +378,7 @@ Public Class SendPMDocCheckList
 				sql2 = sql2 + "end" + vbCrLf
 				sql2 = sql2 + "insert into T_PM_VERTRAG_PREISHISTORIE(VertragRefID, Preis, PreisVon, CRUID, CRDAT, Anmerkung, PreisTypID) values(@VertragID, @preisVersicherungAbgang, @VersicherungAbgangDatum,@CHUID,@CHDAT,@VersicherungAbgangBemerkung,@PreisTypVersicherungAbgang)" + vbCrLf
 
+				sql2 = sql2 + "set @PreishistorieAutoid = ''" + vbCrLf
 				sql2 = sql2 + "select @PreishistorieAutoid = Autoid from T_PM_VERTRAG_PREISHISTORIE where VertragRefID = @VertragID and PreisVon <= GETDATE() and (PreisBis > GETDATE() or PreisBis is NULL) and PreisTypID = @PreisTypVersicherungZugang" + vbCrLf
 				sql2 = sql2 + "if (ISNULL(@PreishistorieAutoid,'') <> '')" + vbCrLf
 				sql2 = sql2 + "begin" + vbCrLf
@@ -385,6 +386,7 @@ Public Class SendPMDocCheckList
 				sql2 = sql2 + "end" + vbCrLf
 				sql2 = sql2 + "insert into T_PM_VERTRAG_PREISHISTORIE(VertragRefID, Preis, PreisVon, CRUID, CRDAT, Anmerkung, PreisTypID) values(@VertragID, @preisVersicherungZugang, @VersicherungZugangDatum,@CHUID,@CHDAT,@VersicherungZugangBemerkung,@PreisTypVersicherungZugang)" + vbCrLf
 
+				sql2 = sql2 + "set @PreishistorieAutoid = ''" + vbCrLf
 				sql2 = sql2 + "select @PreishistorieAutoid = Autoid from T_PM_VERTRAG_PREISHISTORIE where VertragRefID = @VertragID and PreisVon <= GETDATE() and (PreisBis > GETDATE() or PreisBis is NULL) and PreisTypID = @PreisTypVersicherungFlaeche" + vbCrLf
 				sql2 = sql2 + "if (ISNULL(@PreishistorieAutoid,'') <> '')" + vbCrLf
 				sql2 = sql2 + "begin" + vbCrLf
@@ -392,6 +394,7 @@ Public Class SendPMDocCheckList
 				sql2 = sql2 + "end" + vbCrLf
 				sql2 = sql2 + "insert into T_PM_VERTRAG_PREISHISTORIE(VertragRefID, Preis, PreisVon, CRUID, CRDAT, Anmerkung, PreisTypID) values(@VertragID, @preisVersicherungFlaecheNumber, @VersicherungFlaecheDatum,@CHUID,@CHDAT,@VersicherungFlaecheBemerkung,@PreisTypVersicherungFlaeche)" + vbCrLf
 
+				sql2 = sql2 + "set @PreishistorieAutoid = ''" + vbCrLf
 				sql2 = sql2 + "select @PreishistorieAutoid = Autoid from T_PM_VERTRAG_PREISHISTORIE where VertragRefID = @VertragID and PreisVon <= GETDATE() and (PreisBis > GETDATE() or PreisBis is NULL) and PreisTypID = @PreisTypVersicherungInvestitionsdeckung" + vbCrLf
 				sql2 = sql2 + "if (ISNULL(@PreishistorieAutoid,'') <> '')" + vbCrLf
 				sql2 = sql2 + "begin" + vbCrLf
