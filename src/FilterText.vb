@@ -99,9 +99,8 @@ Public Class FilterText
                                 End Try
                             End Function)
 
-        ' If every filter was removed, no line can match and Text ends up empty. A Nothing Text
-        ' stays Nothing.
-        If Me.Text Is Nothing Then Return
+        ' If every filter was removed, Text is left as it is. A Nothing Text stays Nothing.
+        If Me.Text Is Nothing OrElse filters.Count = 0 Then Return
 
         ' Lines are split at CRLF, CR or LF, so "a\r\nb" gives "a" and "b".
         Dim lines = Me.Text.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)

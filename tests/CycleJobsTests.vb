@@ -81,6 +81,10 @@ Public Class CycleJobsTests
         Dim filter As New FilterText() With {.Text = "Fehler A" & vbCr & "OK" & vbCr & "Warnung B", .RegexFilter1 = "^Fehler", .RegexFilter2 = "Warn"}
         TestHost.Run(filter, Data)
         Assert.Equal("Fehler A" & vbCr & "Warnung B", filter.Text)
+        ' Without a usable pattern the text stays as it is.
+        Dim noFilter As New FilterText() With {.Text = "Fehler A" & vbCr & "OK", .RegexFilter1 = "(unclosed"}
+        TestHost.Run(noFilter, Data)
+        Assert.Equal("Fehler A" & vbCr & "OK", noFilter.Text)
     End Sub
 
     <Fact>
