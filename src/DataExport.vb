@@ -647,9 +647,9 @@ Imports System.Data.Common
     End Sub
 
     ''' <summary>
-    ''' Builds the e-mail attachment with the export library's own CSV settings.
-    ''' CsvExport_Delimiter, CsvExport_Quote and CsvExport_QuoteAll do not apply, so the
-    ''' attachment can differ from the saved file. Returns Nothing on failure.
+    ''' Builds the e-mail attachment, CSV or (exportType Txt) tab-separated text, with the export
+    ''' library's own settings. CsvExport_Delimiter, CsvExport_Quote and CsvExport_QuoteAll do
+    ''' not apply, so the attachment can differ from the saved file. Returns Nothing on failure.
     ''' </summary>
     Private Function ExportCSVStream(ByVal ds As TORTERIODataSource, ByVal dt As DataTable, ByVal FileName As String, Optional ByVal exportType As Spire.DataExport.TXT.TextExportType = Spire.DataExport.TXT.TextExportType.Csv) As Stream
         Try
