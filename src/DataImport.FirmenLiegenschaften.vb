@@ -349,8 +349,8 @@ Partial Public Class DataImport
     End Sub
 
     ''' <summary>
-    ''' Returns the staatkz of the first matching state, or 1 after inserting a new one. This
-    ''' matches the STAATKZ written below. After an error it returns 0.
+    ''' Returns the staatkz of the first matching state, or the next free one (the highest plus
+    ''' 1) after inserting a new state with it. After an error it returns 0.
     ''' </summary>
     Private Function AbfrageStaat(ByVal ds As TORTERIODataSource, ByVal Staat As String) As Integer
         Try
@@ -361,13 +361,14 @@ Partial Public Class DataImport
             tbtStaat = ds.RunQuery(StaatSQL, ds.GetNewParameter("@staat", If(Staat, String.Empty)))
 
             If tbtStaat.Rows.Count = 0 Then
+                Dim staatkz As Integer = CInt(ds.GetValue("select isnull(max(staatkz), 0) + 1 from LDB_TASTAAT"))
                 Dim im As New BLL.InsertUpateManager(ds, "LDB_TASTAAT")
                 im.AddDataParameter("staat", Staat)
                 im.AddDataParameter("PostKZ", "A")
                 im.AddDataParameter("EKISKZ", "A")
-                im.AddDataParameter("STAATKZ", "1")
+                im.AddDataParameter("STAATKZ", staatkz)
                 im.PerformInsert()
-                Return 1
+                Return staatkz
             Else
                 Return tbtStaat.Rows(0)("staatkz")
             End If

@@ -108,7 +108,7 @@ Public Class LDAPHelper
         Next
 
         ' Prepare Table to insert
-        Dim sql_Create As String = "CREATE TABLE " & tableName & " (" & vbNewLine
+        Dim sql_Create As String = "CREATE TABLE " & QuoteColumnName(tableName) & " (" & vbNewLine
         For Each c As DataColumn In dt.Columns
             sql_Create &= QuoteColumnName(c.ColumnName) & " NVARCHAR(max),"
         Next
@@ -117,7 +117,7 @@ Public Class LDAPHelper
         LogHandler.LogInfo(GetType(LDAPHelper), "LDAP Import Table Create Begin" & vbNewLine & sql_Create)
         ' Any existing table of that name is dropped first, so earlier contents are lost on every
         ' run.
-        ds.ExcecuteNonQuery("if exists( select name from sys.tables where name=@tablename ) drop table " & tableName, New System.Data.Common.DbParameter() {ds.GetNewParameter("@tablename", tableName)})
+        ds.ExcecuteNonQuery("if exists( select name from sys.tables where name=@tablename ) drop table " & QuoteColumnName(tableName), New System.Data.Common.DbParameter() {ds.GetNewParameter("@tablename", tableName)})
         ds.ExcecuteNonQuery(sql_Create)
 
         LogHandler.LogInfo(GetType(LDAPHelper), "LDAP Import Table Created")
@@ -132,7 +132,7 @@ Public Class LDAPHelper
             lConfig.Add(cci.Name.ToLower, cci)
         Next
 
-        Dim sql_InsertStat As String = "INSERT INTO " & tableName & " ("
+        Dim sql_InsertStat As String = "INSERT INTO " & QuoteColumnName(tableName) & " ("
         Dim sql_InsertValues As String = " VALUES ("
         For Each c As DataColumn In dt.Columns
             sql_InsertStat &= QuoteColumnName(c.ColumnName) & ","

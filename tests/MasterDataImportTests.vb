@@ -44,16 +44,18 @@ Public Class MasterDataImportTests
         Dim one As New LDAPImport() With {.LDAPServer = "127.0.0.1", .LDAPPort = 3389, .UseSSL = False, .UseServiceAccount = False,
             .Username = "cn=admin,dc=example,dc=org", .Password = "secret", .TableName = "LDAP_Personen", .ItemsDN = "ou=Wien,dc=example,dc=org", .ItemClassFilter = "inetOrgPerson"}
         Dim perOu As New LDAPImport() With {.LDAPServer = "127.0.0.1", .LDAPPort = 3389, .UseSSL = False, .UseServiceAccount = False,
-            .Username = "cn=admin,dc=example,dc=org", .Password = "secret", .TableName = "LDAP", .ItemsDN = "dc=example,dc=org", .ItemOUs = "Wien;Graz Sued", .ReplaceOuForTable = "Sued"}
+            .Username = "cn=admin,dc=example,dc=org", .Password = "secret", .TableName = "LDAP", .ItemsDN = "dc=example,dc=org", .ItemOUs = "Wien;Graz Sued;Linz-Nord", .ReplaceOuForTable = "Sued"}
         RunAll("servers", one, perOu)
         Dim sql = TestHost.Statements()
-        Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ")).Count())
-        Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Wien ")).Count())
+        Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO [LDAP_Personen] ")).Count())
+        Assert.Equal(2, sql.Where(Function(s) s.StartsWith("SQL: INSERT INTO [LDAP_Wien] ")).Count())
         ' The data file's LDAPConfig rule stores each entry's surname (sn) Base64-encoded.
-        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ") AndAlso s.Contains("=cn=Anna Huber,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=4711;4712") AndAlso s.Contains("=SHViZXI=,"))
-        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Personen ") AndAlso s.Contains("=cn=Karl Berger,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=QmVyZ2Vy,"))
-        Assert.Contains(sql, Function(s) s.StartsWith("SQL: CREATE TABLE LDAP_Graz "))
-        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO LDAP_Graz ") AndAlso s.Contains("=eva.lang@example.org"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO [LDAP_Personen] ") AndAlso s.Contains("=cn=Anna Huber,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=4711;4712") AndAlso s.Contains("=SHViZXI=,"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO [LDAP_Personen] ") AndAlso s.Contains("=cn=Karl Berger,ou=Wien,dc=example,dc=org") AndAlso s.Contains("=QmVyZ2Vy,"))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: CREATE TABLE [LDAP_Graz] "))
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: INSERT INTO [LDAP_Graz] ") AndAlso s.Contains("=eva.lang@example.org"))
+        ' An OU name with a hyphen gives a table name that only stands quoted.
+        Assert.Contains(sql, Function(s) s.StartsWith("SQL: CREATE TABLE [LDAP_Linz-Nord] "))
         Assert.Equal(2, sql.Where(Function(s) s = "SQL: COMMIT TRANSACTION").Count())
     End Sub
 
@@ -163,6 +165,8 @@ Public Class MasterDataImportTests
         Assert.Single(TestHost.Statements("INSERT INTO T_FMS_PERSON (", "@IDENT=Lang Eva, @FNAM=Lang"))
         Assert.Single(TestHost.Statements("from ldb_tblez where", "@gbnr=01004, @eznr=77"))
         Assert.Single(TestHost.Statements("INSERT INTO LDB_TBLEZ", "@GBNR=01004, @EZNR=77"))
+        ' The new state Österreich gets the next code after Deutschland's 1, and its Land is stored under it.
+        Assert.Single(TestHost.Statements("INSERT INTO LDB_TABDL", "@staatkz=2,"))
         ' Detailbelegung: department Reinigung's filters gain the codes of both its new persons, one after the other.
         RunAll("dataimport-belegung", New DataImport() With {.ImportPfad = NewFolder()})
         Assert.Contains("| @FILTER_DSTNRK='HAUS','REI',", TestHost.Statements("SET FILTER_DSTNRK=").Last())
