@@ -111,7 +111,8 @@ Public Class SendMailFromTable
 
     ''' <summary>
     ''' Builds one message for the recipient. Server, port, sender, CC, BCC, reply address,
-    ''' subject and template come from the first row only, so Mails must not be empty.
+    ''' subject and template come from the first row only, so Mails must not be empty. When the
+    ''' first row's template file is missing, nothing is sent and every mail gets a fault date.
     ''' </summary>
     Private Sub SendCombinedMails(ByVal Mails As List(Of DataRow), ByVal MailTo As String)
         Dim MailSender As New Mail.MailMessage
@@ -264,6 +265,8 @@ Public Class SendMailFromTable
 
                 End If
 
+            Else
+                Throw New IO.FileNotFoundException("Vorlage nicht gefunden: " & TemplatePath, TemplatePath)
             End If
             MailClient.Dispose()
         Catch ex As Exception

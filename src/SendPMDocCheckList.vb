@@ -267,7 +267,7 @@ Public Class SendPMDocCheckList
 									If dataRowAtv("atv_txt_Bemerkung").ToString.Contains("Link:") Then 'Damit Tabelle nicht 2 mal angezeigt wird
 										Dim start As Integer = dataRowAtv("atv_txt_Bemerkung").ToString.IndexOf("Link:")
 										Dim ende As Integer = dataRowAtv("atv_txt_Bemerkung").ToString.IndexOf(vbCrLf, start)
-										Dim wegzubringen As String = dataRowAtv("atv_txt_Bemerkung").ToString.Substring(start, ende - start + 2)
+										Dim wegzubringen As String = If(ende < 0, dataRowAtv("atv_txt_Bemerkung").ToString.Substring(start), dataRowAtv("atv_txt_Bemerkung").ToString.Substring(start, ende - start + 2))
 										dataRowAtv("atv_txt_Bemerkung") = dataRowAtv("atv_txt_Bemerkung").ToString.Replace(wegzubringen, "")
 									End If
 
@@ -493,8 +493,8 @@ Public Class SendPMDocCheckList
 				End If
 
 				Dim sql1 As String = ""
-				sql1 = sql1 & "update T_PM_VERTRAG_AUFTRAG set GueltigBis = '" & dr("Beginndatum") & "' where autoid = @autoid"
-				ds.RunQuery(sql1, ds.GetNewParameter("@autoid", " " & dr("Schlagwoerter").ToString))
+				sql1 = sql1 & "update T_PM_VERTRAG_AUFTRAG set GueltigBis = @gueltigbis where autoid = @autoid"
+				ds.RunQuery(sql1, ds.GetNewParameter("@gueltigbis", dr("Beginndatum")), ds.GetNewParameter("@autoid", " " & dr("Schlagwoerter").ToString))
 				If (dr("StatusNum") = 220) Then
 					dr("StatusNum") = 240
 					FMAuftragsverwaltung.SaveAuftrag(ds, dr, CInt(dr("CHUID")))

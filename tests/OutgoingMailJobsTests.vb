@@ -140,7 +140,8 @@ Public Class OutgoingMailJobsTests
         Using New AppSettingsScope("MailCC", "kopie@example.org", "MailBCC", "archiv@example.org")
             Run(New SendPMDocCheckList With {.EmailTo = "vertrag@example.org", .Subject = "Jahrescheckliste", .TemplatePath = "PMDoc_Checklist.dotx"}, "62", "vertragspruefung")
         End Using
-        ' orders 18 and 19: one mail each, with its own checklist and contract documents (19's position 22: its own only)
+        ' orders 18 and 19: one mail each, with its own checklist and contract documents (19's position 22: its own only);
+        ' 19's remark ends with its link line
         Assert.Equal({"vertrag@example.org", "vertrag@example.org"}, QueuedTo())
         Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@cc=kopie@example.org, @bcc=archiv@example.org,", "@subject=Jahrescheckliste - Vertrag Auftrag ID - 18"))
         Assert.Single(Statements("INSERT INTO T_PM_EMAIL (", "@subject=Jahrescheckliste - Vertrag Auftrag ID - 19"))
@@ -148,6 +149,8 @@ Public Class OutgoingMailJobsTests
                      Statements("INSERT INTO T_PM_EMAIL_ATTACHMENT").Select(Function(s) s.Split({"@filename="}, StringSplitOptions.None)(1).Split({", @filedata"}, StringSplitOptions.None)(0)))
         Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=230", "@ID=18"))
         Assert.Single(Statements("UPDATE ATV_Auftrag SET", "@StatusNum=230", "@ID=19"))
+        ' Auflage 28 has no start date: its contract's GueltigBis is set to NULL.
+        Assert.Single(Statements("update T_PM_VERTRAG_AUFTRAG set GueltigBis = @gueltigbis", "@gueltigbis=NULL,"))
     End Sub
 
     <Fact>
@@ -278,6 +281,10 @@ Public Class OutgoingMailJobsTests
             ' Bernd's group (mail 3) and his single mail 5 are filtered; nothing is left pending
             Assert.Equal({"@w_id=3", "@w_id=5"}, Statements("UPDATE t_pm_email SET errormessage").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
             Assert.Contains("@value=0, @info=, @id=2", Statements("UPDATE T_PM_COUNTER").Single())
+            ' The first mail's template is missing: nothing is sent, anna's group is marked as failed.
+            RunDated(New SendMailFromTable(), "UPDATE T_PM_EMAIL SET Template = @value WHERE ID = 2", "Fehlt.htm")
+            Assert.Single(sink.Messages)
+            Assert.Equal({"@id=2", "@id=3"}, Statements("UPDATE T_PM_EMAIL SET FaultDate").Select(Function(s) s.Split({", "}, StringSplitOptions.None).Last()))
         End Using
     End Sub
 
