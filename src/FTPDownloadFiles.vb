@@ -296,7 +296,9 @@ Public Class FTPDownloadFiles
             _FileReq.KeepAlive = True
 
             Dim _ContentLength As Int32
-            _ContentLength = CInt(_FileReq.GetResponse().ContentLength)
+            Using _SizeResp As System.Net.WebResponse = _FileReq.GetResponse()
+                _ContentLength = CInt(_SizeResp.ContentLength)
+            End Using
 
             Dim Buffer() As Byte = New Byte(1024) {} ' {} is used in VB.net to indicate a byte array
 
