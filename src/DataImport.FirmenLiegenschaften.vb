@@ -361,7 +361,7 @@ Partial Public Class DataImport
             tbtStaat = ds.RunQuery(StaatSQL, ds.GetNewParameter("@staat", If(Staat, String.Empty)))
 
             If tbtStaat.Rows.Count = 0 Then
-                Dim staatkz As Integer = CInt(ds.GetValue("select isnull(max(staatkz), 0) + 1 from LDB_TASTAAT"))
+                Dim staatkz As Integer = BLL.FMCommon.GetMaxAutoIDFromTable(ds, "LDB_TASTAAT", "STAATKZ") + 1
                 Dim im As New BLL.InsertUpateManager(ds, "LDB_TASTAAT")
                 im.AddDataParameter("staat", Staat)
                 im.AddDataParameter("PostKZ", "A")
